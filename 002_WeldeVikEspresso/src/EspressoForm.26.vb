@@ -1,0 +1,592 @@
+#Region "Imports Statements"
+
+Imports System.Runtime.InteropServices
+
+Imports EspressoLib
+
+#End Region
+
+Partial Public Class EspressoForm
+    Inherits Form
+
+
+#Region "Public Variables"
+
+#End Region
+
+#Region "Private Methods Parent Grid"
+
+    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
+    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
+    End Function
+
+
+    Private Function SaveCurrentRow() As Integer
+
+        Dim currentValue As String
+        Dim record As DataRow
+        Dim gridRow As Xceed.Grid.DataRow
+        Dim items As DataRow()
+        Dim changed As Boolean
+        Dim fieldValue As String
+        Dim rowIndex As Integer
+
+        ' A numeric Tag above -1 means an existing record is being edited. Any other value,
+        ' including Nothing, builds a new row instead.
+        If (gridEdit.Tag IsNot Nothing) AndAlso IsNumeric(gridEdit.Tag) AndAlso (CInt(gridEdit.Tag) > -1) Then
+
+            ' Precondition: a row with this ___cloid must exist, since the first match is
+            ' taken without a check.
+            record = _dataSet.Tables(T.clo).Select("___cloid=" & CStr(CInt(gridEdit.Tag)))(0)
+
+            For Each gridRow In gridEdit.DataRows
+
+                Try
+
+                    ' A grid row whose clocurloc is T.tgr maps to the FN.ixs column, not to a
+                    ' column named by clocurloc, so Continue For skips the generic handling
+                    ' below.
+                    If CStr(gridRow.Cells("clocurloc").Value) = T.tgr Then
+
+                        If gridRow.Cells("clocurhd").Value IsNot Nothing AndAlso _
+                                    CStr(record(FN.ixs)) <> CStr(gridRow.Cells("clocurhd").Value) Then
+
+                            record(FN.ixs) = CStr(gridRow.Cells("clocurhd").Value)
+
+                        ElseIf gridRow.Cells("clocurhd").Value Is Nothing AndAlso _
+                                    Len(CStr(record(FN.ixs))) > 0 Then
+
+                            record(FN.ixs) = ""
+
+                        End If
+
+                        Continue For
+
+                    End If
+
+                    ' The item descriptor gives the field's data type. Image fields take their
+                    ' value from clocurrev, and all others from clocurhd.
+                    items = _dataSet.Tables(T.itm).Select(T.tol & CStr(gridRow.Cells("clocurloc").Value) & T.tcy)
+
+                    If (items.Length > 0) AndAlso _
+                            (CStr(items(0)(FN.typ)) = CStr(Routines.FieldDescriptor.FieldDataTypes.Image)) Then
+
+                        If gridRow.Cells("clocurrev").Value IsNot Nothing Then
+
+                            currentValue = CStr(gridRow.Cells("clocurrev").Value)
+
+                        End If
+
+                        If CStr(record(CStr(gridRow.Cells("clocurloc").Value))) <> currentValue Then
+
+                            record(CStr(gridRow.Cells("clocurloc").Value)) = currentValue
+
+                        End If
+
+                    ElseIf (gridRow.Cells("clocurhd").Value IsNot Nothing) AndAlso _
+                            (CStr(record(CStr(gridRow.Cells("clocurloc").Value))) <> CStr(gridRow.Cells("clocurhd").Value)) Then
+
+                        record(CStr(gridRow.Cells("clocurloc").Value)) = CStr(gridRow.Cells("clocurhd").Value)
+
+                    ElseIf (gridRow.Cells("clocurhd").Value Is Nothing) AndAlso _
+                            (Len(CStr(record(CStr(gridRow.Cells("clocurloc").Value)))) > 0) Then
+
+                        record(CStr(gridRow.Cells("clocurloc").Value)) = ""
+
+                    End If
+
+                Catch ex As Exception
+
+                    ' A failing field is reported and the loop goes on, so one bad field does
+                    ' not stop the rest from being saved.
+                    Routines.ShowError(New ApplicationException(String.Concat("Unable to update the field ", gridRow.Cells("clocurloc").Value), ex), True, False, True)
+
+                End Try
+
+            Next
+
+        Else
+
+            ' The new row stays detached until it is added below. Only fields with a non-empty
+            ' clocurhd are copied, and here the image type is read from the clocurcol cell.
+            record = _dataSet.Tables(T.clo).NewRow()
+            changed = False
+
+            For Each gridRow In gridEdit.DataRows
+
+                Try
+
+                    If (gridRow.Cells("clocurhd").Value IsNot Nothing) AndAlso _
+                            (Len(CStr(gridRow.Cells("clocurhd").Value)) > 0) Then
+
+                        If CStr(gridRow.Cells("clocurloc").Value) = T.tgr Then
+
+                            ' Setting FN.ixs does not set changed, so a new record holding
+                            ' only this value is discarded below.
+                            record(FN.ixs) = CStr(gridRow.Cells("clocurhd").Value)
+
+                        ElseIf CStr(gridRow.Cells("clocurcol").Value) = CStr(Routines.FieldDescriptor.FieldDataTypes.Image) Then
+
+                            fieldValue = CStr(gridRow.Cells("clocurrev").Value)
+
+                            If fieldValue <> CStr(record(CStr(gridRow.Cells("clocurloc").Value))) Then
+
+                                record(CStr(gridRow.Cells("clocurloc").Value)) = fieldValue
+                                changed = True
+
+                            End If
+
+                        ElseIf (Len(CStr(gridRow.Cells("clocurhd").Value)) > 0) AndAlso _
+                                CStr(gridRow.Cells("clocurhd").Value) <> CStr(record(CStr(gridRow.Cells("clocurloc").Value))) Then
+
+                            record(CStr(gridRow.Cells("clocurloc").Value)) = CStr(gridRow.Cells("clocurhd").Value)
+                            changed = True
+
+                        End If
+
+                    End If
+
+                Catch ex As Exception
+
+                    Routines.ShowError(New ApplicationException(String.Concat("Unable to read the field ", gridRow.Cells("clocurloc").Value), ex), True, False, True)
+
+                End Try
+
+            Next
+
+            ' Nothing was entered, so the detached row is dropped, the unsaved flag is
+            ' cleared, and nothing is added to the table or grid.
+            If Not changed Then
+
+                record.Delete()
+                record = Nothing
+                HasUnsavedChanges = False
+                Return 0
+
+            End If
+
+        End If
+
+        Try
+
+            ExportFailed = True
+
+            ' Only a new row needs Rows.Add. An existing row was edited in place and already
+            ' belongs to the table.
+            If record.RowState = DataRowState.Detached Then
+
+                _dataSet.Tables(T.clo).Rows.Add(record)
+
+            ElseIf record.RowState = DataRowState.Modified Then
+
+            End If
+
+            HasUnsavedChanges = False
+
+        Catch ex As Exception
+
+            Routines.ShowError(New ApplicationException("Unable to save the record.", ex), True, False, True)
+            Return 0
+
+        End Try
+
+        Try
+
+            ' With the record's FN.don in Tag, the next save takes the existing-record branch
+            ' whenever that value is numeric and above -1.
+            gridEdit.Tag = record(FN.don)
+            RebuildColumns(CurrentCard)
+            BindCardRecord(CurrentCard, CInt(record(FN.don)))
+
+        Catch ex As Exception
+
+            Routines.ShowError(New ApplicationException("Unable to refresh the card.", ex), True, False, True)
+            Return 0
+
+        End Try
+
+        Try
+
+            ' The result is -1 when the record held no values and was deleted. Otherwise it is
+            ' the record's index in gridParent.
+            rowIndex = InsertRowIntoGrid(record)
+
+            statusRecords.Text = String.Format("util.GetCloId(btn, arw)", gridParent.DataRows.Count, _dataSet.Tables(T.clo).Rows.Count)
+
+            If rowIndex >= 0 Then
+
+                ' Selection changes and the edit and delete buttons are enabled only when the
+                ' row is not already selected.
+                If (gridParent.SelectedRows.Count = 0) OrElse Not gridParent.SelectedRows.Contains(gridParent.DataRows(rowIndex)) Then
+
+                    gridParent.SelectedRows.Clear()
+                    gridParent.SelectedRows.Add(gridParent.DataRows(rowIndex))
+
+                    ' A scroll failure is ignored so that the new selection still stands.
+                    Try
+
+                        gridParent.DataRows(rowIndex).BringIntoView()
+
+                    Catch ex As Exception
+
+                    End Try
+
+                    btnEditRecord.Enabled = True
+                    btnDeleteRecord.Enabled = True
+
+                End If
+
+            End If
+
+            Return rowIndex
+
+        Catch ex As Exception
+
+            Routines.ShowError(New ApplicationException("Unable to select the record.", ex), True, False, True)
+            Return 0
+
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' This always appends a new grid row. It returns that row's index, or -1 when every copied
+    ''' column is empty. In that case the record is deleted, HasUnsavedChanges is set and the
+    ''' grid row is removed.
+    ''' </summary>
+    Private Function ApplyRowValues(ByVal record As DataRow, ByVal fields As DataRow()) As Integer
+
+        Dim cell As Xceed.Grid.DataCell
+        Dim gridRow As Xceed.Grid.DataRow = gridParent.DataRows.AddNew()
+        Dim field As DataRow
+        Dim hasValue As Boolean
+        Dim recordId As Integer
+        Dim columnName As String
+
+        For Each cell In gridRow.Cells
+            AddHandler cell.ValueChanged, AddressOf OnCellValueChanged
+            AddHandler cell.MouseDown, AddressOf OnGridMouseDown
+        Next
+
+        recordId = CInt(record(FN.don))
+        gridRow.Cells(FN.don).Value = recordId.ToString()
+
+        hasValue = False
+
+        gridRow.BeginEdit()
+
+        For Each field In fields
+
+            columnName = CStr(field("chdcls"))
+
+            Select Case columnName
+
+                ' FN.don falls through without copying, and its cell is filled after the loop.
+                ' FN.ixs and T.tkk go into the T.tgr and T.tgt cells instead. None of these
+                ' three count toward hasValue here.
+                Case FN.don
+
+                Case FN.ixs
+
+                    Continue For
+
+                Case T.tkk
+
+                    Continue For
+
+                Case Else
+
+                    gridRow.Cells(columnName).Value = CStr(record(columnName))
+
+                    If Not hasValue AndAlso (Len(CStr(record(columnName))) > 0) Then
+
+                        hasValue = True
+
+                    End If
+
+            End Select
+
+        Next
+
+        gridRow.Cells(FN.don).Value = CStr(record(FN.don))
+        gridRow.Cells(T.tgr).Value = CStr(record(FN.ixs))
+        gridRow.Cells(T.tgt).Value = CStr(record(T.tkk))
+
+        AddHandler gridRow.MouseDown, AddressOf OnGridMouseDown
+
+        gridRow.EndEdit()
+
+        If hasValue Then
+
+            Return gridRow.Index
+
+        End If
+
+        record.Delete()
+
+        HasUnsavedChanges = True
+        gridParent.DataRows.Remove(gridRow)
+
+        Return -1
+
+    End Function
+
+    Private Function MergeRowIntoGrid(ByVal record As DataRow, ByVal fields As DataRow()) As Integer
+
+        Dim gridRow As Xceed.Grid.DataRow
+        Dim rowIndex As Integer
+        Dim recordId As Integer = CInt(record(FN.don))
+        Dim field As DataRow
+        Dim hasValue As Boolean
+        Dim columnName As String
+        Dim cell As Xceed.Grid.DataCell
+
+        hasValue = False
+
+        rowIndex = -1
+
+        For Each gridRow In gridParent.DataRows
+
+            If CInt(gridRow.Cells(FN.don).Value) = recordId Then
+
+                rowIndex = gridRow.Index
+
+                Exit For
+
+            End If
+
+        Next
+
+        If rowIndex < 0 Then
+
+            gridRow = gridParent.DataRows.AddNew()
+
+            For Each cell In gridRow.Cells
+
+                AddHandler cell.ValueChanged, AddressOf OnCellValueChanged
+
+                AddHandler cell.MouseDown, AddressOf OnGridMouseDown
+
+            Next
+
+        End If
+
+        gridRow.BeginEdit()
+
+        For Each field In fields
+
+            columnName = CStr(field("chdcls"))
+
+            ' This check runs before the Select, so FN.don, FN.ixs and T.tkk also count toward
+            ' hasValue in this method, unlike in the other two.
+            If Len(CStr(record(columnName))) > 0 Then
+
+                hasValue = True
+
+            End If
+
+            Select Case columnName
+
+                Case FN.don
+
+                Case FN.ixs
+
+                    Continue For
+
+                Case T.tkk
+
+                    Continue For
+
+                Case Else
+
+                    ' An empty field compares equal to a Nothing cell in VB string comparison,
+                    ' so the Is Nothing test is what makes a blank cell receive "".
+                    If (gridRow.Cells(columnName).Value Is Nothing) OrElse _
+                            CStr(gridRow.Cells(columnName).Value) <> CStr(record(columnName)) Then
+
+                        gridRow.Cells(columnName).Value = CStr(record(columnName))
+
+                    End If
+
+                    If Not hasValue AndAlso (Len(CStr(record(columnName))) > 0) Then
+
+                        hasValue = True
+
+                    End If
+
+            End Select
+
+        Next
+
+        gridRow.Cells(FN.don).Value = CStr(record(FN.don))
+        gridRow.Cells(T.tgr).Value = CStr(record(FN.ixs))
+        gridRow.Cells(T.tgt).Value = CStr(record(T.tkk))
+
+        AddHandler gridRow.MouseDown, AddressOf OnGridMouseDown
+
+        gridRow.EndEdit()
+
+        If hasValue Then
+
+            Return rowIndex
+
+        End If
+
+        record.Delete()
+
+        ' AcceptChanges after Delete removes the row for good instead of leaving a pending
+        ' deletion. The table-wide call also commits every other pending change in that table.
+        record.AcceptChanges()
+        record.Table.AcceptChanges()
+
+        If rowIndex > 0 Then
+
+            gridParent.DataRows.Remove(gridRow)
+
+        End If
+
+        Return -1
+
+    End Function
+
+    Private Function InsertRowIntoGrid(ByVal record As DataRow) As Integer
+
+        Dim gridRow As Xceed.Grid.DataRow
+        Dim itemTable As DataTable = _dataSet.Tables(T.itm)
+        Dim fields As DataRow()
+
+        ' The rows with ___cloid=0, ordered by T.lst, list the columns to fill and their
+        ' order.
+        fields = itemTable.Select("___cloid=0", T.lst)
+
+        Dim hasValue As Boolean
+        Dim rowIndex As Integer
+        Dim recordId As Integer
+        Dim field As DataRow
+        Dim columnName As String
+        Dim cell As Xceed.Grid.DataCell
+
+        recordId = CInt(record(FN.don))
+
+        hasValue = False
+        rowIndex = -1
+
+        ' Selected rows are searched first. The full scan below runs only when none of them
+        ' carries the record's id.
+        If gridParent.SelectedRows.Count > 0 Then
+
+            For Each gridRow In gridParent.SelectedRows
+
+                If CInt(gridRow.Cells(FN.don).Value) = recordId Then
+
+                    rowIndex = gridRow.Index
+
+                    Exit For
+
+                End If
+
+            Next
+
+        End If
+
+        If rowIndex < 0 Then
+
+            For Each gridRow In gridParent.DataRows
+
+                If CInt(gridRow.Cells(FN.don).Value) = recordId Then
+
+                    rowIndex = gridRow.Index
+
+                    Exit For
+
+                End If
+
+            Next
+
+        End If
+
+        If rowIndex < 0 Then
+
+            ' Only ValueChanged handlers are attached here. No MouseDown handlers are added,
+            ' unlike in the other two builders.
+            gridRow = gridParent.DataRows.AddNew()
+
+            rowIndex = gridRow.Index
+
+            For Each cell In gridRow.Cells
+
+                AddHandler cell.ValueChanged, AddressOf OnCellValueChanged
+
+            Next
+
+        End If
+
+        gridRow.BeginEdit()
+
+        For Each field In fields
+
+            columnName = CStr(field("chdcls"))
+
+            Select Case columnName
+
+                Case FN.don
+
+                Case FN.ixs
+
+                    Continue For
+
+                Case T.tkk
+
+                    Continue For
+
+                Case Else
+
+                    If (gridRow.Cells(columnName).Value Is Nothing) OrElse _
+                            CStr(gridRow.Cells(columnName).Value) <> CStr(record(columnName)) Then
+
+                        gridRow.Cells(columnName).Value = CStr(record(columnName))
+
+                    End If
+
+                    If Not hasValue AndAlso (Len(CStr(record(columnName))) > 0) Then
+
+                        hasValue = True
+
+                    End If
+
+            End Select
+
+        Next
+
+        gridRow.Cells(FN.don).Value = CStr(record(FN.don))
+        gridRow.Cells(T.tgr).Value = CStr(record(FN.ixs))
+        gridRow.Cells(T.tgt).Value = CStr(record(T.tkk))
+
+        gridRow.EndEdit()
+
+        If hasValue Then
+
+            Return rowIndex
+
+        End If
+
+        ' An empty record is removed from the data set as well as from the grid, so the list
+        ' of holders holds no blank rows.
+        record.Delete()
+
+        record.AcceptChanges()
+        record.Table.AcceptChanges()
+
+        If rowIndex > 0 Then
+
+            gridParent.DataRows.Remove(gridRow)
+
+        End If
+
+        Return -1
+
+    End Function
+
+#End Region
+
+End Class
