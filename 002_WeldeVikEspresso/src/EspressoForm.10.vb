@@ -12,10 +12,6 @@ Partial Public Class EspressoForm
 
 #Region " Private Methods "
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal hwnd As IntPtr, ByVal msg As _
-        Integer, ByVal wparam As Integer, ByVal lparam As Integer) As Boolean
-    End Function
 
 #End Region
 

@@ -6,7 +6,6 @@ Imports CardCtl = WeldeVik.Controls.CardCtl
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements IMessageFilter
 
 #Region "Form events"
 

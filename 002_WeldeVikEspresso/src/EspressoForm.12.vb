@@ -12,9 +12,6 @@ Imports Host
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
     '*************************************************************************************
     '

@@ -12,9 +12,6 @@ Partial Public Class EspressoForm
 
 #Region " WIN32 "
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #End Region
 

@@ -11,20 +11,9 @@ Imports EspressoLib
 
 Partial Public Class EspressoForm
 	Inherits Form
-	Implements IMessageFilter
 
 #Region " Methods "
 
-	''' <summary>
-	''' Send a message to control.
-	''' </summary>
-	''' <param name="hWnd">Handle to the window.</param>
-	''' <param name="wMsg">Message ID.</param>
-	''' <param name="wParam">A param passed with the message.</param>
-	''' <param name="lParam">A param passed with the message.</param>
-	<Runtime.InteropServices.DllImport("User32", PreserveSig:=False)> _
-	Private Shared Function SendMessage(Byval hWnd As IntPtr, Byval wMsg As Integer, Byval wParam As Integer, Byval lParam As Integer) As Boolean
-	End Function
 
 #End Region
 

@@ -8,7 +8,6 @@ Imports WeldeVik.Espresso.Routines
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements IMessageFilter
 
 #Region "ComboBox"
 

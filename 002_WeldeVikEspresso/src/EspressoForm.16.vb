@@ -4,12 +4,8 @@ Imports System.Text
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements IMessageFilter
 
 #Region " Private Variables "
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-        Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 #End Region
 
 #Region " Public Variables "

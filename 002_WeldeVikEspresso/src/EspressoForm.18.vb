@@ -3,11 +3,7 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements IMessageFilter
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #Region "Trap Field Changes"
 

@@ -3,12 +3,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class EspressoForm
     Inherits Form
 
-    <DllImport("User32", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, _
-                                        ByVal nMsg As Integer, _
-                                        ByVal pwParam As Integer, _
-                                        ByVal plParam As Integer) As Boolean
-    End Function
 
     Private Sub BuildExportData()
 

@@ -3,7 +3,6 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements System.Windows.Forms.IMessageFilter
 
 #Region "Declarations"
 
@@ -11,12 +10,6 @@ Partial Public Class EspressoForm
 
 #Region "Send message to 3rd party component"
 
-    <DllImport("User32", PreserveSig:=False)> _
-        Private Shared Function SendMessage(ByVal hWnd As IntPtr, _
-    ByVal uMsg As System.Int32, _
-    ByVal wParam As System.Int32, _
-    ByVal lParam As System.Int32) As Boolean
-    End Function
 
 #End Region
 

@@ -6,16 +6,12 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements System.Windows.Forms.IMessageFilter
 
 
 #Region " Methods "
 
 #Region " Load and Setup Templates "
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
     Private Sub PopulateFromDataSet(ByRef data As DataSet)
         Dim rows As DataRow() = Nothing

@@ -3,11 +3,7 @@ Imports WeldeVik.Controls
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements System.Windows.Forms.IMessageFilter
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
     ''' <summary>
     ''' Shows the AddTemplate dialog and, on OK, makes the entered name the template of the primary

@@ -26,7 +26,6 @@ Imports System.Runtime.InteropServices
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements System.Windows.Forms.IMessageFilter
 
 
 #Region "Form Designer Variables"
@@ -34,9 +33,6 @@ Partial Public Class EspressoForm
 #End Region
 
 #Region "API Declarations and functions"
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #End Region
 

@@ -8,13 +8,6 @@ Partial Public Class EspressoForm
 
 
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-    Private Shared Function SendMessage( _
-        ByVal hWnd As System.IntPtr, _
-        ByVal Msg As Integer, _
-        ByVal wParam As Integer, _
-        ByVal lParam As Integer) As Boolean
-    End Function
 
 
     'Loads the values of the first record into the fields of the card

@@ -12,9 +12,6 @@ Partial Public Class EspressoForm
 
 #Region "Print Functions"
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> Private Shared Function SendMessage(ByVal hwnd As IntPtr, ByVal uMsg As Integer, ByVal wparam As Integer, ByVal lparam As Integer) As Boolean
-
-    End Function
 
     ''' <summary>
     ''' Prints the one selected record on its design, or every selected record on each record's

@@ -7,10 +7,8 @@ Imports WeldeVik.Esprit
 
 Imports Xceed.Grid
 
-Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form : Implements IMessageFilter
+Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
-    <DllImport("User32", PreserveSig:=False, EntryPoint:="SendMessage")> Private Shared Function SendMessage(ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 
     Private Sub PrintCards()

@@ -11,7 +11,6 @@ Imports System.Web.HttpUtility
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements IMessageFilter
 
     ''' <summary>
     ''' Handles clauses attach to whatever instance these WithEvents fields hold, so assigning a new

@@ -6,11 +6,7 @@ Imports WeldeVik.Espresso.EspressoLib
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements System.Windows.Forms.IMessageFilter
 
-    <DllImport("User32", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #Region "PrintLabels"
 

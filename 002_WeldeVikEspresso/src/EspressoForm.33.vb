@@ -8,9 +8,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
     ''' <summary>
     ''' Swaps the selected field with the one below it. When both lists have a selection, the view

@@ -21,7 +21,6 @@ Imports WeldeVik.Printers.PrinterRoutines
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
 
-    Implements System.Windows.Forms.IMessageFilter
 
     ''' <summary>
     ''' Writes one line per matching data row of the selected holders and puts each photo into the

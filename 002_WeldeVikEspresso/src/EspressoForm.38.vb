@@ -4,7 +4,6 @@ Imports System.Globalization
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements System.Windows.Forms.IMessageFilter
 
     Private Sub ExportTextFile()
         Dim X As Integer = 0

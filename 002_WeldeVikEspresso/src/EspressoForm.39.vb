@@ -7,12 +7,6 @@ Imports Xheo.Licensing
 Partial Public Class EspressoForm
   Inherits Form
 
-  <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-  Private Shared Function SendMessage(ByVal hWnd As IntPtr,
-                                      ByVal wMsg As Integer,
-                                      ByVal wParam As Integer,
-                                      ByVal lParam As Integer) As Boolean
-  End Function
 
   Private Sub SaveDatabase()
 

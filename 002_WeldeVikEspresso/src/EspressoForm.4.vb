@@ -19,7 +19,6 @@ Imports System.Drawing.Drawing2D
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements System.Windows.Forms.IMessageFilter
 
 
 #Region " Dispose "
@@ -52,14 +51,6 @@ Partial Public Class EspressoForm
 
 #Region " Win32 GDI imports "
 
-    ''' <summary>
-    ''' A Declare without Ansi or Unicode marshals strings as Ansi. The four arguments are passed by
-    ''' value: a window handle, a message number and two integer parameters.
-    ''' </summary>
-    Private Declare Function SendMessage Lib "User32" Alias "SendMessage" _
-        (ByVal p0 As IntPtr, ByVal p1 As Integer, _
-        ByVal p2 As Integer, ByVal p3 As Integer) _
-        As Boolean
 
 
 #End Region

@@ -10,7 +10,6 @@ Imports Xheo.Licensing
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements IMessageFilter
 
 #Region "Shared State"
 
@@ -18,8 +17,6 @@ Partial Public Class EspressoForm
 
 #Region "Win 32 DLLs"
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #End Region
 

@@ -10,10 +10,6 @@ Imports Host
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
 
-    <DllImport("User32", PreserveSig:=False)> _
-    Private Overloads Shared Function SendMessage(ByVal p0 As System.IntPtr, ByVal p1 As Integer, ByVal p2 As Integer, ByVal p3 As Integer) As Boolean
-    End Function
-
     Private Sub ApplyDataState(ByVal state As Routines.DataState)
 
         ' Any exception ends the restore silently, and the steps already applied stay in

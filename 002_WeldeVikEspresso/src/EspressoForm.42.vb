@@ -13,7 +13,6 @@ Imports EspressoControls
 
 Partial Public Class EspressoForm
     Inherits Form
-    Implements IMessageFilter
 
 #Region "Declarations"
 

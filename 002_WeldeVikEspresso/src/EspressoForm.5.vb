@@ -9,13 +9,6 @@ Partial Public Class EspressoForm
 
     ' ****************************************************************************************************
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-    Private Shared Function SendMessage( _
-        ByVal hWnd As IntPtr, _
-        ByVal wMsg As Integer, _
-        ByVal wParam As Integer, _
-        ByVal lParam As Integer) As Boolean
-    End Function
 
     ' ****************************************************************************************************
 

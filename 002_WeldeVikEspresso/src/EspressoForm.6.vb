@@ -5,14 +5,10 @@ Imports Crownwood.Magic.Menus
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
-    Implements IMessageFilter
 
 
 #Region "Declarations"
 
-    <System.Runtime.InteropServices.DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal hWnd As System.IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #End Region
 

@@ -11,9 +11,6 @@ Partial Public Class EspressoForm
 
     'these are the constants which require the messages that we have to listen to
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 
 #End Region
 

@@ -23,9 +23,6 @@ Partial Public Class EspressoForm
 #End Region
 
 #Region " API declarations "
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-    End Function
 #End Region
 
 #Region " Methods "

@@ -6,9 +6,6 @@ Partial Public Class EspressoForm
 
 #Region "  Members  "
 
-    <DllImport("User32", PreserveSig:=False)> Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-
-    End Function
 #End Region
 
     Private Sub OpenFileClick(ByVal sender As Object, ByVal e As EventArgs)

@@ -26,9 +26,6 @@ Partial Public Class EspressoForm
 
 #Region " SendMessage Stuff "
 
-    <DllImport("User32", PreserveSig:=False)> _
-    Private Shared Function SendMessage(ByVal HWND As IntPtr, ByVal Msg As Integer, ByVal WParam As Integer, ByVal LParam As Integer) As Boolean
-    End Function
 
 #End Region 'SendMessage Stuff
 

@@ -25,7 +25,6 @@ Imports Crownwood.Magic.Common
 <LicenseProvider(GetType(ExtendedLicenseProvider))> _
 Partial Public Class EspressoForm
 	Inherits Form
-	Implements IMessageFilter
 
 #Region " Constants "
 
@@ -432,9 +431,6 @@ Partial Public Class EspressoForm
        Public Shared Function GetDeviceCaps(ByVal hdc As IntPtr, ByVal capindex As Integer) As Integer
        End Function
 
-       <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-       Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
-       End Function
 
 #End Region
 

@@ -23,9 +23,6 @@ Partial Public Class EspressoForm
 #End Region
 
 #Region "Prototypes"
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)>
-    Private Shared Function SendMessage(ByVal hwnd As IntPtr, ByVal msg As Int32, ByVal wParam As Int32, ByVal lParam As Int32) As Boolean
-    End Function
 #End Region
 
     Private Sub OnPrintPage(ByVal sender As Object, ByVal ppe As System.Drawing.Printing.PrintPageEventArgs)
