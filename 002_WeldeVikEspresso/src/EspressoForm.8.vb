@@ -76,7 +76,7 @@ Partial Public Class EspressoForm
     ''' Called with the acquired bitmaps. Each bitmap gets its own save dialog, and cancelling one
     ''' dialog skips only that bitmap.
     ''' </summary>
-    Private Sub SaveImages(ByVal bmpScans() As Bitmap)
+    Private Overloads Sub SaveImages(ByVal bmpScans() As Bitmap)
         Dim i As Integer
         Dim bmp As Drawing.Bitmap
         Dim strFullPath As String
