@@ -1,0 +1,561 @@
+' The program's own call layer, classes A to H: each member a shared delegate bound to the operation its callers need.
+Imports System.IO
+Imports System.Linq
+Imports System.Management
+Imports System.Reflection
+Imports System.Security.Cryptography
+Imports System.Text
+Imports WeldeVik.Controls
+Imports WeldeVik.Drawing.IsiDraw
+
+Namespace Host
+
+    Friend NotInheritable Class FormCalls
+        ' Runs a form method by name (the form's handlers are Private).
+        Friend Shared Function Run(ByVal f As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
+            Return f.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length).Invoke(f, args)
+        End Function
+        ' Reads a Private WithEvents control of the form by name.
+        Friend Shared Function Member(ByVal f As Object, ByVal name As String) As Object
+            Dim p As PropertyInfo = f.GetType().GetProperty(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+            Return If(p IsNot Nothing, p.GetValue(f, Nothing), f.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(f))
+        End Function
+    End Class
+
+    Friend NotInheritable Class ApiHandleSet
+        Public Shared ReadOnly GetLength As Func(Of String, Integer) = Function(s) Len(s)
+        Public Shared ReadOnly ehk As Func(Of String, Integer) = Function(s) Len(s)
+        Public Shared ReadOnly GetItemCount As Func(Of ICollection, Integer) = Function(c) c.Count
+        Public Shared ReadOnly eif As Func(Of ICollection, Integer) = Function(c) c.Count
+        Public Shared ReadOnly GetRowCount As Func(Of DataRowCollection, Integer) = Function(r) r.Count
+        Public Shared ReadOnly GetRowIndex As Func(Of Xceed.Grid.DataRow, Integer) = Function(r) r.Index
+        Public Shared ReadOnly GetWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.Width
+        Public Shared ReadOnly GetFittedWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.GetFittedWidth()
+        Public Shared ReadOnly GetColumnPosition As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.VisibleIndex
+        Public Shared ReadOnly ehj As Func(Of Control, Integer) = Function(c) c.Height
+        Public Shared ReadOnly ehq As Func(Of Control, Integer) = Function(c) c.Width
+        Public Shared ReadOnly ehr As Func(Of Control, Integer) = Function(c) c.Top
+        Public Shared ReadOnly eia As Func(Of Crownwood.Magic.Controls.TabControl, Integer) = Function(t) t.SelectedIndex
+        Public Shared ReadOnly eig As Func(Of Splitter, Integer) = Function(s) s.SplitPosition
+        Public Shared ReadOnly eih As Func(Of Splitter, Integer) = Function(s) s.MinSize
+        Public Shared ReadOnly eii As Func(Of Splitter, Integer) = Function(s) s.MinExtra
+    End Class
+
+    Friend NotInheritable Class AppEnvironment
+        Public Shared ReadOnly GetProductName As Func(Of String) = Function() Application.ProductName
+        Public Shared ReadOnly ekc As Func(Of String) = Function() Application.ProductName
+        Public Shared ReadOnly ekd As Func(Of String) = Function() Application.ProductVersion
+        Public Shared ReadOnly eke As Func(Of String) = Function() Path.GetTempPath()
+        Public Shared ReadOnly ekg As Func(Of String) = Function() Environment.NewLine
+        Public Shared ReadOnly ekn As Func(Of String) = Function() Environment.NewLine & Application.ProductName & " " & Application.ProductVersion
+    End Class
+
+    Friend NotInheritable Class ArrayConverter
+        Public Shared ReadOnly bhx As Func(Of String(), String) = Function(a) String.Concat(a)
+    End Class
+
+    Friend NotInheritable Class Base64Converter
+        Public Shared ReadOnly dib As Func(Of Byte(), String) = AddressOf Convert.ToBase64String
+    End Class
+
+    Friend NotInheritable Class BoundsReader
+        Friend Delegate Sub Parser(ByVal text As String, ByRef title As String, ByRef bounds As RectangleF)
+        Public Shared ReadOnly bek As Parser = AddressOf Routines.ParseBounds
+    End Class
+
+    Friend NotInheritable Class BuilderAppender
+        Public Shared ReadOnly bll As Action(Of StringBuilder, String) = Sub(b, s) b.Append(s)
+    End Class
+
+    Friend NotInheritable Class ByteConverter
+        Public Shared ReadOnly dil As Func(Of Encoding, String, Byte()) = Function(e, s) e.GetBytes(s)
+    End Class
+
+    Friend NotInheritable Class CardBuilder
+        Public Shared ReadOnly LoadCardFields As Action(Of EspressoForm, CardCtl, Boolean, Boolean) = Sub(f, c, a, b) FormCalls.Run(f, "LoadCardValues", c)
+    End Class
+
+    Friend NotInheritable Class CardGrids
+        Public Shared ReadOnly GetFirstGrid As Func(Of CardCtl, Object) = Function(c) c.FrontSide
+        Public Shared ReadOnly GetSecondGrid As Func(Of CardCtl, Object) = Function(c) c.BackSide
+    End Class
+
+    Friend NotInheritable Class CardLayoutSetters
+        Public Shared ReadOnly SetLayout As Action(Of AddTemplate, CardLayout) = Sub(d, l) d.CardLayout = l
+        Public Shared ReadOnly SetCardLayout As Action(Of CardCtl, CardLayout) = Sub(c, l) c.CardLayout = l
+    End Class
+
+    Friend NotInheritable Class CardLoader
+        Public Shared ReadOnly LoadCard As Action(Of EspressoForm, String, CardCtl) = Sub(f, n, c) FormCalls.Run(f, "CopyCardFile", n, c)
+    End Class
+
+    Friend NotInheritable Class CardLocator
+        Public Shared ReadOnly GetPrimaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
+        Public Shared ReadOnly GetSecondaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
+        Public Shared ReadOnly bef As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
+        Public Shared ReadOnly beg As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
+    End Class
+
+    Friend NotInheritable Class CellLookups
+        Public Shared ReadOnly GetCell As Func(Of Object, String, Xceed.Grid.Cell) = Function(cells, n) cells(n)
+    End Class
+
+    Friend NotInheritable Class CellValueReader
+        Public Shared ReadOnly ReadValue As Func(Of System.Data.DataRow, String, Object) = Function(r, n) r(n)
+        Public Shared ReadOnly caz As Func(Of ManagementBaseObject, String, Object) = Function(o, n) o(n)
+    End Class
+
+    Friend NotInheritable Class CharAccessor
+        Public Shared ReadOnly dtq As Func(Of String, Integer, Char) = Function(s, i) s.Chars(i)
+    End Class
+
+    Friend NotInheritable Class CharFormatter
+        Public Shared ReadOnly dtk As Func(Of Char, String) = Function(c) c.ToString()
+    End Class
+
+    Friend NotInheritable Class CharLocator
+        Public Shared ReadOnly cxh As Func(Of String, Char, Integer) = Function(s, c) s.IndexOf(c)
+        Public Shared ReadOnly cxi As Func(Of String, Char, Integer) = Function(s, c) s.IndexOf(c)
+    End Class
+
+    Friend NotInheritable Class CharSanitizer
+        Public Shared ReadOnly dzm As Func(Of String, Char, Char, String) = Function(s, a, b) s.Replace(a, b)
+    End Class
+
+    Friend NotInheritable Class ClientAreaGetter
+        Public Shared ReadOnly bff As Func(Of EspressoForm, Control) = Function(f) f.PnlDesignCard
+        Public Shared ReadOnly bfg As Func(Of EspressoForm, Control) = Function(f) f.PnlAddData
+        Public Shared ReadOnly bfj As Func(Of EspressoForm, Control) = Function(f) f.PnlDesignCardCenter
+        Public Shared ReadOnly bfk As Func(Of EspressoForm, Control) = Function(f) f.PnlFieldsAndShapes
+        Public Shared ReadOnly bfq As Func(Of EspressoForm, Control) = Function(f) f.PnlFrontBackground
+        Public Shared ReadOnly bfr As Func(Of EspressoForm, Control) = Function(f) f.PnlBackBackground
+    End Class
+
+    Friend NotInheritable Class Clock
+        Public Shared ReadOnly dqm As Func(Of DateTime) = Function() DateTime.Now
+    End Class
+
+    Friend NotInheritable Class ColumnAdder
+        Public Shared ReadOnly Add As Action(Of IList, Xceed.Grid.Column) = Sub(l, c) l.Add(c)
+    End Class
+
+    Friend NotInheritable Class ColumnEvents
+        Public Shared ReadOnly AddPositionChanged As Action(Of Xceed.Grid.Column, EventHandler) = Sub(c, h) AddHandler c.VisibleIndexChanged, h
+        Public Shared ReadOnly RemovePositionChanged As Action(Of Xceed.Grid.Column, EventHandler) = Sub(c, h) RemoveHandler c.VisibleIndexChanged, h
+    End Class
+
+    Friend NotInheritable Class ColumnFinder
+        Public Shared ReadOnly GetColumn As Func(Of IList, String, Xceed.Grid.Column) = Function(l, n) l.Cast(Of Xceed.Grid.Column)().FirstOrDefault(Function(c) c.FieldName = n)
+    End Class
+
+    Friend NotInheritable Class ComboBoxFactory
+        Public Shared ReadOnly BindCard As Action(Of EspressoForm, CardCtl) = Sub(f, c) FormCalls.Run(f, "BindCardRecord", c, -1)
+    End Class
+
+    Friend NotInheritable Class ComparisonHelper
+        Public Shared ReadOnly bel As Func(Of String, String, Boolean, Integer) = AddressOf CompilerServices.Operators.CompareString
+    End Class
+
+    Friend NotInheritable Class ComponentServices
+        Public Shared ReadOnly AcceptChanges As Action(Of System.Data.DataRow) = Sub(r) r.AcceptChanges()
+        Public Shared ReadOnly AcceptTableChanges As Action(Of DataTable) = Sub(t) t.AcceptChanges()
+        Public Shared ReadOnly BeginInit As Action(Of Xceed.Grid.GridControl) = Sub(g) g.BeginInit()
+        Public Shared ReadOnly EndInit As Action(Of Xceed.Grid.GridControl) = Sub(g) g.EndInit()
+        Public Shared ReadOnly ClearCard As Action(Of CardCtl) = Sub(c)
+                                                                                 c.Fields.Clear()
+                                                                                 c.Invalidate()
+                                                                             End Sub
+        Public Shared ReadOnly ClearColumns As Action(Of IList) = Sub(l) l.Clear()
+        Public Shared ReadOnly ClearItems As Action(Of IList) = Sub(l) l.Clear()
+        Public Shared ReadOnly ClearSelection As Action(Of IList) = Sub(l) l.Clear()
+        Public Shared ReadOnly DisposeObject As Action(Of IDisposable) = Sub(o) o.Dispose()
+        Public Shared ReadOnly DisposeTable As Action(Of DataTable) = Sub(t) t.Dispose()
+        Public Shared ReadOnly MarkFormChanged As Action(Of EspressoForm) = Sub(f) f.HasUnsavedChanges = True
+        Public Shared ReadOnly ResetForm As Action(Of EspressoForm) = Sub(f) FormCalls.Run(f, "ClearEditors")
+        Public Shared ReadOnly apx As Action(Of IDisposable) = Sub(o) o.Dispose()
+        Public Shared ReadOnly apz As Action(Of Control) = Sub(c) c.SuspendLayout()
+        Public Shared ReadOnly aqa As Action(Of Form) = Sub(f) f.Close()
+        Public Shared ReadOnly aqd As Action(Of IDisposable) = Sub(o) o.Dispose()
+        Public Shared ReadOnly aqk As Action(Of Stream) = Sub(s) s.Close()
+        Public Shared ReadOnly aqx As Action(Of Form) = Sub(f) f.Show()
+        Public Shared ReadOnly aqy As Action(Of Control) = Sub(c) c.Invalidate()
+        Public Shared ReadOnly arf As Action(Of EspressoForm) = Sub(f) FormCalls.Run(f, "RefreshPaneLayout")
+        Public Shared ReadOnly arr As Action(Of Control) = Sub(c) c.ResumeLayout()
+        Public Shared ReadOnly ars As Action(Of Control) = Sub(c) c.Invalidate(True)
+        Public Shared ReadOnly art As Action(Of Graphics) = Sub(g) g.Dispose()
+        Public Shared ReadOnly aru As Action(Of Button) = Sub(b) b.PerformClick()
+        Public Shared ReadOnly arv As Action(Of EspressoForm) = Sub(f) f.GrdAllCardHolders.DataRows.Cast(Of Object)().ToList().ForEach(Sub(r) f.GrdAllCardHolders.SelectedRows.Add(r))
+        Public Shared ReadOnly arw As Action(Of EspressoForm) = Sub(f) f.BtnPrint.PerformClick()
+        Public Shared ReadOnly arx As Action(Of EspressoForm) = Sub(f) f.BtnNewCardHolder.PerformClick()
+        Public Shared ReadOnly ary As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
+        Public Shared ReadOnly arz As Action(Of IList) = Sub(l) l.Clear()
+        Public Shared ReadOnly asa As Action(Of EspressoForm) = Sub(f) FormCalls.Run(f, "RunImportWizard")
+        Public Shared ReadOnly avh As Action(Of ListView) = Sub(l) l.Sort()
+        Public Shared ReadOnly avj As Action(Of Stream) = Sub(s) s.Flush()
+        Public Shared ReadOnly avv As Action(Of Threading.Thread) = Sub(t) t.Abort()
+        Public Shared ReadOnly avw As Action(Of DataSet) = Sub(d) d.AcceptChanges()
+        Public Shared ReadOnly avx As Action(Of Stream) = Sub(s) s.Seek(0, SeekOrigin.Begin)
+        Public Shared ReadOnly avz As Action(Of Xceed.Zip.ZipArchive) = Sub(a) a.BeginUpdate()
+        Public Shared ReadOnly awa As Action(Of Xceed.Zip.ZipArchive) = Sub(a) a.EndUpdate()
+        Public Shared ReadOnly awb As Action(Of Xceed.FileSystem.DiskFolder) = Sub(d) d.Create()
+        Public Shared ReadOnly awc As Action(Of ManagementObject) = Sub(m) m.Get()
+        Public Shared ReadOnly awd As Action(Of ManagementObject) = Sub(m) m.Dispose()
+        Public Shared ReadOnly awe As Action(Of Stopwatch) = Sub(w) w.Start()
+        Public Shared ReadOnly awf As Action(Of Stopwatch) = Sub(w) w.Stop()
+        Public Shared ReadOnly awg As Action(Of ArrayList) = Sub(l) l.Sort()
+    End Class
+
+    Friend NotInheritable Class ContentAccessor
+        Public Shared ReadOnly dsa As Func(Of Control, Control.ControlCollection) = Function(c) c.Controls
+    End Class
+
+    Friend NotInheritable Class ContextAccessor
+        Public Shared ReadOnly GetFieldsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
+        Public Shared ReadOnly GetRecordsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
+        Public Shared ReadOnly erb As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
+        Public Shared ReadOnly erc As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
+    End Class
+
+    Friend NotInheritable Class ContextProviders
+        Public Shared ReadOnly GetDefaultCursor As Func(Of Cursor) = Function() Cursors.Default
+        Public Shared ReadOnly GetWaitCursor As Func(Of Cursor) = Function() Cursors.WaitCursor
+    End Class
+
+    Friend NotInheritable Class ContextRestorers
+        Public Shared ReadOnly SetCurrentCursor As Action(Of Cursor) = Sub(c) Cursor.Current = c
+    End Class
+
+    Friend NotInheritable Class ControlRegistry
+        Public Shared ReadOnly doe As Func(Of EspressoForm, Control) = Function(f) f.BtnDeleteCardHolder
+        Public Shared ReadOnly dof As Func(Of EspressoForm, Control) = Function(f) f.BtnAcquire
+        Public Shared ReadOnly dog As Func(Of EspressoForm, Control) = Function(f) f.BtnBrowse
+    End Class
+
+    Friend NotInheritable Class CountAccessor
+        Public Shared ReadOnly GetRows As Func(Of DataTable, DataRowCollection) = Function(t) t.Rows
+    End Class
+
+    Friend NotInheritable Class DataAccessor
+        Public Shared ReadOnly GetFields As Func(Of CardCtl, IsiObjectCollection) = Function(c) c.Fields
+    End Class
+
+    Friend NotInheritable Class DataRowSelector
+        Public Shared ReadOnly SelectRows As Func(Of DataTable, String, String, System.Data.DataRow()) = Function(t, f, s) t.Select(f, s)
+    End Class
+
+    Friend NotInheritable Class DataSetAccessor
+        Public Shared ReadOnly GetTable As Func(Of DataTableCollection, String, DataTable) = Function(t, n) t(n)
+    End Class
+
+    Friend NotInheritable Class DataSetAccessor2
+        Public Shared ReadOnly GetTables As Func(Of DataSet, DataTableCollection) = Function(d) d.Tables
+    End Class
+
+    Friend NotInheritable Class DataSetClearer
+        Public Shared ReadOnly Save As Func(Of DataSet, Boolean) = Function(d) Routines.SaveDataSet(d)
+    End Class
+
+    Friend NotInheritable Class DataSetFieldReader
+        Public Shared ReadOnly bsc As Func(Of DataSet, Routines.DataSetField, Object) = Function(d, k) Routines.GetDataSetField(d, k)
+    End Class
+
+    Friend NotInheritable Class DataSetFieldWriter
+        Public Shared ReadOnly djf As Action(Of DataSet, Routines.DataSetField, Object) = Sub(d, k, v) Routines.SetDataSetField(d, k, v)
+    End Class
+
+    Friend NotInheritable Class DataSetVersionReader
+        Public Shared ReadOnly cko As Func(Of DataSet, Object) = Function(d) Routines.GetDataSetVersion(d)
+    End Class
+
+    Friend NotInheritable Class DateChecks
+        Public Shared ReadOnly IsNumber As Func(Of Object, Boolean) = Function(o) IsNumeric(o)
+        Public Shared ReadOnly eqr As Func(Of Object, Boolean) = Function(o) CBool(o)
+    End Class
+
+    Friend NotInheritable Class DateConverter
+        Public Shared ReadOnly cyu As Func(Of Object, DateTime) = Function(o) If(o Is Nothing OrElse IsDBNull(o), DateTime.MinValue, CDate(o))
+    End Class
+
+    Friend NotInheritable Class DialogRunner
+        Public Shared ReadOnly bts As Func(Of Form, DialogResult) = Function(f) f.ShowDialog()
+    End Class
+
+    Friend NotInheritable Class DialogShowers
+        Public Shared ReadOnly ShowDialog As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
+        Public Shared ReadOnly cfu As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
+    End Class
+
+    Friend NotInheritable Class DictionaryAccessor
+        Public Shared ReadOnly GetItem As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
+        Public Shared ReadOnly cxb As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
+    End Class
+
+    Friend NotInheritable Class DictionaryWriter
+        Public Shared ReadOnly Add As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
+        Public Shared ReadOnly dta As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
+        Public Shared ReadOnly dtc As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h(k) = v
+    End Class
+
+    Friend NotInheritable Class DirectoryQuery
+        Public Shared ReadOnly cpe As Func(Of String, String()) = AddressOf Directory.GetDirectories
+    End Class
+
+    Friend NotInheritable Class DocumentAccessor
+        Public Shared ReadOnly GetMainCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
+        Public Shared ReadOnly GetPreviewCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
+    End Class
+
+    Friend NotInheritable Class EncodingProvider
+        Public Shared ReadOnly cgb As Func(Of Encoding) = Function() Encoding.UTF8
+    End Class
+
+    Friend NotInheritable Class EnumConverter
+        Public Shared ReadOnly ToInteger As Func(Of Object, Integer) = Function(o) CInt(o)
+        Public Shared ReadOnly dmr As Func(Of Object, Integer) = Function(o) CInt(o)
+    End Class
+
+    Friend NotInheritable Class Enumerables
+        Public Shared ReadOnly esg As Func(Of IEnumerable, IEnumerator) = Function(e) e.GetEnumerator()
+    End Class
+
+    Friend NotInheritable Class EnumeratorCurrent
+        Public Shared ReadOnly GetCellValue As Func(Of Xceed.Grid.Cell, Object) = Function(c) c.Value
+        Public Shared ReadOnly GetTag As Func(Of Control, Object) = Function(c) c.Tag
+        Public Shared ReadOnly ber As Func(Of Control, Object) = Function(c) c.Tag
+        Public Shared ReadOnly bep As Func(Of IEnumerator, Control) = Function(e) CType(e.Current, Control)
+        Public Shared ReadOnly bfb As Func(Of Xceed.FileSystem.FileSystemEventArgs, Object) = Function(e) e.UserData
+        Public Shared ReadOnly bfc As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Key
+        Public Shared ReadOnly bfd As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Value
+    End Class
+
+    Friend NotInheritable Class ErrorLogger
+        Public Shared ReadOnly bdj As Action(Of Exception) = Sub(ex) Trace.WriteLine(ex.ToString())
+    End Class
+
+    Friend NotInheritable Class ErrorReporter
+        Public Shared ReadOnly axq As Action(Of String) = Sub(s) Trace.WriteLine(s)
+        Public Shared ReadOnly axr As Action(Of String) = Sub(s) Trace.TraceWarning(s)
+        Public Shared ReadOnly axv As Action(Of String) = AddressOf File.Delete
+        Public Shared ReadOnly axw As Action(Of String) = Sub(s) Debug.WriteLine(s)
+        Public Shared ReadOnly ayc As Action(Of String) = Sub(s) Trace.TraceInformation(s)
+        Public Shared ReadOnly ayd As Action(Of String) = Sub(s) Trace.Write(s)
+    End Class
+
+    Friend NotInheritable Class ErrorReporter2
+        Public Shared ReadOnly brn As Action(Of String, Object()) = Sub(f, a) Trace.TraceError(f, a)
+        Public Shared ReadOnly bro As Action(Of String, Object()) = Sub(f, a) Trace.TraceInformation(f, a)
+    End Class
+
+    Friend NotInheritable Class ExceptionArgs
+        Public Shared ReadOnly dsc As Func(Of Exception, Exception) = Function(ex) ex.InnerException
+        Public Shared ReadOnly dse As Func(Of Xceed.FileSystem.ItemExceptionEventArgs, Exception) = Function(e) e.Exception
+    End Class
+
+    Friend NotInheritable Class ExitCodeSet
+        Public Shared ReadOnly bsk As Action(Of Integer) = AddressOf Threading.Thread.Sleep
+    End Class
+
+    Friend NotInheritable Class ExpandableTokenProvider
+        Public Shared ReadOnly GetToken As Func(Of PopupProgress.ExpandableToken, String) = AddressOf PopupProgress.GetTokenText
+    End Class
+
+    Friend NotInheritable Class ExpressionBuilder
+        Public Shared ReadOnly Format As Func(Of String, Object, Object, String) = Function(f, a, b) String.Format(f, a, b)
+        Public Shared ReadOnly efl As Func(Of String, Object, Object, String) = Function(f, a, b) String.Format(f, a, b)
+    End Class
+
+    Friend NotInheritable Class FieldMapper
+        Public Shared ReadOnly efy As Action(Of ActivationService.EspressoIDLicensingActivationServer, Xheo.Licensing.ExtendedLicense, String) = Sub(s, l, x) s.ReportError(If(l Is Nothing, Nothing, l.SerialNumber), x)
+    End Class
+
+    Friend NotInheritable Class FieldRemover
+        Public Shared ReadOnly RemoveField As Action(Of IsiObjectCollection, String) = Sub(l, n) l.Cast(Of IsiObject)().Where(Function(o) o IsNot Nothing AndAlso o.FieldName = n).ToList().ForEach(Sub(o) l.RemoveObject(o))
+    End Class
+
+    Friend NotInheritable Class FileAgeChecker
+        Public Shared ReadOnly ckp As Func(Of String, TimeSpan, Boolean) = Function(p, t) DateTime.Now.Subtract(File.GetLastWriteTime(p)) > t
+    End Class
+
+    Friend NotInheritable Class FileCipherPipeline
+        Public Shared ReadOnly cjz As Action(Of Stream, Stream, Byte(), Byte(), ISICrypto.CryptoMode) = Sub(i, o, k, v, m) ISICrypto.ProcessStreams(i, o, k, v, m)
+    End Class
+
+    Friend NotInheritable Class FileCopier
+        Public Shared ReadOnly bsb As Action(Of String, String, Boolean) = AddressOf File.Copy
+    End Class
+
+    Friend NotInheritable Class FileOps
+        Public Shared ReadOnly ccr As Action(Of String, String) = AddressOf File.Move
+    End Class
+
+    Friend NotInheritable Class FileReader
+        Public Shared ReadOnly dtv As Func(Of Xheo.Licensing.LicenseValuesCollection, String, String) = Function(v, k) v(k)
+    End Class
+
+    Friend NotInheritable Class FilterBuilder
+        Public Shared ReadOnly Concat As Func(Of String, String, String, String) = AddressOf String.Concat
+        Public Shared ReadOnly cbv As Func(Of String, String, String, String) = AddressOf String.Concat
+    End Class
+
+    Friend NotInheritable Class FolderOps
+        Public Shared ReadOnly dmx As Func(Of String, DirectoryInfo) = Function(p) New DirectoryInfo(p).Parent
+    End Class
+
+    Friend NotInheritable Class FontFactory
+        Public Shared ReadOnly cpd As Func(Of Font, FontFamily) = Function(f) f.FontFamily
+    End Class
+
+    Friend NotInheritable Class FontSizeGetter
+        Public Shared ReadOnly cqc As Func(Of Font, Single) = Function(f) f.Size
+    End Class
+
+    Friend NotInheritable Class FormControls
+        Public Shared ReadOnly GetEditTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) CType(FormCalls.Member(f, "McTemplateSettings"), Crownwood.Magic.Menus.MenuCommand)
+        Public Shared ReadOnly GetDeleteTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) CType(FormCalls.Member(f, "McFileDeleteTemplate"), Crownwood.Magic.Menus.MenuCommand)
+        Public Shared ReadOnly GetNewTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McNewTemplate
+        Public Shared ReadOnly GetRecordsItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) CType(FormCalls.Member(f, "ViewBeanMenu"), Crownwood.Magic.Menus.MenuCommand)
+        Public Shared ReadOnly GetFindItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.EditMenuCommand
+    End Class
+
+    Friend NotInheritable Class FormRefresher
+        Public Shared ReadOnly RefreshCard As Action(Of EspressoForm, CardCtl) = Sub(f, c) FormCalls.Run(f, "RebuildColumns", c)
+    End Class
+
+    Friend NotInheritable Class GraphicsGetter
+        Public Shared ReadOnly cpp As Func(Of Control, Graphics) = Function(c) c.CreateGraphics()
+    End Class
+
+    Friend NotInheritable Class GridColumnsAccessor
+        Public Shared ReadOnly GetColumns As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.Columns
+    End Class
+
+    Friend NotInheritable Class GridColumnsSetter
+        Public Shared ReadOnly SetDataMember As Action(Of Xceed.Grid.GridControl, String) = Sub(g, m) g.DataMember = m
+        Public Shared ReadOnly dqt As Action(Of Control, Object) = Sub(c, v) c.Tag = v
+    End Class
+
+    Friend NotInheritable Class GridRowCells
+        Public Shared ReadOnly GetCells As Func(Of Xceed.Grid.DataRow, Object) = Function(r) r.Cells
+    End Class
+
+    Friend NotInheritable Class GridRowContainsCheck
+        Public Shared ReadOnly Contains As Func(Of IList, Xceed.Grid.DataRow, Boolean) = Function(l, r) l.Contains(r)
+    End Class
+
+    Friend NotInheritable Class GridRowInserter
+        Public Shared ReadOnly Add As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
+        Public Shared ReadOnly dun As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
+    End Class
+
+    Friend NotInheritable Class GridRowLocator
+        Public Shared ReadOnly GetRow As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
+        Public Shared ReadOnly cka As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
+    End Class
+
+    Friend NotInheritable Class GridRowRemover
+        Public Shared ReadOnly SetWidth As Action(Of Xceed.Grid.Column, Integer) = Sub(c, w) c.Width = w
+        Public Shared ReadOnly dxq As Action(Of Control, Integer) = Sub(c, v) c.Top = v
+        Public Shared ReadOnly dxv As Action(Of Control, Integer) = Sub(c, v) c.Height = v
+        Public Shared ReadOnly dyf As Action(Of Splitter, Integer) = Sub(s, v) s.MinExtra = v
+        Public Shared ReadOnly dyg As Action(Of Splitter, Integer) = Sub(s, v) s.MinSize = v
+        Public Shared ReadOnly dym As Action(Of Splitter, Integer) = Sub(s, v) s.SplitPosition = v
+        Public Shared ReadOnly dyz As Action(Of SupportReminder, Integer) = Sub(r, d) r._supportDaysLeft = d
+    End Class
+
+    Friend NotInheritable Class GridRowsAccessor
+        Public Shared ReadOnly GetDataRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
+        Public Shared ReadOnly ckd As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
+    End Class
+
+    Friend NotInheritable Class GridRowsAccessor2
+        Public Shared ReadOnly GetSelectedRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
+        Public Shared ReadOnly crp As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
+    End Class
+
+    Friend NotInheritable Class GridStyleApplier
+        Public Shared ReadOnly ApplyStyleSheet As Action(Of Xceed.Grid.GridControl, Xceed.Grid.StyleSheet) = Sub(g, s) g.ApplyStyleSheet(s)
+    End Class
+
+    Friend NotInheritable Class GroupBoxProvider
+        Public Shared ReadOnly GetAttributesGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbDesignView
+        Public Shared ReadOnly GetFieldsGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbEditStaticData
+        Public Shared ReadOnly ctk As Func(Of EspressoForm, GroupBox) = Function(f) f.GbFrontBackground
+        Public Shared ReadOnly ctl As Func(Of EspressoForm, GroupBox) = Function(f) f.GbBackBackground
+        Public Shared ReadOnly ctn As Func(Of EspressoForm, GroupBox) = Function(f) f.GbPrintView
+        Public Shared ReadOnly cts As Func(Of Form, GroupBox) = Function(f) f.Controls.OfType(Of GroupBox)().FirstOrDefault()
+    End Class
+
+    Friend NotInheritable Class HashComputer
+        Public Shared ReadOnly dgl As Func(Of HashAlgorithm, Byte(), Byte()) = Function(h, b) h.ComputeHash(b)
+    End Class
+
+    Friend NotInheritable Class HashtableAccessor
+        Public Shared ReadOnly ContainsKey As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
+        Public Shared ReadOnly duv As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
+        Public Shared ReadOnly duw As Func(Of ArrayList, Object, Boolean) = Function(l, o) l.Contains(o)
+    End Class
+
+    Friend NotInheritable Class abm
+        Public Shared ReadOnly dtq As Func(Of String, Integer, Char) = Function(s, i) s.Chars(i)
+    End Class
+
+    Friend NotInheritable Class aby
+        Public Shared ReadOnly dui As Func(Of String, Long, Boolean) = Function(p, n) Routines.GetVolumeFreeSpace(p) > n
+    End Class
+
+    Friend NotInheritable Class abz
+        Public Shared ReadOnly duj As Func(Of String, Boolean, Long) = AddressOf Routines.GetDirectorySize
+    End Class
+
+    Friend NotInheritable Class acm
+        Public Shared ReadOnly dwa As Func(Of Double, String, String) = Function(v, f) Strings.Format(v, f)
+    End Class
+
+    Friend NotInheritable Class acq
+        Public Shared ReadOnly dwi As Func(Of EspressoForm, TextBox) = Function(f) f.TxtFindCardHolder
+    End Class
+
+    Friend NotInheritable Class adr
+        Public Shared ReadOnly eab As Func(Of Type, [Assembly]) = Function(t) t.Assembly
+    End Class
+
+    Friend NotInheritable Class aej
+        Public Shared ReadOnly ede As Func(Of EspressoForm, Control) = Function(f) f.LvSelectedFields
+        Public Shared ReadOnly edf As Func(Of EspressoForm, Control) = Function(f) f.LvSelectedStaticFields
+    End Class
+
+    Friend NotInheritable Class afe
+        Public Shared ReadOnly egy As Func(Of String, Object, String) = AddressOf String.Format
+    End Class
+
+    Friend NotInheritable Class afu
+        Public Shared ReadOnly elb As Func(Of CardTemplate, Integer) = Function(t) t.m_rowCount
+        Public Shared ReadOnly elc As Func(Of CardTemplate, Integer) = Function(t) t.m_columnCount
+    End Class
+
+    Friend NotInheritable Class ahc
+        Friend Delegate Sub Loader(ByVal card As CardCtl, ByVal folder As String, ByVal name As String, ByRef kind As CardType, ByRef template As CardTemplate, ByRef pageCount As Integer)
+        Public Shared ReadOnly erf As Loader = AddressOf DataCardTemplates.SelectNext
+    End Class
+
+    Friend NotInheritable Class cw
+        Public Shared ReadOnly bbf As Func(Of [Assembly], AssemblyName) = Function(a) a.GetName()
+    End Class
+
+    Friend NotInheritable Class fq
+        Public Shared ReadOnly bhq As Func(Of DirectoryInfo, DirectoryInfo) = Function(d) d.Root
+    End Class
+
+    Friend NotInheritable Class gb
+        Public Shared ReadOnly bif As Func(Of OperatingSystem, PlatformID) = Function(o) o.Platform
+    End Class
+
+    Friend NotInheritable Class gp
+        Public Shared ReadOnly bll As Action(Of StringBuilder, String) = Sub(b, s) b.Append(s)
+    End Class
+
+    Friend NotInheritable Class he
+        Public Shared ReadOnly bql As Func(Of Xceed.Zip.ZippedFile, Stream) = Function(e) e.OpenRead()
+    End Class
+
+End Namespace
