@@ -7,7 +7,7 @@ Imports System.Text.RegularExpressions
 Imports System.Runtime.InteropServices
 Imports WeldeVik.Controls
 Imports WeldeVik.Drawing.IsiDraw
-Imports Host
+Imports WeldeVik.Espresso.Host
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form

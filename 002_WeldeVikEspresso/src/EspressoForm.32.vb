@@ -1,6 +1,6 @@
 Imports Crownwood.Magic.Menus
 Imports Xheo.Licensing
-Imports Host
+Imports WeldeVik.Espresso.Host
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form

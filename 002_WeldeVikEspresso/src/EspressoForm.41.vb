@@ -5,7 +5,7 @@ Imports System.Globalization
 Imports System.Runtime.InteropServices
 Imports Xheo.Licensing
 Imports WeldeVik.Controls
-Imports Host
+Imports WeldeVik.Espresso.Host
 
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
