@@ -1,3 +1,7 @@
+Imports WeldeVik.Espresso
+
+Namespace Global.Xheo.Licensing
+
 ''' <summary>
 ''' Sends the licence to the activation server without blocking. The outcome is reported through the
 ''' flags, the License property and the completion callback.
@@ -236,4 +240,52 @@ Public Class ActivateLicenseAsync
     End Sub
 
 
+#Region "Other names callers use"
+    Public Function ReactivateLicense(ByVal Interactive As Boolean) As Boolean
+        Return Activate(Interactive)
+    End Function
+
+    Public ReadOnly Property IsCompleted() As Boolean
+        Get
+            Return CompletedFlag
+        End Get
+    End Property
+
+    Public ReadOnly Property Done() As Boolean
+        Get
+            Return CompletedFlag
+        End Get
+    End Property
+
+    Public ReadOnly Property AnyExceptions() As Boolean
+        Get
+            Return Not SuccessFlag
+        End Get
+    End Property
+
+    Public ReadOnly Property HasResult() As Boolean
+        Get
+            Return SuccessFlag AndAlso m_License IsNot Nothing
+        End Get
+    End Property
+
+    Public ReadOnly Property IsCanceled() As Boolean
+        Get
+            Return AbortedFlag
+        End Get
+    End Property
+
+    Public ReadOnly Property Result() As Xheo.Licensing.ExtendedLicense
+        Get
+            Return m_License
+        End Get
+    End Property
+
+    Public Sub Cancel()
+        Abort()
+    End Sub
+#End Region
+
 End Class
+
+End Namespace

@@ -5,7 +5,7 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.Security.Cryptography
 Imports System.Text
-Imports ISICrypto
+Imports WeldeVik.Espresso.ISICrypto
 
 Module DataSetStorage
 

@@ -3,6 +3,10 @@ Public Class ISICrypto
     Friend Enum CryptoMode
         Encrypt2 = 1
         Decrypt2 = 2
+        Encrypt = Encrypt2
+        Decrypt = Decrypt2
+        Rijndael = 3
+        Base64x2 = 4
     End Enum
 
     ''' <summary>
@@ -507,6 +511,35 @@ Public Class ISICrypto
         hash = sha.ComputeHash(passwordBytes)
         Return Convert.ToBase64String(hash)
     End Function
+
+    Friend Shared Sub EncryptFile(ByVal inFile As String, ByVal outFile As String, ByVal key As Byte(), ByVal salt As Byte(), ByVal mode As CryptoMode)
+        ProcessFiles(inFile, outFile, key, salt, mode)
+    End Sub
+
+    Friend Shared Function DeriveKey(ByVal txt As String, ByVal length As Integer, ByVal encoding As System.Text.Encoding) As Byte()
+        Return FitBytesToLength(txt, length, encoding)
+    End Function
+
+    ''' <summary>Decrypts bytes with Rijndael, key and IV fitted from the given texts.</summary>
+    Friend Shared Function Decrypt(ByVal data As Byte(), ByVal key As String, ByVal iv As String, ByVal mode As CryptoMode) As Byte()
+        Using cry As New Security.Cryptography.RijndaelManaged()
+            Dim transform As Security.Cryptography.ICryptoTransform = cry.CreateDecryptor(FitBytesToLength(key, 32, System.Text.Encoding.UTF8), FitBytesToLength(iv, 16, System.Text.Encoding.UTF8))
+            Return transform.TransformFinalBlock(data, 0, data.Length)
+        End Using
+    End Function
+
+    Friend Shared Sub LoadKeys(ByVal password As String, ByRef key As String, ByRef iv As String)
+        Routines.GetEncryptionKeys(password, key, iv)
+    End Sub
+
+    Friend Shared Function GetKeyBytes(ByVal txt As String, ByVal length As Integer, ByVal encoding As System.Text.Encoding) As Byte()
+        Return FitBytesToLength(txt, length, encoding)
+    End Function
+
+    ''' <summary>Decrypts inFile into outFile (the DES stream of ProcessFiles).</summary>
+    Friend Shared Sub Decrypt3DESFile(ByVal inFile As String, ByVal outFile As String, ByVal key As Byte(), ByVal salt As Byte(), ByVal mode As CryptoMode)
+        ProcessFiles(inFile, outFile, key, salt, CryptoMode.Decrypt2)
+    End Sub
 
     Public Enum RijndaelHashAlgorithm As Integer
         SHA1 = 0

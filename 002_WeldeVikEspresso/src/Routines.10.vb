@@ -316,26 +316,7 @@ Check:  ' get a reference to any other instance of this same process.
     End Sub
 
 #Region "API Declares"
-    <System.Runtime.InteropServices.DllImport("shell32.dll")> _
-    Private Function SHGetFolderPath(ByVal hwndOwner As IntPtr, ByVal nFolder As Int32, ByVal hToken As IntPtr, ByVal dwFlags As Int32, ByVal lpszPath As StringBuilder) As Int32
-    End Function
-
-    ' Strings
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal dw As Integer, ByVal pszBuf As String, ByVal cchBuf As Integer) As String
-
 #Region "Speeker"
-    ' Speeker declare
-    <System.Runtime.InteropServices.DllImport("user32.dll", SetLastError:=True)> _
-    Public Function MessageBeep(ByVal soundType As BeepType) As Boolean
-    End Function
-
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal hProcess As IntPtr, ByVal dwMinimunWorkingSetSize As Integer, ByVal dwMaximunWorkingSetSize As Integer) As Integer
-
-    ' "Enables or disables data execution prevention (DEP) for the calling process." http://msdn.microsoft.com/en-us/library/ms684237(v=VS.85).aspx
-    <System.Runtime.InteropServices.DllImport("kernel32.dll", ExactSpelling:=True)> _
-    Public Function SetProcessDEPPolicy(ByVal dwFlags As Integer) As IntPtr
-    End Function
-
 #End Region
 
 #End Region

@@ -8,43 +8,18 @@ Partial Module Routines
 
 #Region "Private declarations"
 
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")> _
-    Private Function SHGetFolderPath( _
-    ByVal p0 As System.IntPtr, _
-    ByVal p1 As Integer, _
-    ByVal p2 As System.IntPtr, _
-    ByVal p3 As Integer, _
-    ByVal p4 As System.Text.StringBuilder) As Integer
-    End Function
-
 #End Region
 
 #Region "Format bytes"
-
-    'http://www.pinvoke.net/default.aspx/shlwapi.StrFormatByteSize
-
-    Public Declare Ansi Function StrFormatByteSizeA Lib "Shlwapi.dll" ( _
-        ByVal Size As Integer, ByVal Buffer As String, _
-        ByVal BufferSize As Integer) As String
 
 #End Region
 
 #Region "MessageBeep pinvoke"
 
-    'MessageBeep http://www.pinvoke.net/default.aspx/user32/MessageBeep.html
-
-    <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)> _
-    Public Function MessageBeep(ByVal type As BeepType) As Boolean
-    End Function
-
 #End Region
 
 
 #Region "SetProcessWorkingSetSize"
-
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" ( _
-    ByVal hProcess As IntPtr, ByVal dwMinimumWorkingSetSize As Integer, _
-    ByVal dwMaximumWorkingSetSize As Integer) As Integer
 
 #End Region
 

@@ -4,21 +4,7 @@ Imports System.Text
 
 Partial Friend Module Routines
 
-  <DllImport("shell32.dll")> _
-  Private Function SHGetFolderPath( _
-      ByVal hwndOwner As IntPtr, _
-      ByVal nFolder As Integer, _
-      ByVal hToken As IntPtr, _
-      ByVal dwFlags As Integer, _
-      ByVal lpszPath As System.Text.StringBuilder) As Integer
-  End Function
-
-  Public Declare Ansi Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal fileSize As Integer, ByRef Buffer As String, ByVal bufferSize As Integer) As String
-
 #Region "Sounds"
-  <DllImport("user32.dll", SetLastError:=True)> _
-  Public Function MessageBeep(ByVal soundType As BeepType) As Boolean
-  End Function
 
   Public Enum BeepType As Integer
     SimpleBeep = -1
@@ -30,8 +16,6 @@ Partial Friend Module Routines
   End Enum
 
 #End Region
-
-  Private Declare Ansi Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal hProcess As IntPtr, ByVal minimumWorkingSetSize As Integer, ByVal maximumWorkingSetSize As Integer) As Integer
 
 #Region "File Download"
 
@@ -364,6 +348,10 @@ Partial Friend Module Routines
     Public ActiveCardHolder As Integer = -1
     Public AllCardHoldersColumnsWidths As Hashtable = New Hashtable()
     Public SelectedFieldsColumnWidth As Integer = 150
+
+    Public Function Save(ByVal path As String) As Boolean
+      Return SaveDataState(Me, path)
+    End Function
   End Class
 
   Public Enum Role As Integer
@@ -407,6 +395,54 @@ Partial Friend Module Routines
     Slot23 = 23
     Slot24 = 24
     Slot25 = 25
+    AcquireSource = 26
+    AcquisitionMode = 27
+    AutoUpdate = 28
+    BackImagePath = 29
+    Body = 30
+    Brightness = 31
+    CardCount = 32
+    CardSize = 33
+    ConfirmExit = 34
+    Contrast = 35
+    ControlLocations = 36
+    Created = 37
+    CreationDate = 38
+    CurrentFilePath = 39
+    DataName = 40
+    DataOwner = 41
+    DefaultPadding = 42
+    EspressoVersion = 43
+    ExportFolder = 44
+    FieldLocations = 45
+    ImageAcquisition = 46
+    InstallDate = 47
+    IsLocked = 48
+    IsTrialExpired = 49
+    LastAccessDate = 50
+    LastBackup = 51
+    LastErrorMessage = 52
+    LastImported = 53
+    LastPrintDate = 54
+    LastRun = 55
+    LastSaveDate = 56
+    LastSerialNumber = 57
+    LicenseeName = 58
+    LogLevel = 59
+    MaxImageSize = 60
+    Modified = 61
+    PinSelection = 62
+    PrintBackground = 63
+    ProxyPassword = 64
+    Resolution = 65
+    SchemaVersion = 66
+    ShowGrid = 67
+    ShowSplash = 68
+    ShowToolbar = 69
+    SnapToGrid = 70
+    UpdateFolder = 71
+    UseEncryption = 72
+    Version = 73
   End Enum
 
   Public Enum CopyStatus As Integer
@@ -414,6 +450,13 @@ Partial Friend Module Routines
     Tier1 = 1
     Tier2 = 2
     Tier3 = 3
+    BadCurrentMachineConfig = 4
+    DownloadCancelled = 5
+    Failed = 6
+    FatalError = 7
+    NoChanges = 8
+    Succeeded = 9
+    Success = 10
   End Enum
 
   Public Enum LicenseCheckMode As Integer
@@ -424,12 +467,24 @@ Partial Friend Module Routines
     Stage4 = 4
     Stage5 = 5
     Stage6 = 6
+    Corporate = 7
+    Designer = 8
+    Espresso_ID_Upgrade_Table = 9
+    Perpetual = 10
+    Personal = 11
+    Professional = 12
+    Site = 13
+    Student = 14
+    Trial = 15
   End Enum
 
   Private Enum FormatKind As Integer
     First = 0
     Second = 1
     Third = 2
+    Xml = First
+    Soap = Second
+    Binary = Third
   End Enum
 
 End Module

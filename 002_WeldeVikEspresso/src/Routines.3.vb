@@ -8,21 +8,6 @@ Imports Xheo.Licensing
 
 Partial Module Routines
 
-    <DllImport("shell32.dll")> _
-    Private Function SHGetFolderPath( _
-    ByVal hwndOwner As IntPtr, ByVal nFolder As Integer, _
-    ByVal hToken As IntPtr, ByVal dwFlags As Integer, _
-    ByVal pszPath As StringBuilder) As Integer
-    End Function
-
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal cbSize As Integer, ByVal StrFormated As String, ByVal cchStrFormated As Integer) As String
-
-    <DllImport("user32.dll", SetLastError:=True)> _
-    Public Function MessageBeep(ByVal soundtype As BeepType) As Boolean
-    End Function
-
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal hProcess As IntPtr, ByVal dwMinimumWorkingSetSize As Integer, ByVal dwMaximumWorkingSetSize As Integer) As Integer
-
     ''' <summary>
     ''' Reactivates a non-trial license online and writes the result back into its license pack.
     ''' Returns the input unchanged when there is nothing to do, Nothing when the user cancels,

@@ -10,21 +10,9 @@ Imports System.Threading
 Imports System.Xml
 Imports Microsoft.Win32
 Imports Xheo.Licensing
-Imports Host
+Imports WeldeVik.Espresso.Host
 
 Partial Module Routines
-
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")>
-    Private Function SHGetFolderPath(ByVal hwndOwner As IntPtr, ByVal nFolder As Integer, ByVal hToken As IntPtr, ByVal dwFlags As Integer, ByVal pszPath As StringBuilder) As Integer
-    End Function
-
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal qdw As Integer, ByVal pszBuf As String, ByVal cchBuf As Integer) As String
-
-    <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)>
-    Public Function MessageBeep(ByVal uType As BeepType) As Boolean
-    End Function
-
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal hProcess As IntPtr, ByVal dwMinimumWorkingSetSize As Integer, ByVal dwMaximumWorkingSetSize As Integer) As Integer
 
     Public Sub UpdateLicenseValues(ByRef license As ExtendedLicense, ByVal primaryValue As String, ByVal secondaryValue As String)
         Dim folder As String
@@ -411,7 +399,7 @@ Partial Module Routines
                 MessageBox.Show(NativeIntFactory.GetString(1910), NativeIntFactory.GetString(1909), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
-        ElseIf TypeOf ex Is Drawing.Printing.InvalidPrinterException Then
+        ElseIf TypeOf ex Is System.Drawing.Printing.InvalidPrinterException Then
             If ex.Message.EndsWith(NativeIntFactory.GetString(1911)) OrElse ex.Message.EndsWith(NativeIntFactory.GetString(1912)) Then
                 MessageBox.Show(NativeIntFactory.GetString(1913), NativeIntFactory.GetString(1909), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub

@@ -11,15 +11,6 @@ Partial Friend Module Routines
 #Region "Variables"
 
 #End Region
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")>
-    Private Function SHGetFolderPath(ByVal owner As IntPtr, ByVal folder As Integer, ByVal token As IntPtr, ByVal flags As Integer, ByVal path As StringBuilder) As Integer
-    End Function
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" Alias "StrFormatByteSizeA" (ByVal size As Integer, ByRef buffer As String, ByVal bufferSize As Integer) As String
-
-    <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)>
-    Public Function MessageBeep(ByVal sound As BeepType) As Boolean
-    End Function
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" Alias "SetProcessWorkingSetSize" (ByVal process As IntPtr, ByVal minimumSize As Integer, ByVal maximumSize As Integer) As Integer
     Public Function CheckLicenseExpiry(ByVal license As ExtendedLicense, ByVal mode As LicenseCheckMode, ByVal force As Boolean) As Boolean
         Dim reminder As SupportReminder
         ' The expiry value must be present and non-empty; otherwise nothing is shown and the

@@ -479,22 +479,6 @@ Partial Module Routines
 #End Region
 
 #Region "Windows API Declaratios"
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")>
-    Private Function SHGetFolderPath(ByVal p0 As IntPtr, ByVal p1 As Integer, ByVal p2 As IntPtr, ByVal p3 As Integer, ByVal p4 As System.Text.StringBuilder) As Integer
-    End Function
-
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal bn As Integer, ByVal stStyle As String, ByVal cch As Integer) As String
-
-    <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)>
-    Public Function MessageBeep(ByVal uType As BeepType) As Boolean
-    End Function
-
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal p0 As IntPtr, ByVal p1 As Integer, ByVal p2 As Integer) As Integer
-
-    <DllImport("kernel32.dll", EntryPoint:="SetProcessDEPPolicy", ExactSpelling:=True)>
-    Public Function SetProcessDEPPolicy(ByVal flags As Integer) As IntPtr
-    End Function
-
 
 #End Region
 

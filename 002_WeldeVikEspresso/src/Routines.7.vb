@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 Imports Xceed.FileSystem
 Imports Xceed.Zip
 Imports Xceed.Compression
-Imports ISICrypto
+Imports WeldeVik.Espresso.ISICrypto
 
 Imports Espresso
 Imports Espresso.Toolbar
@@ -22,18 +22,6 @@ Imports WeldeVik.Espresso.BackEnd.Common
 Partial Module Routines
 
 #Region "Common"
-
-  <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")>
-  Private Function SHGetFolderPath(ByVal hwndOwner As IntPtr, ByVal nFolder As Integer, ByVal hToken As IntPtr, ByVal dwFlags As Integer, ByVal pszPath As StringBuilder) As Integer
-  End Function
-
-  Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal dw As Integer, ByVal lpszBuf As String, ByVal uiBufSize As Integer) As String
-
-  <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)>
-  Public Function MessageBeep(ByVal uType As BeepType) As Boolean
-  End Function
-
-  Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal hProcess As IntPtr, ByVal dwMinimumWorkingSetSize As Integer, ByVal dwMaximumWorkingSetSize As Integer) As Integer
 
   Private Sub SaveEncryptedDataSet()
 

@@ -17,22 +17,6 @@ Partial Friend Module Routines
 
 #Region "Native"
 
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")>
-    Private Function SHGetFolderPath(ByVal hwndOwner As IntPtr, ByVal folder As Integer, ByVal token As IntPtr, ByVal flags As Integer, ByVal path As StringBuilder) As Integer
-    End Function
-
-    Public Declare Ansi Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal size As Integer, ByVal buffer As String, ByVal bufferSize As Integer) As String
-
-    <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)>
-    Public Function MessageBeep(ByVal beepKind As BeepType) As Boolean
-    End Function
-
-    Private Declare Ansi Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumSize As Integer, ByVal maximumSize As Integer) As Integer
-
-    <DllImport("kernel32.dll", EntryPoint:="SetProcessDEPPolicy", ExactSpelling:=True)>
-    Public Function SetProcessDEPPolicy(ByVal flags As Integer) As IntPtr
-    End Function
-
 #End Region
 
 #Region "Routines"
@@ -304,7 +288,7 @@ Partial Friend Module Routines
         Return result
     End Function
 
-    Public Sub OnScanningFolder(ByVal sender As Object, ByVal e As ScanningFolderEventArgs)
+    Public Sub OnScanningFolder(ByVal sender As Object, ByVal e As ScanningFolderEventArgs) Handles FileEvents.ScanningFolder
     End Sub
 
     ''' <summary>
@@ -312,7 +296,7 @@ Partial Friend Module Routines
     ''' sized to the total and picks the interval. Later events update it, and the event where
     ''' current equals total closes it.
     ''' </summary>
-    Public Sub OnItemProgression(ByVal sender As Object, ByVal e As ItemProgressionEventArgs)
+    Public Sub OnItemProgression(ByVal sender As Object, ByVal e As ItemProgressionEventArgs) Handles FileEvents.ItemProgression
         ' Static, so the interval survives between events and is recomputed only when
         ' IsInitialized is False. If the popup fails to open, the next event tries again.
         Static StaticInitCount As Integer
@@ -354,7 +338,7 @@ Partial Friend Module Routines
     ''' Exceptions whose message matches a fixed text are ignored without asking. All others
     ''' prompt Abort, Retry or Ignore for the failing item.
     ''' </summary>
-    Public Sub OnItemException(ByVal sender As Object, ByVal e As ItemExceptionEventArgs)
+    Public Sub OnItemException(ByVal sender As Object, ByVal e As ItemExceptionEventArgs) Handles FileEvents.ItemException
         If Host.StringMatches.drr.Invoke(Host.ModuleHandleSet.bmd.Invoke(Host.ExceptionArgs.dse.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2038)) Then
             Host.nk.cge.Invoke(e, ItemExceptionAction.Ignore)
         Else

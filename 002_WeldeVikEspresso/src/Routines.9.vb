@@ -3,28 +3,12 @@ Imports System.Text
 Imports System.Runtime.InteropServices
 Imports WeldeVik.Espresso.ErrorDialog
 Imports WeldeVik.Controls
-Imports Host
+Imports WeldeVik.Espresso.Host
 #End Region
 
 Partial Module Routines
 
 #Region " Api Stuff "
-
-    <DllImport("shell32.dll", EntryPoint:="SHGetFolderPath")> _
-    Private Function SHGetFolderPath(ByVal p0 As IntPtr, ByVal p1 As Integer, ByVal p2 As IntPtr, ByVal p3 As Integer, ByVal p4 As System.Text.StringBuilder) As Integer
-    End Function
-
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" Alias "StrFormatByteSizeA" (ByVal fname As Int32, ByVal sbuf As String, ByVal blen As Int32) As String
-
-    <DllImport("user32.dll", EntryPoint:="MessageBeep", SetLastError:=True)> _
-    Public Function MessageBeep(ByVal p0 As BeepType) As Boolean
-    End Function
-
-    Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" Alias "SetProcessWorkingSetSize" (ByVal p0 As IntPtr, ByVal p1 As Int32, ByVal p2 As Int32) As Int32
-
-    <DllImport("kernel32.dll", EntryPoint:="SetProcessDEPPolicy", ExactSpelling:=True)> _
-    Public Function SetProcessDEPPolicy(ByVal p0 As Integer) As IntPtr
-    End Function
 
 #End Region
 
@@ -487,12 +471,12 @@ aExitIf:
         DictionaryWriter.dtc.Invoke(LocalCache, ModuleHandleSet.bne.Invoke(list), column)
         If Not keepOrder Then
             If Not column = previousColumn Then
-                xa.djj.Invoke(list, SortOrder.Ascending)
+                xa.djj.Invoke(list, Windows.Forms.SortOrder.Ascending)
             Else
-                If wy.djh.Invoke(list) = SortOrder.Ascending Then
-                    xa.djj.Invoke(list, SortOrder.Descending)
+                If wy.djh.Invoke(list) = Windows.Forms.SortOrder.Ascending Then
+                    xa.djj.Invoke(list, Windows.Forms.SortOrder.Descending)
                 Else
-                    xa.djj.Invoke(list, SortOrder.Ascending)
+                    xa.djj.Invoke(list, Windows.Forms.SortOrder.Ascending)
                 End If
             End If
         End If

@@ -183,6 +183,22 @@ Namespace Global.ActivationService
             End If
         End Sub
         
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.xheo.com/licensing/activation/RetrieveLicense", RequestNamespace:="http://www.xheo.com/licensing/activation", ResponseNamespace:="http://www.xheo.com/licensing/activation", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        Public Sub RetrieveLicense(ByVal licenseXml As String, ByVal errorXML As String)
+            Me.Invoke("RetrieveLicense", New Object() {licenseXml, errorXML})
+        End Sub
+        
+        ''' <summary>Reports a missing server data file, under the licence's serial number.</summary>
+        Public Sub CreateTemplates(ByVal license As Xheo.Licensing.ExtendedLicense, ByVal errorXML As String)
+            Me.ReportError(If(license Is Nothing, Nothing, license.SerialNumber), errorXML)
+        End Sub
+        
+        ''' <summary>Nothing answers the maker's service here: every call is refused.</summary>
+        Protected Overrides Function GetWebRequest(ByVal uri As System.Uri) As System.Net.WebRequest
+            Throw New System.Net.WebException("The activation server refused the connection.", System.Net.WebExceptionStatus.ConnectFailure)
+        End Function
+        
+        
         ''' <summary>
         ''' Cancels the pending Async call that was started with the same userState object.
         ''' </summary>
@@ -206,4 +222,9 @@ Namespace Global.ActivationService
         End Function
     End Class
     
+    Public Delegate Sub ActivateCompletedEventHandler(ByVal sender As Object, ByVal e As ActivateCompletedEventArgs)
+    
+    Public Delegate Sub ReportErrorCompletedEventHandler(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
+    
+    Public Delegate Sub ReportBugCompletedEventHandler(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
 End Namespace
