@@ -328,7 +328,7 @@ Partial Public Class EspressoForm
 
     End Function
 
-    Private Function MergeRowIntoGrid(ByVal record As DataRow, ByVal fields As DataRow()) As Integer
+    Friend Function MergeRowIntoGrid(ByVal record As DataRow, ByVal fields As DataRow()) As Integer
 
         Dim gridRow As Xceed.Grid.DataRow
         Dim rowIndex As Integer

@@ -176,7 +176,7 @@ Partial Public Class EspressoForm
     '' Calls the Import Wizard
     ' =========================================
 
-    Private Sub RunImportWizard()
+    Friend Sub RunImportWizard()
 
         Dim fields As SortedList
         Dim iw As ImportWizard

@@ -32,7 +32,7 @@ Partial Public Class EspressoForm
     ''' Runs one acquisition per grid row whose URL cell holds the Image data type name. Nothing
     ''' runs while loading or while the grid tag marks the grid unreadable.
     ''' </summary>
-    Private Sub AcquireImages()
+    Friend Sub AcquireImages()
         Dim oRow As Xceed.Grid.DataRow
         ' Any exception ends the loop for the remaining rows and shows no message.
         Try

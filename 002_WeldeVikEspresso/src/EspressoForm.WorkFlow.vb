@@ -222,7 +222,7 @@ Partial Public Class EspressoForm
 
     End Sub
 
-    Private Sub ScanImage()
+    Friend Sub ScanImage()
         Try
             Using _Form As New DSCaptureForm
                 With _Form

@@ -1,0 +1,33 @@
+Imports Crownwood.Magic.Menus
+
+''' <summary>The menu builders' helpers (EspressoForm.31): commands are registered and found again by their text.</summary>
+Friend Module Menus
+
+    Friend Const txtSeparator As String = "-"
+    Private ReadOnly _byText As New Dictionary(Of String, MenuCommand)
+
+    Friend Sub SetMenuMain(ByVal form As EspressoForm, ByVal cmd As MenuCommand)
+        If cmd IsNot Nothing Then _byText(cmd.Text) = cmd
+    End Sub
+
+    Friend Function Find(ByVal text As String) As MenuCommand
+        Dim cmd As MenuCommand = Nothing
+        _byText.TryGetValue(text, cmd)
+        Return cmd
+    End Function
+
+    Friend Function mnuGet(ByVal cmd As MenuCommand) As MenuCommand
+        Return cmd
+    End Function
+
+    Friend Sub mnuAddRange(ByVal parent As MenuCommand, ByVal cmds As MenuCommand())
+        For Each cmd As MenuCommand In cmds
+            If cmd IsNot Nothing AndAlso Not parent.MenuCommands.Contains(cmd) Then parent.MenuCommands.Add(cmd)
+        Next
+    End Sub
+
+    Friend Sub SetImage(ByVal cmd As MenuCommand, ByVal img As Image)
+        If cmd IsNot Nothing Then cmd.Image = img
+    End Sub
+
+End Module
