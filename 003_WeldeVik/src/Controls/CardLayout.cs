@@ -9,6 +9,11 @@ namespace WeldeVik.Controls
 		/// Numbering starts at 1, so the default value of 0 is neither orientation.
 		/// </summary>
 		Landscape = 1,
-		Portrait = 2
+		Portrait = 2,
+		Horizontal = Landscape,
+		Vertical = Portrait,
+		CardLayoutPortrait = Portrait,
+		CenteredCards = 3,
+		Primary = 4
 	}
 }

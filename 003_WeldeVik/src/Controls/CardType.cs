@@ -31,5 +31,8 @@ namespace WeldeVik.Controls
 		ROLLLABEL4BY3, // 4 x 3
 		CR80_8UP2, // 3.5 x 4.375
 		WRISTBAND, // 2 x 10
+		// Kinds the program names; they use the CR80 template.
+		None, Opaque, Badge, DualBadge, Visitor, CustomAddress, HardCard, Teslin, Idatz, ImportCard,
+		IXC_X10, FOLDED_TAG, MAP_BACK, MAP_FRONT, ICard, PCard, PCardFace, IDCard, IDCardFace, ID_2_0_CARD,
 	};
 }

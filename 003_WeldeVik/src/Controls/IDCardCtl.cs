@@ -34,7 +34,7 @@ namespace WeldeVik.Controls
     /// 
 
     [Serializable]
-    public class IDCardCtl : System.Windows.Forms.Control
+    public class CardCtl : System.Windows.Forms.Control, IParagonHost
     {
         public event IDCardEventHandler IsiObjChanged;
 
@@ -401,7 +401,7 @@ namespace WeldeVik.Controls
 
         Hashtable CardTemplates;
 
-        public IDCardCtl()
+        public CardCtl()
         {
             InitializeComponent();
             CardTemplates = new Hashtable();
@@ -615,7 +615,7 @@ namespace WeldeVik.Controls
                 if ( m_cardType != value )
                 {
                     m_cardType = value;
-                    m_cardTemplate = (CardTemplate)CardTemplates[m_cardType.ToString()];
+                    m_cardTemplate = (CardTemplate)CardTemplates[m_cardType.ToString()] ?? new CardTemplate();
                     SetPrinterMargins();
                     this.Dirty = true;
                     this.Invalidate();
@@ -847,7 +847,7 @@ namespace WeldeVik.Controls
             }
         }
 
-        string PrinterName
+        public string PrinterName
         {
             get 
             {
@@ -861,6 +861,7 @@ namespace WeldeVik.Controls
                 }
                 return _printerName; 
             }
+            set { _printerName = value; Dirty = true; }
         }
 
         string PrinterNameDefaulted()
@@ -1413,7 +1414,7 @@ namespace WeldeVik.Controls
             pf[0] = new PointF(0, 0);
             pf[1] = new PointF(cRect.Width, cRect.Height);
 
-            g1.TransformPoints(CoordinateSpace.Device, CoordinateSpace.World, pf);
+            IsiObject.TransformPoints(g1, CoordinateSpace.Device, CoordinateSpace.World, pf);
             g1.Dispose();
 
             Rectangle cr = new Rectangle((int)pf[0].X, (int)pf[0].Y, (int)(pf[1].X - pf[0].X), (int)(pf[1].Y - pf[0].Y));
@@ -1605,7 +1606,7 @@ namespace WeldeVik.Controls
                             using (SolidBrush brush = new SolidBrush(Color.LightGray))
                             {
 
-                                g.DrawString(m_waterMarkText, f, brush, r, sf);
+                                IsiObject.DrawString(g, m_waterMarkText, f, brush, r, sf);
                             }
                         }
 
@@ -1615,7 +1616,7 @@ namespace WeldeVik.Controls
                                 && (File.Exists(Path.Combine(DataDirectory, m_cardBackgroundFile)) == false))
                             {
                                 sf.Alignment = StringAlignment.Center;
-                                g.DrawString("no image", Font, brush, r, sf);
+                                IsiObject.DrawString(g, "no image", Font, brush, r, sf);
                             }
 
 
@@ -1725,14 +1726,14 @@ namespace WeldeVik.Controls
                             {
                                 sf.LineAlignment = StringAlignment.Near;
 
-                                g.DrawString(CardTypeUtilities.GetCardNameFromType(CardType), Font, brush, r, sf);
+                                IsiObject.DrawString(g, CardTypeUtilities.GetCardNameFromType(CardType), Font, brush, r, sf);
 
                                 if (string.IsNullOrEmpty(PrinterName) == false)
                                 {
                                     sf.LineAlignment = StringAlignment.Far;
                                     sf.Alignment = StringAlignment.Center;
 
-                                    g.DrawString(PrinterName, Font, brush, r, sf);
+                                    IsiObject.DrawString(g, PrinterName, Font, brush, r, sf);
                                 }
                             }
                         }
@@ -1941,7 +1942,7 @@ namespace WeldeVik.Controls
 
                 PointF[] pf = new PointF[1] { new PointF(x, y) };
 
-                g1.TransformPoints(CoordinateSpace.World, CoordinateSpace.Device, pf);
+                IsiObject.TransformPoints(g1, CoordinateSpace.World, CoordinateSpace.Device, pf);
                 return pf[0];
             }
         }
@@ -1956,7 +1957,7 @@ namespace WeldeVik.Controls
 
             PointF[] pf = new PointF[1] { pIn };
 
-            g1.TransformPoints(CoordinateSpace.Device, CoordinateSpace.World, pf);
+            IsiObject.TransformPoints(g1, CoordinateSpace.Device, CoordinateSpace.World, pf);
             g1.Dispose();
             return pf[0];
         }
@@ -1971,7 +1972,7 @@ namespace WeldeVik.Controls
 
             PointF[] pf = new PointF[2] { new PointF(pIn.X, pIn.Y), new PointF(pIn.X + pIn.Width, pIn.Y + pIn.Height) };
 
-            g1.TransformPoints(CoordinateSpace.World, CoordinateSpace.Device, pf);
+            IsiObject.TransformPoints(g1, CoordinateSpace.World, CoordinateSpace.Device, pf);
             g1.Dispose();
             return pf;
         }
@@ -3654,7 +3655,7 @@ namespace WeldeVik.Controls
                     IFormatter formatter;
                     if (filename.EndsWith(".soap"))
                     {
-                        formatter = new SoapFormatter();
+                        formatter = new SoapSequenceFormatter();
                     }
                     else
                     {
@@ -4381,5 +4382,291 @@ namespace WeldeVik.Controls
             }
         }
 #endregion
+
+#region Members the program calls
+
+        string m_fileName;
+        bool m_loaded;
+        ViewMode m_viewMode;
+        System.Data.DataRow m_dataRow;
+        CardCtl m_back;
+
+        /// <summary>
+        /// Name of the layout file (in the folder LoadCard/SaveCard are given); the program also
+        /// calls it CardName, TemplateName, LayoutName, TemplateFile and WorkSession.
+        /// </summary>
+        public string FileName { get { return m_fileName; } set { m_fileName = value; } }
+        public string CardName { get { return FileName; } set { FileName = value; } }
+        public string TemplateName { get { return FileName; } set { FileName = value; } }
+        public string LayoutName { get { return FileName; } set { FileName = value; } }
+        public string TemplateFile { get { return FileName; } set { FileName = value; } }
+        public string WorkSession { get { return FileName; } set { FileName = value; } }
+        public string FilePath { get; set; }
+        public string ImagePath { get { return DataDirectory; } set { DataDirectory = value; } }
+        public bool Modified { get { return Dirty; } set { Dirty = value; } }
+        public bool IsLoaded { get { return m_loaded; } }
+        public bool IsLoading { get { return LayoutSuspend; } set { LayoutSuspend = value; Invalidate(); } }
+        public bool Loading { get { return IsLoading; } set { IsLoading = value; } }
+        public bool EditMode { get { return Enabled; } set { Enabled = value; } }
+        public bool Locked { get { return !EditMode; } set { EditMode = !value; } }
+        public bool GridVisible { get { return Grid; } set { Grid = value; } }
+        public Font ExtendedFont { get { return Font; } set { Font = value; } }
+        public int Version { get; set; } = SerializeVersion;
+        public string Paragon { get; set; }
+
+        /// <summary>
+        /// Settings the program keeps with the control; the control itself does not read them.
+        /// </summary>
+        public bool DisplayControls, WorkVisible, DisplayRulers, ZoomToFit = true, RedrawCard, ForceToQuarterLevel, UpdateLastPrinted;
+        public object CustomView, DataSource;
+        public string MeasurementUnit;
+        public string[] MeasurementUnits;
+
+        public bool HighQuality
+        {
+            get { return Smoothing == SmoothingMode.AntiAlias; }
+            set
+            {
+                Smoothing = value ? SmoothingMode.AntiAlias : SmoothingMode.None;
+                TextRendering = value ? TextRenderingHint.AntiAliasGridFit : TextRenderingHint.SystemDefault;
+            }
+        }
+
+        public PageSettings PageSettings { get { return CardPageSettings; } set { CardPageSettings = value; } }
+        public PageSettings CardSettings { get { return PageSettings; } set { PageSettings = value; } }
+        public PageSettings PrintStyle { get { return PageSettings; } set { PageSettings = value; } }
+        public CardTemplate Template { get { return CardTemplate; } }
+        public CardTemplate PageLayout { get { return CardTemplate; } }
+        public new CardLayout Layout { get { return CardLayout; } set { CardLayout = value; } }
+        public CardLayout LayoutMode { get { return CardLayout; } set { CardLayout = value; } }
+        public ViewMode ViewMode { get { return m_viewMode; } set { m_viewMode = value; Invalidate(); } }
+        public ViewMode ActiveViewMode { get { return ViewMode; } set { ViewMode = value; } }
+        public IsiObjectCollection Objects { get { return Fields; } }
+
+        /// <summary>
+        /// This control is the card's front; the back is a second card control it holds.
+        /// </summary>
+        public CardCtl FrontSide { get { return this; } }
+        public CardCtl FrontCard { get { return this; } }
+        public CardCtl FrontView { get { return this; } }
+        public CardCtl Viewer { get { return this; } }
+        public CardCtl DrawControl { get { return this; } }
+        public CardCtl BackSide { get { return m_back ?? (m_back = new CardCtl()); } }
+        public CardCtl BackCard { get { return BackSide; } }
+        public CardCtl BackView { get { return BackSide; } }
+
+        /// <summary>
+        /// Scale of the card on the control; setting it sizes the control to the card at that scale.
+        /// </summary>
+        public float Zoom
+        {
+            get { using (Graphics g = CreateGraphics()) return GetGraphicsScale(g); }
+            set
+            {
+                using (Graphics g = CreateGraphics())
+                {
+                    SizeF s = m_cardTemplate.m_cardSize.Size;
+                    if (m_cardLayout != CardLayout.Landscape) s = new SizeF(s.Height, s.Width);
+                    Size = new Size((int)((s.Width + 2 * Margin) * g.DpiX * value), (int)((s.Height + 2 * Margin) * g.DpiY * value));
+                }
+            }
+        }
+
+        /// <summary>
+        /// The record shown: setting it writes each column's value into the fields of that name.
+        /// </summary>
+        public System.Data.DataRow DataRow
+        {
+            get { return m_dataRow; }
+            set
+            {
+                m_dataRow = value;
+                if (value == null) return;
+                foreach (System.Data.DataColumn c in value.Table.Columns)
+                {
+                    SetFieldText(c.ColumnName, Convert.ToString(value[c]));
+                }
+            }
+        }
+
+        public System.Data.DataRow Record { get { return DataRow; } set { DataRow = value; } }
+
+        public int RecordCount
+        {
+            get
+            {
+                if (DataSource is System.Data.DataTable) return ((System.Data.DataTable)DataSource).Rows.Count;
+                if (DataSource is System.Data.DataView) return ((System.Data.DataView)DataSource).Count;
+                return m_dataRow == null ? 0 : 1;
+            }
+        }
+
+        public int RecordIndex { get { return m_dataRow == null ? -1 : m_dataRow.Table.Rows.IndexOf(m_dataRow); } }
+
+        ImageRect ImageAt(int n)
+        {
+            foreach (IsiObject io in m_isiObjectCollection)
+            {
+                if (io is ImageRect && n-- == 0) return (ImageRect)io;
+            }
+            return null;
+        }
+
+        public ImageRect Image1 { get { return ImageAt(0); } }
+        public ImageRect Image2 { get { return ImageAt(1); } }
+        public string PhotoPath { get { return Image1 == null ? "" : Image1.ImageFilename; } }
+        public string SignaturePath { get { return Image2 == null ? "" : Image2.ImageFilename; } }
+
+        public void Clear()
+        {
+            m_isiObjectCollection.Clear();
+            m_selectedObject = null;
+            FileName = null;
+            m_loaded = false;
+            Invalidate();
+        }
+
+        /// <summary>
+        /// Empties every field's value.
+        /// </summary>
+        public void ClearValues()
+        {
+            m_dataRow = null;
+            foreach (IsiObject io in m_isiObjectCollection)
+            {
+                if (io is MultiField)
+                    foreach (string f in ((MultiField)io).Fields) ((MultiField)io).SetFieldText(f, "");
+                else if (io is TextRect && io.FieldName != "")
+                    ((TextRect)io).Text = "";
+            }
+            Invalidate();
+        }
+
+        public bool HasField(string fieldName)
+        {
+            foreach (IsiObject io in m_isiObjectCollection)
+            {
+                if (io.FieldName == fieldName || (io is MultiField && ((MultiField)io).HasField(fieldName))) return true;
+            }
+            return false;
+        }
+
+        public bool ContainsField(string fieldName) { return HasField(fieldName); }
+        public void RemoveField(string fieldName) { DeleteField(fieldName); }
+        public void SetStaticValue(string fieldName, string value) { SetFieldText(fieldName, value); }
+
+        public void SetFieldImage(string fieldName, string imageFile)
+        {
+            foreach (IsiObject io in m_isiObjectCollection)
+            {
+                if (io is ImageRect && io.FieldName == fieldName) ((ImageRect)io).ImageFilename = imageFile;
+            }
+            Invalidate();
+        }
+
+        /// <summary>
+        /// Card-unit bounds of the first element bound to the field, or an empty rectangle.
+        /// </summary>
+        public RectangleF GetFieldBounds(string fieldName, bool normalized)
+        {
+            foreach (IsiObject io in m_isiObjectCollection)
+            {
+                if (io.FieldName == fieldName)
+                {
+                    RectangleF r = new RectangleF(io.Location, io.Size);
+                    return normalized ? IsiObject.NormalizeRect(r) : r;
+                }
+            }
+            return RectangleF.Empty;
+        }
+
+        /// <summary>
+        /// Opens the layout file name in folder; size gets the file's length.
+        /// </summary>
+        public bool LoadCard(string folder, string name, ref int size)
+        {
+            string file = Path.Combine(folder ?? FilePath ?? "", name);
+            size = (int)new FileInfo(file).Length;
+            m_loaded = DeserializeCards(file);
+            FileName = name;
+            return m_loaded;
+        }
+
+        public bool LoadFile(string folder, string name, ref int size) { return LoadCard(folder, name, ref size); }
+        public bool LoadTemplate(string folder, string name, ref int size) { return LoadCard(folder, name, ref size); }
+
+        public void SaveCard(string folder, string name)
+        {
+            SerializeCards(Path.Combine(folder ?? FilePath ?? "", name));
+            FileName = name;
+        }
+
+        /// <summary>
+        /// A document printing this card once on its page settings and printer.
+        /// </summary>
+        public PrintDocument CreatePrintDocument(bool roundedCorners, bool printPreview)
+        {
+            PrintDocument pd = new PrintDocument();
+            pd.DefaultPageSettings = (PageSettings)CardPageSettings.Clone();
+            if (!string.IsNullOrEmpty(PrinterName)) pd.PrinterSettings.PrinterName = PrinterName;
+            pd.PrintPage += delegate(object sender, PrintPageEventArgs e) { PrintCardMulti(e.Graphics, printPreview, roundedCorners); };
+            return pd;
+        }
+
+        public TextRect AddText(Point p, RectangleF rect, string text, Guid id, bool showBorder) { return AddObject(p, rect, text, Font, showBorder); }
+        public BarcodeRect AddBarcode(Point p, RectangleF rect, string text) { return AddObject(p, rect, text); }
+        public ImageRect AddImage(Point p, RectangleF rect, string imageFile, bool showBorder) { return AddObject(p, rect, imageFile, showBorder); }
+        public Line AddLine(Point p, SizeF size, Color color, int lineWidth) { return AddObject(p, size, color, lineWidth); }
+        public Rect AddRectangle(Point p, RectangleF rect, Color color, int lineWidth) { return AddObject(p, rect, color, lineWidth); }
+        public Oval AddOval(Point p, RectangleF rect, Color color, int lineWidth, bool filled) { return AddObject(p, rect, color, lineWidth, filled); }
+
+        /// <summary>
+        /// A text bound to the condition's field (the value and alternate texts are not kept).
+        /// </summary>
+        public MultiField AddConditional(Point p, RectangleF rect, Guid id, string caption, string condition, string value, string alternate, string suffix)
+        {
+            return AddObject(p, rect, Font, condition);
+        }
+
+        /// <summary>
+        /// A joined text starting with field1; MultiField.AddCondition appends the others.
+        /// </summary>
+        public MultiField AddMultiField(Point p, RectangleF rect, Guid id, string caption, string field1, string text)
+        {
+            return AddObject(p, rect, Font, field1);
+        }
+
+#endregion
+
+        /// <summary>
+        /// Reads one SOAP envelope at a time, so the objects a .soap layout holds one after another
+        /// come back in order (the SOAP reader alone reads past the first one).
+        /// </summary>
+        class SoapSequenceFormatter : IFormatter
+        {
+            SoapFormatter m_soap = new SoapFormatter();
+            public SerializationBinder Binder { get { return m_soap.Binder; } set { m_soap.Binder = value; } }
+            public StreamingContext Context { get { return m_soap.Context; } set { m_soap.Context = value; } }
+            public ISurrogateSelector SurrogateSelector { get { return m_soap.SurrogateSelector; } set { m_soap.SurrogateSelector = value; } }
+
+            public void Serialize(Stream st, object graph)
+            {
+                m_soap.Serialize(st, graph);
+            }
+
+            public object Deserialize(Stream st)
+            {
+                byte[] end = Encoding.ASCII.GetBytes("</SOAP-ENV:Envelope>");
+                MemoryStream ms = new MemoryStream();
+                int b, match = 0;
+                while (match < end.Length && (b = st.ReadByte()) >= 0)
+                {
+                    ms.WriteByte((byte)b);
+                    match = (b == end[match]) ? match + 1 : (b == end[0] ? 1 : 0);
+                }
+                ms.Position = 0;
+                return m_soap.Deserialize(ms);
+            }
+        }
     }
 }

@@ -36,6 +36,11 @@ namespace WeldeVik.Controls
 		{
 			get{return m_IsiObj;}
 		}
+
+		public IsiObject Node
+		{
+			get{return m_IsiObj;}
+		}
 		
 	}
 }

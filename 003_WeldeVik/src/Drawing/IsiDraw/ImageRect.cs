@@ -5,6 +5,7 @@ using System.Drawing.Imaging;
 using System.Runtime.Serialization;
 using System.IO;
 using System.Windows.Forms;
+using WeldeVik.Drawing.VelvovoDraw;
 
 namespace WeldeVik.Drawing.IsiDraw
 {
@@ -106,7 +107,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			mShowBorder = si.GetBoolean("ShowBorder");
 			try 
 			{
-				m_croppingMode = (CropMode)si.GetValue("CroppingMode",typeof(CropMode));
+				m_croppingMode = (CropMode)si.GetInt32("CroppingMode");
 			}
 			catch(Exception)
 			{
@@ -187,11 +188,11 @@ namespace WeldeVik.Drawing.IsiDraw
 			base.GetObjectData(si, context);
 
 			//Add the member items.
-			si.AddValue("Version", SerializeVersion);
+			si.AddValue("ImageVersion", SerializeVersion);
 			si.AddValue("Filename", m_strFilename);
 			si.AddValue("ShowBorder", mShowBorder);
 			si.AddValue("CropRectangle", m_crop, typeof(RectangleF));
-			si.AddValue("CroppingMode", m_croppingMode, typeof(CropMode));
+			si.AddValue("CroppingMode", (int)m_croppingMode);
 			si.AddValue("CropRadius", m_croppingRoundedRadius);
 			si.AddValue("Transparency", m_transparency);
 		}
@@ -315,9 +316,9 @@ namespace WeldeVik.Drawing.IsiDraw
 						m_strFilename = value;
 						if (m_strFilename != "") 
 						{	
-							if(System.IO.File.Exists(System.IO.Path.Combine(WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename)))
+							if(System.IO.File.Exists(System.IO.Path.Combine(WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename)))
 							{
-								m_im = GetImageFromFile(System.IO.Path.Combine(WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename));
+								m_im = GetImageFromFile(System.IO.Path.Combine(WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename));
 							}
 							else
 							{
@@ -326,7 +327,7 @@ namespace WeldeVik.Drawing.IsiDraw
 								// each paint.
 								m_strFilename = "";
 								DisposeImage();
-								MessageBox.Show("The image file \n" + System.IO.Path.Combine(WeldeVik.Controls.IDCardCtl.DataDirectory, value) + "\ncould not be found.","Image Error");
+								MessageBox.Show("The image file \n" + System.IO.Path.Combine(WeldeVik.Controls.CardCtl.DataDirectory, value) + "\ncould not be found.","Image Error");
 							}
 						}
 						else
@@ -345,6 +346,18 @@ namespace WeldeVik.Drawing.IsiDraw
 			{
 				return m_strFilename;
 			}
+		}
+
+		public string FileName
+		{
+			get { return ImageFilename; }
+			set { ImageFilename = value; }
+		}
+
+		public string ImgSrc
+		{
+			get { return ImageFilename; }
+			set { ImageFilename = value; }
 		}
 
 		/// <summary>
@@ -495,7 +508,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				PointF[] points = new PointF[]{p};
 				// Handles are drawn in device units so they stay 8x8 pixels at any zoom. The
 				// container limits the PageUnit change to this handle.
-				g.TransformPoints(CoordinateSpace.Device, CoordinateSpace.Page, points);
+				TransformPoints(g, CoordinateSpace.Device, CoordinateSpace.Page, points);
 				RectangleF rect = new RectangleF(points[0], new System.Drawing.Size(0,0));
 				rect.Inflate(4, 4);
 				if (m_Brush == null) 
@@ -565,7 +578,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				}
 				PointF p = GetCropHandle(i);
 				PointF[] points = new PointF[]{p};
-				g.TransformPoints(CoordinateSpace.Device, CoordinateSpace.Page, points);
+				TransformPoints(g, CoordinateSpace.Device, CoordinateSpace.Page, points);
 				RectangleF rect = new RectangleF(points[0], new System.Drawing.Size(0,0));
 				rect.Inflate(4, 4);
 				if (m_Brush == null) 
@@ -884,13 +897,13 @@ namespace WeldeVik.Drawing.IsiDraw
 		/// </summary>
 		public void SaveImage(Image image)
 		{	
-			string file = System.IO.Path.Combine (WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename);
+			string file = System.IO.Path.Combine (WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename);
 			image.Save (file);
 		}
 
 		public void SaveImage()
 		{	
-			string file = System.IO.Path.Combine (WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename);
+			string file = System.IO.Path.Combine (WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename);
 			image.Save(file);
 		}
 
@@ -1129,11 +1142,11 @@ namespace WeldeVik.Drawing.IsiDraw
 			if ((m_strFilename != "") && m_im == null) 
 			{
 				//Try again as the image may have maintained a lock on the image file
-				if(System.IO.File.Exists(System.IO.Path.Combine(WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename)))
+				if(System.IO.File.Exists(System.IO.Path.Combine(WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename)))
 				{
 					try
 					{
-						m_im = GetImageFromFile(System.IO.Path.Combine(WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename));
+						m_im = GetImageFromFile(System.IO.Path.Combine(WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename));
 					}
 					catch(Exception)
 					{
@@ -1142,7 +1155,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				}
 				else
 				{
-					MessageBox.Show("The image file \n" + System.IO.Path.Combine (WeldeVik.Controls.IDCardCtl.DataDirectory, m_strFilename) + "\ncould not be found.","Image Error");
+					MessageBox.Show("The image file \n" + System.IO.Path.Combine (WeldeVik.Controls.CardCtl.DataDirectory, m_strFilename) + "\ncould not be found.","Image Error");
 					if (m_im != null) 
 					{
 						DisposeImage();
@@ -1186,7 +1199,7 @@ namespace WeldeVik.Drawing.IsiDraw
 								g.InterpolationMode = InterpolationMode.HighQualityBicubic;
 								// m_crop is taken in image pixels as the source area, and the
 								// three points map it onto l_recF.
-								g.DrawImage(m_im, ptsDest , m_crop, GraphicsUnit.Pixel, mIa);
+								DrawImage(g, m_im, ptsDest , m_crop, mIa);
 							}
 							if (mShowBorder)
 							{
@@ -1210,7 +1223,7 @@ namespace WeldeVik.Drawing.IsiDraw
 							if (mIa != null) 
 							{
 								g.InterpolationMode = InterpolationMode.HighQualityBicubic;
-								g.DrawImage(m_im, ptsDest , m_crop, GraphicsUnit.Pixel, mIa);
+								DrawImage(g, m_im, ptsDest , m_crop, mIa);
 							}
 							g.Clip = existingClip;
 							if (mShowBorder)
@@ -1242,7 +1255,7 @@ namespace WeldeVik.Drawing.IsiDraw
 								if (mIa != null) 
 								{
 									g.InterpolationMode = InterpolationMode.HighQualityBicubic;
-									g.DrawImage(m_im, ptsDest , m_crop, GraphicsUnit.Pixel, mIa);
+									DrawImage(g, m_im, ptsDest , m_crop, mIa);
 								}
 								g.Clip = existingClip;
 								if (mShowBorder)
@@ -1283,7 +1296,7 @@ namespace WeldeVik.Drawing.IsiDraw
 								// SourceOver blends the faded picture with what is already drawn
 								// beneath it, so the transparency shows.
 								g.CompositingMode = CompositingMode.SourceOver;
-								g.DrawImage(m_im, ptsDest , new RectangleF(0, 0, m_im.Width, m_im.Height), GraphicsUnit.Pixel, mIa);
+								DrawImage(g, m_im, ptsDest , new RectangleF(0, 0, m_im.Width, m_im.Height), mIa);
 							}
 							if (mShowBorder)
 							{
@@ -1307,7 +1320,7 @@ namespace WeldeVik.Drawing.IsiDraw
 							if (mIa != null) 
 							{
 								g.InterpolationMode = InterpolationMode.HighQualityBicubic;
-								g.DrawImage(m_im, ptsDest , new RectangleF(0, 0, m_im.Width, m_im.Height), GraphicsUnit.Pixel, mIa);
+								DrawImage(g, m_im, ptsDest , new RectangleF(0, 0, m_im.Width, m_im.Height), mIa);
 							}
 							g.Clip = existingClip;
 							if (mShowBorder)
@@ -1335,7 +1348,7 @@ namespace WeldeVik.Drawing.IsiDraw
 								if (mIa != null) 
 								{
 									g.InterpolationMode = InterpolationMode.HighQualityBicubic;
-									g.DrawImage(m_im, ptsDest , new RectangleF(0, 0, m_im.Width, m_im.Height), GraphicsUnit.Pixel, mIa);
+									DrawImage(g, m_im, ptsDest , new RectangleF(0, 0, m_im.Width, m_im.Height), mIa);
 								}
 								g.Clip = existingClip;
 								if (mShowBorder)
@@ -1354,7 +1367,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			{
 				// The placeholder is shown only on screen. When printing, an element with no
 				// picture draws nothing.
-				if (((WeldeVik.Controls.IDCardCtl)sender).IsPrinting())
+				if (((WeldeVik.Controls.CardCtl)sender).IsPrinting())
 					return;
 				// The outline is red with a thin pen unless a border is enabled, in which case the
 				// border colour and width are used.

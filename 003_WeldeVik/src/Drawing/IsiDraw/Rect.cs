@@ -235,7 +235,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				new PointF(rf.X, rf.Y),
 				new PointF(rf.Width, rf.Height),
 				p};
-			g.TransformPoints(CoordinateSpace.Device,
+			TransformPoints(g, CoordinateSpace.Device,
 				CoordinateSpace.World, pf);
 
 			using (GraphicsPath gp = new GraphicsPath())
@@ -509,7 +509,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				{p};
 				// The point is converted to device units so handles keep a fixed on-screen size at
 				// any zoom level.
-				g.TransformPoints(CoordinateSpace.Device, CoordinateSpace.Page, pf);
+				TransformPoints(g, CoordinateSpace.Device, CoordinateSpace.Page, pf);
 				RectangleF rc = new RectangleF(pf[0], new Size(0,0));
 				// Move Rect by half
 				rc.Inflate(4,4);
