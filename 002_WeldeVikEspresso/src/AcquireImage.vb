@@ -10,11 +10,11 @@ Public Class AcquireImage
     Public Delegate Sub DeleteDelegate()
     Public Delegate Sub ExitDelegate()
 
-    Friend AcquireCallback As AcquireDelegate
-    Friend BrowseCallback As BrowseDelegate
-    Friend CropCallback As CropDelegate
-    Friend DeleteCallback As DeleteDelegate
-    Friend ExitCallback As ExitDelegate
+    Public Event OnAcquire As AcquireDelegate
+    Public Event OnBrowse As BrowseDelegate
+    Public Event OnCrop As CropDelegate
+    Public Event OnDelete As DeleteDelegate
+    Public Event OnExit As ExitDelegate
 
     Public Sub New()
         MyBase.New()
@@ -26,64 +26,78 @@ Public Class AcquireImage
         Me.Icon = New System.Drawing.Icon(Me.GetType().Assembly.GetManifestResourceStream("App.ico"))
     End Sub
 
-    ''' <summary>
-    ''' All five callbacks must be set before the dialog is shown, because each button invokes its
-    ''' own callback without checking it first.
-    ''' </summary>
+    Friend ReadOnly Property btnBrowse() As Button
+        Get
+            Return BrowseButton
+        End Get
+    End Property
+
+    Friend ReadOnly Property btnCrop() As Button
+        Get
+            Return CropButton
+        End Get
+    End Property
+
+    Friend ReadOnly Property btnDelete() As Button
+        Get
+            Return DeleteButton
+        End Get
+    End Property
+
     Public WriteOnly Property ImageAcquireDelegate() As AcquireDelegate
         Set(ByVal Value As AcquireDelegate)
-            AcquireCallback = Value
+            AddHandler OnAcquire, Value
         End Set
     End Property
 
     Public WriteOnly Property ImageBrowseDelegate() As BrowseDelegate
         Set(ByVal Value As BrowseDelegate)
-            BrowseCallback = Value
+            AddHandler OnBrowse, Value
         End Set
     End Property
 
     Public WriteOnly Property ImageCropDelegate() As CropDelegate
         Set(ByVal Value As CropDelegate)
-            CropCallback = Value
+            AddHandler OnCrop, Value
         End Set
     End Property
 
     Public WriteOnly Property ImageDeleteDelegate() As DeleteDelegate
         Set(ByVal Value As DeleteDelegate)
-            DeleteCallback = Value
+            AddHandler OnDelete, Value
         End Set
     End Property
 
     Public WriteOnly Property CloseDelegate() As ExitDelegate
         Set(ByVal Value As ExitDelegate)
-            ExitCallback = Value
+            AddHandler OnExit, Value
         End Set
     End Property
 
     ''' <summary>
-    ''' Close runs before the callback, so the dialog is already closing when the caller starts
-    ''' acquiring, browsing, cropping or deleting.
+    ''' Hide runs before the callback, so the bar is gone when the caller starts acquiring,
+    ''' browsing, cropping or deleting; the caller keeps the form and shows it again.
     ''' </summary>
     Private Sub Acquire(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AcquireButton.Click
         Me.DialogResult = Windows.Forms.DialogResult.OK
-        Me.Close()
-        AcquireCallback.Invoke()
+        Me.Hide()
+        RaiseEvent OnAcquire()
     End Sub
 
     Private Sub Browse(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BrowseButton.Click
         Me.DialogResult = Windows.Forms.DialogResult.OK
-        Me.Close()
-        BrowseCallback.Invoke()
+        Me.Hide()
+        RaiseEvent OnBrowse()
     End Sub
     Private Sub Crop(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CropButton.Click
         Me.DialogResult = Windows.Forms.DialogResult.OK
-        Me.Close()
-        CropCallback.Invoke()
+        Me.Hide()
+        RaiseEvent OnCrop()
     End Sub
     Private Sub Delete(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DeleteButton.Click
         Me.DialogResult = Windows.Forms.DialogResult.OK
-        Me.Close()
-        DeleteCallback.Invoke()
+        Me.Hide()
+        RaiseEvent OnDelete()
     End Sub
 
     ''' <summary>
@@ -92,7 +106,7 @@ Public Class AcquireImage
     ''' </summary>
     Private Sub Cancel(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelButton.Click
         Me.DialogResult = Windows.Forms.DialogResult.Cancel
-        ExitCallback.Invoke()
+        RaiseEvent OnExit()
     End Sub
 
 End Class

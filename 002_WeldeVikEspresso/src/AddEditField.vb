@@ -149,6 +149,85 @@ Public Class AddEditField
 
 #End Region
 
+#Region " Caller names "
+
+    Public Property FieldIndex() As Integer
+        Get
+            Return FieldID
+        End Get
+        Set(ByVal Value As Integer)
+            FieldID = Value
+        End Set
+    End Property
+
+    Public ReadOnly Property ibFieldIndex() As Integer
+        Get
+            Return FieldID
+        End Get
+    End Property
+
+    Public Property FieldDataType() As String
+        Get
+            Return DataType
+        End Get
+        Set(ByVal Value As String)
+            DataType = Value
+        End Set
+    End Property
+
+    Public ReadOnly Property ibDataType() As String
+        Get
+            Return DataType
+        End Get
+    End Property
+
+    Public ReadOnly Property asTextField() As String
+        Get
+            Return FieldName
+        End Get
+    End Property
+
+    Public Property lbMap() As Boolean
+        Get
+            Return [Static]
+        End Get
+        Set(ByVal Value As Boolean)
+            [Static] = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property EditMode() As Boolean
+        Set(ByVal Value As Boolean)
+            [Static] = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property EditingField() As Boolean
+        Set(ByVal Value As Boolean)
+            [Static] = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property FieldNames() As ArrayList
+        Set(ByVal Value As ArrayList)
+            StaticFields = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property FieldValueDefault() As ArrayList
+        Set(ByVal Value As ArrayList)
+            LinkedFields = Value
+        End Set
+    End Property
+
+    Public ReadOnly Property ConditionalItems() As ArrayList
+        Get
+            Return LinkedFields
+        End Get
+    End Property
+
+#End Region
+
     Private Sub dt_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles BarcodeTypeRadio.CheckedChanged, ImageTypeRadio.CheckedChanged, ConditionalTypeRadio.CheckedChanged, TextTypeRadio.CheckedChanged
         Dim rbDT As RadioButton = CType(sender, RadioButton)
         If rbDT.Checked Then DataType = CStr(rbDT.Tag)

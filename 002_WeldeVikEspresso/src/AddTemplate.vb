@@ -17,7 +17,8 @@ Partial Public Class AddTemplate
         'Dodati bilo koji konstruktorski kod poslje poziva InitializeComponent
 
         'Aplikaciona ikona
-        Me.Icon = New Icon(IO.Path.Combine(Application.StartupPath, "studio4.ico"))
+        Dim iconFile As String = IO.Path.Combine(Application.StartupPath, "studio4.ico")
+        If IO.File.Exists(iconFile) Then Me.Icon = New Icon(iconFile)
 
 
     End Sub

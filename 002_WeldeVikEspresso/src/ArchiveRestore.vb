@@ -72,7 +72,7 @@ Public Class ArchiveRestore
         Selected.Rows.Clear()
 
         For Each dr As Object In SelectionList.Selected
-            Selected.Rows.Add(CType(dr, DataRow))
+            Selected.ImportRow(CType(dr, DataRow))
         Next
     End Sub
 
@@ -144,5 +144,81 @@ Public Class ArchiveRestore
             Me.SelectionList.SelectedLabel = Value
         End Set
     End Property
+
+#Region " Caller names "
+
+    Public WriteOnly Property Message() As String
+        Set(ByVal Value As String)
+            Prompt = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property SubHeader() As String
+        Set(ByVal Value As String)
+            Prompt = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property Header() As String
+        Set(ByVal Value As String)
+            AvailableLabel = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property Label() As String
+        Set(ByVal Value As String)
+            SelectedLabel = Value
+        End Set
+    End Property
+
+    Public WriteOnly Property headers() As ColumnHeader()
+        Set(ByVal Value As ColumnHeader())
+            AddColumns(Value)
+        End Set
+    End Property
+
+    Public WriteOnly Property Columns() As ColumnHeader()
+        Set(ByVal Value As ColumnHeader())
+            AddColumns(Value)
+        End Set
+    End Property
+
+    Public WriteOnly Property itemsHi() As ListViewItem()
+        Set(ByVal Value As ListViewItem())
+            AddAvailable(Value)
+        End Set
+    End Property
+
+    Public WriteOnly Property Items() As ListViewItem()
+        Set(ByVal Value As ListViewItem())
+            AddAvailable(Value)
+        End Set
+    End Property
+
+    Public WriteOnly Property itemsLeft() As ListViewItem()
+        Set(ByVal Value As ListViewItem())
+            AddSelected(Value)
+        End Set
+    End Property
+
+    Public Sub GetSelectedItems(ByRef Selected() As ListViewItem)
+        GetSelected(Selected)
+    End Sub
+
+    ''' <summary>True: the Selected list is marked while empty; False: the Available list.</summary>
+    Public WriteOnly Property AddMode() As Boolean
+        Set(ByVal Value As Boolean)
+            SelectionList.SetNothingSelectedMessage(If(Value, DualListbox.eListType.Selected, DualListbox.eListType.Available))
+        End Set
+    End Property
+
+    ''' <summary>Whether the dialog offers its Cancel button.</summary>
+    Public WriteOnly Property Cancel() As Boolean
+        Set(ByVal Value As Boolean)
+            CancelButton.Visible = Value
+        End Set
+    End Property
+
+#End Region
 
 End Class

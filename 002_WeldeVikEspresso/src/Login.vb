@@ -295,4 +295,41 @@ Public Class Login
         ' 50 ms).
         Me.FocusTimer.Enabled = False
     End Sub
+
+#Region " Caller names "
+
+    Public Sub SetMode(ByVal Value As LoginMode)
+        Mode = Value
+    End Sub
+
+    ''' <summary>The prompt shown in the title bar.</summary>
+    Public Sub SetMode(ByVal Caption As String)
+        Me.Text = Caption
+    End Sub
+
+    Public Function GetLoginMode() As LoginMode
+        Return Mode
+    End Function
+
+    Public Property UserName() As String
+        Get
+            Return UserID
+        End Get
+        Set(ByVal Value As String)
+            UserID = Value
+        End Set
+    End Property
+
+    ''' <summary>The user (role) whose password is asked for.</summary>
+    Public Property target() As String
+        Get
+            Return UserID
+        End Get
+        Set(ByVal Value As String)
+            UserID = Value
+        End Set
+    End Property
+
+#End Region
+
 End Class 'Login

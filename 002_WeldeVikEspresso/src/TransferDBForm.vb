@@ -51,6 +51,12 @@ Public Class TransferDBForm
 
     End Property
 
+    Public ReadOnly Property SelectedPath() As String
+        Get
+            Return SerialNumber
+        End Get
+    End Property
+
     Private Sub AcceptButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AcceptButton.Click
         BeanPathBox.Text = PMTextMan.ReporterString(BeanPathBox.Text)
         If BeanPathBox.Text.Length > 0 Then
