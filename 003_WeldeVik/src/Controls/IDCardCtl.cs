@@ -1092,7 +1092,7 @@ namespace WeldeVik.Controls
                 DrawTrial(g);
             }
 
-            if (m_selectedObject != null)
+            if (m_selectedObject != null && ShowHighlight)
             {
                 m_selectedObject.DrawHandles(sender, g);
             }
@@ -4433,7 +4433,11 @@ namespace WeldeVik.Controls
         }
 
         public PageSettings PageSettings { get { return CardPageSettings; } set { CardPageSettings = value; } }
-        public PageSettings CardSettings { get { return PageSettings; } set { PageSettings = value; } }
+        public PageSettings CardSettings { get { return PageSettings; } set { if (value != null) PageSettings = value; } }
+        public SmoothingMode SmoothingMode { get { return Smoothing; } set { Smoothing = value; } }
+        public TextRenderingHint TextRenderingHint { get { return TextRendering; } set { TextRendering = value; } }
+        /// <summary>False: the selected object is drawn without its handles.</summary>
+        public bool ShowHighlight = true;
         public PageSettings PrintStyle { get { return PageSettings; } set { PageSettings = value; } }
         public CardTemplate Template { get { return CardTemplate; } }
         public CardTemplate PageLayout { get { return CardTemplate; } }
