@@ -61,6 +61,15 @@ Public Class CollapsiblePanel
         End Set
     End Property
 
+    Public Property Expanded() As Boolean
+        Get
+            Return Not Collapsed
+        End Get
+        Set(ByVal Value As Boolean)
+            Collapsed = Not Value
+        End Set
+    End Property
+
     Protected Overrides Sub OnMouseClick(ByVal e As MouseEventArgs)
         MyBase.OnMouseClick(e)
         If e.Y < _headerHeight Then Collapsed = Not Collapsed

@@ -35,7 +35,7 @@ Partial Public Class EspressoForm
         Dim card As CardCtl = CurrentCard
         Dim pt As New Point(e.X, e.Y)
         ' Here the effect depends on position alone and replaces the one set on enter.
-        If card.HitTest(pt) Is Nothing Then
+        If Not card.HitTest(pt) Then
             e.Effect = DragDropEffects.None
         Else
             e.Effect = e.AllowedEffect And DragDropEffects.Copy

@@ -246,7 +246,7 @@ Partial Public Class EspressoForm
     ''<summary>Writes the card data of the given file into the export folder</summary>
     ''<param name="fileName">String - the card file</param>
     ''<param name="card">CardCtl - the card that holds the data</param>
-    Private Sub CopyCardFile(ByVal fileName As String, ByRef card As CardCtl)
+    Friend Sub CopyCardFile(ByVal fileName As String, ByRef card As CardCtl)
         If Len(fileName) = 0 Then Exit Sub
         ' Folder security is updated only when the export folder is created here, not for a
         ' folder that already exists.

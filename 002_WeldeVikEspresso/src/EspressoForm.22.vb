@@ -297,7 +297,7 @@ Partial Public Class EspressoForm
     ''' Empties the fields grid, the records grid and the secondary card, including both of its
     ''' grids.
     ''' </summary>
-    Private Sub ClearEditors()
+    Friend Sub ClearEditors()
 
         ' RefreshEditors(Nothing) runs before the rows are cleared; RebuildColumns uses the same
         ' order.
@@ -326,7 +326,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     ''' <param name="CdSet"></param>
     ''' <remarks></remarks>
-    Private Sub RebuildColumns(ByVal CdSet As CardCtl)
+    Friend Sub RebuildColumns(ByVal CdSet As CardCtl)
 
         ' Declared outside the Try so the Finally can dispose the records table on every exit
         ' path.

@@ -11,7 +11,7 @@ Partial Public Class EspressoForm
 
 
     'Loads the values of the first record into the fields of the card
-    Private Sub LoadCardValues(ByVal target As CardCtl)
+    Friend Sub LoadCardValues(ByVal target As CardCtl)
         ' Runs before any field value is written.
         If IsDesignerAllowed(target) Then
             ShowDesigner(target, False)
@@ -102,7 +102,7 @@ Partial Public Class EspressoForm
     ''' results. The first two pass Nothing on, so fields show placeholders or are blanked; a failed
     ''' lookup exits without touching the card.
     ''' </summary>
-    Private Sub BindCardRecord(ByVal target As CardCtl, ByVal tabID As Integer)
+    Friend Sub BindCardRecord(ByVal target As CardCtl, ByVal tabID As Integer)
 
         Dim mySelectedRow As DataRow
         If tabID > -1 Then

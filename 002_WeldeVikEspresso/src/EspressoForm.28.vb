@@ -63,7 +63,7 @@ Partial Public Class EspressoForm
                     cardRow("Printed") = True
                     cardRow("PrintDate") = Now
                     cardRow.AcceptChanges()
-                    RefreshEditors(cardRow)
+                    RefreshRecordRow(cardRow)
                     SaveData(_dataSet)
                 End If
 

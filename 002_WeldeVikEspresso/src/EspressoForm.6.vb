@@ -41,7 +41,7 @@ Partial Public Class EspressoForm
                 End If
                 ' The caption is set before this check, so a collapsed panel still shows the new
                 ' caption while its text stays unchanged.
-                If Not htmlTopicPanel.Expanded Then
+                If htmlTopicPanel.Collapsed Then
                     Exit Sub
                 End If
                 ' When the pattern captures nothing, the whole stored string is used as the topic
@@ -81,8 +81,8 @@ Partial Public Class EspressoForm
         Me.htmlTopicPanel.Controls.Add(StaticTextEditor)
         ' The viewer sits below the caption with a 2 px margin on each side, and the anchors make
         ' it resize with the panel.
-        StaticTextEditor.Location = New Point(2, htmlTopicPanel.CaptionHeight)
-        StaticTextEditor.Size = New Size(htmlTopicPanel.Width - 4, htmlTopicPanel.Height - htmlTopicPanel.CaptionHeight)
+        StaticTextEditor.Location = New Point(2, htmlTopicPanel.HeaderHeight)
+        StaticTextEditor.Size = New Size(htmlTopicPanel.Width - 4, htmlTopicPanel.Height - htmlTopicPanel.HeaderHeight)
         StaticTextEditor.Anchor = System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right
         StaticTextEditor.BackColor = Color.PaleGoldenrod
         StaticTextEditor.BorderStyle = System.Windows.Forms.BorderStyle.None

@@ -21,7 +21,7 @@ Partial Public Class EspressoForm
     ''' then efn against what efo leaves, then efo again if either changed. Each limit reads the
     ''' other pane's current eig, so reordering these steps changes the result.
     ''' </summary>
-    Private Sub RefreshPaneLayout()
+    Friend Sub RefreshPaneLayout()
         ' Nothing is resized while minimized; the first call after restoring does the work.
         If Host.WindowStateGetter.crk.Invoke(Me) = FormWindowState.Minimized Then Return
         If SeparatorSettings Is Nothing Then Return

@@ -78,7 +78,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     Private Overloads Sub SaveImages(ByVal bmpScans() As Bitmap)
         Dim i As Integer
-        Dim bmp As Drawing.Bitmap
+        Dim bmp As System.Drawing.Bitmap
         Dim strFullPath As String
 
         Try

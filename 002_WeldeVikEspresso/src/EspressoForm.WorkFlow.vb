@@ -130,7 +130,7 @@ Partial Public Class EspressoForm
                             End If
                             Dim _SizeVal As Object = Routines.GetDataSetValue(_dataSet, Routines.DataSetField.MaxImageSize)
                             If _SizeVal IsNot Nothing Then
-                                ._MaxImageSize = CType(_SizeVal, Drawing.Size)
+                                ._MaxImageSize = CType(_SizeVal, System.Drawing.Size)
                             End If
                         Catch _Ex As Exception
                             Routines.ShowError(_Ex, True, True, True)
@@ -195,10 +195,10 @@ Partial Public Class EspressoForm
             End If
 
             If Not FieldLocations.ContainsKey(a_Filename) Then
-                FieldLocations.Add(a_Filename, New Drawing.Point(0, 0))
+                FieldLocations.Add(a_Filename, New System.Drawing.Point(0, 0))
             End If
 
-            Dim _ExtensionPointer As Drawing.Point = FieldLocations(a_Filename)
+            Dim _ExtensionPointer As System.Drawing.Point = FieldLocations(a_Filename)
 
             If a_Pointer Then
                 _ExtensionPointer.X = _ExtensionPointer.X + 1
@@ -237,7 +237,7 @@ Partial Public Class EspressoForm
                         End If
                         Dim _SizeVal As Object = Routines.GetDataSetValue(_dataSet, Routines.DataSetField.MaxImageSize)
                         If _SizeVal IsNot Nothing Then
-                            ._MaxImageSize = CType(_SizeVal, Drawing.Size)
+                            ._MaxImageSize = CType(_SizeVal, System.Drawing.Size)
                         End If
                     Catch _Ex As Exception
                         Routines.ShowError(_Ex, True, True, True)

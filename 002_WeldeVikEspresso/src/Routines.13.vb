@@ -340,6 +340,12 @@ Partial Friend Module Routines
     Public Function GetCardTypeDescription(ByVal type As WeldeVik.Controls.CardType) As String
         Return "[" & type.ToString() & "]"
     End Function
+
+    ''' <summary>The main window's record counter: rows in the record grid and rows in the card-holder table of ds.</summary>
+    Public Sub RefreshTextOfCounterInfo(ByVal ds As DataSet)
+        If MainForm Is Nothing OrElse ds Is Nothing OrElse Not ds.Tables.Contains(Host.NativeIntFactory.GetString(203)) Then Return
+        MainForm.LblCardHolderCount.Text = String.Format(Host.NativeIntFactory.GetString(809), MainForm.GrdAllCardHolders.DataRows.Count, ds.Tables(Host.NativeIntFactory.GetString(203)).Rows.Count)
+    End Sub
 #End Region
 
 End Module

@@ -239,7 +239,7 @@ aExitIf:
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             End If
-            Dim properties As Hashtable = ms.ccx.Invoke(ex)
+            Dim properties As Hashtable = Host.ms.ccx.Invoke(ex)
             If ApiHandleSet.eif.Invoke(properties) > 0 Then
                 Dim entries As IDictionaryEnumerator = mr.ccw.Invoke(properties)
                 While ProcessHandleSet.biz.Invoke(entries)

@@ -20,6 +20,10 @@ Friend Module StringLookups
         Return "[" & id & "]"
     End Function
 
+    Public Function GetString(ByVal id As Integer) As String
+        Return "[" & id & "]"
+    End Function
+
 End Module
 
 Friend NotInheritable Class Localization

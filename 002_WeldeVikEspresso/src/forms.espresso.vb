@@ -399,10 +399,10 @@ Partial Public Class EspressoForm
     Private WithEvents McFileExit As MenuCommand
     Private WithEvents McFileUseTwain As MenuCommand
     Private WithEvents McFileUseDirectShow As MenuCommand
-    Private WithEvents McTemplateSettings As MenuCommand
+    Friend WithEvents McTemplateSettings As MenuCommand
     Private WithEvents McFilePrint As MenuCommand
     Private WithEvents McFileShowTemplateSettings As MenuCommand
-    Private WithEvents McFileDeleteTemplate As MenuCommand
+    Friend WithEvents McFileDeleteTemplate As MenuCommand
     Private WithEvents McFileMakeBean As MenuCommand
     Private WithEvents McFileGrindBean As MenuCommand
     Private WithEvents McFileMergeBean As MenuCommand

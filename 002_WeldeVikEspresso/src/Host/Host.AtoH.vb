@@ -10,16 +10,8 @@ Imports WeldeVik.Drawing.IsiDraw
 
 Namespace Host
 
-    Friend NotInheritable Class FormCalls
-        ' Runs a form method by name (the form's handlers are Private).
-        Friend Shared Function Run(ByVal f As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
-            Return f.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).First(Function(m) m.Name = name AndAlso m.GetParameters().Length = args.Length).Invoke(f, args)
-        End Function
-        ' Reads a Private WithEvents control of the form by name.
-        Friend Shared Function Member(ByVal f As Object, ByVal name As String) As Object
-            Dim p As PropertyInfo = f.GetType().GetProperty(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
-            Return If(p IsNot Nothing, p.GetValue(f, Nothing), f.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(f))
-        End Function
+    Friend NotInheritable Class AccessPaths
+        Public Shared ReadOnly GetAccessControl As Func(Of String, System.Security.AccessControl.FileSystemSecurity) = Function(p) If(Directory.Exists(p), CType(Directory.GetAccessControl(p), System.Security.AccessControl.FileSystemSecurity), File.GetAccessControl(p))
     End Class
 
     Friend NotInheritable Class ApiHandleSet
@@ -48,6 +40,12 @@ Namespace Host
         Public Shared ReadOnly eke As Func(Of String) = Function() Path.GetTempPath()
         Public Shared ReadOnly ekg As Func(Of String) = Function() Environment.NewLine
         Public Shared ReadOnly ekn As Func(Of String) = Function() Environment.NewLine & Application.ProductName & " " & Application.ProductVersion
+        Public Shared ReadOnly GetUser As Func(Of ApplicationServices.User) = Function() New ApplicationServices.User()
+        Public Shared ReadOnly GetDownloadFolder As Func(Of String) = Function() Routines.DefaultReplacement
+        Public Shared ReadOnly GetDataFolder As Func(Of String) = Function() Routines.DefaultFilePath
+        Public Shared ReadOnly GetProfilePath As Func(Of String) = Function() AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
+        Public Shared ReadOnly GetCommonFolder As Func(Of String) = Function() Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), Application.ProductName)
+        Public Shared ReadOnly GetSerialFolder As Func(Of String) = Function() Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Application.ProductName)
     End Class
 
     Friend NotInheritable Class ArrayConverter
@@ -72,7 +70,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class CardBuilder
-        Public Shared ReadOnly LoadCardFields As Action(Of EspressoForm, CardCtl, Boolean, Boolean) = Sub(f, c, a, b) FormCalls.Run(f, "LoadCardValues", c)
+        Public Shared ReadOnly LoadCardFields As Action(Of EspressoForm, CardCtl, Boolean, Boolean) = Sub(f, c, a, b) f.LoadCardValues(c)
     End Class
 
     Friend NotInheritable Class CardGrids
@@ -86,7 +84,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class CardLoader
-        Public Shared ReadOnly LoadCard As Action(Of EspressoForm, String, CardCtl) = Sub(f, n, c) FormCalls.Run(f, "CopyCardFile", n, c)
+        Public Shared ReadOnly LoadCard As Action(Of EspressoForm, String, CardCtl) = Sub(f, n, c) f.CopyCardFile(n, c)
     End Class
 
     Friend NotInheritable Class CardLocator
@@ -149,7 +147,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class ComboBoxFactory
-        Public Shared ReadOnly BindCard As Action(Of EspressoForm, CardCtl) = Sub(f, c) FormCalls.Run(f, "BindCardRecord", c, -1)
+        Public Shared ReadOnly BindCard As Action(Of EspressoForm, CardCtl) = Sub(f, c) f.BindCardRecord(c, -1)
     End Class
 
     Friend NotInheritable Class ComparisonHelper
@@ -170,8 +168,9 @@ Namespace Host
         Public Shared ReadOnly ClearSelection As Action(Of IList) = Sub(l) l.Clear()
         Public Shared ReadOnly DisposeObject As Action(Of IDisposable) = Sub(o) o.Dispose()
         Public Shared ReadOnly DisposeTable As Action(Of DataTable) = Sub(t) t.Dispose()
+        Public Shared ReadOnly SaveLicenseFile As Action(Of Xheo.Licensing.ExtendedLicensePack) = Sub(p) p.Save()
         Public Shared ReadOnly MarkFormChanged As Action(Of EspressoForm) = Sub(f) f.HasUnsavedChanges = True
-        Public Shared ReadOnly ResetForm As Action(Of EspressoForm) = Sub(f) FormCalls.Run(f, "ClearEditors")
+        Public Shared ReadOnly ResetForm As Action(Of EspressoForm) = Sub(f) f.ClearEditors()
         Public Shared ReadOnly apx As Action(Of IDisposable) = Sub(o) o.Dispose()
         Public Shared ReadOnly apz As Action(Of Control) = Sub(c) c.SuspendLayout()
         Public Shared ReadOnly aqa As Action(Of Form) = Sub(f) f.Close()
@@ -179,7 +178,7 @@ Namespace Host
         Public Shared ReadOnly aqk As Action(Of Stream) = Sub(s) s.Close()
         Public Shared ReadOnly aqx As Action(Of Form) = Sub(f) f.Show()
         Public Shared ReadOnly aqy As Action(Of Control) = Sub(c) c.Invalidate()
-        Public Shared ReadOnly arf As Action(Of EspressoForm) = Sub(f) FormCalls.Run(f, "RefreshPaneLayout")
+        Public Shared ReadOnly arf As Action(Of EspressoForm) = Sub(f) f.RefreshPaneLayout()
         Public Shared ReadOnly arr As Action(Of Control) = Sub(c) c.ResumeLayout()
         Public Shared ReadOnly ars As Action(Of Control) = Sub(c) c.Invalidate(True)
         Public Shared ReadOnly art As Action(Of Graphics) = Sub(g) g.Dispose()
@@ -189,7 +188,7 @@ Namespace Host
         Public Shared ReadOnly arx As Action(Of EspressoForm) = Sub(f) f.BtnNewCardHolder.PerformClick()
         Public Shared ReadOnly ary As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
         Public Shared ReadOnly arz As Action(Of IList) = Sub(l) l.Clear()
-        Public Shared ReadOnly asa As Action(Of EspressoForm) = Sub(f) FormCalls.Run(f, "RunImportWizard")
+        Public Shared ReadOnly asa As Action(Of EspressoForm) = Sub(f) f.RunImportWizard()
         Public Shared ReadOnly avh As Action(Of ListView) = Sub(l) l.Sort()
         Public Shared ReadOnly avj As Action(Of Stream) = Sub(s) s.Flush()
         Public Shared ReadOnly avv As Action(Of Threading.Thread) = Sub(t) t.Abort()
@@ -410,15 +409,15 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class FormControls
-        Public Shared ReadOnly GetEditTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) CType(FormCalls.Member(f, "McTemplateSettings"), Crownwood.Magic.Menus.MenuCommand)
-        Public Shared ReadOnly GetDeleteTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) CType(FormCalls.Member(f, "McFileDeleteTemplate"), Crownwood.Magic.Menus.MenuCommand)
+        Public Shared ReadOnly GetEditTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McTemplateSettings
+        Public Shared ReadOnly GetDeleteTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McFileDeleteTemplate
         Public Shared ReadOnly GetNewTemplateItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McNewTemplate
-        Public Shared ReadOnly GetRecordsItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) CType(FormCalls.Member(f, "ViewBeanMenu"), Crownwood.Magic.Menus.MenuCommand)
+        Public Shared ReadOnly GetRecordsItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.ViewBeanMenu
         Public Shared ReadOnly GetFindItem As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.EditMenuCommand
     End Class
 
     Friend NotInheritable Class FormRefresher
-        Public Shared ReadOnly RefreshCard As Action(Of EspressoForm, CardCtl) = Sub(f, c) FormCalls.Run(f, "RebuildColumns", c)
+        Public Shared ReadOnly RefreshCard As Action(Of EspressoForm, CardCtl) = Sub(f, c) f.RebuildColumns(c)
     End Class
 
     Friend NotInheritable Class GraphicsGetter

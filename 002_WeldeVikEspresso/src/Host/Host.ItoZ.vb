@@ -512,6 +512,12 @@ Namespace Host
         Public Shared ReadOnly ccu As Func(Of Type, PropertyInfo()) = Function(t) t.GetProperties()
     End Class
 
+    Friend NotInheritable Class [me]
+        ' Sends a bug report or feature suggestion to the report service, with the licence's serial number.
+        Public Shared ReadOnly cce As Action(Of ActivationService.EspressoIDLicensingActivationServer, ExtendedLicense, Boolean, String, String, String, String, String, String) =
+            Sub(s, l, feature, name, email, company, phone, subject, message) s.ReportBug(If(l Is Nothing, "", l.SerialNumber), feature, name, email, subject, message, company, phone)
+    End Class
+
     Friend NotInheritable Class mr
         Public Shared ReadOnly ccw As Func(Of Hashtable, IDictionaryEnumerator) = Function(h) h.GetEnumerator()
     End Class

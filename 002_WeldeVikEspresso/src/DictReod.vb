@@ -1,0 +1,7 @@
+''' <summary>Ids of the record-edit messages (EspressoForm.15); EspressoForm.GetDictMsg gives their placeholders.</summary>
+Friend Enum DictReod
+    wrnerexprdel
+    msgdefnmcnfmdelete
+    lblDefwdRctn
+    msgCaption
+End Enum

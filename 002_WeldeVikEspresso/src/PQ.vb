@@ -1,0 +1,7 @@
+''' <summary>The table, column and filter names EspressoForm.35 looks up by name.</summary>
+Friend NotInheritable Class PQ
+    Friend Const aqk As String = "[aqk]"
+    Friend Const apy As String = "[apy]"
+    Friend Const apz As String = "[apz]"
+    Friend Const aqc As String = "[aqc]"
+End Class
