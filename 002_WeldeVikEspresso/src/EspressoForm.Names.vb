@@ -476,9 +476,9 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property StaticFieldsList As ListBox
+    Friend ReadOnly Property StaticFieldsList As ListView
         Get
-            Return LbStaticFields
+            Return LvSelectedStaticFields
         End Get
     End Property
 
@@ -506,9 +506,9 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property VariableFieldsList As ListBox
+    Friend ReadOnly Property VariableFieldsList As ListView
         Get
-            Return LbDynamicFields
+            Return LvSelectedFields
         End Get
     End Property
 
