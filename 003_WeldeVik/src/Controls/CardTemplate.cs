@@ -42,6 +42,18 @@ namespace WeldeVik.Controls
 		public int Rows { get { return m_rowCount; } set { m_rowCount = value; } }
 		public int CardsAcross { get { return Columns; } set { Columns = value; } }
 		public int CardsDown { get { return Rows; } set { Rows = value; } }
+		public int BeansWide { get { return Columns; } set { Columns = value; } }
+		public int BeansTall { get { return Rows; } set { Rows = value; } }
+		/// <summary>One cell of the sheet grid (the card); margins are the page's, crop margins the spacing between cards.</summary>
+		public SizeF PaperSize { get { return CardSize; } }
+		public Edges PaperMargins { get { return new Edges(m_marginLeft, m_marginTop, m_marginRight, m_marginBottom); } }
+		public Edges PaperCropMargins { get { return new Edges(m_columnSpacing, m_rowSpacing, m_columnSpacing, m_rowSpacing); } }
+
+		public struct Edges
+		{
+			public float Left, Top, Right, Bottom;
+			public Edges(float left, float top, float right, float bottom) { Left = left; Top = top; Right = right; Bottom = bottom; }
+		}
 
 		public PageSettings m_pageSettings
 		{

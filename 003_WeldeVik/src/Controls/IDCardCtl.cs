@@ -436,6 +436,7 @@ namespace WeldeVik.Controls
         public IsiObjectCollection Fields
         {
             get { return m_isiObjectCollection; }
+            set { m_isiObjectCollection = value; m_selectedObject = null; Invalidate(); }
         }
 
         bool m_bDirty;
@@ -4516,6 +4517,47 @@ namespace WeldeVik.Controls
             return null;
         }
 
+        /// <summary>
+        /// The background image of one side of the card; Scale is kept for the program, the control draws the image card-sized.
+        /// </summary>
+        public class SideImage
+        {
+            CardCtl m_card;
+            public float Scale;
+            public SideImage(CardCtl card) { m_card = card; }
+            public string FileName { get { return m_card.CardBackground; } set { m_card.CardBackground = value; } }
+        }
+
+        SideImage m_frontImage;
+        public SideImage FrontImage { get { return m_frontImage ?? (m_frontImage = new SideImage(this)); } }
+        public SideImage BackImage { get { return BackSide.FrontImage; } }
+        public bool ChkSoftLinkOnEdit;
+        /// <summary>The loaded layout's name; setting the document to null unloads the card.</summary>
+        public string FieldText { get { return FileName ?? ""; } }
+        public string Document { get { return FileName; } set { if (value == null) Clear(); else FileName = value; } }
+
+        public ArrayList FieldNames
+        {
+            get
+            {
+                ArrayList names = new ArrayList();
+                foreach (IsiObject io in m_isiObjectCollection) names.Add(io.FieldName);
+                return names;
+            }
+        }
+
+        public bool Contains(string fieldName) { return HasField(fieldName); }
+        public bool ContainsElement(string fieldName) { return HasField(fieldName); }
+        public void SetFieldBarCode(string fieldName, string value) { SetFieldText(fieldName, value); }
+        public void SetFieldVisible(string fieldName, bool visible) { SetVisible(fieldName, visible); }
+        public RectangleF GetElementBounds(string fieldName, bool normalized) { return GetFieldBounds(fieldName, normalized); }
+        public RectangleF GetImageRectangle(string fieldName, bool normalized) { return GetFieldBounds(fieldName, normalized); }
+        public void LoadImage(string fieldName, string imageFile) { SetFieldImage(fieldName, imageFile); }
+        public void LoadImage(string fieldName, string imageFile, RectangleF bounds) { SetFieldImage(fieldName, imageFile, bounds); }
+
+        /// <summary>The control has no scanner link; the program's scanner code (TwainLib) does the work.</summary>
+        public static void TurnTwainOff(Form owner) { }
+
         public ImageRect Image1 { get { return ImageAt(0); } }
         public ImageRect Image2 { get { return ImageAt(1); } }
         public string PhotoPath { get { return Image1 == null ? "" : Image1.ImageFilename; } }
@@ -4564,6 +4606,20 @@ namespace WeldeVik.Controls
             foreach (IsiObject io in m_isiObjectCollection)
             {
                 if (io is ImageRect && io.FieldName == fieldName) ((ImageRect)io).ImageFilename = imageFile;
+            }
+            Invalidate();
+        }
+
+        /// <summary>
+        /// Also moves the images to bounds unless bounds is empty.
+        /// </summary>
+        public void SetFieldImage(string fieldName, string imageFile, RectangleF bounds)
+        {
+            SetFieldImage(fieldName, imageFile);
+            if (bounds.IsEmpty) return;
+            foreach (IsiObject io in m_isiObjectCollection)
+            {
+                if (io is ImageRect && io.FieldName == fieldName) { io.Location = bounds.Location; io.Size = bounds.Size; }
             }
             Invalidate();
         }

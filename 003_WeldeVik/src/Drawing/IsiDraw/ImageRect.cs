@@ -907,6 +907,11 @@ namespace WeldeVik.Drawing.IsiDraw
 			image.Save(file);
 		}
 
+		public bool SaveImage(string filename, System.Drawing.Imaging.ImageFormat iFormat, float HeightWidthRatio)
+		{
+			return SaveCroppedImageToFile(filename, iFormat, HeightWidthRatio);
+		}
+
 		/// <summary>
 		/// Saves the crop, or the whole picture if there is no crop. A positive HeightWidthRatio
 		/// trims the longer side of the source, centred, to reach that ratio. For example, with a

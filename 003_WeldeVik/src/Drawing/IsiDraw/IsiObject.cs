@@ -92,6 +92,9 @@ namespace WeldeVik.Drawing.IsiDraw
 			set { FieldName = value; }
 		}
 
+		public string Name { get { return FieldName; } set { FieldName = value; } }
+		public string ObjectName { get { return FieldName; } set { FieldName = value; } }
+
 		public void BindField(string fieldName)
 		{
 			FieldName = fieldName;
