@@ -338,7 +338,7 @@ Partial Public Class EspressoForm
 
 #Region "Control Manipulations"
 
-    Private Sub ClearFieldInputs()
+    Friend Sub ClearFieldInputs()
 
         Me.textBoxEditText.Text = ""
         Me.barcodeEditText.Text = ""

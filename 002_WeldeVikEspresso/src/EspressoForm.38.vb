@@ -5,7 +5,7 @@ Imports System.Globalization
 Partial Public Class EspressoForm
     Inherits System.Windows.Forms.Form
 
-    Private Sub ExportTextFile()
+    Friend Sub ExportTextFile()
         Dim X As Integer = 0
         Dim lvi As ListViewItem
         Dim arrSelected() As ListViewItem

@@ -8,7 +8,7 @@ Partial Public Class EspressoForm
   Inherits Form
 
 
-  Private Sub SaveDatabase()
+  Friend Sub SaveDatabase()
 
     Dim dsArchivedFilesAndFolders As DataSet
     Dim bProgress As Boolean

@@ -605,7 +605,7 @@ Partial Public Class EspressoForm
         LoadGridData(Me, EventArgs.Empty)
     End Sub
 
-    Private Sub PrintRecords()
+    Friend Sub PrintRecords()
         PrintCards()
     End Sub
 

@@ -60,7 +60,7 @@ Partial Public Class EspressoForm
         Me.Close()
     End Sub
 
-    Private Sub HandleStartAcquire(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Friend Sub HandleStartAcquire(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
 
         Try
             AcquireImage(New ImageAcquiredDelegate(AddressOf SaveImages), New AcquireCancelDelegate(AddressOf OnAcquireCancelled))
@@ -485,7 +485,7 @@ Partial Public Class EspressoForm
 
 #Region " Methods: Field list selection handlers "
 
-    Private Sub OnSourceSelectionChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs)
+    Friend Sub OnSourceSelectionChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs)
         ' ClearSelected on the other list raises that list's selection event. The _isRefreshing
         ' flag makes the nested call return, so the two lists do not keep clearing each other.
         If _isRefreshing Then Return
@@ -504,7 +504,7 @@ Partial Public Class EspressoForm
             btnCancel.Enabled = True
         End If
     End Sub
-    Private Sub OnTargetSelectionChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs)
+    Friend Sub OnTargetSelectionChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs)
         If _isRefreshing Then Return
 
         _isRefreshing = True

@@ -8,7 +8,7 @@ Partial Public Class EspressoForm
 
 #End Region
 
-    Private Sub OpenFileClick(ByVal sender As Object, ByVal e As EventArgs)
+    Friend Sub OpenFileClick(ByVal sender As Object, ByVal e As EventArgs)
 
 #Region "Variable Declaration"
         Dim dlgCreate As OpenFileDialog

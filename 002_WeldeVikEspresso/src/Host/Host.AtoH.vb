@@ -10,6 +10,10 @@ Imports WeldeVik.Drawing.IsiDraw
 
 Namespace Host
 
+    Friend NotInheritable Class AboutModeSetter
+        Public Shared ReadOnly SetMode As Action(Of About, About.AboutModes) = Sub(a, m) a.Mode = m
+    End Class
+
     Friend NotInheritable Class AccessPaths
         Public Shared ReadOnly GetAccessControl As Func(Of String, System.Security.AccessControl.FileSystemSecurity) = Function(p) If(Directory.Exists(p), CType(Directory.GetAccessControl(p), System.Security.AccessControl.FileSystemSecurity), File.GetAccessControl(p))
     End Class
@@ -19,7 +23,7 @@ Namespace Host
         Public Shared ReadOnly ehk As Func(Of String, Integer) = Function(s) Len(s)
         Public Shared ReadOnly GetItemCount As Func(Of ICollection, Integer) = Function(c) c.Count
         Public Shared ReadOnly eif As Func(Of ICollection, Integer) = Function(c) c.Count
-        Public Shared ReadOnly GetRowCount As Func(Of DataRowCollection, Integer) = Function(r) r.Count
+        Public Shared ReadOnly GetRowCount As Func(Of ICollection, Integer) = Function(r) r.Count
         Public Shared ReadOnly GetRowIndex As Func(Of Xceed.Grid.DataRow, Integer) = Function(r) r.Index
         Public Shared ReadOnly GetWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.Width
         Public Shared ReadOnly GetFittedWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.GetFittedWidth()
@@ -31,6 +35,9 @@ Namespace Host
         Public Shared ReadOnly eig As Func(Of Splitter, Integer) = Function(s) s.SplitPosition
         Public Shared ReadOnly eih As Func(Of Splitter, Integer) = Function(s) s.MinSize
         Public Shared ReadOnly eii As Func(Of Splitter, Integer) = Function(s) s.MinExtra
+        Public Shared ReadOnly GetTabCount As Func(Of Crownwood.Magic.Controls.TabControl, Integer) = Function(t) If(t.SelectedTab Is DirectCast(t.FindForm(), EspressoForm).PgPrint, 2, 1)
+        Public Shared ReadOnly GetSelectedIndex As Func(Of ListBox, Integer) = Function(l) l.SelectedIndex
+        Public Shared ReadOnly GetPhotoCount As Func(Of IsiObjectCollection, Integer) = Function(c) c.Count
     End Class
 
     Friend NotInheritable Class AppEnvironment
@@ -46,6 +53,7 @@ Namespace Host
         Public Shared ReadOnly GetProfilePath As Func(Of String) = Function() AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
         Public Shared ReadOnly GetCommonFolder As Func(Of String) = Function() Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), Application.ProductName)
         Public Shared ReadOnly GetSerialFolder As Func(Of String) = Function() Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Application.ProductName)
+        Public Shared ReadOnly GetNewLine As Func(Of String) = Function() Environment.NewLine
     End Class
 
     Friend NotInheritable Class ArrayConverter
@@ -92,6 +100,8 @@ Namespace Host
         Public Shared ReadOnly GetSecondaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
         Public Shared ReadOnly bef As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
         Public Shared ReadOnly beg As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
+        Public Shared ReadOnly GetFrontCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
+        Public Shared ReadOnly GetBackCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
     End Class
 
     Friend NotInheritable Class CellLookups
@@ -202,6 +212,34 @@ Namespace Host
         Public Shared ReadOnly awe As Action(Of Stopwatch) = Sub(w) w.Start()
         Public Shared ReadOnly awf As Action(Of Stopwatch) = Sub(w) w.Stop()
         Public Shared ReadOnly awg As Action(Of ArrayList) = Sub(l) l.Sort()
+        Public Shared ReadOnly PrepareNewRecord As Action(Of EspressoForm) = Sub(f) f.ClearFieldInputs()
+        Public Shared ReadOnly CreateRecordFromTemplate As Action(Of EspressoForm) = Sub(f) f.LoadDesignTemplate()
+        Public Shared ReadOnly CreateRecordFromCopy As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
+        Public Shared ReadOnly CreateRecordFromArchive As Action(Of EspressoForm) = Sub(f) f.ImportArchive()
+        Public Shared ReadOnly ShowNextView As Action(Of EspressoForm) = Sub(f) f.ShowNextRecord()
+        Public Shared ReadOnly ShowPreviousView As Action(Of EspressoForm) = Sub(f) f.ShowPreviousRecord()
+        Public Shared ReadOnly ImportFromFile As Action(Of EspressoForm) = Sub(f) f.OpenFileClick(f, EventArgs.Empty)
+        Public Shared ReadOnly CaptureScreen As Action(Of EspressoForm) = Sub(f) f.HandleStartAcquire(f, EventArgs.Empty)
+        Public Shared ReadOnly ExportRecords As Action(Of EspressoForm) = Sub(f) f.ExportTextFile()
+        Public Shared ReadOnly PrintRecords As Action(Of EspressoForm) = Sub(f) f.PrintRecords()
+        Public Shared ReadOnly ArchiveRecords As Action(Of EspressoForm) = Sub(f) f.SaveDatabase()
+        Public Shared ReadOnly ShowSupportItems As Action(Of EspressoForm) = Sub(f)
+                                                                                         Using a As New About
+                                                                                             a.License = f.License
+                                                                                             a.Mode = About.AboutModes.Support
+                                                                                             a.ShowDialog(f)
+                                                                                         End Using
+                                                                                     End Sub
+        Public Shared ReadOnly ShowOptions As Action(Of EspressoForm) = Sub(f) Routines.EditOptions(f._dataSet)
+        Public Shared ReadOnly CloseMain As Action(Of EspressoForm) = Sub(f) f.Close()
+        Public Shared ReadOnly RefreshToolbar As Action(Of EspressoForm) = Sub(f) f.UpdateMenuStatus()
+        Public Shared ReadOnly AssignPhotos As Action(Of CardCtl) = Sub(c)
+                                                                                    Using d As OpenFileDialog = Routines.CreateOpenFileDialog(c.FindForm())
+                                                                                        If d.ShowDialog(c) = DialogResult.OK Then DirectCast(c.FindForm(), EspressoForm).ImportImage(c, d.FileName)
+                                                                                    End Using
+                                                                                End Sub
+        Public Shared ReadOnly ProcessCardImages As Action(Of EspressoForm) = Sub(f) If f.GetCurrentCard().Image1 IsNot Nothing Then f.GetCurrentCard().ShowCropImageForm(f.GetCurrentCard().Image1, False)
+        Public Shared ReadOnly ClearCardImages As Action(Of EspressoForm) = Sub(f) f.ImportImage(f.GetCurrentCard(), Nothing)
     End Class
 
     Friend NotInheritable Class ContentAccessor
@@ -213,6 +251,7 @@ Namespace Host
         Public Shared ReadOnly GetRecordsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
         Public Shared ReadOnly erb As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
         Public Shared ReadOnly erc As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
+        Public Shared ReadOnly GetGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
     End Class
 
     Friend NotInheritable Class ContextProviders
@@ -228,6 +267,15 @@ Namespace Host
         Public Shared ReadOnly doe As Func(Of EspressoForm, Control) = Function(f) f.BtnDeleteCardHolder
         Public Shared ReadOnly dof As Func(Of EspressoForm, Control) = Function(f) f.BtnAcquire
         Public Shared ReadOnly dog As Func(Of EspressoForm, Control) = Function(f) f.BtnBrowse
+        Public Shared ReadOnly GetDirectShowCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.DirectShowMenuItem
+        Public Shared ReadOnly GetTwainCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.TwainMenuItem
+        Public Shared ReadOnly GetToggleCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.PrintPreviewMenuItem
+        Public Shared ReadOnly GetFormatCommand1 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.JpegFormatCommand
+        Public Shared ReadOnly GetFormatCommand2 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.GifFormatCommand
+        Public Shared ReadOnly GetFormatCommand3 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.BmpFormatCommand
+        Public Shared ReadOnly GetFormatCommand4 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McImageFormatPng
+        Public Shared ReadOnly GetFormatCommand5 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McImageFormatTiff
+        Public Shared ReadOnly GetModeButton As Func(Of EspressoForm, Control) = Function(f) f.CcPrint
     End Class
 
     Friend NotInheritable Class CountAccessor
@@ -236,6 +284,10 @@ Namespace Host
 
     Friend NotInheritable Class DataAccessor
         Public Shared ReadOnly GetFields As Func(Of CardCtl, IsiObjectCollection) = Function(c) c.Fields
+    End Class
+
+    Friend NotInheritable Class DataFieldReader
+        Public Shared ReadOnly GetFieldValue As Func(Of DataSet, Routines.DataSetField, Object) = Function(d, k) Routines.GetDataSetField(d, k)
     End Class
 
     Friend NotInheritable Class DataRowSelector
@@ -282,6 +334,7 @@ Namespace Host
     Friend NotInheritable Class DialogShowers
         Public Shared ReadOnly ShowDialog As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
         Public Shared ReadOnly cfu As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
+        Public Shared ReadOnly ShowModal As Action(Of Form, IWin32Window) = Sub(f, o) f.ShowDialog(o)
     End Class
 
     Friend NotInheritable Class DictionaryAccessor
@@ -325,6 +378,8 @@ Namespace Host
         Public Shared ReadOnly bfb As Func(Of Xceed.FileSystem.FileSystemEventArgs, Object) = Function(e) e.UserData
         Public Shared ReadOnly bfc As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Key
         Public Shared ReadOnly bfd As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Value
+        Public Shared ReadOnly GetSelectedItem As Func(Of ListBox, Object) = Function(l) l.SelectedItem
+        Public Shared ReadOnly GetMenuText As Func(Of Crownwood.Magic.Menus.MenuCommand, String) = Function(m) m.Text
     End Class
 
     Friend NotInheritable Class ErrorLogger
@@ -385,10 +440,12 @@ Namespace Host
 
     Friend NotInheritable Class FileOps
         Public Shared ReadOnly ccr As Action(Of String, String) = AddressOf File.Move
+        Public Shared ReadOnly WriteLog As Action(Of String, String) = Sub(t, l) Trace.WriteLine(t, l)
     End Class
 
     Friend NotInheritable Class FileReader
         Public Shared ReadOnly dtv As Func(Of Xheo.Licensing.LicenseValuesCollection, String, String) = Function(v, k) v(k)
+        Public Shared ReadOnly GetValue As Func(Of Xheo.Licensing.LicenseValuesCollection, String, String) = Function(v, k) v(k)
     End Class
 
     Friend NotInheritable Class FilterBuilder
@@ -422,6 +479,11 @@ Namespace Host
 
     Friend NotInheritable Class GraphicsGetter
         Public Shared ReadOnly cpp As Func(Of Control, Graphics) = Function(c) c.CreateGraphics()
+    End Class
+
+    Friend NotInheritable Class GridEventRaiser
+        Public Shared ReadOnly RaiseFirstListChanged As Action(Of EspressoForm, Object, EventArgs) = Sub(f, s, e) f.OnTargetSelectionChanged(s, e)
+        Public Shared ReadOnly RaiseSecondListChanged As Action(Of EspressoForm, Object, EventArgs) = Sub(f, s, e) f.OnSourceSelectionChanged(s, e)
     End Class
 
     Friend NotInheritable Class GridColumnsAccessor
@@ -459,11 +521,14 @@ Namespace Host
         Public Shared ReadOnly dyg As Action(Of Splitter, Integer) = Sub(s, v) s.MinSize = v
         Public Shared ReadOnly dym As Action(Of Splitter, Integer) = Sub(s, v) s.SplitPosition = v
         Public Shared ReadOnly dyz As Action(Of SupportReminder, Integer) = Sub(r, d) r._supportDaysLeft = d
+        Public Shared ReadOnly RemoveAt As Action(Of ListBox.ObjectCollection, Integer) = Sub(l, i) l.RemoveAt(i)
+        Public Shared ReadOnly SetSelectedIndex As Action(Of ListBox, Integer) = Sub(l, i) l.SelectedIndex = i
     End Class
 
     Friend NotInheritable Class GridRowsAccessor
         Public Shared ReadOnly GetDataRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
         Public Shared ReadOnly ckd As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
+        Public Shared ReadOnly GetRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
     End Class
 
     Friend NotInheritable Class GridRowsAccessor2

@@ -10,6 +10,14 @@ Imports Xheo.Licensing
 
 Namespace Host
 
+    Friend NotInheritable Class ImageFormats
+        Public Shared ReadOnly FirstFormat As Func(Of ImageFormat) = Function() ImageFormat.Jpeg
+        Public Shared ReadOnly SecondFormat As Func(Of ImageFormat) = Function() ImageFormat.Gif
+        Public Shared ReadOnly ThirdFormat As Func(Of ImageFormat) = Function() ImageFormat.Bmp
+        Public Shared ReadOnly FourthFormat As Func(Of ImageFormat) = Function() ImageFormat.Png
+        Public Shared ReadOnly FifthFormat As Func(Of ImageFormat) = Function() ImageFormat.Tiff
+    End Class
+
     Friend NotInheritable Class ItemHandleSet
         Public Shared ReadOnly OpenTemplate As Action(Of EspressoForm, String) = Sub(f, n) f.TemplateName = n
         Public Shared ReadOnly RemoveTemplate As Action(Of CardCtl, String) = Sub(c, p) Array.ForEach(Directory.GetFiles(Path.GetDirectoryName(p), Path.GetFileName(p) & "*"), AddressOf File.Delete)
