@@ -1,3 +1,4 @@
+Imports Crownwood.Magic.Collections
 Imports System.ComponentModel
 Imports System.Collections.Generic
 Imports System.Linq
