@@ -20,9 +20,11 @@ Namespace ISITraceListeners
             MyBase.New()
             Me.Name = name
             _style = style
+            Dim mode As FileMode = FileMode.Append
+            If Directory.Exists(filePath) Then filePath = Path.Combine(filePath, Application.ProductName & ".log") : mode = FileMode.Create
             Me.FilePath = filePath
             If style = TraceStyle.LogFile Then
-                Writer = New StreamWriter(New FileStream(filePath, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)) With {.AutoFlush = True}
+                Writer = New StreamWriter(New FileStream(filePath, mode, FileAccess.Write, FileShare.ReadWrite)) With {.AutoFlush = True}
             End If
             If Not String.IsNullOrEmpty(header) Then WriteLine(header)
             _footer = footer
