@@ -21,7 +21,7 @@ Namespace ISITraceListeners
             Me.Name = name
             _style = style
             Dim mode As FileMode = FileMode.Append
-            If Directory.Exists(filePath) Then filePath = Path.Combine(filePath, Application.ProductName & ".log") : mode = FileMode.Create
+            If Directory.Exists(filePath) OrElse (Path.GetExtension(filePath) = "" AndAlso Not File.Exists(filePath)) Then filePath = Path.Combine(Directory.CreateDirectory(filePath).FullName, Application.ProductName & ".log") : mode = FileMode.Create
             Me.FilePath = filePath
             If style = TraceStyle.LogFile Then
                 Writer = New StreamWriter(New FileStream(filePath, mode, FileAccess.Write, FileShare.ReadWrite)) With {.AutoFlush = True}
