@@ -1,0 +1,74 @@
+Imports System.Collections.Generic
+Imports System.Linq
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports WeldeVik.Espresso
+
+' Windows Forms under Mono draws through libgdiplus, which crashes when two test classes draw at once
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+<Collection("Licence")>
+Public Class StartTests
+    Private Shared Function NewArgs() As Object
+        Return Activator.CreateInstance(GetType(Routines).GetNestedType("EspressoArgs", BindingFlags.NonPublic))
+    End Function
+
+    Private Shared Function F(a As Object, name As String) As Object
+        Return a.GetType().GetField(name).GetValue(a)
+    End Function
+
+    <Fact>
+    Public Sub CommandLineFillsEspressoArgs()
+        Dim a = NewArgs(), called = False
+        Assert.True(EspressoLib.Utilities.ArgumentParser.Parse({"x.exe", "/datapath", "/tmp/d/", "/jpegquality:150", "-trace", "/cameratype=WIA", "/noscale", "false"}, a, Sub() called = True))
+        Assert.True(called)
+        Assert.Equal("/tmp/d/", F(a, "datapath"))
+        Assert.Equal(150, F(a, "jpegquality"))
+        Assert.Equal(True, F(a, "trace"))
+        Assert.Equal(False, F(a, "noscale"))
+        Assert.Equal("WIA", F(a, "cameratype"))
+        Assert.Equal(1920, F(a, "maxsize"))
+    End Sub
+
+    <Theory>
+    <InlineData("/nosuchoption")>
+    <InlineData("/maxsize", "big")>
+    <InlineData("datapath")>
+    <InlineData("/backupfile")>
+    Public Sub BadCommandLineIsRefused(ParamArray args As String())
+        Dim a = NewArgs(), called = False
+        Assert.False(EspressoLib.Utilities.ArgumentParser.Parse({"x.exe"}.Concat(args).ToArray(), a, Sub() called = True))
+        Assert.False(called)
+        Assert.Equal(80, F(a, "jpegquality"))
+    End Sub
+
+    ''' <summary>Main without a licence: its LicenseException path shows its messages and the About dialog (closed here), then returns.</summary>
+    <Fact>
+    Public Sub StartWithoutLicenceEndsInLicencePath()
+        Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(Nothing)
+        Dim shown As New List(Of String), log As String = Nothing
+        Dim t As New Thread(Sub()
+                                Using tm As New Windows.Forms.Timer() With {.Interval = 200}
+                                    AddHandler tm.Tick, Sub()
+                                                            For Each fm As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                                                If Not fm.InvokeRequired AndAlso Not TypeOf fm Is SplashScreen AndAlso fm.Visible Then shown.Add(fm.GetType().Name) : fm.Close()
+                                                            Next
+                                                        End Sub
+                                    tm.Start()
+                                    Routines.Main()
+                                End Using
+                                log = Routines.TraceListener.ReadLog()
+                                Diagnostics.Trace.Listeners.Remove(Routines.TraceListener)
+                                Routines.TraceListener.Close()
+                            End Sub) With {.IsBackground = True}
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        Assert.True(t.Join(60000), "Main did not return")
+        RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf Routines.OnUnhandledException
+        Assert.Null(Routines.MainForm)
+        Assert.Contains("LicenseException", log)
+        Assert.Equal("About", shown.Last())
+        Assert.DoesNotContain("ErrorForm", shown)
+    End Sub
+End Class
