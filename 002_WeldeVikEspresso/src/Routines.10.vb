@@ -23,6 +23,8 @@ Check:  ' get a reference to any other instance of this same process.
         ' between polls.
         Dim AllRunningInstances As Process() = Process.GetProcessesByName( _
             System.IO.Path.GetFileNameWithoutExtension(Process.GetCurrentProcess().MainModule.FileName))
+        ' Under Mono each copy's module is the runtime: the copies are the processes that map this executable.
+        If File.Exists("/proc/self/maps") Then AllRunningInstances = Array.FindAll(Process.GetProcesses(), Function(p) p.Id = thisProcess.Id OrElse (Array.Exists(AllRunningInstances, Function(r) r.Id = p.Id) AndAlso File.ReadAllText("/proc/" & p.Id & "/maps").Contains(Application.ExecutablePath)))
 
         ' If there're 2 or more instances, then check the other processes...
         If AllRunningInstances.Length > 1 Then
@@ -31,6 +33,7 @@ Check:  ' get a reference to any other instance of this same process.
 
             Dim runningInstance As Process
             For Each runningInstance In AllRunningInstances
+                If File.Exists("/proc/self/maps") AndAlso thisProcess.Id <> runningInstance.Id Then ProcessFound = True
                 ' Another instance executing the same file
                 If String.Compare(runningInstance.MainModule.FileName, Application.ExecutablePath, False) = 0 AndAlso thisProcess.Id <> runningInstance.Id Then
                     ProcessFound = True
