@@ -392,7 +392,7 @@ Module DataSetStorage
             inputStream.Close()
             inputStream = Nothing
             data = New DataSet("StorageData")
-            serializer = New XmlSerializer(GetType(DataSet), "urn:datastorage")
+            serializer = New XmlSerializer(GetType(DataSet), "[221]")
             buffer.Position = 0
             Try
                 data = CType(serializer.Deserialize(buffer), DataSet)
@@ -411,7 +411,7 @@ Module DataSetStorage
                 inputStream.Close()
                 inputStream = Nothing
                 data = New DataSet("StorageData")
-                serializer = New XmlSerializer(GetType(DataSet), "urn:datastorage")
+                serializer = New XmlSerializer(GetType(DataSet), "[221]")
                 buffer.Position = 0
                 Try
                     data = CType(serializer.Deserialize(buffer), DataSet)

@@ -123,15 +123,15 @@ Partial Friend Module Routines
     End Function
 
     Public Function AddGroupsTable(ByVal ds As DataSet) As DataTable
-        Return CreateNamedTable(ds)
+        Return If(ds.Tables.Contains("Settings"), ds.Tables("Settings"), CreateNamedTable(ds))
     End Function
 
     Public Function AddRolesTable(ByVal ds As DataSet) As DataTable
-        Return CreateVersionedTable(ds)
+        Return If(ds.Tables.Contains("Users"), ds.Tables("Users"), CreateVersionedTable(ds))
     End Function
 
     Public Function AddHistoryTable(ByVal ds As DataSet) As DataTable
-        Return CreateRelatedTable(ds)
+        Return If(ds.Tables.Contains("FieldLinks"), ds.Tables("FieldLinks"), CreateRelatedTable(ds))
     End Function
 
     Public Function GetDataSetValue(ByVal ds As DataSet, ByVal field As DataSetField) As Object

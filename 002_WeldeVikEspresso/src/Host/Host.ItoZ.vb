@@ -45,11 +45,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class KeyDeriver
-        Public Shared ReadOnly ckg As Func(Of String, Integer, Text.Encoding, Byte()) = Function(s, n, e)
-                                                                                            Dim b As Byte() = e.GetBytes(s)
-                                                                                            Array.Resize(b, n)
-                                                                                            Return b
-                                                                                        End Function
+        Public Shared ReadOnly ckg As Func(Of String, Integer, Text.Encoding, Byte()) = AddressOf Routines.DeriveKeyBytes
     End Class
 
     Friend NotInheritable Class KeyMatcher
@@ -333,7 +329,7 @@ Namespace Host
         Public Shared ReadOnly bvf As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly bvh As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly bve As Func(Of String, Boolean) = AddressOf Directory.Exists
-        Public Shared ReadOnly bvj As Func(Of String, Boolean) = Function(p) Directory.Exists(Path.GetDirectoryName(p))
+        Public Shared ReadOnly bvj As Func(Of String, Boolean) = Function(p) Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(p)))
         Public Shared ReadOnly bvd As Func(Of String, Boolean) = AddressOf String.IsNullOrEmpty
     End Class
 
@@ -417,7 +413,8 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class TransferLoader
-        Public Shared ReadOnly ckv As Action(Of String, String, String) = Sub(m, a, b) Trace.TraceInformation(m)
+        Friend Delegate Sub KeyLoader(ByVal password As String, ByRef key As String, ByRef iv As String)
+        Public Shared ReadOnly ckv As KeyLoader = AddressOf Routines.GetEncryptionKeys
     End Class
 
     Friend NotInheritable Class TypeNameProvider
