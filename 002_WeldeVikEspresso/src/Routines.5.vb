@@ -239,7 +239,9 @@ Partial Friend Module Routines
     ''' and the body starts at 5.
     ''' </summary>
     Public Function ValidateLicenseKey(ByRef key As String, ByRef keyType As String) As Boolean
-        Dim normalized As String = Host.ModuleHandleSet.bno.Invoke(Host.VersionParser.cov.Invoke(key, New Version(1, 0, 0, 0)))
+        Dim normalized As String = Host.VersionParser.cov.Invoke(key, New Version(1, 0, 0, 0))
+        If normalized Is Nothing Then Return False
+        normalized = Host.ModuleHandleSet.bno.Invoke(normalized)
         Do While (Host.CharLocator.cxi.Invoke(normalized, "-"c) > -1)
             normalized = Host.StringCutter.awx.Invoke(normalized, Host.CharLocator.cxi.Invoke(normalized, "-"c), 1)
         Loop

@@ -50,7 +50,7 @@ Partial Module Routines
     Friend TotalBytes As Long
     Friend LastCheckTime As DateTime
     Friend DownloadFailed As Boolean
-    Private CurrentState As FormatKind
+    Private CurrentState As FormatKind = FormatKind.Binary
     Friend ActiveProfile As String = Nothing
     Friend IsExpired As Boolean = False
     Friend IsLicensed As Boolean = False

@@ -11,14 +11,16 @@ Public Class DataFileTests
         Return f
     End Function
 
-    Private Shared Function NewData() As DataSet
+    Private Shared Function NewData(Optional ByVal current As Boolean = True) As DataSet
         Dim ds As New DataSet("[220]")
         Routines.AddCardsTable(ds)
         Routines.AddLayoutsTable(ds)
         Routines.AddImagesTable(ds)
         Routines.AddGroupsTable(ds)
-        Routines.AddRolesTable(ds)
-        Routines.AddHistoryTable(ds)
+        If current Then
+            Routines.AddRolesTable(ds)
+            Routines.AddHistoryTable(ds)
+        End If
         Dim r As DataRow = ds.Tables("Fields").NewRow()
         r("Name") = "Name"
         r("Order") = 1
@@ -36,13 +38,17 @@ Public Class DataFileTests
     End Sub
 
     ' OpenDataSet reads the window's passwords: a window object without its constructor (whose menus fail under Mono) holds none.
-    Private Shared Function Open(ByVal folder As String) As DataSet
+    Private Shared Function WithWindow(Of T)(ByVal job As Func(Of T)) As T
         Routines.MainForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(EspressoForm)), EspressoForm)
         Try
-            Return Routines.OpenDataSet(False, folder)
+            Return job()
         Finally
             Routines.MainForm = Nothing
         End Try
+    End Function
+
+    Private Shared Function Open(ByVal folder As String) As DataSet
+        Return WithWindow(Function() Routines.OpenDataSet(False, folder))
     End Function
 
     <Fact> Public Sub OpenDataSet_OpensTheSavedFileAndRotatesItsBackups()
@@ -55,5 +61,57 @@ Public Class DataFileTests
         Assert.Equal("Name", ds.Tables("Fields").Rows(0)("Name"))
         Assert.True(File.Exists(folder & "[1783][1960]"))
         Assert.True(File.Exists(folder & "[1783][1961]"))
+    End Sub
+    <Fact> Public Sub OpenDataSet_UpgradesAnOldFileWithTheUsersAndLinksTables()
+        Dim folder As String = NewFolder()
+        Routines.SaveDataSet(NewData(False), folder)
+        Dim ds As DataSet = Open(folder)
+        Assert.True(ds.Tables.Contains("Users"))
+        Assert.True(ds.Tables.Contains("FieldLinks"))
+        Assert.True(Routines.ReadDataSet(folder & "[1783]", "[1946]").Tables.Contains("Users"))
+    End Sub
+
+    <Fact> Public Sub Settings_AreKeptInTheDataFile()
+        Dim folder As String = NewFolder()
+        Dim ds As DataSet = NewData()
+        Dim day As New Date(2024, 5, 6)
+        Routines.SetDataSetValue(ds, Routines.DataSetField.InstallDate, day)
+        Routines.SaveDataSet(ds, folder)
+        ds = Routines.ReadDataSet(folder & "[1783]", "[1946]")
+        Assert.Equal(day, CDate(Routines.GetDataSetValue(ds, Routines.DataSetField.InstallDate)))
+        Assert.NotEqual(Date.MinValue, CDate(Routines.GetDataSetValue(ds, Routines.DataSetField.Created)))
+    End Sub
+
+    <Fact> Public Sub Passwords_AsPromptPasswordAndManagePasswordCheckThem()
+        Dim ds As DataSet = NewData()
+        Assert.True(Routines.PromptPassword(ds, Routines.Role.Administrator))
+        Assert.True(Routines.ManagePassword(ds, Routines.Role.Administrator))
+        Assert.False(Routines.ManagePassword(Nothing, Routines.Role.Administrator))
+        Routines.ChangePwd(ds, "Administrator", "s3cret", Routines.Role.Administrator)
+        Assert.True(Routines.IsPassword(ds, Routines.Role.Administrator))
+        Assert.Equal(Routines.Role.Administrator, Routines.UsrTarget(ds, "Administrator", "s3cret"))
+        Assert.Equal(Routines.Role.Unauthenticated, WithWindow(Function() Routines.UsrTarget(ds, "Administrator", "wrong")))
+        Assert.False(Routines.IsPassword(ds, Routines.Role.DataEntry))
+    End Sub
+
+    <Fact> Public Sub WindowState_SavesAndLoadsBack()
+        Dim folder As String = NewFolder()
+        Dim e As New Routines.EspressoState With {.ActiveTab = 2, .EspressoSize = New Size(640, 480)}
+        Assert.True(Routines.SaveState(e, folder))
+        Dim back As Routines.EspressoState = Nothing
+        Routines.LoadState(back, folder)
+        Assert.Equal(2, back.ActiveTab)
+        Assert.Equal(New Size(640, 480), back.EspressoSize)
+    End Sub
+
+    <Fact> Public Sub Licence_NothingIsFoundHereAndKeysAreChecked()
+        Assert.Null(Routines.FindLicensePath("WeldeVik"))
+        Dim removed As Boolean = False
+        Routines.CheckVersionLimits(removed)
+        Assert.False(removed)
+        Assert.False(Routines.CheckLicenseExpiry(New ExtendedLicense(), Routines.LicenseCheckMode.Trial, False))
+        For Each key As String In New String() {"ABCDE-12345-FGHIJ-67890", "12"}
+            Assert.False(Routines.ValidateLicenseKey(key, "[1731]"))
+        Next
     End Sub
 End Class
