@@ -114,4 +114,26 @@ Public Class DataFileTests
             Assert.False(Routines.ValidateLicenseKey(key, "[1731]"))
         Next
     End Sub
+    <Fact> Public Sub Archive_BacksUpAFolderAndRestoresIt()
+        Dim folder As String = NewFolder()
+        Directory.CreateDirectory(folder & "[735]")
+        File.WriteAllText(folder & "[735]/[890]", "card data")
+        Dim zip As String = NewFolder() & "backup.zip"
+        Assert.True(Routines.CreateProtectedArchive(folder, zip, "note", "pw", "[220]"))
+        Dim target As String = NewFolder()
+        Assert.True(Routines.ExtractArchive(zip, target))
+        Assert.Equal("card data", File.ReadAllText(target & "[890]"))
+        Assert.True(Routines.CreateArchiveWithRetry(zip, NewFolder()))
+    End Sub
+
+    <Fact> Public Sub Archive_TheHiddenFilterLeavesOtherFilesOut()
+        Dim folder As String = NewFolder()
+        Directory.CreateDirectory(folder & "[735]")
+        File.WriteAllText(folder & "[735]/[1783]", "data file")
+        Dim zip As String = NewFolder() & "backup.zip"
+        Assert.False(Routines.CreateProtectedArchive(folder, zip, "note", "pw", "[220]"))
+        Dim target As String = NewFolder()
+        Assert.True(Routines.ExtractArchive(zip, target))
+        Assert.Empty(Directory.GetFiles(target))
+    End Sub
 End Class
