@@ -136,4 +136,47 @@ Public Class DataFileTests
         Assert.True(Routines.ExtractArchive(zip, target))
         Assert.Empty(Directory.GetFiles(target))
     End Sub
+    <Fact> Public Sub Update_DownloadsAFileFromALocalUrl()
+        Dim source As String = NewFolder() & "update.zip"
+        File.WriteAllBytes(source, New Byte(9999) {})
+        Dim target As String = NewFolder()
+        Dim size As Integer = 10000
+        Dim saved As String = Routines.DownloadFile(New Uri(source).AbsoluteUri, target, size, False, False)
+        Assert.Equal(10000L, New FileInfo(saved).Length)
+    End Sub
+    Private Shared Function Logged(ByVal job As Action) As String
+        Dim log As New StringWriter()
+        Dim listener As New TextWriterTraceListener(log)
+        Trace.Listeners.Add(listener)
+        Try
+            job()
+        Finally
+            Trace.Listeners.Remove(listener)
+        End Try
+        Return log.ToString()
+    End Function
+
+    <Fact> Public Sub ActivateLicense_IsRefusedByTheServerAndGivesNoLicence()
+        Dim trial As New ExtendedLicense() With {.IsTrial = True}
+        Assert.Same(trial, Routines.ActivateLicense(trial, False))
+        Using listener As New Net.HttpListener()
+            Dim url As String = "http://127.0.0.1:" & (20000 + New Random().Next(20000)) & "/"
+            listener.Prefixes.Add(url)
+            listener.Start()
+            listener.BeginGetContext(Sub(ar) listener.EndGetContext(ar).Response.Close(), Nothing)
+            Dim license As New ExtendedLicense()
+            license.Limits.Add(New ActivationLimit() With {.IsActivated = True, .Url = url})
+            Call New ExtendedLicensePack().Add(license)
+            Dim result As ExtendedLicense = license
+            Assert.Contains("refused", Logged(Sub() result = Routines.ActivateLicense(license, False)))
+            Assert.Null(result)
+        End Using
+    End Sub
+
+    <Fact> Public Sub Reports_AreBuiltAndTheirSendingIsRefused()
+        Dim report As String = Routines.BuildErrorReport(New InvalidOperationException("disk full"), True)
+        Assert.Contains("disk full", report)
+        Assert.Contains("InvalidOperationException", report)
+        Assert.Contains("refused", Logged(Sub() Routines.SendReport(ReportBug.ReportTypes.BugReport, "Ann", "ann@example.org", "", "", "Crash", "It broke", report)))
+    End Sub
 End Class
