@@ -61,6 +61,7 @@ Public Class DataFileTests
         Assert.Equal("Name", ds.Tables("Fields").Rows(0)("Name"))
         Assert.True(File.Exists(folder & "[1783][1960]"))
         Assert.True(File.Exists(folder & "[1783][1961]"))
+        Assert.Null(Open(NewFolder()))
     End Sub
     <Fact> Public Sub OpenDataSet_UpgradesAnOldFileWithTheUsersAndLinksTables()
         Dim folder As String = NewFolder()
