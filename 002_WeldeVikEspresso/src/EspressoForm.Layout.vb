@@ -43,7 +43,7 @@ Partial Public Class EspressoForm
         IlTabImages = New ImageList(Components)
         DlgOpenFile = New OpenFileDialog
         DlgSaveFile = New SaveFileDialog
-        MnuMain = New MenuControl
+        MnuMain = New MenuControl : MainMenu = MnuMain
         CpnlHelp = New CollapsiblePanel
         PbLogo = New PictureBox
         TabMain = New Crownwood.Magic.Controls.TabControl

@@ -16,9 +16,32 @@ Friend Module Menus
         Return cmd
     End Function
 
-    Friend Function mnuGet(ByVal cmd As MenuCommand) As MenuCommand
-        Return cmd
+    ''' <summary>A command seen as a path: node(text) is the command registered under that text, else its child of that text.</summary>
+    Friend Class MenuNode
+        Friend ReadOnly Command As MenuCommand
+        Friend Sub New(ByVal cmd As MenuCommand)
+            Command = cmd
+        End Sub
+        Default Friend ReadOnly Property Item(ByVal text As String) As MenuNode
+            Get
+                Dim cmd As MenuCommand = Find(text)
+                If cmd Is Nothing AndAlso Command IsNot Nothing Then cmd = Command(text)
+                Return New MenuNode(cmd)
+            End Get
+        End Property
+    End Class
+
+    Friend Function mnuGet(ByVal cmd As MenuCommand) As MenuNode
+        Return New MenuNode(cmd)
     End Function
+
+    Friend Function mnuGet(ByVal node As MenuNode) As MenuCommand
+        Return node.Command
+    End Function
+
+    Friend Sub mnuAddRange(ByVal parent As MenuNode, ByVal cmds As MenuCommand())
+        mnuAddRange(parent.Command, cmds)
+    End Sub
 
     Friend Sub mnuAddRange(ByVal parent As MenuCommand, ByVal cmds As MenuCommand())
         For Each cmd As MenuCommand In cmds
