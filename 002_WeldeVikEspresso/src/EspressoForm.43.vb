@@ -645,7 +645,8 @@ Partial Public Class EspressoForm
     Private Shared Sub ImportRow(ByVal f As EspressoForm, ByVal record As DataRow, ByVal fields As DataRow())
         Dim row As Xceed.Grid.DataRow = f.GrdAllCardHolders.DataRows.AddNew()
         For Each column As DataColumn In record.Table.Columns
-            If f.GrdAllCardHolders.Columns(column.ColumnName) IsNot Nothing Then row.Cells(column.ColumnName).Value = record(column)
+            If f.GrdAllCardHolders.Columns(column.ColumnName) Is Nothing Then f.GrdAllCardHolders.Columns.Add(New Xceed.Grid.Column(column.ColumnName))
+            row.Cells(column.ColumnName).Value = record(column)
         Next
         row.EndEdit()
     End Sub

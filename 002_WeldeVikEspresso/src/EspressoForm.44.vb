@@ -254,11 +254,11 @@ Partial Public Class EspressoForm
     Friend HighQualityPrinting As Boolean = True
     Private _mnuBtnSide As Integer
 
-    ' Field-grid cells and data names.
-    Friend Const Name__cell As String = "FieldName"
-    Friend Const Type_cell As String = "FieldDataType"
-    Friend Const columnCell As String = "FieldValue"
-    Friend Const Identifiant_cell As String = "FieldData"
+    ' Field-grid cells (the names SaveCurrentRow reads) and data names.
+    Friend Const Name__cell As String = "clocurloc"
+    Friend Const Type_cell As String = "clocurcol"
+    Friend Const columnCell As String = "clocurhd"
+    Friend Const Identifiant_cell As String = "clocurrev"
     Friend Const ciKey As String = Name__cell
     Friend Const ciThumbNails As String = columnCell
     Friend Const ciEmployeeImage As String = Identifiant_cell
@@ -268,7 +268,7 @@ Partial Public Class EspressoForm
     Friend Const Name__colonne As String = "FieldName"
     Friend Const TableName_colonne As String = "FieldName"
     Friend Const c_Type As String = "FieldDataType"
-    Friend Const Table__colonne As String = "ID"
+    Friend Const Table__colonne As String = FN.don
     Friend Const fields As String = "CardName"
     Friend Const OrigFileNameFieldName As String = "Orig"
     Friend Const ideCardsFileNameFieldName As String = "FileName"
@@ -306,11 +306,11 @@ Partial Public Class EspressoForm
     ' Table and column names of the record data set.
     Friend NotInheritable Class T
         Friend Const clo As String = "Records", itm As String = "Template_Composer_Fields", lst As String = "FieldOrder"
-        Friend Const tol As String = "FieldName='", tcy As String = "'", tgr As String = "Index", tgt As String = "Key", tkk As String = "CardKey"
+        Friend Const tol As String = "FieldName='", tcy As String = "'", tgr As String = reservedFieldName, tgt As String = "Key", tkk As String = "CardKey"
     End Class
 
     Friend NotInheritable Class FN
-        Friend Const don As String = "___cloid", ixs As String = "Index", typ As String = "FieldDataType"
+        Friend Const don As String = "___cloid", ixs As String = fields, typ As String = "FieldDataType"
     End Class
 
     Friend ReadOnly resEspressoForm As New NamedResources

@@ -163,8 +163,16 @@ Partial Public Class EspressoForm
         Place(PgPrint, SplAddData2, DockStyle.Left)
         Place(PgPrint, PnlCardHolders, DockStyle.Left, 420)
         GrdDataEdit.DataRowTemplate = DataEditRow
+        For Each cell As String In New String() {Name__cell, columnCell, Type_cell, Identifiant_cell}
+            GrdDataEdit.Columns.Add(New Xceed.Grid.Column(cell))
+        Next
+        GrdDataEdit.Columns(Type_cell).Visible = False : GrdDataEdit.Columns(Identifiant_cell).Visible = False
         GrdDataEdit.FixedHeaderRows.Add(DataEditGroupRow) : GrdDataEdit.FixedHeaderRows.Add(DataEditColumnRow)
         GrdAllCardHolders.DataRowTemplate = AllCardHoldersRow
+        For Each cell As String In New String() {FN.don, T.tgr, T.tgt}
+            GrdAllCardHolders.Columns.Add(New Xceed.Grid.Column(cell))
+        Next
+        GrdAllCardHolders.Columns(FN.don).Visible = False
         GrdAllCardHolders.FixedHeaderRows.Add(AllCardHoldersGroupRow) : GrdAllCardHolders.FixedHeaderRows.Add(AllCardHoldersColumnRow)
         GrdAllCardHolders.DataRowTemplateStyles.Add(AllCardHoldersStyle)
         GrdAllCardHolders.ContextMenu = CtxAllCardHolders

@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.Data
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Reflection
@@ -78,6 +79,77 @@ Public Class MainWindowTests
             Assert.True(f.IsDisposed, "closed")
         End Using
         Assert.Empty(seen)
+    End Sub
+
+    Private Shared Sub SetMember(ByVal f As EspressoForm, ByVal name As String, ByVal value As Object)
+        GetType(EspressoForm).GetField(name, Inner).SetValue(f, value)
+    End Sub
+
+    Private Shared Function Records() As DataSet
+        Dim ds As New DataSet
+        Dim r As DataTable = ds.Tables.Add("Records")
+        r.Columns.Add("___cloid", GetType(Integer)) : r.Columns.Add("CardName") : r.Columns.Add("CardKey") : r.Columns.Add("Name")
+        r.Rows.Add(1, "", "k1", "Ann") : r.Rows.Add(2, "", "k2", "Ben")
+        ds.Tables.Add("FieldInfo").Columns.Add("esp_FieldName")
+        ds.Tables("FieldInfo").Columns.Add("esp_DataType")
+        Dim fl As DataTable = ds.Tables.Add("Template_Composer_Fields")
+        For Each c As String In New String() {"FieldName", "FieldDataType", "___cloid", "FieldOrder", "chdcls"}
+            fl.Columns.Add(c)
+        Next
+        fl.Rows.Add("Name", "0", 0, 1, "Name")
+        ds.Tables("FieldInfo").Rows.Add("Name", "Text")
+        Return ds
+    End Function
+
+    <Fact>
+    Public Sub MenuCommandsAndButtonsReachTheirHandlers()
+        Dim seen As New List(Of String)
+        Using t As Timer = Watch(seen), f As EspressoForm = OpenWindow()
+            f.Show()
+            Dim all As New List(Of MenuCommand)
+            Collect(CType(Member(f, "MnuMain"), MenuControl).MenuCommands, all)
+            Dim click As FieldInfo = GetType(MenuCommand).GetField("Click", Inner)
+            Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing).ToList()
+            Assert.True(wired.Count >= 10, wired.Count.ToString())
+            Assert.All(wired, Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
+            ' The end of a scan shows the photo bar; any menu command's handler first hides it.
+            GetType(EspressoForm).GetMethod("EndingScan", Inner).Invoke(f, Nothing)
+            Assert.True(Application.OpenForms.OfType(Of AcquireImage)().Any())
+            wired.First(Function(c) c.Text = "[txtFileOpenDB]").OnClick(EventArgs.Empty)
+            Assert.False(Application.OpenForms.OfType(Of AcquireImage)().Any())
+            CType(Member(f, "CboDesignTemplate"), ComboBox).Items.Add("[t]")
+            CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedTab = CType(Member(f, "PgData"), Crownwood.Magic.Controls.TabPage)
+            Application.DoEvents()
+            Dim before As Boolean = CBool(Member(f, "IsDesignMode"))
+            CType(Member(f, "BtnDataView"), Button).PerformClick()
+            Assert.NotEqual(before, CBool(Member(f, "IsDesignMode")))
+        End Using
+        Assert.Empty(seen)
+    End Sub
+
+    <Fact>
+    Public Sub RecordGridShowsAndEditsTheRecords()
+        Dim seen As New List(Of String)
+        Using t As Timer = Watch(seen), f As EspressoForm = OpenWindow()
+            f.Show()
+            Dim ds As DataSet = Records()
+            SetMember(f, "_dataSet", ds)
+            CType(Member(f, "CboDataEntryTemplate"), ComboBox).Text = "[SELECTOR_ALL]"
+            CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedIndex = 2
+            f.LoadRecords(ds)
+            Dim grid As Object = Member(f, "GrdAllCardHolders")
+            Assert.Equal(2, grid.DataRows.Count)
+            Assert.Equal("Ben", grid.DataRows(1).Cells("Name").Value)
+            ' The field-entry grid holds the record's fields; an edit there is saved into its row.
+            GetType(EspressoForm).GetMethod("BuildRowEditors", Inner).Invoke(f, New Object() {ds.Tables("Records").Rows(1)})
+            Dim edit As Object = Member(f, "GrdDataEdit")
+            Assert.Equal("Ben", edit.DataRows(1).Cells("clocurhd").Value)
+            edit.DataRows(1).Cells("clocurhd").Value = "Bea"
+            f.SaveCurrentRecord()
+            Assert.Equal("Bea", ds.Tables("Records").Rows(1)("Name"))
+            Assert.Equal("Bea", grid.DataRows(1).Cells("Name").Value)
+            ' (Selecting the saved row then reads its key by a blank-literal name, EspressoForm.13: an error form, closed by Watch.)
+        End Using
     End Sub
 
     <Fact>

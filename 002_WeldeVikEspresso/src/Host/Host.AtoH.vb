@@ -291,7 +291,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class DataRowSelector
-        Public Shared ReadOnly SelectRows As Func(Of DataTable, String, String, System.Data.DataRow()) = Function(t, f, s) t.Select(f, s)
+        Public Shared ReadOnly SelectRows As Func(Of DataTable, String, String, System.Data.DataRow()) = Function(t, f, s) If(t Is Nothing, New System.Data.DataRow() {}, t.Select(f, s))
     End Class
 
     Friend NotInheritable Class DataSetAccessor

@@ -33,7 +33,7 @@ Namespace Host
         Public Shared ReadOnly SetText As Action(Of Control, String) = Sub(c, s) c.Text = s
         Public Shared ReadOnly enm As Action(Of Control, String) = Sub(c, s) c.Text = s
         Public Shared ReadOnly SetToolTip As Action(Of Control, String) = Sub(c, s) DirectCast(c.FindForm(), EspressoForm).TtMain.SetToolTip(c, s)
-        Public Shared ReadOnly SetValue As Action(Of Xceed.Grid.GridControl, Object) = Sub(g, v) g.DataSource = v
+        Public Shared ReadOnly SetValue As Action(Of CardCtl, Object) = Sub(c, v) c.DataSource = v
         Public Shared ReadOnly eom As Action(Of CardCtl, String) = Sub(c, s) c.CardName = s
         Public Shared ReadOnly epl As Action(Of LicenseValuesCollection, String) = Sub(v, s) v.AddRange(s)
         Public Shared ReadOnly epz As Action(Of SupportReminder, String) = Sub(r, s) r.Text = s
