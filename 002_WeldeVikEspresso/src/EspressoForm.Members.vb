@@ -217,6 +217,23 @@ Partial Public Class EspressoForm
     Friend mcOptionsLanguage As MenuCommand
     Friend mcResetPrivateLicense As MenuCommand
 
+    ''' <summary>The command fields EspressoForm.31 names instead of finding them by text: set as their command is registered.</summary>
+    Friend Sub SetMenuField(ByVal cmd As MenuCommand)
+        Select Case cmd.Text
+            Case txtImageFormatBMP : BmpFormatItem = cmd
+            Case txtImageFormatJPEG : JpegFormatItem = cmd
+            Case txtImageFormatPNG : PngFormatItem = cmd
+            Case txtImageFormatGIF : GifFormatItem = cmd
+            Case txtImageFormatTIFF : TiffFormatItem = cmd
+            Case txtHelpWebForum : WebForumItem = cmd
+            Case txtHelpWebSite : HelpWebSiteItem = cmd
+            Case txtHelpAbout : HelpAboutItem = cmd
+            Case txtUpdatesUpdate : mcUpdatesUpdate = cmd
+            Case txtUpdatesUpgrade : mcUpdatesUpgrade = cmd
+            Case txtSystemLanguage : mcOptionSystemLanguage = cmd : mcOptionsLanguage = cmd
+        End Select
+    End Sub
+
     Friend ReadOnly Property LicenseMenuItem As MenuCommand
         Get
             Return HelpUpdateLicenseCommand

@@ -7,7 +7,9 @@ Friend Module Menus
     Private ReadOnly _byText As New Dictionary(Of String, MenuCommand)
 
     Friend Sub SetMenuMain(ByVal form As EspressoForm, ByVal cmd As MenuCommand)
-        If cmd IsNot Nothing Then _byText(cmd.Text) = cmd
+        If cmd Is Nothing Then Return
+        _byText(cmd.Text) = cmd
+        If form IsNot Nothing Then form.SetMenuField(cmd)
     End Sub
 
     Friend Function Find(ByVal text As String) As MenuCommand
