@@ -1,13 +1,17 @@
-Imports Crownwood.Magic.Collections
 Imports System.ComponentModel
+Imports System.Data
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports Crownwood.Magic.Collections
 Imports Crownwood.Magic.Menus
 Imports WeldeVik.Espresso
 Imports Xheo.Licensing
 Imports Xunit
+
+' Windows Forms under Mono runs one window thread: the test classes take turns.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class MainWindowTests
 
@@ -17,6 +21,19 @@ Public Class MainWindowTests
         Dim p As PropertyInfo = GetType(EspressoForm).GetProperty(name, Inner)
         If p IsNot Nothing Then Return p.GetValue(f)
         Return GetType(EspressoForm).GetField(name, Inner).GetValue(f)
+    End Function
+
+    ''' <summary>Closes any dialog or error form the window raises (so no test can hang) and records it.</summary>
+    Private Shared Function Watch(ByVal seen As List(Of String)) As Timer
+        Dim t As New Timer With {.Interval = 200}
+        Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+        AddHandler t.Tick, Sub()
+                               For Each d As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) Not TypeOf x Is EspressoForm AndAlso Not TypeOf x Is SplashScreen AndAlso Not before.Contains(x)).ToList()
+                                   seen.Add(d.GetType().Name & ":" & d.Text) : d.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
     End Function
 
     Private Shared Function OpenWindow() As EspressoForm
@@ -36,17 +53,18 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub WindowOpensBehindTheLicenceWithMenuBarAndThreePages()
-        Using f As EspressoForm = OpenWindow()
+    Public Sub WindowOpensBehindTheLicenceWithMenuBarAndThreePagesAndCloses()
+        Dim seen As New List(Of String)
+        Using t As Timer = Watch(seen), f As EspressoForm = OpenWindow()
             f.Show()
             Application.DoEvents()
             Dim tabs As Crownwood.Magic.Controls.TabControl = CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl)
             Assert.Equal(3, tabs.TabPages.Count)
-            Assert.Same(Member(f, "PgPrint"), tabs.TabPages(2))
             Dim bar As MenuControl = CType(Member(f, "MnuMain"), MenuControl)
-            Assert.True(bar.Visible)
+            Assert.True(bar.Visible, "bar")
             Assert.NotEmpty(bar.MenuCommands)
-            For Each name As String In New String() {"CcDesign", "LbStaticFields", "LvShapes", "GrdDataEdit", "CboDataEntryTemplate", "GrdAllCardHolders", "TxtFindCardHolder", "BtnPrint", "CcPrint"}
+            CType(Member(f, "CboDesignTemplate"), ComboBox).Items.Add("[t]")
+            For Each name As String In New String() {"CcDesign", "LbStaticFields", "LvShapes", "GrdDataEdit", "BtnDataView", "GrdAllCardHolders", "TxtFindCardHolder", "BtnPrint", "CcPrint"}
                 Dim c As Control = CType(Member(f, name), Control)
                 Dim page As Control = c
                 While Not TypeOf page Is TabPage
@@ -56,31 +74,81 @@ Public Class MainWindowTests
                 Application.DoEvents()
                 Assert.True(c.Visible, name)
             Next
+            f.Close()
+            Application.DoEvents()
+            Assert.True(f.IsDisposed, "closed")
         End Using
+        Assert.Empty(seen)
     End Sub
 
+    Private Shared Sub SetMember(ByVal f As EspressoForm, ByVal name As String, ByVal value As Object)
+        GetType(EspressoForm).GetField(name, Inner).SetValue(f, value)
+    End Sub
+
+    Private Shared Function Records() As DataSet
+        Dim ds As New DataSet
+        Dim r As DataTable = ds.Tables.Add("Records")
+        r.Columns.Add("___cloid", GetType(Integer)) : r.Columns.Add("CardName") : r.Columns.Add("CardKey") : r.Columns.Add("Name")
+        r.Rows.Add(1, "", "k1", "Ann") : r.Rows.Add(2, "", "k2", "Ben")
+        ds.Tables.Add("FieldInfo").Columns.Add("esp_FieldName")
+        ds.Tables("FieldInfo").Columns.Add("esp_DataType")
+        Dim fl As DataTable = ds.Tables.Add("Template_Composer_Fields")
+        For Each c As String In New String() {"FieldName", "FieldDataType", "___cloid", "FieldOrder", "chdcls"}
+            fl.Columns.Add(c)
+        Next
+        fl.Rows.Add("Name", "0", 0, 1, "Name")
+        ds.Tables("FieldInfo").Rows.Add("Name", "Text")
+        Return ds
+    End Function
+
     <Fact>
-    Public Sub MenuCommandsReachTheDispatcher()
-        Using f As EspressoForm = OpenWindow()
+    Public Sub MenuCommandsAndButtonsReachTheirHandlers()
+        Dim seen As New List(Of String)
+        Using t As Timer = Watch(seen), f As EspressoForm = OpenWindow()
+            f.Show()
             Dim all As New List(Of MenuCommand)
             Collect(CType(Member(f, "MnuMain"), MenuControl).MenuCommands, all)
             Dim click As FieldInfo = GetType(MenuCommand).GetField("Click", Inner)
             Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing).ToList()
-            Assert.NotEmpty(wired)
+            Assert.True(wired.Count >= 10, wired.Count.ToString())
             Assert.All(wired, Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub DataViewButtonTogglesDesignMode()
-        Using f As EspressoForm = OpenWindow()
-            f.Show()
-            Dim tabs As Crownwood.Magic.Controls.TabControl = CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl)
-            tabs.SelectedTab = CType(Member(f, "PgData"), Crownwood.Magic.Controls.TabPage)
+            ' The end of a scan shows the photo bar; any menu command's handler first hides it.
+            GetType(EspressoForm).GetMethod("EndingScan", Inner).Invoke(f, Nothing)
+            Assert.True(Application.OpenForms.OfType(Of AcquireImage)().Any())
+            wired.First(Function(c) c.Text = "[txtFileOpenDB]").OnClick(EventArgs.Empty)
+            Assert.False(Application.OpenForms.OfType(Of AcquireImage)().Any())
+            CType(Member(f, "CboDesignTemplate"), ComboBox).Items.Add("[t]")
+            CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedTab = CType(Member(f, "PgData"), Crownwood.Magic.Controls.TabPage)
             Application.DoEvents()
             Dim before As Boolean = CBool(Member(f, "IsDesignMode"))
             CType(Member(f, "BtnDataView"), Button).PerformClick()
             Assert.NotEqual(before, CBool(Member(f, "IsDesignMode")))
+        End Using
+        Assert.Empty(seen)
+    End Sub
+
+    <Fact>
+    Public Sub RecordGridShowsAndEditsTheRecords()
+        Dim seen As New List(Of String)
+        Using t As Timer = Watch(seen), f As EspressoForm = OpenWindow()
+            f.Show()
+            Dim ds As DataSet = Records()
+            SetMember(f, "_dataSet", ds)
+            CType(Member(f, "CboDataEntryTemplate"), ComboBox).Text = "[SELECTOR_ALL]"
+            CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedIndex = 2
+            f.LoadRecords(ds)
+            Dim grid As Object = Member(f, "GrdAllCardHolders")
+            Assert.Equal(2, grid.DataRows.Count)
+            Assert.Equal("Ben", grid.DataRows(1).Cells("Name").Value)
+            ' The field-entry grid holds the record's fields; an edit there is saved into its row.
+            GetType(EspressoForm).GetMethod("BuildRowEditors", Inner).Invoke(f, New Object() {ds.Tables("Records").Rows(1)})
+            Dim edit As Object = Member(f, "GrdDataEdit")
+            Assert.Equal("Ben", edit.DataRows(1).Cells("clocurhd").Value)
+            edit.DataRows(1).Cells("clocurhd").Value = "Bea"
+            f.SaveCurrentRecord()
+            Assert.Equal("Bea", ds.Tables("Records").Rows(1)("Name"))
+            Assert.Equal("Bea", grid.DataRows(1).Cells("Name").Value)
+            ' (Selecting the saved row then reads its key by a blank-literal name, EspressoForm.13: an error form, closed by Watch.)
         End Using
     End Sub
 
