@@ -10,9 +10,6 @@ Imports WeldeVik.Espresso
 Imports Xheo.Licensing
 Imports Xunit
 
-' Windows Forms under Mono runs one window thread: the test classes take turns.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class MainWindowTests
 
     Private Const Inner As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
