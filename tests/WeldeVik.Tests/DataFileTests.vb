@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Data
 Imports System.Linq
 Imports System.Windows.Forms
@@ -5,6 +6,20 @@ Imports WeldeVik.Espresso
 Imports Xheo.Licensing
 
 Public Class DataFileTests
+    Implements IClassFixture(Of DataFileTests.Window)
+
+    ''' <summary>The real main window, opened once behind a test-supplied licence: the data-file jobs read it as Routines.MainForm.</summary>
+    Public Class Window
+        Implements IDisposable
+        Public Sub New()
+            Routines.MainForm = MainWindowTests.OpenWindow()
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Routines.MainForm.Dispose()
+            Routines.MainForm = Nothing
+        End Sub
+    End Class
+
     Private Shared Function NewFolder() As String
         Dim f As String = Path.Combine(Path.GetTempPath(), "r3df" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(f)
@@ -37,18 +52,19 @@ Public Class DataFileTests
         Assert.Equal("Name", back.Tables("Fields").Rows(0)("Name"))
     End Sub
 
-    ' OpenDataSet reads the window's passwords: a window object without its constructor (whose menus fail under Mono) holds none.
-    Private Shared Function WithWindow(Of T)(ByVal job As Func(Of T)) As T
-        Routines.MainForm = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(EspressoForm)), EspressoForm)
-        Try
-            Return job()
-        Finally
-            Routines.MainForm = Nothing
-        End Try
-    End Function
+    <Fact> Public Sub ReadDataSet_RefusesAWrongPasswordWithAMessage()
+        Dim folder As String = NewFolder()
+        Routines.SaveDataSet(NewData(), folder)
+        Dim seen As New List(Of String), back As DataSet
+        Using t As Timer = MainWindowTests.Watch(seen)
+            back = Routines.ReadDataSet(folder & "[1783]", "wrong")
+        End Using
+        Assert.Equal(TriState.False, Routines.GetDataSetState(back))
+        Assert.Equal({"MessageBoxForm:"}, seen)
+    End Sub
 
     Private Shared Function Open(ByVal folder As String) As DataSet
-        Return WithWindow(Function() Routines.OpenDataSet(False, folder))
+        Return Routines.OpenDataSet(False, folder)
     End Function
 
     <Fact> Public Sub OpenDataSet_OpensTheSavedFileAndRotatesItsBackups()
@@ -91,7 +107,7 @@ Public Class DataFileTests
         Routines.ChangePwd(ds, "Administrator", "s3cret", Routines.Role.Administrator)
         Assert.True(Routines.IsPassword(ds, Routines.Role.Administrator))
         Assert.Equal(Routines.Role.Administrator, Routines.UsrTarget(ds, "Administrator", "s3cret"))
-        Assert.Equal(Routines.Role.Unauthenticated, WithWindow(Function() Routines.UsrTarget(ds, "Administrator", "wrong")))
+        Assert.Equal(Routines.Role.Unauthenticated, Routines.UsrTarget(ds, "Administrator", "wrong"))
         Assert.False(Routines.IsPassword(ds, Routines.Role.DataEntry))
     End Sub
 

@@ -21,7 +21,7 @@ Public Class MainWindowTests
     End Function
 
     ''' <summary>Closes any dialog or error form the window raises (so no test can hang) and records it.</summary>
-    Private Shared Function Watch(ByVal seen As List(Of String)) As Timer
+    Friend Shared Function Watch(ByVal seen As List(Of String)) As Timer
         Dim t As New Timer With {.Interval = 200}
         Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
         AddHandler t.Tick, Sub()
@@ -33,7 +33,7 @@ Public Class MainWindowTests
         Return t
     End Function
 
-    Private Shared Function OpenWindow() As EspressoForm
+    Friend Shared Function OpenWindow() As EspressoForm
         ExtendedLicenseProvider.SupplyLicense(New ExtendedLicense())
         Try
             Return New EspressoForm(New SplashScreen())
