@@ -63,6 +63,21 @@ Public Class DataFileTests
         Assert.Equal({"MessageBoxForm:"}, seen)
     End Sub
 
+    ' Each of the three passwords fails with a message, the backup-password question and the recovery prompt are closed
+    ' unanswered: recovery is cancelled (ending the program only once the window is created) and the file stays.
+    <Fact> Public Sub OpenDataSet_RefusesADamagedFileAndKeepsIt()
+        Dim folder As String = NewFolder()
+        File.WriteAllBytes(folder & "[1783]", New Byte(999) {})
+        Dim seen As New List(Of String), back As DataSet
+        Assert.False(Routines.MainForm.Created)
+        Using t As Timer = MainWindowTests.Watch(seen)
+            back = Open(folder)
+        End Using
+        Assert.Null(back)
+        Assert.Equal({"MessageBoxForm:", "MessageBoxForm:", "MessageBoxForm:", "MessageBoxForm:[1731]", "MessageBoxForm:[1984]"}, seen)
+        Assert.True(File.Exists(folder & "[1783]"))
+    End Sub
+
     Private Shared Function Open(ByVal folder As String) As DataSet
         Return Routines.OpenDataSet(False, folder)
     End Function
