@@ -124,6 +124,11 @@ Public Class DataFileTests
         Assert.Equal(Routines.Role.Administrator, Routines.UsrTarget(ds, "Administrator", "s3cret"))
         Assert.Equal(Routines.Role.Unauthenticated, Routines.UsrTarget(ds, "Administrator", "wrong"))
         Assert.False(Routines.IsPassword(ds, Routines.Role.DataEntry))
+        Dim seen As New List(Of String)
+        Using t As Timer = MainWindowTests.Watch(seen)
+            Assert.Equal(Routines.Role.Unauthenticated, Routines.UsrTarget(ds, "nobody", "s3cret"))
+        End Using
+        Assert.Equal({"MessageBoxForm:Login"}, seen)
     End Sub
 
     <Fact> Public Sub WindowState_SavesAndLoadsBack()
