@@ -112,7 +112,7 @@ Public Class MainWindowTests
             ' The end of a scan shows the photo bar; any menu command's handler first hides it.
             GetType(EspressoForm).GetMethod("EndingScan", Inner).Invoke(f, Nothing)
             Assert.True(Application.OpenForms.OfType(Of AcquireImage)().Any())
-            wired.First(Function(c) c.Text = "[txtFileOpenDB]").OnClick(EventArgs.Empty)
+            wired.First(Function(c) c.Text = "[txtFileNew]").OnClick(EventArgs.Empty)
             Assert.False(Application.OpenForms.OfType(Of AcquireImage)().Any())
             CType(Member(f, "CboDesignTemplate"), ComboBox).Items.Add("[t]")
             CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedTab = CType(Member(f, "PgData"), Crownwood.Magic.Controls.TabPage)
@@ -146,6 +146,28 @@ Public Class MainWindowTests
             Assert.Equal("Bea", ds.Tables("Records").Rows(1)("Name"))
             Assert.Equal("Bea", grid.DataRows(1).Cells("Name").Value)
             ' (Selecting the saved row then reads its key by a blank-literal name, EspressoForm.13: an error form, closed by Watch.)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MenuJobsRunFromTheWindow()
+        Dim seen As New List(Of String)
+        Using t As Timer = Watch(seen), f As EspressoForm = OpenWindow()
+            f.Show()
+            Dim all As New List(Of MenuCommand)
+            Collect(CType(Member(f, "MnuMain"), MenuControl).MenuCommands, all)
+            Dim run = Sub(text As String) all.First(Function(c) c.Text = text).OnClick(EventArgs.Empty)
+            ' Help > About shows the About form; Options shows the settings table (both closed by Watch).
+            run("[66]")
+            Assert.Equal({"About"}, seen.Select(Function(s) s.Split(":"c)(0)))
+            Dim ds As New DataSet
+            ds.Tables.Add("Settings").Columns.Add("Name")
+            SetMember(f, "_dataSet", ds)
+            run("[1098]")
+            Assert.Equal(2, seen.Count)
+            ' File > Close closes the window.
+            run("[1041]")
+            Assert.True(f.IsDisposed, "closed")
         End Using
     End Sub
 
