@@ -43,16 +43,14 @@ Public Class StartTests
         Assert.Equal(80, F(a, "jpegquality"))
     End Sub
 
-    ''' <summary>Main without a licence: its LicenseException path shows its messages and the About dialog (closed here), then returns.</summary>
-    <Fact>
-    Public Sub StartWithoutLicenceEndsInLicencePath()
-        Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(Nothing)
-        Dim shown As New List(Of String), log As String = Nothing
+    ''' <summary>Runs Main on an STA thread; a timer records and closes each visible form but the splash. Returns the log.</summary>
+    Private Shared Function RunMain(shown As List(Of String)) As String
+        Dim log As String = Nothing
         Dim t As New Thread(Sub()
                                 Using tm As New Windows.Forms.Timer() With {.Interval = 200}
                                     AddHandler tm.Tick, Sub()
                                                             For Each fm As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                                                                If Not fm.InvokeRequired AndAlso Not TypeOf fm Is SplashScreen AndAlso fm.Visible Then shown.Add(fm.GetType().Name) : fm.Close()
+                                                                If Not fm.InvokeRequired AndAlso Not TypeOf fm Is SplashScreen AndAlso fm.Visible Then shown.Add(fm.GetType().Name & If(Application.OpenForms.OfType(Of SplashScreen)().Any(Function(sp) sp.Visible), "+splash", "")) : fm.Close()
                                                             Next
                                                         End Sub
                                     tm.Start()
@@ -67,8 +65,30 @@ Public Class StartTests
         Assert.True(t.Join(60000), "Main did not return")
         RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf Routines.OnUnhandledException
         Assert.Null(Routines.MainForm)
-        Assert.Contains("LicenseException", log)
-        Assert.Equal("About", shown.Last())
-        Assert.DoesNotContain("ErrorForm", shown)
+        Assert.DoesNotContain(shown, Function(n) n.StartsWith("ErrorForm"))
+        Return log
+    End Function
+
+    ''' <summary>Main without a licence: its LicenseException path shows its messages and the About dialog (closed here), then returns.</summary>
+    <Fact>
+    Public Sub StartWithoutLicenceEndsInLicencePath()
+        Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(Nothing)
+        Dim shown As New List(Of String)
+        Assert.Contains("LicenseException", RunMain(shown))
+        Assert.StartsWith("About", shown.Last())
+    End Sub
+
+    ''' <summary>Main behind the licence: the main window opens (the splash closed), closing it ends Main.</summary>
+    <Fact>
+    Public Sub StartBehindLicenceOpensAndClosesTheWindow()
+        Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(New Xheo.Licensing.ExtendedLicense())
+        Dim shown As New List(Of String), log As String
+        Try
+            log = RunMain(shown)
+        Finally
+            Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(Nothing)
+        End Try
+        Assert.Contains("EspressoForm", shown)
+        Assert.DoesNotContain("LicenseException", log)
     End Sub
 End Class
