@@ -43,9 +43,9 @@ Public Class StartTests
         Assert.Equal(80, F(a, "jpegquality"))
     End Sub
 
-    ''' <summary>Runs Main on an STA thread; a timer records and closes each visible form but the splash. Returns the log.</summary>
-    Private Shared Function RunMain(shown As List(Of String)) As String
-        Dim log As String = Nothing
+    ''' <summary>Runs job on an STA thread; a timer records and closes each visible form but the splash.</summary>
+    Private Shared Sub RunClosingForms(shown As List(Of String), job As Action)
+        Dim err As Exception = Nothing
         Dim t As New Thread(Sub()
                                 Using tm As New Windows.Forms.Timer() With {.Interval = 200}
                                     AddHandler tm.Tick, Sub()
@@ -54,18 +54,31 @@ Public Class StartTests
                                                             Next
                                                         End Sub
                                     tm.Start()
-                                    Routines.Main()
+                                    Try
+                                        job()
+                                    Catch ex As Exception
+                                        err = ex
+                                    End Try
                                 End Using
-                                log = Routines.TraceListener.ReadLog()
-                                Diagnostics.Trace.Listeners.Remove(Routines.TraceListener)
-                                Routines.TraceListener.Close()
                             End Sub) With {.IsBackground = True}
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
-        Assert.True(t.Join(60000), "Main did not return")
+        Assert.True(t.Join(60000), "the job did not return")
+        If err IsNot Nothing Then Throw New Exception("in the job", err)
+        Assert.DoesNotContain(shown, Function(n) n.StartsWith("ErrorForm"))
+    End Sub
+
+    ''' <summary>Runs Main (see RunClosingForms); returns its log.</summary>
+    Private Shared Function RunMain(shown As List(Of String)) As String
+        Dim log As String = Nothing
+        RunClosingForms(shown, Sub()
+                                   Routines.Main()
+                                   log = Routines.TraceListener.ReadLog()
+                                   Diagnostics.Trace.Listeners.Remove(Routines.TraceListener)
+                                   Routines.TraceListener.Close()
+                               End Sub)
         RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf Routines.OnUnhandledException
         Assert.Null(Routines.MainForm)
-        Assert.DoesNotContain(shown, Function(n) n.StartsWith("ErrorForm"))
         Return log
     End Function
 
@@ -90,5 +103,33 @@ Public Class StartTests
         End Try
         Assert.Contains("EspressoForm", shown)
         Assert.DoesNotContain("LicenseException", log)
+    End Sub
+
+    ''' <summary>
+    ''' Restore mode's job as Main runs it behind the licence (Main reads the process's own command line, so
+    ''' the test makes the same calls): a backup made the program's way opens into the data folder.
+    ''' </summary>
+    <Fact>
+    Public Sub RestoreOpensTheBackupIntoTheDataFolder()
+        Dim root As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()) & "/", enc As New Text.UTF8Encoding()
+        IO.Directory.CreateDirectory(root & "src/[735]")
+        IO.File.WriteAllText(root & "src/[735]/[890]", "cards")
+        Dim shown As New List(Of String), opened As Boolean
+        Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(New Xheo.Licensing.ExtendedLicense())
+        Try
+            RunClosingForms(shown, Sub()
+                                       Assert.True(Routines.CreateProtectedArchive(root & "src/", root & "b.zip", "", Nothing, Nothing))
+                                       Dim key As String = Localization.GetString(1381), iv As String = Localization.GetString(1382)
+                                       ISICrypto.LoadKeys(Localization.GetString(1383), key, iv)
+                                       ISICrypto.EncryptFile(root & "b.zip", root & "backup", ISICrypto.GetKeyBytes(key, 8, enc), ISICrypto.GetKeyBytes(iv, 8, enc), ISICrypto.CryptoMode.Encrypt)
+                                       Using f As New EspressoForm(New SplashScreen())
+                                           opened = f.OpenProtectedDocument(root & "backup", root & "data/", False)
+                                       End Using
+                                   End Sub)
+        Finally
+            Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(Nothing)
+        End Try
+        Assert.True(opened)
+        Assert.Equal("cards", IO.File.ReadAllText(root & "data/[890]"))
     End Sub
 End Class
