@@ -126,10 +126,11 @@ Public Class StartTests
                                            opened = f.OpenProtectedDocument(root & "backup", root & "data/", False)
                                        End Using
                                    End Sub)
+            Assert.True(opened)
+            Assert.Equal("cards", IO.File.ReadAllText(root & "data/[890]"))
         Finally
             Xheo.Licensing.ExtendedLicenseProvider.SupplyLicense(Nothing)
+            IO.Directory.Delete(root, True)
         End Try
-        Assert.True(opened)
-        Assert.Equal("cards", IO.File.ReadAllText(root & "data/[890]"))
     End Sub
 End Class
