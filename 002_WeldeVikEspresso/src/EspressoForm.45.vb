@@ -332,8 +332,8 @@ Partial Public Class EspressoForm
     End Function
 
     Friend Sub UnhookTwainImageEvent()
-        ImageAcquiredHandler = Nothing
-        AcquireCancelHandler = Nothing
+        ' Stops the source's messages; the handlers stay until PreFilterMessage has called them.
+        Application.RemoveMessageFilter(Me)
     End Sub
 
     Friend Sub closeTwain(ByVal source As EspressoLib.TwainLib.Twain)

@@ -245,7 +245,7 @@ Partial Public Class EspressoForm
        Friend WithEvents HelpSeparatorCommand As MenuCommand
        Friend WithEvents McHelpReportBug As MenuCommand
        Friend WithEvents McHelpSuggestFeature As MenuCommand
-       Friend ProfileName As String
+       Friend ProfileName As String = ""
        Friend Acquiring As Boolean
        Friend EditMenuCommand As MenuCommand
        Friend CurrentCard As WeldeVik.Controls.CardCtl
