@@ -9,11 +9,11 @@ Imports WeldeVik.Espresso.EspressoLib
 Imports Xheo.Licensing
 
 ' WinForms under Mono hangs when another test thread runs windows at the same time: these run alone.
-<CollectionDefinition("Devices", DisableParallelization:=True)>
-Public Class DevicesCollection
+<CollectionDefinition("Windows", DisableParallelization:=True)>
+Public Class WindowsCollection
 End Class
 
-<Collection("Devices")>
+<Collection("Windows")>
 Public Class DeviceTests
     Private ReadOnly seen As New List(Of String)
 

@@ -8,6 +8,7 @@ Imports System.Windows.Forms
 Imports WeldeVik.Controls
 Imports WeldeVik.Espresso
 
+<Collection("Windows")>
 Public Class DialogTests
     Private Shared Sub Raise(c As Control, name As String, e As EventArgs)
         GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})
@@ -223,5 +224,31 @@ Public Class DialogTests
             t.Start()
             Assert.Equal(DialogResult.No, SavePrompt.ShowSavePrompt(Nothing, "p", "t"))
         End Using
+    End Sub
+    ''' <summary>Answers the program's own ShowDialog of a T with answer.</summary>
+    Private Shared Sub Answering(Of T As Form)(answer As Action(Of T), action As Action)
+        Using tm As New Timer() With {.Interval = 100}
+            AddHandler tm.Tick, Sub()
+                                    For Each f In Application.OpenForms.OfType(Of T).Where(Function(x) x.Modal).ToArray()
+                                        answer(f)
+                                    Next
+                                End Sub
+            tm.Start()
+            action()
+        End Using
+    End Sub
+
+    <Fact> Public Sub Login_AsPromptPasswordOpensIt()
+        Dim ds As New DataSet()
+        DataSetStorage.CreateVersionedTable(ds)
+        Dismissing(Sub() Routines.ChangePwd(ds, "Administrator", "secret", Routines.Role.Administrator))
+        For Each typed In {"secret", "wrong1"}
+            Dim ok As Boolean
+            Answering(Of Login)(Sub(f)
+                                    f.Password = typed
+                                    Click(f.AcceptButton)
+                                End Sub, Sub() ok = Routines.PromptPassword(ds, Routines.Role.Administrator))
+            Assert.Equal(typed = "secret", ok)
+        Next
     End Sub
 End Class

@@ -37,10 +37,10 @@ Namespace Host
         Public Shared ReadOnly eom As Action(Of CardCtl, String) = Sub(c, s) c.CardName = s
         Public Shared ReadOnly epl As Action(Of LicenseValuesCollection, String) = Sub(v, s) v.AddRange(s)
         Public Shared ReadOnly epz As Action(Of SupportReminder, String) = Sub(r, s) r.Text = s
-        Public Shared ReadOnly eqa As Action(Of SupportReminder, String) = Sub(r, s) r.TitleLabel.Text = s
-        Public Shared ReadOnly eqb As Action(Of SupportReminder, String) = Sub(r, s) r.MessageLabel.Text = s
-        Public Shared ReadOnly eqc As Action(Of SupportReminder, String) = Sub(r, s) r.TitleLabel.Text = s
-        Public Shared ReadOnly eqd As Action(Of SupportReminder, String) = Sub(r, s) r.MessageLabel.Text = s
+        Public Shared ReadOnly eqa As Action(Of SupportReminder, String) = Sub(r, s) r.SupportReminderTitle = s
+        Public Shared ReadOnly eqb As Action(Of SupportReminder, String) = Sub(r, s) r.SupportReminderBody = s
+        Public Shared ReadOnly eqc As Action(Of SupportReminder, String) = Sub(r, s) r.SupportExpiredTitle = s
+        Public Shared ReadOnly eqd As Action(Of SupportReminder, String) = Sub(r, s) r.SupportExpiredBody = s
         Public Shared ReadOnly eqg As Action(Of ZipArchive, String) = Sub(a, s) a.DefaultDecryptionPassword = s
     End Class
 
@@ -180,7 +180,7 @@ Namespace Host
         Public Shared ReadOnly bom As Func(Of EspressoForm, ExtendedLicense) = Function(f) f.License
         Public Shared ReadOnly bor As Func(Of Guid, String) = Function(g) g.ToString()
         Public Shared ReadOnly bpi As Func(Of OperatingSystem, String) = Function(o) o.VersionString
-        Public Shared ReadOnly bpm As Func(Of EspressoForm, String) = Function(f) f.DataPassword
+        Public Shared ReadOnly bpm As Func(Of EspressoForm, String) = Function(f) If(f Is Nothing, Nothing, f.DataPassword)
         Public Shared ReadOnly bpq As Func(Of ZipArchive, String) = Function(a) a.Comment
         Public Shared ReadOnly bpr As Func(Of FileSystemItem, String) = Function(i) i.FullName
         Public Shared ReadOnly bps As Func(Of ImageCodecInfo, String) = Function(c) c.MimeType
