@@ -8,12 +8,6 @@ Imports WeldeVik.Espresso
 Imports WeldeVik.Espresso.EspressoLib
 Imports Xheo.Licensing
 
-' WinForms under Mono hangs when another test thread runs windows at the same time: these run alone.
-<CollectionDefinition("Windows", DisableParallelization:=True)>
-Public Class WindowsCollection
-End Class
-
-<Collection("Windows")>
 Public Class DeviceTests
     Private ReadOnly seen As New List(Of String)
 

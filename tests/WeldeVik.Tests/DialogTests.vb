@@ -8,7 +8,6 @@ Imports System.Windows.Forms
 Imports WeldeVik.Controls
 Imports WeldeVik.Espresso
 
-<Collection("Windows")>
 Public Class DialogTests
     Private Shared Sub Raise(c As Control, name As String, e As EventArgs)
         GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})

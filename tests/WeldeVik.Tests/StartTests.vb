@@ -8,7 +8,6 @@ Imports WeldeVik.Espresso
 ' Windows Forms under Mono draws through libgdiplus, which crashes when two test classes draw at once
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-<Collection("Licence")>
 Public Class StartTests
     Private Shared Function NewArgs() As Object
         Return Activator.CreateInstance(GetType(Routines).GetNestedType("EspressoArgs", BindingFlags.NonPublic))
