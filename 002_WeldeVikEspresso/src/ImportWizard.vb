@@ -33,7 +33,7 @@ Public Class ImportWizard
     Public Sub ShowCards(ByVal Cards As SortedList)
         CardList.Items.Clear()
         For Each c As Object In Cards.Values
-            CardList.Items.Add(CStr(c))
+            CardList.Items.Add(c.ToString())
         Next
         If CardList.Items.Count > 0 Then CardList.SelectedIndex = 0
     End Sub

@@ -250,4 +250,43 @@ Public Class DialogTests
             Assert.Equal(typed = "secret", ok)
         Next
     End Sub
+
+    ' The print wizard's openers (EspressoForm.29/.30/.28): the field list for the wizard is filtered by the hidden
+    ' string "[1008]0", a syntax error, so each ends in its own message before the wizard opens.
+    <Theory, InlineData("PrintCards", "[ApplicationName]"), InlineData("PrintCards2", "[2442]"), InlineData("ShowPrintWizard", "[msg_report_ImportFailed_errtitle]")>
+    Public Sub NUpWizard_OpenersStopAtTheFieldFilter(opener As String, title As String)
+        Dim seen As New List(Of String)
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
+            Routines.MainForm = f
+            Dim ds As New DataSet, fi As DataTable = ds.Tables.Add("[194]")
+            For Each c In {"[195]", "[196]", "[198]", "1007", "1008"}
+                fi.Columns.Add(c)
+            Next
+            fi.Rows.Add("Name", "Name", "Text", "1", "0")
+            GetType(EspressoForm).GetField("_dataSet", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, ds)
+            GetType(EspressoForm).GetMethod(opener, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, Type.EmptyTypes, Nothing).Invoke(f, Nothing)
+        End Using
+        Routines.MainForm = Nothing
+        Assert.Equal({"MessageBoxForm:" & title}, seen)
+    End Sub
+
+    ' RunImportWizard lists the cards and takes the CSV; its parser then stops at the blank literal of
+    ' ostring.Replace("", "") (EspressoForm.34): no row can land.
+    <Fact> Public Sub ImportWizard_RunImportWizardTakesTheCsv()
+        Dim csv As String = Path.GetTempFileName()
+        File.WriteAllText(csv, "Name,Photo" & vbCrLf & "Ann,a.jpg" & vbCrLf)
+        Dim listed As New List(Of String)
+        Using f As EspressoForm = MainWindowTests.OpenWindow()
+            f.LbDynamicFields.Items.Add(New Routines.FieldDescriptor("Photo", Routines.FieldDescriptor.FieldDataTypes.Image, False, False, 1))
+            GetType(EspressoForm).GetField("_dataSet", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, New DataSet)
+            Dim ex = Record.Exception(Sub() Answering(Of ImportWizard)(Sub(w)
+                                                                            listed.AddRange(w.CardList.Items.Cast(Of String))
+                                                                            w.FileBox.Text = csv
+                                                                            Click(w.OkButton)
+                                                                        End Sub, AddressOf f.RunImportWizard))
+            Assert.Equal({"Photo (Image)"}, listed)
+            Assert.IsType(Of ArgumentException)(ex)
+        End Using
+        File.Delete(csv)
+    End Sub
 End Class
