@@ -9,11 +9,11 @@ Imports WeldeVik.Controls
 Imports WeldeVik.Espresso
 
 Public Class DialogTests
-    Private Shared Sub Raise(c As Control, name As String, e As EventArgs)
+    Friend Shared Sub Raise(c As Control, name As String, e As EventArgs)
         GetType(Control).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {e})
     End Sub
 
-    Private Shared Sub Click(b As Control)
+    Friend Shared Sub Click(b As Control)
         Raise(b, "OnClick", EventArgs.Empty)
     End Sub
 

@@ -14,7 +14,7 @@ Public Class MainWindowTests
 
     Private Const Inner As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
-    Private Shared Function Member(ByVal f As EspressoForm, ByVal name As String) As Object
+    Friend Shared Function Member(ByVal f As EspressoForm, ByVal name As String) As Object
         Dim p As PropertyInfo = GetType(EspressoForm).GetProperty(name, Inner)
         If p IsNot Nothing Then Return p.GetValue(f)
         Return GetType(EspressoForm).GetField(name, Inner).GetValue(f)
@@ -42,7 +42,7 @@ Public Class MainWindowTests
         End Try
     End Function
 
-    Private Shared Sub Collect(ByVal mc As MenuCommandCollection, ByVal all As List(Of MenuCommand))
+    Friend Shared Sub Collect(ByVal mc As MenuCommandCollection, ByVal all As List(Of MenuCommand))
         For Each c As MenuCommand In mc
             all.Add(c)
             Collect(c.MenuCommands, all)
@@ -78,11 +78,11 @@ Public Class MainWindowTests
         Assert.Empty(seen)
     End Sub
 
-    Private Shared Sub SetMember(ByVal f As EspressoForm, ByVal name As String, ByVal value As Object)
+    Friend Shared Sub SetMember(ByVal f As EspressoForm, ByVal name As String, ByVal value As Object)
         GetType(EspressoForm).GetField(name, Inner).SetValue(f, value)
     End Sub
 
-    Private Shared Function Records() As DataSet
+    Friend Shared Function Records() As DataSet
         Dim ds As New DataSet
         Dim r As DataTable = ds.Tables.Add("Records")
         r.Columns.Add("___cloid", GetType(Integer)) : r.Columns.Add("CardName") : r.Columns.Add("CardKey") : r.Columns.Add("Name")
