@@ -323,9 +323,10 @@ Partial Public Class EspressoForm
             Return MiFieldDefinitionProperties
         End Get
     End Property
-    Friend ReadOnly Property mnuDelete As MenuItem
+    ' A record Delete command of the menu bar, which the window does not build (the grid's own Delete item is not it).
+    Friend ReadOnly Property mnuDelete As MenuCommand
         Get
-            Return MiAllCardHoldersDelete
+            Return MenuOf("[mnuDelete]")
         End Get
     End Property
     Friend ReadOnly Property dataComboBox As ComboBox
@@ -383,9 +384,10 @@ Partial Public Class EspressoForm
             Return MenuOf(txtFilePrintSetup)
         End Get
     End Property
+    ' The export command (branch 1077 of OnMenuCommandClick), not the archive command.
     Friend ReadOnly Property mnuExport As MenuCommand
         Get
-            Return MenuOf(txtFileArchive)
+            Return MenuOf("[1077]")
         End Get
     End Property
     ' The card device commands (erase, verify, engine, last action) sit under the device setup command.

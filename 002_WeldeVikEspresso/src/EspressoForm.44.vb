@@ -138,9 +138,10 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
+    ' The window builds no save command (McSave is the Help menu, forms.espresso): a detached one.
     Friend ReadOnly Property btnSave As MenuCommand
         Get
-            Return McSave
+            Return MenuOf("[btnSave]")
         End Get
     End Property
 

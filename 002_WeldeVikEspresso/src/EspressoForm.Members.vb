@@ -293,7 +293,7 @@ Partial Public Class EspressoForm
 
     Friend Sub UpdateMenuStatus()
         Dim loaded As Boolean = _dataSet IsNot Nothing
-        For Each cmd As MenuCommand In New MenuCommand() {McSave, McPrintSetup, EditMenuCommand}
+        For Each cmd As MenuCommand In New MenuCommand() {btnSave, McPrintSetup}
             If cmd IsNot Nothing Then cmd.Enabled = loaded
         Next
     End Sub

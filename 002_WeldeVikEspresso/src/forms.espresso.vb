@@ -347,7 +347,7 @@ Partial Public Class EspressoForm
 
                 mcSupplier = New MenuCommand(String.Concat(GetResource(1019), License.Licensee.Item(GetResource(824))), New EventHandler(AddressOf OnMenuCommandClick))
             Else
-                mcSupplier = New MenuCommand(GetResource(1020), New EventHandler(AddressOf OnMenuCommandClick))
+                mcSupplier = New MenuCommand(GetResource(1021), New EventHandler(AddressOf OnMenuCommandClick))
             End If
 
             mcSupplier.Description = GetResource(1021)

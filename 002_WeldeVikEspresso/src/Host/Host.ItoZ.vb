@@ -121,11 +121,11 @@ Namespace Host
         Public Shared ReadOnly GetMoveUpItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MiFieldDefinitionMoveUp
         Public Shared ReadOnly GetMoveDownItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MiFieldDefinitionMoveDown
         Public Shared ReadOnly GetViewModeOneItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModeDesignFront
-        Public Shared ReadOnly GetViewModeTwoItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModeDesignBoth
-        Public Shared ReadOnly GetViewModeThreeItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModeDesignBack
+        Public Shared ReadOnly GetViewModeTwoItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModeDesignBack
+        Public Shared ReadOnly GetViewModeThreeItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModeDesignBoth
         Public Shared ReadOnly GetSecondaryViewModeOneItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModePrintFront
-        Public Shared ReadOnly GetSecondaryViewModeTwoItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModePrintBoth
-        Public Shared ReadOnly GetSecondaryViewModeThreeItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModePrintBack
+        Public Shared ReadOnly GetSecondaryViewModeTwoItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModePrintBack
+        Public Shared ReadOnly GetSecondaryViewModeThreeItem As Func(Of EspressoForm, MenuItem) = Function(f) f.MnuCardViewModePrintBoth
     End Class
 
     Friend NotInheritable Class MenuProvider

@@ -1,0 +1,104 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.IO
+Imports System.Linq
+Imports System.Windows.Forms
+Imports Crownwood.Magic.Menus
+Imports WeldeVik.Espresso
+Imports Xheo.Licensing
+Imports Xunit
+
+''' <summary>The menu bar's and the context menus' jobs, clicked in the window behind the licence.</summary>
+Public Class MenuTests
+
+    Private Shared Function Menu(ByVal f As EspressoForm, ByVal text As String) As MenuCommand
+        Dim all As New List(Of MenuCommand)
+        MainWindowTests.Collect(CType(MainWindowTests.Member(f, "MnuMain"), MenuControl).MenuCommands, all)
+        Return all.First(Function(c) c.Text = text)
+    End Function
+
+    Private Shared Function Tabs(ByVal f As EspressoForm) As Crownwood.Magic.Controls.TabControl
+        Return CType(MainWindowTests.Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl)
+    End Function
+
+    ''' <summary>Answers each modal dialog the window raises with answer and closes its error forms, recording each.</summary>
+    Private Shared Function Answering(ByVal seen As List(Of String), ByVal answer As Func(Of Form, DialogResult)) As Timer
+        Dim t As New Timer With {.Interval = 100}
+        Dim done As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+        AddHandler t.Tick, Sub()
+                               For Each d As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) Not done.Contains(x) AndAlso (x.Modal OrElse x.GetType().Name = "ErrorForm")).ToList()
+                                   done.Add(d) : seen.Add(d.GetType().Name & ":" & d.Text)
+                                   If d.Modal Then d.DialogResult = answer(d) Else d.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>Runs job in the shown window; returns the dialogs it raised (closed by MainWindowTests.Watch).</summary>
+    Private Shared Function Watched(ByVal job As Action(Of EspressoForm)) As List(Of String)
+        Dim seen As New List(Of String)
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
+            f.Show()
+            job(f)
+        End Using
+        Return seen
+    End Function
+
+    <Fact>
+    Public Sub Supplier_OpensAboutInSuppliesMode()
+        Assert.EndsWith("about.title.eforms", Watched(Sub(f) Menu(f, "[1021]").OnClick(EventArgs.Empty)).Single())
+    End Sub
+
+    <Fact>
+    Public Sub HelpAndOptions_StayEnabledAfterSwitchingTabs()
+        Watched(Sub(f)
+                    For Each i As Integer In {1, 2, 0}
+                        Tabs(f).SelectedIndex = i
+                    Next
+                    Assert.True(Menu(f, "[1015]").Enabled, "Options")
+                    Assert.True(Menu(f, "[1017]").Enabled, "Help")
+                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ArchiveAndTheGridsDeleteItem_WorkWithRows()
+        Dim seen As New List(Of String)
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Answering(seen, Function(d) If(d.GetType().Name = "MessageBoxForm", DialogResult.Yes, DialogResult.Cancel))
+            f.Show()
+            Dim ds As DataSet = MainWindowTests.Records()
+            ' The archive's record list reads each row's hidden key as its 21st cell (EspressoForm.35).
+            For i As Integer = 0 To 16
+                ds.Tables("Records").Columns.Add("F" & i)
+                For Each r As DataRow In ds.Tables("Records").Rows
+                    r("F" & i) = "v"
+                Next
+            Next
+            MainWindowTests.SetMember(f, "_dataSet", ds)
+            CType(MainWindowTests.Member(f, "CboDataEntryTemplate"), ComboBox).Text = "[SELECTOR_ALL]"
+            Tabs(f).SelectedIndex = 2
+            f.LoadRecords(ds)
+            Menu(f, "[1081]").OnClick(EventArgs.Empty)
+            Assert.Equal("ArchiveRestore:[1359]", String.Join("|", seen))
+            Dim grid As Object = MainWindowTests.Member(f, "GrdAllCardHolders")
+            grid.SelectedRows.Add(grid.DataRows(1))
+            Dim delete As MenuItem = CType(MainWindowTests.Member(f, "MiAllCardHoldersDelete"), MenuItem)
+            Assert.True(delete.Enabled, "Delete")
+            delete.PerformClick()
+            Assert.Equal(1, CInt(grid.DataRows.Count))
+            Assert.Equal("Ann", ds.Tables("Records").Rows.Cast(Of DataRow)().Single()("Name"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ViewModeItems_CheckTheItemClicked()
+        Using f As EspressoForm = MainWindowTests.OpenWindow()
+            For Each name As String In {"MnuCardViewModeDesignBack", "MnuCardViewModeDesignBoth", "MnuCardViewModePrintBack", "MnuCardViewModePrintBoth"}
+                Dim item As MenuItem = CType(MainWindowTests.Member(f, name), MenuItem)
+                item.PerformClick()
+                Assert.Equal({"[" & name & "]"}, item.Parent.MenuItems.Cast(Of MenuItem)().Where(Function(m) m.Checked).Select(Function(m) m.Text))
+            Next
+        End Using
+    End Sub
+
+End Class
