@@ -268,6 +268,7 @@ Partial Public Class EspressoForm
       Menus.SetMenuMain(Me, New Crownwood.Magic.Menus.MenuCommand(txtFilePrint, AddressOf OnMenuCommandClick))
       Menus.SetImage(mcFilePrint, My.Resources.Print_C_16x16)
       Toolbar.SetToolTip(mcFilePrint, txtPrint)
+      Menus.mnuAddRange(Menus.mnuGet(mc), New Crownwood.Magic.Menus.MenuCommand() {Menus.mnuGet(Menus.mnuGet(mc)(txtFile)(txtFilePrint))})
 
 #End Region
 
@@ -453,6 +454,18 @@ Partial Public Class EspressoForm
 
 #End Region
 
+#Region " licence and report menus "
+
+      ' The licence commands run the routine each name names; report bug and suggest feature
+      ' carry the numbers of their OnMenuCommandClick branches.
+      HelpUpdateRegInfoCommand = New Crownwood.Magic.Menus.MenuCommand(txtHelpUpdateRegInfo, Sub(s, e) License = If(Routines.RegisterLicense(License), License))
+      HelpUpdateLicenseCommand = New Crownwood.Magic.Menus.MenuCommand(txtHelpUpdateLicense, Sub(s, e) RenewLicense())
+      HelpUpdateAppCommand = New Crownwood.Magic.Menus.MenuCommand(txtHelpUpdateApp, Sub(s, e) RefreshLicense(True))
+      McHelpReportBug = New Crownwood.Magic.Menus.MenuCommand(txtHelpReportBug, AddressOf OnMenuCommandClick)
+      McHelpSuggestFeature = New Crownwood.Magic.Menus.MenuCommand(txtHelpSuggestFeature, AddressOf OnMenuCommandClick)
+
+#End Region
+
 #Region " add menu group "
 
       ' The help commands are passed by field, so each build step above must run before this
@@ -464,7 +477,12 @@ Partial Public Class EspressoForm
                                                                                       mcHelpTutorial, _
                                                                                       HelpWebSiteItem, _
                                                                                       mcResetPrivateLicense, _
-                                                                                      HelpAboutItem})
+                                                                                      HelpAboutItem, _
+                                                                                      HelpUpdateRegInfoCommand, _
+                                                                                      HelpUpdateLicenseCommand, _
+                                                                                      HelpUpdateAppCommand, _
+                                                                                      McHelpReportBug, _
+                                                                                      McHelpSuggestFeature})
 
 #End Region
 

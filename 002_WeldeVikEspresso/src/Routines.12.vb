@@ -255,6 +255,7 @@ Partial Friend Module Routines
     Catch ex As Exception
       Return False
     Finally
+      If httpResponse IsNot Nothing Then httpResponse.Close()
       httpResponse = Nothing
       httpRequest = Nothing
     End Try

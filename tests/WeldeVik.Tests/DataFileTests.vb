@@ -181,7 +181,7 @@ Public Class DataFileTests
         Dim saved As String = Routines.DownloadFile(New Uri(source).AbsoluteUri, target, size, False, False)
         Assert.Equal(10000L, New FileInfo(saved).Length)
     End Sub
-    Private Shared Function Logged(ByVal job As Action) As String
+    Friend Shared Function Logged(ByVal job As Action) As String
         Dim log As New StringWriter()
         Dim listener As New TextWriterTraceListener(log)
         Trace.Listeners.Add(listener)

@@ -108,7 +108,8 @@ Public Class MainWindowTests
             Dim click As FieldInfo = GetType(MenuCommand).GetField("Click", Inner)
             Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing).ToList()
             Assert.True(wired.Count >= 10, wired.Count.ToString())
-            Assert.All(wired, Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
+            ' The licence commands run their routines directly (EspressoForm.31); the others go through OnMenuCommandClick.
+            Assert.All(wired.Where(Function(c) Not c.Text.StartsWith("[txtHelpUpdate")), Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
             ' The end of a scan shows the photo bar; any menu command's handler first hides it.
             Dim others = Application.OpenForms.OfType(Of AcquireImage)().ToList()
             GetType(EspressoForm).GetMethod("EndingScan", Inner).Invoke(f, Nothing)

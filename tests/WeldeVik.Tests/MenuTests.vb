@@ -51,6 +51,69 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub ReportBugAndSuggestFeature_OpenTheirFormWhoseSendingIsRefused()
+        Dim seen As New List(Of String), log As String
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Answering(seen, Function(d) DialogResult.OK)
+            f.Show()
+            log = DataFileTests.Logged(Sub() Menu(f, "[1092]").OnClick(EventArgs.Empty))
+            Menu(f, "[1090]").OnClick(EventArgs.Empty)
+        End Using
+        Assert.Equal({"ReportBug:[BugReport]", "ReportBug:[FeatureSuggestion]"}, seen)
+        Assert.Contains("refused", log)
+    End Sub
+
+    <Fact>
+    Public Sub LicenceCommands_EndInTheServersRefusalOrTheRegistrationForm()
+        Dim pack As String = Path.GetTempFileName()
+        Using listener As New Net.HttpListener()
+            ' The activation URL answers 200 to each reachability check.
+            Dim url As String = "http://127.0.0.1:" & (20000 + New Random().Next(20000)) & "/"
+            listener.Prefixes.Add(url)
+            listener.Start()
+            Dim reply As AsyncCallback = Nothing
+            reply = Sub(ar)
+                        Try
+                            listener.EndGetContext(ar).Response.Close()
+                            listener.BeginGetContext(reply, Nothing)
+                        Catch ex As Exception
+                        End Try
+                    End Sub
+            listener.BeginGetContext(reply, Nothing)
+            Dim lic As New ExtendedLicense() With {.SerialNumber = "S-1"}
+            lic.Limits.Add(New ActivationLimit() With {.IsActivated = True, .Url = url})
+            lic.Limits.Add(New RegistrationLimit() With {.Recipient = "r@example.org"})
+            Dim p As New ExtendedLicensePack()
+            p.Add(lic)
+            p.Save(pack)
+            Dim seen As New List(Of String), log As String
+            Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Answering(seen, Function(d) DialogResult.OK)
+                MainWindowTests.SetMember(f, "License", lic)
+                f.Show()
+                ' Three activations in one run each reach the server and show its refusal.
+                log = DataFileTests.Logged(Sub()
+                                               Menu(f, "[txtHelpUpdateLicense]").OnClick(EventArgs.Empty)
+                                               Menu(f, "[txtHelpUpdateApp]").OnClick(EventArgs.Empty)
+                                               Menu(f, "[txtHelpUpdateLicense]").OnClick(EventArgs.Empty)
+                                           End Sub)
+                Menu(f, "[txtHelpUpdateRegInfo]").OnClick(EventArgs.Empty)
+            End Using
+            Assert.Equal(3, log.Split({"refused to activate"}, StringSplitOptions.None).Length - 1)
+            ' Update App goes on to validate the licence, which refuses it: [1425] under the title [1426].
+            Assert.Contains("MessageBoxForm:[1426]", seen)
+            Assert.Equal("RegistrationForm:", seen.Last())
+        End Using
+        File.Delete(pack)
+    End Sub
+
+    <Fact>
+    Public Sub Print_OnAnEmptyGridShowsItsMessage()
+        Assert.Equal("MessageBoxForm:[1119]", Watched(Sub(f)
+                                                          Tabs(f).SelectedIndex = 2
+                                                          Menu(f, "[1079]").OnClick(EventArgs.Empty)
+                                                      End Sub).Last())
+    End Sub
+
+    <Fact>
     Public Sub HelpAndOptions_StayEnabledAfterSwitchingTabs()
         Watched(Sub(f)
                     For Each i As Integer In {1, 2, 0}
