@@ -34,7 +34,12 @@ Partial Public Class EspressoForm
     Friend Const txtHelpAbout As String = "[66]"
     Friend Const txtHelpDataBase As String = "[txtHelpDataBase]"
     Friend Const txtHelpPoster As String = "[txtHelpPoster]"
+    Friend Const txtHelpReportBug As String = "[1092]"
+    Friend Const txtHelpSuggestFeature As String = "[1090]"
     Friend Const txtHelpTutorial As String = "[txtHelpTutorial]"
+    Friend Const txtHelpUpdateApp As String = "[txtHelpUpdateApp]"
+    Friend Const txtHelpUpdateLicense As String = "[txtHelpUpdateLicense]"
+    Friend Const txtHelpUpdateRegInfo As String = "[txtHelpUpdateRegInfo]"
     Friend Const txtHelpVideos As String = "[txtHelpVideos]"
     Friend Const txtHelpWebForum As String = "[txtHelpWebForum]"
     Friend Const txtHelpWebSite As String = "[txtHelpWebSite]"
@@ -293,7 +298,7 @@ Partial Public Class EspressoForm
 
     Friend Sub UpdateMenuStatus()
         Dim loaded As Boolean = _dataSet IsNot Nothing
-        For Each cmd As MenuCommand In New MenuCommand() {McSave, McPrintSetup, EditMenuCommand}
+        For Each cmd As MenuCommand In New MenuCommand() {btnSave, McPrintSetup}
             If cmd IsNot Nothing Then cmd.Enabled = loaded
         Next
     End Sub
