@@ -148,7 +148,10 @@ Public Class DualListbox
         ShowEmptyState()
     End Sub
 
-    Private Shared Function ToListItem(ByVal item As Object) As ListViewItem
+    ' The list items made here for rows and strings; the others are the callers' own ListViewItems.
+    Private ReadOnly Made As New HashSet(Of ListViewItem)()
+
+    Private Function ToListItem(ByVal item As Object) As ListViewItem
         If TypeOf item Is ListViewItem Then Return CType(item, ListViewItem)
         Dim lvItem As ListViewItem
         If TypeOf item Is DataRow Then
@@ -158,6 +161,7 @@ Public Class DualListbox
             lvItem = New ListViewItem(Convert.ToString(item))
         End If
         lvItem.Tag = item
+        Made.Add(lvItem)
         Return lvItem
     End Function
 
@@ -168,10 +172,10 @@ Public Class DualListbox
         End Get
     End Property
 
-    Private Shared Function ListSources(ByVal lv As ListView) As ArrayList
+    Private Function ListSources(ByVal lv As ListView) As ArrayList
         Dim sources As New ArrayList()
         For Each item As ListViewItem In lv.Items
-            sources.Add(If(item.Tag, item))
+            sources.Add(If(Made.Contains(item), item.Tag, item))
         Next
         Return sources
     End Function

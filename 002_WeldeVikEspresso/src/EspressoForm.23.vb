@@ -82,7 +82,7 @@ Partial Public Class EspressoForm
 
   End Sub
 
-  Private Sub SaveBitmapsToFile(ByVal bmImages() As Bitmap)
+  Friend Sub SaveBitmapsToFile(ByVal bmImages() As Bitmap)
     Dim sFileNames() As String
     Dim gci As Xceed.Grid.DataRow
     Dim sImage As String
@@ -128,7 +128,7 @@ Partial Public Class EspressoForm
     End Try
   End Sub
 
-  Private Sub ResumeRedraw()
+  Friend Sub ResumeRedraw()
     Me.SetAcquireVisible(True, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
   End Sub
 

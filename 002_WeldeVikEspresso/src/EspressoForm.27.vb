@@ -113,7 +113,7 @@ Partial Public Class EspressoForm
             Try
                 myCardTabs = _dataSet.Tables(DefDataTableCardTabs)
                 ' The tab is found by its ID column. Only the first match is used.
-                myFoundRows = myCardTabs.Select(DefDataColumnID & DefCHRQuote & tabID.ToString)
+                myFoundRows = myCardTabs.Select(DefDataColumnID & " = " & tabID.ToString)
             Catch exTable As Exception
                 errTab = exTable
                 Exit Sub

@@ -5,15 +5,15 @@ Imports WeldeVik.Drawing.IsiDraw
 
 Partial Public Class EspressoForm
 
-    ' Hidden strings and keys of pieces 8, 15, 16 (looked up by name).
-    Friend Const CI_CONTROL As String = "[CI_CONTROL]"
-    Friend Const CI_NMCTADRHID As String = "[CI_NMCTADRHID]"
+    ' Hidden strings and keys of pieces 8, 15, 16 (looked up by name); those naming a field-grid cell carry its name.
+    Friend Const CI_CONTROL As String = columnCell
+    Friend Const CI_NMCTADRHID As String = Name__cell
     Friend Const CI_FNAME As String = "[CI_FNAME]"
-    Friend Const gDBTBLURL As String = "[gDBTBLURL]"
-    Friend Const COLUMN_VALUE As String = "[COLUMN_VALUE]"
-    Friend Const COLUMN_DATA_TYPE As String = "[COLUMN_DATA_TYPE]"
+    Friend Const gDBTBLURL As String = Type_cell
+    Friend Const COLUMN_VALUE As String = columnCell
+    Friend Const COLUMN_DATA_TYPE As String = Type_cell
     Friend Const COLUMN_EDITOR_TYPE As String = "[COLUMN_EDITOR_TYPE]"
-    Friend Const COLUMN_FIELD_NAME As String = "[COLUMN_FIELD_NAME]"
+    Friend Const COLUMN_FIELD_NAME As String = Name__cell
     Friend Const COLUMN_RECORD_ID As String = "[COLUMN_RECORD_ID]"
     Friend Const EDITOR_TYPE_LIST As String = "[EDITOR_TYPE_LIST]"
     Friend Const TAG_LOADING As String = "[TAG_LOADING]"
@@ -245,17 +245,19 @@ Partial Public Class EspressoForm
     End Property
     Friend ReadOnly Property btnPrevRecord As Button
         Get
-            Return BtnFindCardHolder
+            Return PreviousRecordButton
         End Get
     End Property
     Friend ReadOnly Property btnNextRecord As Button
         Get
-            Return BtnFindCardHolder
+            Return NextRecordButton
         End Get
     End Property
+    ' The window has no refresh button: a detached one takes its state.
+    Private ReadOnly NoRefreshButton As New Button
     Friend ReadOnly Property btnRefresh As Button
         Get
-            Return BtnFindCardHolder
+            Return NoRefreshButton
         End Get
     End Property
     Friend ReadOnly Property buttonSearchText As Button
@@ -345,7 +347,7 @@ Partial Public Class EspressoForm
     End Property
     Friend ReadOnly Property btnNext As Button
         Get
-            Return BtnFindCardHolder
+            Return NextRecordButton
         End Get
     End Property
     Friend ReadOnly Property DefaultProfile As ListView
@@ -619,12 +621,15 @@ Partial Public Class EspressoForm
         If MsgBox(LoadString(1700, GrdAllCardHolders.SelectedRows.Count), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, Application.ProductName) <> MsgBoxResult.Yes Then Return
         Dim table As DataTable = _dataSet.Tables(CardIDTable)
         For Each row As Xceed.Grid.DataRow In New ArrayList(GrdAllCardHolders.SelectedRows)
-            Dim index As Integer = GrdAllCardHolders.DataRows.IndexOf(row)
-            If index >= 0 AndAlso index < table.Rows.Count Then table.Rows(index).Delete()
+            ' The grid may be sorted or filtered: the record is found by its key, not by the row's place.
+            For Each record As DataRow In table.Rows
+                If record.RowState <> DataRowState.Deleted AndAlso CStr(record(FN.don)) = CStr(row.Cells(FN.don).Value) Then record.Delete() : Exit For
+            Next
             GrdAllCardHolders.DataRows.Remove(row)
         Next
         table.AcceptChanges()
         HasUnsavedChanges = True
+        statusPanelRecords.Text = String.Format(RECORD_COUNT_FORMAT, GrdAllCardHolders.DataRows.Count, table.Rows.Count)
     End Sub
 
     ' The card-type actions of the print page: the card of each type is printed.

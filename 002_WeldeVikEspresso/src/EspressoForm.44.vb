@@ -290,7 +290,7 @@ Partial Public Class EspressoForm
     Friend Const DefDataTableTPLDetail As String = "Template_Composer_Fields"
     Friend Const DefDataTableTemplates As String = "Template_Layout"
     Friend Const DefDataTableCardTabs As String = "Records"
-    Friend Const DefDataColumnID As String = "ID"
+    Friend Const DefDataColumnID As String = FN.don
     Friend Const DefCHRQuote As String = "'"
     Friend Const DefDataColumnTPLDetailName As String = "FieldName"
     Friend Const DefDataColumnTPLDetailDataType As String = "FieldDataType"

@@ -138,7 +138,6 @@ Partial Public Class EspressoForm
         Place(PnlAddData, GrdDataEdit, DockStyle.Fill)
         Place(PnlAddData, CboDataEntryTemplate, DockStyle.Top)
         Place(PnlAddData, LblDataEntryTemplate, DockStyle.Top, 0, "[LblDataEntryTemplate]")
-        Place(PnlEditCenterBottom, BtnDuplicate, DockStyle.Left, 90, "[BtnDuplicate]")
         Place(PnlEditCenterBottom, BtnDataView, DockStyle.Left, 90, "[BtnDataView]")
         Place(PnlEditCenterBottom, BtnBrowse, DockStyle.Left, 90, "[BtnBrowse]")
         Place(PnlEditCenterBottom, BtnAcquire, DockStyle.Left, 90, "[BtnAcquire]")
@@ -155,6 +154,8 @@ Partial Public Class EspressoForm
         Place(PnlCardHolders, BtnPrint, DockStyle.Bottom, 0, "[BtnPrint]")
         Place(PnlCardHolders, BtnDeleteCardHolder, DockStyle.Bottom, 0, "[BtnDeleteCardHolder]")
         Place(PnlCardHolders, BtnNewCardHolder, DockStyle.Bottom, 0, "[BtnNewCardHolder]")
+        ' Duplicate sits with the record buttons its shortcut (Ctrl+D, print page only) checks and clicks.
+        Place(PnlCardHolders, BtnDuplicate, DockStyle.Bottom, 0, "[BtnDuplicate]")
         Place(GbPrintView, RbPrintViewBoth, DockStyle.Left, 70, "[RbPrintViewBoth]")
         Place(GbPrintView, RbPrintViewBack, DockStyle.Left, 70, "[RbPrintViewBack]")
         Place(GbPrintView, RbPrintViewFront, DockStyle.Left, 70, "[RbPrintViewFront]")
@@ -306,6 +307,8 @@ Partial Public Class EspressoForm
         AddHandler TxtFindCardHolder.Leave, AddressOf RestorePlaceholderIfEmpty
         AddHandler TxtFindCardHolder.KeyDown, AddressOf OnSearchKeyDown
         AddHandler BtnPrint.Click, AddressOf OnPrintRequested
+        AddHandler BtnNewCardHolder.Click, AddressOf RebindCurrentCard
+        AddHandler BtnDuplicate.Click, AddressOf SelectRowAndBindCard
         AddHandler BtnDeleteCardHolder.Click, AddressOf OnDeleteRequested
         AddHandler MiAllCardHoldersDelete.Click, AddressOf OnDeleteRequested
         AddHandler RbPrintViewFront.CheckedChanged, AddressOf OnViewModeChecked

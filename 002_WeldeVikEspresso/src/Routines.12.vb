@@ -396,7 +396,8 @@ Partial Friend Module Routines
     Slot24 = 24
     Slot25 = 25
     AcquireSource = 26
-    AcquisitionMode = 27
+    ' The capture source is one setting: branches 1031/1033 write it as AcquireSource.
+    AcquisitionMode = AcquireSource
     AutoUpdate = 28
     BackImagePath = 29
     Body = 30
@@ -415,7 +416,7 @@ Partial Friend Module Routines
     EspressoVersion = 43
     ExportFolder = 44
     FieldLocations = 45
-    ImageAcquisition = 46
+    ImageAcquisition = AcquireSource
     InstallDate = 47
     IsLocked = 48
     IsTrialExpired = 49

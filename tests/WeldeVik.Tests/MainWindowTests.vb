@@ -90,10 +90,10 @@ Public Class MainWindowTests
         ds.Tables.Add("FieldInfo").Columns.Add("esp_FieldName")
         ds.Tables("FieldInfo").Columns.Add("esp_DataType")
         Dim fl As DataTable = ds.Tables.Add("Template_Composer_Fields")
-        For Each c As String In New String() {"FieldName", "FieldDataType", "___cloid", "FieldOrder", "chdcls"}
+        For Each c As String In New String() {"FieldName", "FieldDataType", "___cloid", "FieldOrder", "chdcls", "CardSide"}
             fl.Columns.Add(c)
         Next
-        fl.Rows.Add("Name", "0", 0, 1, "Name")
+        fl.Rows.Add("Name", "0", 0, 1, "Name", "Back")
         ds.Tables("FieldInfo").Rows.Add("Name", "Text")
         Return ds
     End Function

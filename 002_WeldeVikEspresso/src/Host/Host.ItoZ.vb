@@ -225,7 +225,9 @@ Namespace Host
         Public Shared ReadOnly StartProcess As Func(Of Process, Boolean) = Function(p) p.Start()
         Public Shared ReadOnly biz As Func(Of IEnumerator, Boolean) = Function(e) e.MoveNext()
         Public Shared ReadOnly bjb As Func(Of Control, Boolean) = Function(c) c.Visible
-        Public Shared ReadOnly bji As Func(Of Control, Boolean) = Function(c) c.Visible
+        ' A control's own Visible setting, as the layout reads it (Visible reads False for a control on a hidden page).
+        Private Shared ReadOnly OwnVisible As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.Layout.IArrangedElement")
+        Public Shared ReadOnly bji As Func(Of Control, Boolean) = Function(c) CBool(If(OwnVisible.GetProperty("Visible"), OwnVisible.GetProperty("ParticipatesInLayout")).GetValue(c))
         Public Shared ReadOnly bjf As Func(Of CardCtl, Boolean) = Function(c) c.LayoutSuspend
         Public Shared ReadOnly bla As Func(Of Stream, Boolean) = Function(s) s.CanWrite
         Public Shared ReadOnly bld As Func(Of FileSystemItem, Boolean) = Function(i) i.Exists
@@ -468,7 +470,7 @@ Namespace Host
 
     Friend NotInheritable Class WindowHandleSet
         Public Shared ReadOnly AcquireNewRecord As Action(Of EspressoForm, Boolean) = Sub(f, b) f.AcquireImages()
-        Public Shared ReadOnly ScanNewRecord As Action(Of EspressoForm, Boolean) = Sub(f, b) f.ScanImage()
+        Public Shared ReadOnly ScanNewRecord As Action(Of EspressoForm, Boolean) = Sub(f, b) f.AcquireTwainImage(AddressOf f.SaveBitmapsToFile, AddressOf f.ResumeRedraw)
         Public Shared ReadOnly EnableImageEditing As Action(Of EspressoForm, Boolean) = Sub(f, b) f.AcceptImages = b
         Public Shared ReadOnly EnableSelection As Action(Of EspressoForm, Boolean) = Sub(f, b) f.GrdAllCardHolders.Enabled = b
         Public Shared ReadOnly SetAutoUpdate As Action(Of EspressoForm, Boolean) = Sub(f, b) f.TopMost = b
