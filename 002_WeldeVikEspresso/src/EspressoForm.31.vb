@@ -248,6 +248,12 @@ Partial Public Class EspressoForm
 
 #End Region
 
+#Region " capture source "
+
+      Menus.mnuAddRange(Menus.mnuGet(mc), New Crownwood.Magic.Menus.MenuCommand() {TwainMenuItem, DirectShowMenuItem})
+
+#End Region
+
 #Region " Print Setup File Menu "
 
       Menus.SetMenuMain(Me, New Crownwood.Magic.Menus.MenuCommand(txtFilePrintSetup, AddressOf OnMenuCommandClick))

@@ -208,8 +208,9 @@ Partial Public Class EspressoForm
     Friend cmuProject As New ContextMenu
     Friend cmuProjectField As New ContextMenu
     Friend cbpGeneral As New ContextMenu
-    Friend WithEvents TwainMenuItem As New MenuCommand("TWAIN")
-    Friend WithEvents DirectShowMenuItem As New MenuCommand("DirectShow")
+    ' The capture-source commands of the File menu: OnMenuCommandClick's branches 1031 (scanner) and 1033 (camera).
+    Friend WithEvents TwainMenuItem As New MenuCommand("[1031]", AddressOf OnMenuCommandClick)
+    Friend WithEvents DirectShowMenuItem As New MenuCommand("[1033]", AddressOf OnMenuCommandClick)
     Friend WithEvents PrintPreviewMenuItem As New MenuCommand("")
     Friend ViewLastMenu As MenuCommand
     Friend ViewBeanMenu As MenuCommand

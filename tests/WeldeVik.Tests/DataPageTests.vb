@@ -122,7 +122,11 @@ Public Class DataPageTests
         Dim seen As New List(Of String)
         WithDevice(Sub(d)
                        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(Data(), 1)
-                           Command(f, "[1033]")
+                           ' The camera command of the File menu (branch 1033).
+                           Dim all As New List(Of MenuCommand)
+                           MainWindowTests.Collect(CType(M(f, "MnuMain"), MenuControl).MenuCommands, all)
+                           all.Single(Function(c) c.Text = "[1033]").OnClick(EventArgs.Empty)
+                           Assert.True(CType(M(f, "DirectShowMenuItem"), MenuCommand).Checked)
                            Btn(f, "BtnAcquire").PerformClick()
                        End Using
                    End Sub)
