@@ -137,6 +137,33 @@ Public Class CardCtlTests
     End Sub
 
     <Fact>
+    Public Sub UnfilledRectIsPickedOnItsBorderOnly()
+        Dim c As New TestCard()
+        c.AddObject(New Point(100, 100), New RectangleF(0, 0, 2, 1), Color.Black, 1)
+        c.Mouse(450, 400)
+        c.Key(Keys.Delete)
+        Assert.Equal(1, c.Fields.Count)
+        c.Mouse(101, 101)
+        c.Key(Keys.Delete)
+        Assert.Equal(0, c.Fields.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PropertyPageButtonsLieInsideTheForm()
+        Using f As New ppRect()
+            f.Show()
+            Application.DoEvents()
+            Dim buttons = All(f).OfType(Of Button)().Where(Function(b) b.Text = "OK" OrElse b.Text = "Cancel").ToList()
+            Assert.Equal(2, buttons.Count)
+            Assert.All(buttons, Sub(b) Assert.True(f.ClientRectangle.Contains(f.RectangleToClient(b.RectangleToScreen(b.ClientRectangle))), b.Text))
+        End Using
+    End Sub
+
+    Private Shared Function All(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) New Control() {x}.Concat(All(x)))
+    End Function
+
+    <Fact>
     Public Sub MultiFieldWritesSeparatorOnlyBetweenValues()
         Dim c As New TestCard()
         Dim m = c.AddObject(New Point(50, 50), New RectangleF(0, 0, 2, 0.3F), fnt, "Last", ", ", "First")

@@ -188,7 +188,8 @@ namespace WeldeVik.Drawing.IsiDraw
 
 		/// <summary>
 		/// Graphics.TransformPoints. Under Mono, whose libgdiplus leaves the points unchanged, it is
-		/// worked out the way libgdiplus draws: page unit and world transform, no page scale, and a
+		/// worked out the way libgdiplus draws: page unit and world transform, no page scale (but for
+		/// pixel units, where the card's hit tests set it), and a
 		/// page point placed from its world point (its containers do not carry the parent transform).
 		/// </summary>
 		public static void TransformPoints(Graphics g, CoordinateSpace dest, CoordinateSpace src, PointF[] pts)
@@ -218,6 +219,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				case GraphicsUnit.Document: u = 1 / 300f; break;
 			}
 			if (space != CoordinateSpace.Device && u != 0) m.Scale(u * g.DpiX, u * g.DpiY, MatrixOrder.Append);
+			else if (space != CoordinateSpace.Device && g.PageUnit == GraphicsUnit.Pixel) m.Scale(g.PageScale, g.PageScale, MatrixOrder.Append);
 			return m;
 		}
 

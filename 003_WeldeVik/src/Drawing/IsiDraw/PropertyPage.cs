@@ -22,6 +22,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			AutoSizeMode = AutoSizeMode.GrowAndShrink;
 			m_rows.FlowDirection = FlowDirection.TopDown;
 			m_rows.AutoSize = true;
+			m_rows.WrapContents = false;
 			Controls.Add(m_rows);
 		}
 
@@ -42,6 +43,7 @@ namespace WeldeVik.Drawing.IsiDraw
 		{
 			FlowLayoutPanel row = new FlowLayoutPanel();
 			row.AutoSize = true;
+			row.WrapContents = false;
 			Label l = new Label();
 			l.Text = label;
 			l.Width = 110;
