@@ -35,7 +35,7 @@ Partial Public Class EspressoForm
             Me.FindForm().Update()
         End If
 
-        Dim dropPoint As Point = New Point(e.X, e.Y)
+        Dim dropPoint As Point = Me.ActiveCard.PointToClient(New Point(e.X, e.Y))
 
         Dim fields() As Routines.FieldDescriptor, field As Routines.FieldDescriptor
         Dim textCaption As String

@@ -450,6 +450,7 @@ Partial Public Class EspressoForm
         order = currentField.Order
         currentField.Order = previousField.Order
         previousField.Order = order
+        ListItemsAccessor.GetItems(list)(index - 1) = previousField
         ' The entry is removed before it is inserted, so the entries above it keep their indexes
         ' and index - 1 still points at the slot above.
         GridRowRemover.RemoveAt(ListItemsAccessor.GetItems(list), index)

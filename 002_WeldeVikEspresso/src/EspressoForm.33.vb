@@ -43,6 +43,7 @@ Partial Public Class EspressoForm
         intHoldIndex = objItemData.Order
         objItemData.Order = objItemTemp.Order
         objItemTemp.Order = intHoldIndex
+        myListbox.Items(intStart) = objItemData
 
         ' Moving the lower item above the selected one is enough to swap them. The selected object
         ' is never removed.

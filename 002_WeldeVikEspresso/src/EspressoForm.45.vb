@@ -286,6 +286,8 @@ Partial Public Class EspressoForm
 
     Friend Sub LoadCard(ByVal cardName As String, ByVal card As CardCtl)
         Dim result As Integer = 0
+        ' A template not saved yet has no file to load; the card keeps what it holds.
+        If Not IO.File.Exists(Path.Combine(Routines.ExportFilePath, cardName)) Then Return
         card.LoadCard(Routines.ExportFilePath, cardName, result)
     End Sub
 

@@ -202,7 +202,7 @@ Partial Public Class EspressoForm
             locListBox.SelectedIndex = Me.PreviewPage
         End If
         If theItemIndex = -1 Then Return
-        Dim theImageFrameText As String = CStr(locListBox.Items(theItemIndex))
+        Dim theImageFrameText As String = locListBox.Items(theItemIndex).ToString()
         Dim locFont As Font
         Dim numSize As Size
 
@@ -539,7 +539,7 @@ Partial Public Class EspressoForm
         If ImageLoaded Then DestoryPreviewImage()
         ' Clearing the box puts back the value held in Tag. The flag stops that restore from
         ' setting ImageLoaded.
-        If Me.txtPrimary.Text = "" Then
+        If Me.txtPrimary.Text = "" AndAlso Not IsPreviewing Then
             IsPreviewing = True
             Me.txtPrimary.Text = CStr(Me.txtPrimary.Tag)
             IsPreviewing = False
@@ -565,7 +565,7 @@ Partial Public Class EspressoForm
     Private Sub OnSecondaryTextChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs)
         ' Any text change discards the preview image once an edit has been recorded.
         If ImageLoaded Then DestoryPreviewImage()
-        If Me.txtSecondary.Text = "" Then
+        If Me.txtSecondary.Text = "" AndAlso Not IsPreviewing Then
             IsPreviewing = True
             Me.txtSecondary.Text = CStr(Me.txtSecondary.Tag)
             IsPreviewing = False

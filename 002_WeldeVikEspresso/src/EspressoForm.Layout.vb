@@ -62,6 +62,7 @@ Partial Public Class EspressoForm
         BtnNewTemplate = New Button : BtnCopyTemplate = New Button
         RbDesignViewFront = New RadioButton : RbDesignViewBack = New RadioButton : RbDesignViewBoth = New RadioButton
         GbFrontBackground = New GroupBox : PnlFrontBackground = New Panel : TbFrontBackground = New TrackBar
+        ZoomBar = TbFrontBackground
         GbBackBackground = New GroupBox : PnlBackBackground = New Panel : TbBackBackground = New TrackBar
         GbEditStaticData = New GroupBox : PnlEditStaticText = New Panel : TxtStaticText = New TextBox
         TxtStaticBarcode = New TextBox : PnlEditStaticImage = New Panel : PbStaticImage = New PictureBox
@@ -91,14 +92,15 @@ Partial Public Class EspressoForm
         SuspendLayout()
         ' Design page: card in the middle, field lists and shapes on the right, static values below.
         Place(PnlDesignCardCenter, CcDesign, DockStyle.Fill)
+        CcDesign.ImagePath = Routines.DefaultFilePath
         Place(PnlDesignCard, PnlDesignCardCenter, DockStyle.Fill)
-        Place(GbDesignView, RbDesignViewBoth, DockStyle.Left, 70, "[RbDesignViewBoth]")
-        Place(GbDesignView, RbDesignViewBack, DockStyle.Left, 70, "[RbDesignViewBack]")
-        Place(GbDesignView, RbDesignViewFront, DockStyle.Left, 70, "[RbDesignViewFront]")
-        Place(GbDesignView, BtnCopyTemplate, DockStyle.Left, 90, "[BtnCopyTemplate]")
-        Place(GbDesignView, BtnNewTemplate, DockStyle.Left, 90, "[BtnNewTemplate]")
-        Place(GbDesignView, CboDesignTemplate, DockStyle.Left, 180)
-        Place(GbDesignView, LblDesignTemplate, DockStyle.Left, 90, "[LblDesignTemplate]")
+        Place(GbDesignView, RbDesignViewBoth, DockStyle.Left, 55, "[RbDesignViewBoth]")
+        Place(GbDesignView, RbDesignViewBack, DockStyle.Left, 55, "[RbDesignViewBack]")
+        Place(GbDesignView, RbDesignViewFront, DockStyle.Left, 55, "[RbDesignViewFront]")
+        Place(GbDesignView, BtnCopyTemplate, DockStyle.Left, 80, "[BtnCopyTemplate]")
+        Place(GbDesignView, BtnNewTemplate, DockStyle.Left, 80, "[BtnNewTemplate]")
+        Place(GbDesignView, CboDesignTemplate, DockStyle.Left, 120)
+        Place(GbDesignView, LblDesignTemplate, DockStyle.Left, 60, "[LblDesignTemplate]")
         Place(PnlDesignCard, GbDesignView, DockStyle.Top, 48, "[GbDesignView]")
         Place(PnlEditStaticText, TxtStaticBarcode, DockStyle.Top)
         Place(PnlEditStaticText, TxtStaticText, DockStyle.Top)
@@ -249,10 +251,16 @@ Partial Public Class EspressoForm
             AddHandler lb.QueryContinueDrag, AddressOf HandleQueryContinueDrag
             AddHandler lb.DragOver, AddressOf HandleDragOverPosition
         Next
-        AddHandler LbStaticFields.SelectedIndexChanged, AddressOf OnSourceSelectionChanged
-        AddHandler LbDynamicFields.SelectedIndexChanged, AddressOf OnTargetSelectionChanged
-        AddHandler LbStaticFields.DoubleClick, AddressOf EditMergedFields
-        AddHandler LbDynamicFields.DoubleClick, AddressOf EditField
+        AddHandler LbStaticFields.SelectedIndexChanged, AddressOf OnTargetSelectionChanged
+        AddHandler LbDynamicFields.SelectedIndexChanged, AddressOf OnSourceSelectionChanged
+        AddHandler LbStaticFields.DoubleClick, AddressOf EditField
+        AddHandler LbDynamicFields.DoubleClick, AddressOf EditMergedFields
+        AddHandler BtnAddFieldStatic.Click, Sub() EditField()
+        AddHandler BtnAddFieldVariable.Click, AddressOf AddField
+        AddHandler MiFieldDefinitionDelete.Click, AddressOf ResetFieldSelection
+        AddHandler BtnNewTemplate.Click, AddressOf CreateNewTemplate
+        AddHandler CcDesign.TemplateProperties, AddressOf EditTemplate
+        AddHandler GbEditStaticData.Leave, AddressOf SaveFieldValue
         AddHandler PbDeleteField.DragEnter, AddressOf HandleDragEnterEffect
         AddHandler PbDeleteField.DragOver, AddressOf HandleDragOverCopy
         AddHandler PbDeleteField.DragLeave, AddressOf OnDragLeaveRefresh

@@ -484,7 +484,7 @@ Partial Public Class EspressoForm
 
     Friend ReadOnly Property lstSecondaryFields As ListBox
         Get
-            Return LbStaticFields
+            Return LbDynamicFields
         End Get
     End Property
 
@@ -496,7 +496,7 @@ Partial Public Class EspressoForm
 
     Friend ReadOnly Property lstMergedFields As ListBox
         Get
-            Return LbStaticFields
+            Return LbDynamicFields
         End Get
     End Property
 
@@ -514,7 +514,7 @@ Partial Public Class EspressoForm
 
     Friend ReadOnly Property lstPrimaryFields As ListBox
         Get
-            Return LbDynamicFields
+            Return LbStaticFields
         End Get
     End Property
 
@@ -526,7 +526,7 @@ Partial Public Class EspressoForm
 
     Friend ReadOnly Property lstFields As ListBox
         Get
-            Return LbDynamicFields
+            Return LbStaticFields
         End Get
     End Property
 

@@ -191,7 +191,7 @@ Partial Public Class EspressoForm
 
 #Region " Selection "
 
-       Friend SelectedItems As ArrayList
+       Friend SelectedItems As New ArrayList
        Friend DataName As String
        Friend IsDropHintShown As Boolean
        ''' <summary>

@@ -357,6 +357,10 @@ Partial Public Class EspressoForm
 
             McFileNew = New MenuCommand(GetResource(1022))
             McFileNew.Description = GetResource(1023)
+            McNewTemplate = New MenuCommand("[McNewTemplate]", AddressOf CreateNewTemplate)
+            McTemplateSettings = New MenuCommand("[McTemplateSettings]", AddressOf EditTemplate)
+            McFileDeleteTemplate = New MenuCommand("[McFileDeleteTemplate]", AddressOf DeleteTemplate)
+            McFileNew.MenuCommands.AddRange(New MenuCommand() {McNewTemplate, McTemplateSettings, McFileDeleteTemplate})
 
             mcUpdate = New MenuCommand(GetResource(1024))
             mcUpdate.Description = GetResource(1025)

@@ -106,7 +106,9 @@ Public Class MainWindowTests
             Dim all As New List(Of MenuCommand)
             Collect(CType(Member(f, "MnuMain"), MenuControl).MenuCommands, all)
             Dim click As FieldInfo = GetType(MenuCommand).GetField("Click", Inner)
-            Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing).ToList()
+            ' The template menu's commands call their routines directly (DesignPageTests).
+            Dim templates As MenuCommandCollection = CType(Member(f, "McFileNew"), MenuCommand).MenuCommands
+            Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing AndAlso Not templates.Contains(c)).ToList()
             Assert.True(wired.Count >= 10, wired.Count.ToString())
             Assert.All(wired, Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
             ' The end of a scan shows the photo bar; any menu command's handler first hides it.

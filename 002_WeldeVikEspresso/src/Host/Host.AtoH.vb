@@ -92,7 +92,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class CardLoader
-        Public Shared ReadOnly LoadCard As Action(Of EspressoForm, String, CardCtl) = Sub(f, n, c) f.CopyCardFile(n, c)
+        Public Shared ReadOnly LoadCard As Action(Of EspressoForm, String, CardCtl) = Sub(f, n, c) f.LoadCard(n, c)
     End Class
 
     Friend NotInheritable Class CardLocator

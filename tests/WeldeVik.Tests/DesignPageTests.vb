@@ -1,0 +1,229 @@
+Imports System.Collections.Generic
+Imports System.Linq
+Imports System.Windows.Forms
+Imports Crownwood.Magic.Menus
+Imports WeldeVik.Controls
+Imports WeldeVik.Drawing.IsiDraw
+Imports WeldeVik.Espresso
+Imports FD = WeldeVik.Espresso.Routines.FieldDescriptor
+
+''' <summary>The design page's jobs run from the window's own buttons, lists, menus and card, behind the licence.</summary>
+Public Class DesignPageTests
+
+    ''' <summary>Each dialog the window raises on top gets the next answer (records it); with no answer left it is closed.</summary>
+    Private Shared Function Reply(ByVal seen As List(Of String), ByVal ParamArray answers() As Action(Of Form)) As Timer
+        Dim t As New Timer With {.Interval = 100}
+        Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+        Dim n As Integer = 0
+        Dim busy As Boolean = False
+        AddHandler t.Tick, Sub()
+                               Dim d As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) Not TypeOf x Is EspressoForm AndAlso Not before.Contains(x))
+                               If busy OrElse d Is Nothing OrElse d.DialogResult <> DialogResult.None Then Return
+                               seen.Add(d.GetType().Name & ":" & d.Text)
+                               n += 1
+                               ' Answered after the tick, so a message box the answer raises gets its own turn.
+                               Dim a As Action(Of Form) = If(n <= answers.Length, answers(n - 1), Dismiss)
+                               busy = True
+                               d.BeginInvoke(New Action(Sub()
+                                                            busy = False
+                                                            a(d)
+                                                        End Sub))
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    Private Shared Function Field(ByVal name As String, ByVal save As Boolean, Optional ByVal type As String = Nothing) As Action(Of Form)
+        Return Sub(d)
+                   Dim a As AddEditField = CType(d, AddEditField)
+                   a.FieldTextBox.Text = name
+                   If type IsNot Nothing Then a.FieldDataType = type
+                   If save Then DialogTests.Click(a.SaveButton)
+               End Sub
+    End Function
+
+    Private Shared Function Template(ByVal name As String) As Action(Of Form)
+        Return Sub(d)
+                   Dim a As AddTemplate = CType(d, AddTemplate)
+                   a.TemplateName = name
+                   a.CardType = CardType.CR80_PVC
+                   a.CardLayout = CardLayout.Landscape
+                   DialogTests.Click(a.OkButton)
+               End Sub
+    End Function
+
+    Private Shared ReadOnly Yes As Action(Of Form) = Sub(d) d.DialogResult = DialogResult.Yes
+    Private Shared ReadOnly Dismiss As Action(Of Form) = Sub(d) d.Close()
+
+    Private Shared Function Items(ByVal lb As ListBox) As List(Of FD)
+        Return lb.Items.Cast(Of FD)().ToList()
+    End Function
+
+    <Fact>
+    Public Sub FieldButtonsAddAStaticAndAVariableFieldAndTheStaticValueIsKept()
+        Dim seen As New List(Of String)
+        Dim links As ArrayList = Nothing
+        Dim badge As Action(Of Form) = Sub(d)
+                                           links = CType(d, AddEditField).LinkedFieldsList.StaticItems
+                                           Field("Badge", True)(d)
+                                       End Sub
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Field("", True), Dismiss, Field("Motto", True), badge)
+            f.Show()
+            Application.DoEvents()
+            ' The variable list is filled through hidden literals (LoadFieldsFromDataSet); one field stands in for it.
+            f.LbDynamicFields.Items.Add(New FD("Name", FD.FieldDataTypes.Text, False, False, 1))
+            f.BtnAddFieldStatic.PerformClick()
+            f.BtnAddFieldVariable.PerformClick()
+            Assert.Equal({"Motto"}, Items(f.LbStaticFields).Select(Function(x) x.Name))
+            Assert.True(Items(f.LbStaticFields)(0).IsStatic)
+            Dim added As FD = Items(f.LbDynamicFields)(1)
+            Assert.Equal({"Badge", "False", "2"}, {added.Name, added.IsStatic.ToString(), added.Order.ToString()})
+            ' A new variable field may link (as a conditional) the static fields.
+            Assert.Equal({"Motto"}, links.Cast(Of String)())
+            Assert.StartsWith("AddEditField", seen(0))
+            Assert.StartsWith("MessageBoxForm", seen(1))
+            ' The static value editor shows the static field; a value typed there is kept when the editor is left.
+            f.LbStaticFields.SelectedIndex = 0
+            Assert.True(f.GbEditStaticData.Visible)
+            f.TxtStaticText.Text = "Hello"
+            DialogTests.Raise(f.GbEditStaticData, "OnLeave", EventArgs.Empty)
+            Assert.Equal("Hello", Items(f.LbStaticFields)(0).Caption)
+            ' Each static field shows its own value (an empty one too).
+            f.LbStaticFields.Items.Add(New FD("Note", FD.FieldDataTypes.Text, True, False, 0))
+            f.LbStaticFields.SelectedIndex = 1
+            Assert.Equal("", f.TxtStaticText.Text)
+            f.LbStaticFields.SelectedIndex = 0
+            Assert.Equal("Hello", f.TxtStaticText.Text)
+        End Using
+        Assert.Equal(4, seen.Count)
+    End Sub
+
+    <Fact>
+    Public Sub EachListEditsItsOwnFieldsAndDeletesAndMovesThem()
+        Dim seen As New List(Of String)
+        Dim conditional As New List(Of Boolean)
+        Dim edit = Function(name As String, type As String) New Action(Of Form)(Sub(d)
+                                                                                   conditional.Add(CType(d, AddEditField).ConditionalTypeRadio.Enabled)
+                                                                                   Field(name, True, type)(d)
+                                                                               End Sub)
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, edit("Slogan", Nothing), edit("A", "BarCode"), Yes)
+            f.Show()
+            Application.DoEvents()
+            f.LbStaticFields.Items.Add(New FD("Motto", FD.FieldDataTypes.Text, True, False, 0))
+            For Each n As String In {"A", "B", "C"}
+                f.LbDynamicFields.Items.Add(New FD(n, FD.FieldDataTypes.Text, False, False, f.LbDynamicFields.Items.Count + 1))
+            Next
+            f.LbStaticFields.SelectedIndex = 0
+            DialogTests.Raise(f.LbStaticFields, "OnDoubleClick", EventArgs.Empty)
+            f.LbDynamicFields.SelectedIndex = 0
+            DialogTests.Raise(f.LbDynamicFields, "OnDoubleClick", EventArgs.Empty)
+            Assert.Equal({False, True}, conditional)
+            Assert.Equal("Slogan", Items(f.LbStaticFields)(0).Name)
+            Assert.Equal(FD.FieldDataTypes.BarCode, Items(f.LbDynamicFields)(0).DataType)
+            ' Move up, then down: the orders follow the places.
+            f.LbDynamicFields.SelectedIndex = 2
+            f.MiFieldDefinitionMoveUp.PerformClick()
+            Assert.Equal({"C2", "B3"}, Items(f.LbDynamicFields).Skip(1).Select(Function(x) x.Name & x.Order))
+            f.MiFieldDefinitionMoveDown.PerformClick()
+            Assert.Equal({"B2", "C3"}, Items(f.LbDynamicFields).Skip(1).Select(Function(x) x.Name & x.Order))
+            ' Delete from the list's menu, after a Yes.
+            f.LbStaticFields.SelectedIndex = 0
+            f.MiFieldDefinitionDelete.PerformClick()
+            Assert.Empty(f.LbStaticFields.Items)
+        End Using
+        Assert.Equal(3, seen.Count)
+    End Sub
+
+    ''' <summary>Runs body with a new temporary folder as the data and template folders; both are put back after.</summary>
+    Private Shared Sub InFolder(ByVal body As Action(Of String))
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "design_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim data As String = Routines.DefaultFilePath, export As String = Routines.ExportFilePath
+        Routines.DefaultFilePath = dir : Routines.ExportFilePath = dir
+        Try
+            body(dir)
+        Finally
+            Routines.DefaultFilePath = data : Routines.ExportFilePath = export
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TemplatesAreMadeEditedAndDeletedWithNoFileWrittenOver()
+        Dim seen As New List(Of String)
+        InFolder(Sub(dir)
+                     Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Template("Card 2"), Dismiss, Template("Staff"), Template("Guest"), Dismiss, Yes)
+                         f.Show()
+                         Application.DoEvents()
+                         f.BtnNewTemplate.PerformClick()
+                         Assert.Equal("Staff", f.CcDesign.FileName)
+                         Dim saved As New CardCtl
+                         saved.SaveCard(dir, "Staff")
+                         Dim bytes As Byte() = File.ReadAllBytes(Path.Combine(dir, "Staff"))
+                         f.McTemplateSettings.OnClick(EventArgs.Empty)
+                         Assert.Equal("Guest", f.CcDesign.FileName)
+                         Assert.Equal(bytes, File.ReadAllBytes(Path.Combine(dir, "Staff")))
+                         Assert.Equal({"Staff"}, Directory.GetFiles(dir).Select(Function(x) Path.GetFileName(x)))
+                         ' The card's template properties open the same dialog (dismissed here).
+                         f.CcDesign.mnuItemCardProperties_Click(f.CcDesign, EventArgs.Empty)
+                         Assert.Equal("AddTemplate:[296]", seen(4))
+                         f.McFileDeleteTemplate.OnClick(EventArgs.Empty)
+                         Assert.Equal("", f.CcDesign.FileName)
+                         Assert.False(f.CcDesign.Enabled)
+                     End Using
+                 End Sub)
+        Assert.Equal(6, seen.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ShapesLandUnderThePointerAndAStaticImageLoads()
+        Dim seen As New List(Of String)
+        InFolder(Sub(dir)
+                     Using b As New Bitmap(20, 20)
+                         b.Save(Path.Combine(dir, "logo.png"), Imaging.ImageFormat.Png)
+                     End Using
+                     Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
+                         f.Show()
+                         Application.DoEvents()
+                         Dim drop = Sub(o As DataObject)
+                                        Dim p As Point = f.CcDesign.PointToScreen(New Point(120, 90))
+                                        DialogTests.Raise(f.CcDesign, "OnDragDrop", New DragEventArgs(o, 0, p.X, p.Y, DragDropEffects.Copy, DragDropEffects.Copy))
+                                    End Sub
+                         Dim shape As New DataObject()
+                         shape.SetData(GetType(Routines.Shapes), Routines.Shapes.Rectangle)
+                         drop(shape)
+                         f.CcDesign.AddRectangle(New Point(120, 90), New RectangleF(0, 0, 1, 1), Color.Black, 1)
+                         Dim rects = f.CcDesign.Fields.OfType(Of Rect)().Where(Function(r) r.GetType() Is GetType(Rect)).ToList()
+                         Assert.Equal(2, rects.Count)
+                         Assert.Equal(rects(0).Location, rects(1).Location)
+                         ' A static image field dropped on the card loads its picture from the data folder.
+                         Dim logo As New FD("Logo", FD.FieldDataTypes.Image, True, False, 0)
+                         logo.Caption = "logo.png"
+                         Dim image As New DataObject()
+                         image.SetData(GetType(FD()), New FD() {logo})
+                         drop(image)
+                         Assert.NotNull(f.CcDesign.Fields.OfType(Of ImageRect)().Single().image)
+                     End Using
+                 End Sub)
+        Assert.Empty(seen)
+    End Sub
+
+    <Fact>
+    Public Sub TrackBarsViewRadiosAndSelectedFieldsWork()
+        Dim seen As New List(Of String)
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
+            f.Show()
+            Application.DoEvents()
+            f.TbFrontBackground.Value = 5
+            f.TbBackBackground.Value = 5
+            Assert.True(f.RbDesignViewBoth.Right <= f.GbDesignView.ClientSize.Width, f.RbDesignViewBoth.Right.ToString())
+            Dim item As New ListViewItem("Name") With {.Tag = New FD("Name", FD.FieldDataTypes.Text, False, False, 1)}
+            f.LvSelectedFields.Items.Add(item)
+            item.Selected = True
+            Application.DoEvents()
+            Assert.Equal({item}, f.SelectedItems.Cast(Of ListViewItem)())
+        End Using
+        Assert.Empty(seen)
+    End Sub
+
+End Class
