@@ -106,7 +106,9 @@ Public Class MainWindowTests
             Dim all As New List(Of MenuCommand)
             Collect(CType(Member(f, "MnuMain"), MenuControl).MenuCommands, all)
             Dim click As FieldInfo = GetType(MenuCommand).GetField("Click", Inner)
-            Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing).ToList()
+            ' The template menu's commands call their routines directly (DesignPageTests).
+            Dim templates As MenuCommandCollection = CType(Member(f, "McFileNew"), MenuCommand).MenuCommands
+            Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing AndAlso Not templates.Contains(c)).ToList()
             Assert.True(wired.Count >= 10, wired.Count.ToString())
             ' The licence commands run their routines directly (EspressoForm.31); the others go through OnMenuCommandClick.
             Assert.All(wired.Where(Function(c) Not c.Text.StartsWith("[txtHelpUpdate")), Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
