@@ -408,9 +408,11 @@ Partial Public Class EspressoForm
         Return target IsNot Nothing AndAlso target Is CcDesign AndAlso Not IsCardLocked
     End Function
 
+    ' Hiding the designer leaves the card enabled: CreateNewTemplate enables the design card just before its values load.
     Private Sub ShowDesigner(ByVal target As CardCtl, ByVal show As Boolean)
-        target.EditMode = show
-        If show Then TabMain.SelectedTab = PgDesign
+        If Not show Then Return
+        target.EditMode = True
+        TabMain.SelectedTab = PgDesign
     End Sub
 
     Private Function KeyColumnNamesMatch(ByVal target As CardCtl, ByVal fieldKey As String) As Boolean

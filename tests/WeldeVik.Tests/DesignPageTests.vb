@@ -157,6 +157,7 @@ Public Class DesignPageTests
                          Application.DoEvents()
                          f.BtnNewTemplate.PerformClick()
                          Assert.Equal("Staff", f.CcDesign.FileName)
+                         Assert.True(f.CcDesign.Enabled, "the new template's card is designed")
                          Dim saved As New CardCtl
                          saved.SaveCard(dir, "Staff")
                          Dim bytes As Byte() = File.ReadAllBytes(Path.Combine(dir, "Staff"))
