@@ -63,6 +63,13 @@ Public Class StartTests
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
         Assert.True(t.Join(60000), "the job did not return")
+        ' Under Mono the job's closing quit is posted to the toolkit's shared parent window, which is this thread's:
+        ' a short modal loop here takes it, so the next dialog a test opens is not ended by it.
+        Using d As New Form With {.ShowInTaskbar = False, .Opacity = 0}, tm As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler tm.Tick, Sub() d.Close()
+            tm.Start()
+            d.ShowDialog()
+        End Using
         If err IsNot Nothing Then Throw New Exception("in the job", err)
         Assert.DoesNotContain(shown, Function(n) n.StartsWith("ErrorForm"))
     End Sub
