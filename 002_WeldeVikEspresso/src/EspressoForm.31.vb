@@ -18,16 +18,16 @@ Partial Public Class EspressoForm
   ''' </summary>
   Private WithEvents WebForumItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents HelpWebSiteItem As Crownwood.Magic.Menus.MenuCommand
-  Private WithEvents TiffFormatItem As Crownwood.Magic.Menus.MenuCommand
+  Friend WithEvents TiffFormatItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents HelpAboutItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents HelpUpdateRegInfoItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents HelpUpdateLicenseItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents HelpUpdateAppItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents ImageFormatItem As Crownwood.Magic.Menus.MenuCommand
-  Private WithEvents JpegFormatItem As Crownwood.Magic.Menus.MenuCommand
-  Private WithEvents GifFormatItem As Crownwood.Magic.Menus.MenuCommand
-  Private WithEvents BmpFormatItem As Crownwood.Magic.Menus.MenuCommand
-  Private WithEvents PngFormatItem As Crownwood.Magic.Menus.MenuCommand
+  Friend WithEvents JpegFormatItem As Crownwood.Magic.Menus.MenuCommand
+  Friend WithEvents GifFormatItem As Crownwood.Magic.Menus.MenuCommand
+  Friend WithEvents BmpFormatItem As Crownwood.Magic.Menus.MenuCommand
+  Friend WithEvents PngFormatItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents HelpSeparatorItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents ReportBugItem As Crownwood.Magic.Menus.MenuCommand
   Private WithEvents SuggestFeatureItem As Crownwood.Magic.Menus.MenuCommand
@@ -352,6 +352,8 @@ Partial Public Class EspressoForm
 
       ' add fonts and language commands all types
       Menus.mnuAddRange(Menus.mnuGet(Menus.mnuGet(mc)(txtOptions)), New Crownwood.Magic.Menus.MenuCommand() {mcOptionsLanguage})
+      ' A click on Options only opens its submenus: a leaf beside them runs the Options branch.
+      Menus.mnuAddRange(mcOptions, New Crownwood.Magic.Menus.MenuCommand() {New Crownwood.Magic.Menus.MenuCommand(txtOptions, AddressOf OnMenuCommandClick)})
 
 #End Region
 

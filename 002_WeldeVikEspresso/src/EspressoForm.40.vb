@@ -339,6 +339,7 @@ Partial Public Class EspressoForm
             Catch ex As Exception
                 ImageFormat = Imaging.ImageFormat.Jpeg
             End Try
+            SyncFormatMenu()
             defaults = New Routines.EspressoState()
             LogThis(ActivityLogMessages.Separators)
             ' Cleared first so split positions from a previous document do not survive.

@@ -18,15 +18,17 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
+    ' The window builds no toolbars: detached ones take the state ValidateLicense sets.
+    Private ReadOnly NoToolbarPrimary As New ToolStrip, NoToolbarSecondary As New ToolStrip
     Friend ReadOnly Property ToolbarPrimary As Control
         Get
-            Return MnuMain
+            Return NoToolbarPrimary
         End Get
     End Property
 
     Friend ReadOnly Property ToolbarSecondary As Control
         Get
-            Return PnlEditCenterBottom
+            Return NoToolbarSecondary
         End Get
     End Property
 

@@ -180,7 +180,8 @@ Partial Public Class EspressoForm
         GrdAllCardHolders.DataRowTemplateStyles.Add(AllCardHoldersStyle)
         GrdAllCardHolders.ContextMenu = CtxAllCardHolders
         LbStaticFields.ContextMenu = CtxFieldDefinition : LbDynamicFields.ContextMenu = CtxFieldDefinition
-        CcDesign.ContextMenu = CtxCardViewModeDesign : CcPrint.ContextMenu = CtxCardViewModePrint
+        ' The cards replace their own context menus, so the view-mode menus sit on the groups that hold the view radios.
+        GbDesignView.ContextMenu = CtxCardViewModeDesign : GbPrintView.ContextMenu = CtxCardViewModePrint
         For Each c As Control In New Control() {CcDesign, PbDeleteField, PnlFrontBackground, PnlBackBackground, LvShapes, LvSelectedFields, LvSelectedStaticFields, PbStaticImage}
             c.AllowDrop = True
         Next

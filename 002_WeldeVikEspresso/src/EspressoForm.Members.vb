@@ -19,8 +19,8 @@ Partial Public Class EspressoForm
     Friend Const txtFileIDProperties As String = "[txtFileIDProperties]"
     Friend Const txtFileImportFPFiles As String = "[txtFileImportFPFiles]"
     Friend Const txtFileImportFingerPrintDigits As String = "[txtFileImportFingerPrintDigits]"
-    Friend Const txtFileImportImages As String = "[txtFileImportImages]"
-    Friend Const txtFileNew As String = "[txtFileNew]"
+    Friend Const txtFileImportImages As String = "[1074]"
+    Friend Const txtFileNew As String = "[1051]"
     Friend Const txtFileNotes As String = "[txtFileNotes]"
     Friend Const txtFileOpenDB As String = "[1057]"
     Friend Const txtFileOpenImportFolder As String = "[txtFileOpenImportFolder]"
@@ -41,8 +41,8 @@ Partial Public Class EspressoForm
     Friend Const txtHelpUpdateLicense As String = "[txtHelpUpdateLicense]"
     Friend Const txtHelpUpdateRegInfo As String = "[txtHelpUpdateRegInfo]"
     Friend Const txtHelpVideos As String = "[txtHelpVideos]"
-    Friend Const txtHelpWebForum As String = "[txtHelpWebForum]"
-    Friend Const txtHelpWebSite As String = "[txtHelpWebSite]"
+    Friend Const txtHelpWebForum As String = "[1102]"
+    Friend Const txtHelpWebSite As String = "[1100]"
     Friend Const txtImageFormatBMP As String = "[txtImageFormatBMP]"
     Friend Const txtImageFormatGIF As String = "[txtImageFormatGIF]"
     Friend Const txtImageFormatJPEG As String = "[txtImageFormatJPEG]"
@@ -233,6 +233,7 @@ Partial Public Class EspressoForm
             Case txtHelpWebForum : WebForumItem = cmd
             Case txtHelpWebSite : HelpWebSiteItem = cmd
             Case txtHelpAbout : HelpAboutItem = cmd
+            Case "Reset SUPPORT SPIN 2 to trial mode" : mcResetPrivateLicense = cmd
             Case txtUpdatesUpdate : mcUpdatesUpdate = cmd
             Case txtUpdatesUpgrade : mcUpdatesUpgrade = cmd
             Case txtSystemLanguage : mcOptionSystemLanguage = cmd : mcOptionsLanguage = cmd

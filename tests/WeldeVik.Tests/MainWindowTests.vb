@@ -117,7 +117,7 @@ Public Class MainWindowTests
             GetType(EspressoForm).GetMethod("EndingScan", Inner).Invoke(f, Nothing)
             Dim bar = Application.OpenForms.OfType(Of AcquireImage)().Single(Function(a) Not others.Contains(a))
             Assert.True(bar.Visible)
-            wired.First(Function(c) c.Text = "[txtFileNew]").OnClick(EventArgs.Empty)
+            wired.First(Function(c) c.Text = "[txtFileCloseDataBase]").OnClick(EventArgs.Empty)
             Assert.False(bar.Visible)
             CType(Member(f, "CboDesignTemplate"), ComboBox).Items.Add("[t]")
             CType(Member(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedTab = CType(Member(f, "PgData"), Crownwood.Magic.Controls.TabPage)
@@ -161,7 +161,8 @@ Public Class MainWindowTests
             f.Show()
             Dim all As New List(Of MenuCommand)
             Collect(CType(Member(f, "MnuMain"), MenuControl).MenuCommands, all)
-            Dim run = Sub(text As String) all.First(Function(c) c.Text = text).OnClick(EventArgs.Empty)
+            ' A click runs only a command without a submenu (the menu bar stand-in opens the submenu instead).
+            Dim run = Sub(text As String) all.First(Function(c) c.Text = text AndAlso c.MenuCommands.Count = 0).OnClick(EventArgs.Empty)
             ' Help > About shows the About form; Options shows the settings table (both closed by Watch).
             run("[66]")
             Assert.Equal({"About"}, seen.Select(Function(s) s.Split(":"c)(0)))

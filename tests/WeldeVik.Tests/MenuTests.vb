@@ -95,6 +95,8 @@ Public Class MenuTests
                                                Menu(f, "[txtHelpUpdateApp]").OnClick(EventArgs.Empty)
                                                Menu(f, "[txtHelpUpdateLicense]").OnClick(EventArgs.Empty)
                                            End Sub)
+                ' Update App's licence validation leaves the menu bar and the data page's buttons usable.
+                Assert.True(CType(MainWindowTests.Member(f, "MnuMain"), Control).Enabled AndAlso CType(MainWindowTests.Member(f, "PnlEditCenterBottom"), Control).Enabled)
                 Menu(f, "[txtHelpUpdateRegInfo]").OnClick(EventArgs.Empty)
             End Using
             Assert.Equal(3, log.Split({"refused to activate"}, StringSplitOptions.None).Length - 1)
@@ -151,6 +153,15 @@ Public Class MenuTests
             Assert.Equal(1, CInt(grid.DataRows.Count))
             Assert.Equal("Ann", ds.Tables("Records").Rows.Cast(Of DataRow)().Single()("Name"))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImageFormatCommands_CheckTheFormatAStateApplies()
+        Watched(Sub(f)
+                    Dim state As New Routines.EspressoState With {.DefaultImageFormat = "Png"}
+                    GetType(EspressoForm).GetMethod("ApplyState", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(f, {state})
+                    Assert.Equal({"[txtImageFormatPNG]"}, Menu(f, "[txtImageFormats]").MenuCommands.Cast(Of MenuCommand)().Where(Function(c) c.Checked).Select(Function(c) c.Text))
+                End Sub)
     End Sub
 
     <Fact>

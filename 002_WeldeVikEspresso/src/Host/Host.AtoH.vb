@@ -270,11 +270,11 @@ Namespace Host
         Public Shared ReadOnly GetDirectShowCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.DirectShowMenuItem
         Public Shared ReadOnly GetTwainCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.TwainMenuItem
         Public Shared ReadOnly GetToggleCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.PrintPreviewMenuItem
-        Public Shared ReadOnly GetFormatCommand1 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.JpegFormatCommand
-        Public Shared ReadOnly GetFormatCommand2 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.GifFormatCommand
-        Public Shared ReadOnly GetFormatCommand3 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.BmpFormatCommand
-        Public Shared ReadOnly GetFormatCommand4 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McImageFormatPng
-        Public Shared ReadOnly GetFormatCommand5 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.McImageFormatTiff
+        Public Shared ReadOnly GetFormatCommand1 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.JpegFormatItem
+        Public Shared ReadOnly GetFormatCommand2 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.GifFormatItem
+        Public Shared ReadOnly GetFormatCommand3 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.BmpFormatItem
+        Public Shared ReadOnly GetFormatCommand4 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.PngFormatItem
+        Public Shared ReadOnly GetFormatCommand5 As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.TiffFormatItem
         Public Shared ReadOnly GetModeButton As Func(Of EspressoForm, Control) = Function(f) f.CcPrint
     End Class
 
