@@ -238,9 +238,11 @@ Partial Public Class EspressoForm
             Return BtnDataView
         End Get
     End Property
+    ' The window has no cancel button: a detached one takes the state the field lists give it.
+    Private ReadOnly NoCancelButton As New Button
     Friend ReadOnly Property btnCancel As Button
         Get
-            Return BtnAddFieldStatic
+            Return NoCancelButton
         End Get
     End Property
     Friend ReadOnly Property btnPrevRecord As Button

@@ -85,6 +85,7 @@ Public Class DesignPageTests
             ' The static value editor shows the static field; a value typed there is kept when the editor is left.
             f.LbStaticFields.SelectedIndex = 0
             Assert.True(f.GbEditStaticData.Visible)
+            Assert.True(f.BtnAddFieldStatic.Enabled, "a static field's selection leaves Add static enabled")
             f.TxtStaticText.Text = "Hello"
             DialogTests.Raise(f.GbEditStaticData, "OnLeave", EventArgs.Empty)
             Assert.Equal("Hello", Items(f.LbStaticFields)(0).Caption)
@@ -171,6 +172,7 @@ Public Class DesignPageTests
                          f.McFileDeleteTemplate.OnClick(EventArgs.Empty)
                          Assert.Equal("", f.CcDesign.FileName)
                          Assert.False(f.CcDesign.Enabled)
+                         Assert.True(f.GbDesignView.Enabled, "New, the template list and the view radios stay usable")
                      End Using
                  End Sub)
         Assert.Equal(6, seen.Count)

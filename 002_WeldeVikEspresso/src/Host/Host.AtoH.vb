@@ -541,7 +541,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class GroupBoxProvider
-        Public Shared ReadOnly GetAttributesGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbDesignView
+        Public Shared ReadOnly GetAttributesGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbEditStaticData
         Public Shared ReadOnly GetFieldsGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbEditStaticData
         Public Shared ReadOnly ctk As Func(Of EspressoForm, GroupBox) = Function(f) f.GbFrontBackground
         Public Shared ReadOnly ctl As Func(Of EspressoForm, GroupBox) = Function(f) f.GbBackBackground
