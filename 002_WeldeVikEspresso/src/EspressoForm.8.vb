@@ -177,6 +177,16 @@ Partial Public Class EspressoForm
 
 #Region " Methods: Image frame drag and drop handlers "
 
+    ' A press on a field list records the entry under the pointer and the press point; the release clears them.
+    Private Sub RecordDragPress(ByVal eventSender As Object, ByVal eventArgs As MouseEventArgs)
+        Me.PreviewPage = CType(eventSender, ListBox).IndexFromPoint(eventArgs.Location)
+        PreviewOffset = eventArgs.Location
+    End Sub
+    Private Sub ClearDragPress(ByVal eventSender As Object, ByVal eventArgs As MouseEventArgs)
+        Me.PreviewPage = -1
+        PreviewOffset = New Point(-1, -1)
+    End Sub
+
     Private Sub HandleMouseMoveForDrag(ByVal eventSender As Object, ByVal eventArgs As MouseEventArgs)
         Dim locBmp As Bitmap = Nothing
         Dim locGraphics As Graphics = Nothing
@@ -291,6 +301,8 @@ Partial Public Class EspressoForm
         drEffect = DragDropEffects.Move
         ' Blocks until the item is dropped or the drag is cancelled.
         drEffect = locListBox.DoDragDrop(theImageFrameText, drEffect)
+        ' Mono's list follows the pointer with the selection during the drag; the dragged entry is the one removed.
+        locListBox.SelectedIndex = theItemIndex
 
         ' EndDrag pairs only with a BeginDrag that succeeded.
         If DragActive Then ImageList_EndDrag()

@@ -248,6 +248,8 @@ Partial Public Class EspressoForm
             AddHandler p.Paint, AddressOf OnPanelPaint
         Next
         For Each lb As ListBox In New ListBox() {LbStaticFields, LbDynamicFields}
+            AddHandler lb.MouseDown, AddressOf RecordDragPress
+            AddHandler lb.MouseUp, AddressOf ClearDragPress
             AddHandler lb.MouseMove, AddressOf HandleMouseMoveForDrag
             AddHandler lb.QueryContinueDrag, AddressOf HandleQueryContinueDrag
             AddHandler lb.DragOver, AddressOf HandleDragOverPosition

@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Linq
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports Crownwood.Magic.Menus
 Imports WeldeVik.Controls
@@ -209,6 +210,30 @@ Public Class DesignPageTests
                      End Using
                  End Sub)
         Assert.Empty(seen)
+    End Sub
+
+    <Fact>
+    Public Sub AFieldListDragTakesTheEntryPressedEachTime()
+        Using f As EspressoForm = MainWindowTests.OpenWindow()
+            f.Show()
+            For Each n As String In {"Name", "Photo"}
+                f.LbStaticFields.Items.Add(New FD(n, FD.FieldDataTypes.Text, True, False, 0))
+            Next
+            Application.DoEvents()
+            ' The button's release, queued for the drag's own loop (Mono's window system), ends each drag over no target.
+            Dim post As MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethods(BindingFlags.Static Or BindingFlags.NonPublic).First(Function(m) m.Name = "PostMessage" AndAlso m.GetParameters().Length = 4)
+            Dim p As Point = f.LbStaticFields.GetItemRectangle(1).Location + New Size(5, 2)
+            For i As Integer = 1 To 2
+                ' A press selects the entry under the pointer; a move of 20 pixels starts the drag.
+                f.LbStaticFields.SelectedIndex = 1
+                post.Invoke(Nothing, {f.LbStaticFields.Handle, [Enum].ToObject(post.GetParameters()(1).ParameterType, &H202), IntPtr.Zero, IntPtr.Zero})
+                DialogTests.Raise(f.LbStaticFields, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0))
+                DialogTests.Raise(f.LbStaticFields, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X + 20, p.Y, 0))
+                Assert.Equal(1, f.LbStaticFields.SelectedIndex)
+                Assert.Equal(-1, f.PreviewPage)
+                Application.DoEvents()
+            Next
+        End Using
     End Sub
 
     <Fact>
