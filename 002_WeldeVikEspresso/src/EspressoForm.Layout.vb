@@ -94,6 +94,8 @@ Partial Public Class EspressoForm
         Place(PnlDesignCardCenter, CcDesign, DockStyle.Fill)
         CcDesign.ImagePath = Routines.DefaultFilePath
         Place(PnlDesignCard, PnlDesignCardCenter, DockStyle.Fill)
+        ' A zoomed card keeps its size and scrolls in its panel.
+        PnlDesignCardCenter.AutoScroll = True
         Place(GbDesignView, RbDesignViewBoth, DockStyle.Left, 55, "[RbDesignViewBoth]")
         Place(GbDesignView, RbDesignViewBack, DockStyle.Left, 55, "[RbDesignViewBack]")
         Place(GbDesignView, RbDesignViewFront, DockStyle.Left, 55, "[RbDesignViewFront]")
@@ -133,6 +135,10 @@ Partial Public Class EspressoForm
         Place(GbFrontBackground, TbFrontBackground, DockStyle.Right, 110)
         Place(GbBackBackground, PnlBackBackground, DockStyle.Fill)
         Place(GbBackBackground, TbBackBackground, DockStyle.Right, 110)
+        ' The two zoom bars, in percent of the card's actual size.
+        For Each tb As TrackBar In New TrackBar() {TbFrontBackground, TbBackBackground}
+            tb.SetRange(10, 400) : tb.TickFrequency = 50 : tb.Value = 100
+        Next
         Place(PnlFieldsAndShapes, GbBackBackground, DockStyle.Bottom, 64, "[GbBackBackground]")
         Place(PnlFieldsAndShapes, GbFrontBackground, DockStyle.Bottom, 64, "[GbFrontBackground]")
         Place(PgDesign, PnlFieldsAndShapes, DockStyle.Right, 260)

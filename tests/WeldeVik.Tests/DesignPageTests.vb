@@ -237,13 +237,40 @@ Public Class DesignPageTests
     End Sub
 
     <Fact>
+    Public Sub ViewRadiosShowFrontBackOrBothAndSizeItemsScaleTheCard()
+        Dim seen As New List(Of String)
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
+            f.Show()
+            ' A template is open (the name CreateNewTemplate gives the card).
+            f.CcDesign.FileName = "Staff"
+            Dim back As CardCtl = f.CcDesign.BackSide
+            f.RbDesignViewBack.Checked = True
+            Application.DoEvents()
+            Assert.True(back.Visible AndAlso back.Parent Is f.PnlDesignCardCenter AndAlso back.Bounds = f.CcDesign.Bounds, "back over the front")
+            f.RbDesignViewBoth.Checked = True
+            Application.DoEvents()
+            Assert.True(back.Visible AndAlso back.Top >= f.CcDesign.Bottom AndAlso f.CcDesign.Height > 0, "back below the front")
+            f.RbDesignViewFront.Checked = True
+            Assert.False(back.Visible)
+            ' Large: twice the actual size.
+            f.MnuCardViewModeDesignBoth.PerformClick()
+            Assert.Equal(2, f.CcDesign.Zoom, 1)
+        End Using
+        Assert.Empty(seen)
+    End Sub
+
+    <Fact>
     Public Sub TrackBarsViewRadiosAndSelectedFieldsWork()
         Dim seen As New List(Of String)
         Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
             f.Show()
             Application.DoEvents()
-            f.TbFrontBackground.Value = 5
-            f.TbBackBackground.Value = 5
+            ' The front zoom bar sizes the card (200 = twice its actual size); the card keeps that size and scrolls in its panel.
+            f.TbFrontBackground.Value = 200
+            f.TbBackBackground.Value = 50
+            Application.DoEvents()
+            Assert.Equal(2, f.CcDesign.Zoom, 1)
+            Assert.True(f.PnlDesignCardCenter.HorizontalScroll.Visible)
             Assert.True(f.RbDesignViewBoth.Right <= f.GbDesignView.ClientSize.Width, f.RbDesignViewBoth.Right.ToString())
             Dim item As New ListViewItem("Name") With {.Tag = New FD("Name", FD.FieldDataTypes.Text, False, False, 1)}
             f.LvSelectedFields.Items.Add(item)

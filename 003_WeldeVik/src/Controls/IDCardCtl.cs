@@ -4444,7 +4444,7 @@ namespace WeldeVik.Controls
         public CardTemplate PageLayout { get { return CardTemplate; } }
         public new CardLayout Layout { get { return CardLayout; } set { CardLayout = value; } }
         public CardLayout LayoutMode { get { return CardLayout; } set { CardLayout = value; } }
-        public ViewMode ViewMode { get { return m_viewMode; } set { m_viewMode = value; Invalidate(); } }
+        public ViewMode ViewMode { get { return m_viewMode; } set { m_viewMode = value; ShowSides(value); Invalidate(); } }
         public ViewMode ActiveViewMode { get { return ViewMode; } set { ViewMode = value; } }
         public IsiObjectCollection Objects { get { return Fields; } }
 
@@ -4461,6 +4461,31 @@ namespace WeldeVik.Controls
         public CardCtl BackView { get { return BackSide; } }
 
         /// <summary>
+        /// Shows what a view mode asks for: the size modes scale the card (half, actual and double size);
+        /// the back modes show the back card over this one, the both modes show it below this one, the others hide it.
+        /// </summary>
+        void ShowSides(ViewMode mode)
+        {
+            if (mode == ViewMode.Small || mode == ViewMode.Medium || mode == ViewMode.Large)
+            {
+                Zoom = mode == ViewMode.Small ? 0.5F : mode == ViewMode.Medium ? 1 : 2;
+                return;
+            }
+            bool both = mode == ViewMode.ViewModeCells || mode == ViewMode.ViewModeMap || mode == ViewMode.DataGridView || mode == ViewMode.PreviewPane;
+            bool back = mode == ViewMode.ViewModeIDCard || mode == ViewMode.ViewModeCardExpress || mode == ViewMode.ImageView || mode == ViewMode.BackSideOnly || mode == ViewMode.BackOfCard;
+            bool show = Parent != null && (both || back);
+            BackSide.Visible = show;
+            if (!show) return;
+            Parent.Controls.Add(BackSide);
+            BackSide.CardType = CardType; BackSide.CardLayout = CardLayout;
+            BackSide.Dock = both ? DockStyle.Bottom : DockStyle.Fill;
+            BackSide.Height = Parent.ClientSize.Height / 2;
+            // Docking runs from the last child to the first: below this card, the back takes its edge first; over it, it covers it.
+            if (both) { BackSide.BringToFront(); BringToFront(); }
+            else { BringToFront(); BackSide.BringToFront(); }
+        }
+
+        /// <summary>
         /// Scale of the card on the control; setting it sizes the control to the card at that scale.
         /// </summary>
         public float Zoom
@@ -4468,6 +4493,10 @@ namespace WeldeVik.Controls
             get { using (Graphics g = CreateGraphics()) return GetGraphicsScale(g); }
             set
             {
+                // Undocked where it stands, the card keeps the size set here.
+                Point at = Location;
+                Dock = DockStyle.None;
+                Location = at;
                 using (Graphics g = CreateGraphics())
                 {
                     SizeF s = m_cardTemplate.m_cardSize.Size;
