@@ -15,6 +15,10 @@ Public Class CardCtlTests
             If x2 >= 0 Then OnMouseMove(New MouseEventArgs(MouseButtons.Left, 0, x2, y2, 0))
             OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, If(x2 >= 0, x2, x), If(y2 >= 0, y2, y), 0))
         End Sub
+        ''' <summary>A right-button press as the window system delivers it (the press captures the mouse).</summary>
+        Public Sub RightPress(x As Integer, y As Integer)
+            WndProc(Message.Create(Handle, &H204, New IntPtr(2), New IntPtr((y << 16) Or x)))
+        End Sub
         Public Function Key(k As Keys) As Boolean
             Return ProcessCmdKey(New Message(), k)
         End Function
@@ -162,6 +166,21 @@ Public Class CardCtlTests
     Private Shared Function All(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control)().SelectMany(Function(x) New Control() {x}.Concat(All(x)))
     End Function
+
+    <Fact>
+    Public Sub RightClickMenuLeavesNoMouseCapture()
+        Using f As New Form(), c As New TestCard()
+            f.Controls.Add(c)
+            f.Show()
+            c.AddObject(New Point(100, 100), New RectangleF(0, 0, 1, 1), Color.Black, 1, True)
+            ' The shape's menu is closed by hiding its window (Mono's menu), as a click elsewhere would.
+            Dim wnd As Reflection.FieldInfo = GetType(Menu).GetField("Wnd", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            AddHandler c.ContextMenuChanged, Sub() c.BeginInvoke(New Action(Sub() CType(wnd.GetValue(c.ContextMenu), Control).Hide()))
+            c.RightPress(120, 120)
+            Assert.NotNull(c.ContextMenu)
+            Assert.False(c.Capture)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub MultiFieldWritesSeparatorOnlyBetweenValues()

@@ -2543,6 +2543,8 @@ namespace WeldeVik.Controls
 
                 if (e.Button == MouseButtons.Right)
                 {
+                    // The menu takes the button's release; under Mono the card would keep the capture the press gave it.
+                    this.Capture = false;
                     Graphics g = CreateGraphics();
                     g.PageScale = this.Width / this.CardTemplate.CardSize.Width;
                     g.PageUnit = GraphicsUnit.Pixel;
