@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Linq
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports Crownwood.Magic.Menus
 Imports WeldeVik.Controls
@@ -85,6 +86,7 @@ Public Class DesignPageTests
             ' The static value editor shows the static field; a value typed there is kept when the editor is left.
             f.LbStaticFields.SelectedIndex = 0
             Assert.True(f.GbEditStaticData.Visible)
+            Assert.True(f.BtnAddFieldStatic.Enabled, "a static field's selection leaves Add static enabled")
             f.TxtStaticText.Text = "Hello"
             DialogTests.Raise(f.GbEditStaticData, "OnLeave", EventArgs.Empty)
             Assert.Equal("Hello", Items(f.LbStaticFields)(0).Caption)
@@ -171,6 +173,7 @@ Public Class DesignPageTests
                          f.McFileDeleteTemplate.OnClick(EventArgs.Empty)
                          Assert.Equal("", f.CcDesign.FileName)
                          Assert.False(f.CcDesign.Enabled)
+                         Assert.True(f.GbDesignView.Enabled, "New, the template list and the view radios stay usable")
                      End Using
                  End Sub)
         Assert.Equal(6, seen.Count)
@@ -210,13 +213,64 @@ Public Class DesignPageTests
     End Sub
 
     <Fact>
+    Public Sub AFieldListDragTakesTheEntryPressedEachTime()
+        Using f As EspressoForm = MainWindowTests.OpenWindow()
+            f.Show()
+            For Each n As String In {"Name", "Photo"}
+                f.LbStaticFields.Items.Add(New FD(n, FD.FieldDataTypes.Text, True, False, 0))
+            Next
+            Application.DoEvents()
+            ' The button's release, queued for the drag's own loop (Mono's window system), ends each drag over no target.
+            Dim post As MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethods(BindingFlags.Static Or BindingFlags.NonPublic).First(Function(m) m.Name = "PostMessage" AndAlso m.GetParameters().Length = 4)
+            Dim p As Point = f.LbStaticFields.GetItemRectangle(1).Location + New Size(5, 2)
+            For i As Integer = 1 To 2
+                ' A press selects the entry under the pointer; a move of 20 pixels starts the drag.
+                f.LbStaticFields.SelectedIndex = 1
+                post.Invoke(Nothing, {f.LbStaticFields.Handle, [Enum].ToObject(post.GetParameters()(1).ParameterType, &H202), IntPtr.Zero, IntPtr.Zero})
+                DialogTests.Raise(f.LbStaticFields, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0))
+                DialogTests.Raise(f.LbStaticFields, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X + 20, p.Y, 0))
+                Assert.Equal(1, f.LbStaticFields.SelectedIndex)
+                Assert.Equal(-1, f.PreviewPage)
+                Application.DoEvents()
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ViewRadiosShowFrontBackOrBothAndSizeItemsScaleTheCard()
+        Dim seen As New List(Of String)
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
+            f.Show()
+            ' A template is open (the name CreateNewTemplate gives the card).
+            f.CcDesign.FileName = "Staff"
+            Dim back As CardCtl = f.CcDesign.BackSide
+            f.RbDesignViewBack.Checked = True
+            Application.DoEvents()
+            Assert.True(back.Visible AndAlso back.Parent Is f.PnlDesignCardCenter AndAlso back.Bounds = f.CcDesign.Bounds, "back over the front")
+            f.RbDesignViewBoth.Checked = True
+            Application.DoEvents()
+            Assert.True(back.Visible AndAlso back.Top >= f.CcDesign.Bottom AndAlso f.CcDesign.Height > 0, "back below the front")
+            f.RbDesignViewFront.Checked = True
+            Assert.False(back.Visible)
+            ' Large: twice the actual size.
+            f.MnuCardViewModeDesignBoth.PerformClick()
+            Assert.Equal(2, f.CcDesign.Zoom, 1)
+        End Using
+        Assert.Empty(seen)
+    End Sub
+
+    <Fact>
     Public Sub TrackBarsViewRadiosAndSelectedFieldsWork()
         Dim seen As New List(Of String)
         Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
             f.Show()
             Application.DoEvents()
-            f.TbFrontBackground.Value = 5
-            f.TbBackBackground.Value = 5
+            ' The front zoom bar sizes the card (200 = twice its actual size); the card keeps that size and scrolls in its panel.
+            f.TbFrontBackground.Value = 200
+            f.TbBackBackground.Value = 50
+            Application.DoEvents()
+            Assert.Equal(2, f.CcDesign.Zoom, 1)
+            Assert.True(f.PnlDesignCardCenter.HorizontalScroll.Visible)
             Assert.True(f.RbDesignViewBoth.Right <= f.GbDesignView.ClientSize.Width, f.RbDesignViewBoth.Right.ToString())
             Dim item As New ListViewItem("Name") With {.Tag = New FD("Name", FD.FieldDataTypes.Text, False, False, 1)}
             f.LvSelectedFields.Items.Add(item)
