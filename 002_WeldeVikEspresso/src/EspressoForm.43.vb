@@ -282,7 +282,7 @@ Partial Public Class EspressoForm
     End Property
     Friend ReadOnly Property grpRecordDetails As Panel
         Get
-            Return PnlEditCenter
+            Return recordGroupBox
         End Get
     End Property
     Friend ReadOnly Property txtPrimary As TextBox
@@ -336,14 +336,16 @@ Partial Public Class EspressoForm
             Return CboDataEntryTemplate
         End Get
     End Property
+    ' The print page's controls for one selected record, which the window does not build: detached ones take their state.
+    Private ReadOnly NoRecordPanel As New Panel, NoRecordGroupBox As New Panel
     Friend ReadOnly Property recordPanel As Panel
         Get
-            Return PnlEditCenter
+            Return NoRecordPanel
         End Get
     End Property
     Friend ReadOnly Property recordGroupBox As Panel
         Get
-            Return PnlEditCenterBottom
+            Return NoRecordGroupBox
         End Get
     End Property
     Friend ReadOnly Property btnNext As Button

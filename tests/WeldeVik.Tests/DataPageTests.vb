@@ -174,6 +174,13 @@ Public Class DataPageTests
         Assert.Empty(seen)
     End Sub
 
+    <Fact> Public Sub PrintPageVisit_LeavesThePhotoButtonsShownAndEnabled()
+        Using f As EspressoForm = Open(Data(), 2)
+            CType(M(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedIndex = 1
+            Assert.True(Btn(f, "BtnAcquire").Visible And Btn(f, "BtnBrowse").Enabled)
+        End Using
+    End Sub
+
     <Fact> Public Sub Picker_ReturnsTheChosenItemsWithTheTagsTheirCallersSet()
         Using f As New ArchiveRestore()
             f.headers = {New ColumnHeader() With {.Text = "Code"}}
