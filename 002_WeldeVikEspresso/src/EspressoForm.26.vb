@@ -192,8 +192,8 @@ Partial Public Class EspressoForm
             ' With the record's FN.don in Tag, the next save takes the existing-record branch
             ' whenever that value is numeric and above -1.
             gridEdit.Tag = record(FN.don)
-            RebuildColumns(CurrentCard)
-            BindCardRecord(CurrentCard, CInt(record(FN.don)))
+            RebuildColumns(GetCurrentCard())
+            BindCardRecord(GetCurrentCard(), CInt(record(FN.don)))
 
         Catch ex As Exception
 

@@ -181,6 +181,17 @@ Public Class DataPageTests
         End Using
     End Sub
 
+    <Fact> Public Sub SaveOnSelectingARecord_BindsTheRecordsCardWithoutAFieldError()
+        Dim seen As New List(Of String), ds As DataSet = Data()
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
+            TypeNewRecord(f, "Cleo")
+            M(f, "GrdAllCardHolders").SelectedRows.Add(M(f, "GrdAllCardHolders").DataRows(0))
+            Assert.Equal("Cleo", ds.Tables("Records").Rows(2)("Name"))
+        End Using
+        ' Only the error reports of selecting a record remain (its blank cell name, EspressoForm.13.vb:313).
+        Assert.All(seen, Sub(s) Assert.EndsWith("[2060]", s))
+    End Sub
+
     <Fact> Public Sub Picker_ReturnsTheChosenItemsWithTheTagsTheirCallersSet()
         Using f As New ArchiveRestore()
             f.headers = {New ColumnHeader() With {.Text = "Code"}}
