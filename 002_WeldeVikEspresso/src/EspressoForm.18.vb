@@ -338,7 +338,7 @@ Partial Public Class EspressoForm
 
 #Region "Control Manipulations"
 
-    Friend Sub ClearFieldInputs()
+    Private Sub ClearFieldInputs()
 
         Me.textBoxEditText.Text = ""
         Me.barcodeEditText.Text = ""

@@ -43,7 +43,7 @@ Partial Public Class EspressoForm
     ''' Fills ficheGrid with one row for the key chooser, then one row per field described in the
     ''' tables table, laid out by the field's type.
     ''' </summary>
-    Private Sub BuildRowEditors(ByVal record As System.Data.DataRow)
+    Friend Sub BuildRowEditors(ByVal record As System.Data.DataRow)
         Try
             ' Tag stays "" while the grid is being built and after a failure; it is only set to
             ' Nothing or the record key once every row is built.

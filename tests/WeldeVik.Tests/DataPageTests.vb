@@ -133,7 +133,7 @@ Public Class DataPageTests
         Assert.Contains(seen, Function(s) s.StartsWith("DSCaptureForm:"))
     End Sub
 
-    <Fact> Public Sub ScanNewRecord_PutsTheScannedImageIntoTheNewRecordsPhotoField()
+    <Fact> Public Sub ScanNewRecord_StartsANewRecordForTheScannedImage()
         Dim seen As New List(Of String), ds As DataSet = Data()
         ds.Tables("Records").Columns.Add("Photo").DefaultValue = ""
         ds.Tables("Template_Composer_Fields").Rows.Add("Photo", "1", 0, 2, "Photo", "Back")
@@ -142,7 +142,9 @@ Public Class DataPageTests
                        Routines.PrinterName = d
                        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
                            MainWindowTests.SetMember(f, "ImageFormat", ImageFormat.Png)
-                           Btn(f, "BtnNewCardHolder").PerformClick()
+                           ' Eve is saved by selecting another record, and stays in the field grid.
+                           TypeNewRecord(f, "Eve")
+                           M(f, "GrdAllCardHolders").SelectedRows.Add(M(f, "GrdAllCardHolders").DataRows(0))
                            CType(M(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedIndex = 1
                            Application.DoEvents()
                            ' A click on the photo field's value cell makes it the field the image goes to.
@@ -157,6 +159,8 @@ Public Class DataPageTests
                            Next
                            ' The cell holds the saved file's name and the field's bounds.
                            Assert.StartsWith(Path.GetFileName(Directory.GetFiles(d).Single()), CStr(photo.Value))
+                           ' The branch started a new record for it: Eve keeps no photo.
+                           Assert.Equal("", M(f, "GrdDataEdit").DataRows(1).Cells("clocurhd").Value)
                        End Using
                        Routines.PrinterName = folder
                    End Sub)
