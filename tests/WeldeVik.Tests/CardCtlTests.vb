@@ -147,9 +147,17 @@ Public Class CardCtlTests
         c.Mouse(450, 400)
         c.Key(Keys.Delete)
         Assert.Equal(1, c.Fields.Count)
-        c.Mouse(101, 101)
+        ' The snapped left and top edges, drawn at the card's scale.
+        c.Mouse(104, 104)
         c.Key(Keys.Delete)
         Assert.Equal(0, c.Fields.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ZoomedCardIsDrawnAtItsScale()
+        Dim c As New TestCard()
+        c.Zoom = 2
+        Assert.Equal(c.BackGroundColor.ToArgb(), Render(c).GetPixel(c.Width * 3 \ 4, c.Height * 3 \ 4).ToArgb())
     End Sub
 
     <Fact>

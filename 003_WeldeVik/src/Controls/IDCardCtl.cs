@@ -1005,7 +1005,7 @@ namespace WeldeVik.Controls
             Trace.WriteLineIf(_trace, String.Format("IDCardCtl_Paint {0}", Name), "WeldeVik");
             System.Drawing.Graphics g = e.Graphics;
 
-            g.PageScale = GetGraphicsScale(g);
+            SetGraphicsScale(g);
             Trace.WriteLineIf(_trace, string.Format("PageScale={0}", g.PageScale), "WeldeVik");
 
             g.TextRenderingHint = m_textRenderingHint;
@@ -1390,7 +1390,7 @@ namespace WeldeVik.Controls
         Rectangle TransformForTransparentBackground()
         {
             Graphics g1 = this.CreateGraphics();
-            g1.PageScale = GetGraphicsScale(g1);
+            SetGraphicsScale(g1);
             SetDefaultGraphicsSettings(g1);
 
             g1.TranslateTransform(Margin, Margin);
@@ -1466,6 +1466,24 @@ namespace WeldeVik.Controls
             }
         }
        
+        /// <summary>
+        /// Sets the card's scale on g. libgdiplus ignores the page scale of inch and millimetre units,
+        /// so under Mono the scale goes into the world transform, which it applies.
+        /// </summary>
+        void SetGraphicsScale(Graphics g)
+        {
+            float scale = GetGraphicsScale(g);
+            if (IsiObject.OnMono) g.ScaleTransform(scale, scale);
+            else g.PageScale = scale;
+        }
+
+        /// <summary>Graphics.ResetTransform, keeping under Mono the card's scale that the transform carries there.</summary>
+        static void ResetTransform(Graphics g, Matrix scale)
+        {
+            if (IsiObject.OnMono) g.Transform = scale;
+            else g.ResetTransform();
+        }
+
         void SetDefaultGraphicsSettings(Graphics g)
         {
             if (m_gridUnits == GridUnits.Inch)
@@ -1480,6 +1498,7 @@ namespace WeldeVik.Controls
 
         void PaintCard(Graphics g, bool print)
         {
+            Matrix scale = g.Transform;
             try
             {
                 float cardWidth;
@@ -1559,7 +1578,7 @@ namespace WeldeVik.Controls
                         g.TranslateTransform(x, y);
                         r.Inflate(0.05F, 0.05F);
 
-                        g.ResetTransform();
+                        ResetTransform(g, scale);
                     }
 
                     using (GraphicsPath path = RoundedRect(r, radius))
@@ -1572,7 +1591,7 @@ namespace WeldeVik.Controls
                             {
                                 g.FillPath(a, path);
                             }
-                            g.ResetTransform();
+                            ResetTransform(g, scale);
                         }
                         if (!m_bPrinting)
                         {
@@ -1936,7 +1955,7 @@ namespace WeldeVik.Controls
         {
             using (Graphics g1 = this.CreateGraphics())
             {
-                g1.PageScale = GetGraphicsScale(g1);
+                SetGraphicsScale(g1);
                 SetDefaultGraphicsSettings(g1);
 
                 g1.TranslateTransform(Margin, Margin);
@@ -1951,7 +1970,7 @@ namespace WeldeVik.Controls
         PointF ConvertDeviceToLogical(PointF pIn)
         {
             Graphics g1 = this.CreateGraphics();
-            g1.PageScale = GetGraphicsScale(g1);
+            SetGraphicsScale(g1);
             SetDefaultGraphicsSettings(g1);
 
             g1.TranslateTransform(Margin, Margin);
@@ -1966,7 +1985,7 @@ namespace WeldeVik.Controls
         PointF[] ConvertDeviceToLogical(Rectangle pIn)
         {
             Graphics g1 = this.CreateGraphics();
-            g1.PageScale = GetGraphicsScale(g1);
+            SetGraphicsScale(g1);
             SetDefaultGraphicsSettings(g1);
 
             g1.TranslateTransform(Margin, Margin);
