@@ -1498,7 +1498,7 @@ namespace WeldeVik.Controls
 
         void PaintCard(Graphics g, bool print)
         {
-            Matrix scale = g.Transform;
+            Matrix scale = IsiObject.OnMono ? g.Transform : null;
             try
             {
                 float cardWidth;
