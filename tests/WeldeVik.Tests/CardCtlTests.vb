@@ -161,6 +161,27 @@ Public Class CardCtlTests
     End Sub
 
     <Fact>
+    Public Sub ZoomedHandleIsPickedWhereItIsDrawn()
+        Dim c As New TestCard()
+        c.Zoom = 2
+        Dim r = c.AddObject(New Point(100, 100), New RectangleF(0, 0, 1, 0.5F), Color.Black, 1)
+        c.ShowHighlight = False
+        Dim plain = Render(c)
+        c.ShowHighlight = True
+        Dim shown = Render(c)
+        ' The lower right handle: the drawn handles' farthest 8-pixel box.
+        Dim right = 0, bottom = 0
+        For x = 0 To shown.Width - 1
+            For y = 0 To shown.Height - 1
+                If shown.GetPixel(x, y) <> plain.GetPixel(x, y) Then right = Math.Max(right, x) : bottom = Math.Max(bottom, y)
+            Next
+        Next
+        Dim size = r.Size
+        c.Mouse(right - 4, bottom - 4, right + 36, bottom + 26)
+        Assert.True(r.Size.Width > size.Width AndAlso r.Size.Height > size.Height, r.Size.ToString())
+    End Sub
+
+    <Fact>
     Public Sub PropertyPageButtonsLieInsideTheForm()
         Using f As New ppRect()
             f.Show()

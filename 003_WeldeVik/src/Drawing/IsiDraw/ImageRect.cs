@@ -515,7 +515,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				{
 					m_Brush = new SolidBrush(Color.White);
 				}
-				GraphicsContainer gc = g.BeginContainer();
+				object gc = BeginPixels(g);
 				g.PageUnit = GraphicsUnit.Display;
 				g.FillRectangle(m_Brush, rect);
 				if (m_HandlePen == null) 
@@ -523,7 +523,7 @@ namespace WeldeVik.Drawing.IsiDraw
 					m_HandlePen = new Pen(Color.Black, SINGLE_PEN_WIDTH);
 				}
 				g.DrawRectangle(m_HandlePen, rect.X, rect.Y, rect.Width, rect.Height);
-				g.EndContainer(gc);
+				EndPixels(g, gc);
 			}
 			dpix = g.DpiX;
 			dpiy = g.DpiY;
@@ -585,7 +585,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				{
 					m_Brush = new SolidBrush(Color.White);
 				}
-				GraphicsContainer gc = g.BeginContainer();
+				object gc = BeginPixels(g);
 				g.PageUnit = GraphicsUnit.Display;
 				g.FillRectangle(m_Brush, rect);
 				if (m_HandlePen == null) 
@@ -593,7 +593,7 @@ namespace WeldeVik.Drawing.IsiDraw
 					m_HandlePen = new Pen(Color.Black, SINGLE_PEN_WIDTH);
 				}
 				g.DrawRectangle(m_HandlePen, rect.X, rect.Y, rect.Width, rect.Height);
-				g.EndContainer(gc);
+				EndPixels(g, gc);
 			}
 		}
 

@@ -224,25 +224,34 @@ namespace WeldeVik.Drawing.IsiDraw
 		}
 
 		/// <summary>
-		/// Runs draw in device pixels, clipped as before (libgdiplus would clip a container by the
-		/// parent's clip taken as pixels).
+		/// Graphics.BeginContainer, for drawing in device units. Under Mono a container keeps the
+		/// card's scale (even through ResetTransform), so the state is saved and the transform reset
+		/// instead; the clip stays where it was on the device.
+		/// </summary>
+		protected static object BeginPixels(Graphics g)
+		{
+			if (!OnMono) return g.BeginContainer();
+			GraphicsState s = g.Save();
+			g.ResetTransform();
+			return s;
+		}
+
+		protected static void EndPixels(Graphics g, object state)
+		{
+			if (OnMono) g.Restore((GraphicsState)state);
+			else g.EndContainer((GraphicsContainer)state);
+		}
+
+		/// <summary>
+		/// Runs draw in device pixels, clipped as before.
 		/// </summary>
 		static void InPixels(Graphics g, Action draw)
 		{
-			Region clip = g.Clip, dc = clip.Clone();
-			using (Matrix m = ToDevice(g, CoordinateSpace.World)) dc.Transform(m);
-			g.ResetClip();
-			GraphicsContainer c = g.BeginContainer();
-			g.ResetTransform();
+			object c = BeginPixels(g);
 			g.PageUnit = GraphicsUnit.Pixel;
 			g.PageScale = 1;
-			g.Clip = dc;
 			try { draw(); }
-			finally
-			{
-				g.EndContainer(c);
-				g.Clip = clip;
-			}
+			finally { EndPixels(g, c); }
 		}
 
 		/// <summary>

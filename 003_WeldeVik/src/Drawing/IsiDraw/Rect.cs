@@ -400,7 +400,7 @@ namespace WeldeVik.Drawing.IsiDraw
 						if (radius > r.Height / 2) radius = r.Height / 2;
 
 						// 3.1.4 Try to speed up printing
-						GraphicsContainer gs = g.BeginContainer();
+						object gs = BeginPixels(g);
 						using (GraphicsPath gp = GetRoundedRectangle(r, radius))
 						{
 							g.PageUnit = GraphicsUnit.Pixel;
@@ -410,7 +410,7 @@ namespace WeldeVik.Drawing.IsiDraw
 							m_Pen.Width = _borderwidth;
 							g.DrawPath(m_Pen, gp);	
 						}
-						g.EndContainer(gs);
+						EndPixels(g, gs);
 						// end print speed-up
 					}
 					else // now original rectangles
@@ -518,7 +518,7 @@ namespace WeldeVik.Drawing.IsiDraw
 					m_Brush = new SolidBrush(Color.White);
 				}
 
-				GraphicsContainer gs = g.BeginContainer();
+				object gs = BeginPixels(g);
 				g.PageUnit = GraphicsUnit.Display;
 				g.FillRectangle(m_Brush, rc);
 				if (null == m_HandlePen)
@@ -527,7 +527,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				}
 				g.DrawRectangle(m_HandlePen, rc.X, rc.Y, rc.Width, rc.Height);
 				// back to defaults
-				g.EndContainer(gs);
+				EndPixels(g, gs);
 			}
 		
 			// for calculating hit region
