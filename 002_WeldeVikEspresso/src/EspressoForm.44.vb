@@ -20,19 +20,19 @@ Partial Public Class EspressoForm
 
     Friend ReadOnly Property rb_Dtop_ListView As RadioButton
         Get
-            Return RbDesignViewFront
+            Return RbDesignViewBoth
         End Get
     End Property
 
     Friend ReadOnly Property rb_Dtop_LayoutOnly As RadioButton
         Get
-            Return RbDesignViewBack
+            Return RbDesignViewFront
         End Get
     End Property
 
     Friend ReadOnly Property rb_Dtop_Composer As RadioButton
         Get
-            Return RbDesignViewBoth
+            Return RbDesignViewBack
         End Get
     End Property
 

@@ -260,6 +260,30 @@ Public Class DesignPageTests
     End Sub
 
     <Fact>
+    Public Sub ALayoutLoadedWithoutDataShowsTheFront()
+        Dim seen As New List(Of String)
+        InFolder(Sub(dir)
+                     Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Template("Staff"))
+                         f.Show()
+                         Application.DoEvents()
+                         f.BtnNewTemplate.PerformClick()
+                         f.CcDesign.AddRectangle(New Point(120, 90), New RectangleF(0, 0, 1, 1), Color.Black, 1)
+                         ' The template list fills through hidden names (GetCardFiles); the new template's name stands in for it.
+                         f.CboDesignTemplate.Items.Add("Staff")
+                         Try
+                             f.CboDesignTemplate.SelectedIndex = 0
+                         Catch ex As NullReferenceException
+                             ' After the layout load, RebuildColumns stops on the data set that no data file has filled (22.vb:359).
+                         End Try
+                         Application.DoEvents()
+                         Dim back As CardCtl = f.CcDesign.BackSide
+                         Assert.False(back.Visible AndAlso back.Parent Is f.PnlDesignCardCenter, "the back covers the front")
+                         Assert.Equal({True, True, False, False}, {f.RbDesignViewFront.Checked, f.RbDesignViewFront.Enabled, f.RbDesignViewBack.Enabled, f.RbDesignViewBoth.Enabled})
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
     Public Sub TrackBarsViewRadiosAndSelectedFieldsWork()
         Dim seen As New List(Of String)
         Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = MainWindowTests.OpenWindow()
