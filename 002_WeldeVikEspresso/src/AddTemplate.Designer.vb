@@ -65,7 +65,7 @@ Partial Class AddTemplate
         Me.LandscapeOption.Name = "LandscapeOption"
         Me.LandscapeOption.Size = New System.Drawing.Size(74, 21)
         Me.LandscapeOption.TabIndex = 1
-        Me.LandscapeOption.Text = "Portrait:"
+        Me.LandscapeOption.Text = "Landscape:"
         '
         'PortraitOption
         '
@@ -74,7 +74,7 @@ Partial Class AddTemplate
         Me.PortraitOption.Name = "PortraitOption"
         Me.PortraitOption.Size = New System.Drawing.Size(53, 21)
         Me.PortraitOption.TabIndex = 0
-        Me.PortraitOption.Text = "Landscape:"
+        Me.PortraitOption.Text = "Portrait:"
         '
         'OkButton
         '
