@@ -15,6 +15,8 @@ Namespace ErrorDialog
             Dim top As New Label With {.Text = message & Environment.NewLine & If(ex Is Nothing, "", ex.Message), .Dock = DockStyle.Top, .Height = 60}
             Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 34, .FlowDirection = FlowDirection.RightToLeft}
             Dim ok As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
+            ' Shown modeless too, where DialogResult alone does not close the form.
+            AddHandler ok.Click, Sub() If Not Modal Then Close()
             buttons.Controls.Add(ok)
             AcceptButton = ok
             If allowCopy Then

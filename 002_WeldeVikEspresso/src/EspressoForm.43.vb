@@ -228,14 +228,16 @@ Partial Public Class EspressoForm
             Return RbPrintViewBack
         End Get
     End Property
+    ' The print page's selected-record edit button, which the window does not build: a detached one takes its state.
+    Private ReadOnly NoEditButton As New Button
     Friend ReadOnly Property btnEdit As Button
         Get
-            Return BtnDataView
+            Return NoEditButton
         End Get
     End Property
     Friend ReadOnly Property btnEditRecord As Button
         Get
-            Return BtnDataView
+            Return NoEditButton
         End Get
     End Property
     ' The window has no cancel button: a detached one takes the state the field lists give it.

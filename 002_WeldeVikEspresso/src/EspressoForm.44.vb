@@ -333,7 +333,7 @@ Partial Public Class EspressoForm
         Return If(TabMain.SelectedTab Is PgPrint, 2, 1)
     End Function
 
-    Private Function SaveRecord() As Integer
+    Friend Function SaveRecord() As Integer
         Return SaveCurrentRow()
     End Function
 

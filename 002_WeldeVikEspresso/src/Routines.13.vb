@@ -56,7 +56,7 @@ Partial Friend Module Routines
     Public Sub EditOptions(ByRef ds As DataSet)
         If ds Is Nothing OrElse Not ds.Tables.Contains("Settings") Then Return
         Using form As New Form With {.Text = Application.ProductName, .ClientSize = New Size(480, 360), .StartPosition = FormStartPosition.CenterScreen}
-            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = ds.Tables("Settings")}
+            Dim grid As New DataGridView With {.Dock = DockStyle.Fill, .DataSource = ds.Tables("Settings"), .AllowUserToAddRows = False}
             Dim ok As New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Dock = DockStyle.Bottom}
             form.Controls.AddRange(New Control() {grid, ok})
             form.AcceptButton = ok

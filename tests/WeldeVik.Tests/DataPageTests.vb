@@ -181,7 +181,16 @@ Public Class DataPageTests
     <Fact> Public Sub PrintPageVisit_LeavesThePhotoButtonsShownAndEnabled()
         Using f As EspressoForm = Open(Data(), 2)
             CType(M(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedIndex = 1
-            Assert.True(Btn(f, "BtnAcquire").Visible And Btn(f, "BtnBrowse").Enabled)
+            Assert.True(Btn(f, "BtnAcquire").Visible And Btn(f, "BtnBrowse").Enabled And Btn(f, "BtnDataView").Enabled)
+        End Using
+    End Sub
+
+    <Fact> Public Sub NewRecordBranch_SavesTheRecordBeingTypedFirst()
+        Dim seen As New List(Of String), ds As DataSet = Data()
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
+            TypeNewRecord(f, "Eve")
+            Command(f, "[1051]")
+            Assert.Equal("Eve", ds.Tables("Records").Rows(2)("Name"))
         End Using
     End Sub
 

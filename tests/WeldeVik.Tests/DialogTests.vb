@@ -73,6 +73,13 @@ Public Class DialogTests
         End Using
     End Sub
 
+    <Fact> Public Sub ErrorForm_OkClosesTheModelessErrorWindow()
+        Routines.ShowError(New InvalidOperationException("disk full"), True, False, False)
+        Dim shown As Form = Application.OpenForms.OfType(Of ErrorDialog.ErrorForm)().Single()
+        Click(shown.AcceptButton)
+        Assert.True(shown.IsDisposed)
+    End Sub
+
     <Fact> Public Sub ArchiveRestore_ChoiceReadsBack()
         Dim f As New ArchiveRestore()
         f.headers = {New ColumnHeader() With {.Text = "Code"}}

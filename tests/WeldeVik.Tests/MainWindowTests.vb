@@ -168,9 +168,17 @@ Public Class MainWindowTests
             Assert.Equal({"About"}, seen.Select(Function(s) s.Split(":"c)(0)))
             Dim ds As New DataSet
             ds.Tables.Add("Settings").Columns.Add("Name")
+            ds.Tables("Settings").Rows.Add("Port")
             SetMember(f, "_dataSet", ds)
-            run("[1098]")
+            ' The settings grid holds the data file's rows and no row to add.
+            Dim rows As Integer = -1
+            Using peek As New Timer With {.Interval = 50}
+                AddHandler peek.Tick, Sub() rows = Application.OpenForms.Cast(Of Form)().SelectMany(Function(x) x.Controls.OfType(Of DataGridView)()).Select(Function(g) g.Rows.Count).DefaultIfEmpty(rows).First()
+                peek.Start()
+                run("[1098]")
+            End Using
             Assert.Equal(2, seen.Count)
+            Assert.Equal(1, rows)
             ' File > Close closes the window.
             run("[1041]")
             Assert.True(f.IsDisposed, "closed")

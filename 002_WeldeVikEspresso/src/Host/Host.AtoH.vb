@@ -212,7 +212,10 @@ Namespace Host
         Public Shared ReadOnly awe As Action(Of Stopwatch) = Sub(w) w.Start()
         Public Shared ReadOnly awf As Action(Of Stopwatch) = Sub(w) w.Stop()
         Public Shared ReadOnly awg As Action(Of ArrayList) = Sub(l) l.Sort()
-        Public Shared ReadOnly PrepareNewRecord As Action(Of EspressoForm) = Sub(f) f.BuildRowEditors(f._dataSet.Tables(EspressoForm.INVESTOR_TABLE_NAME).NewRow())
+        Public Shared ReadOnly PrepareNewRecord As Action(Of EspressoForm) = Sub(f)
+                                                                                     If f.HasUnsavedChanges Then f.SaveRecord()
+                                                                                     f.BuildRowEditors(f._dataSet.Tables(EspressoForm.INVESTOR_TABLE_NAME).NewRow())
+                                                                                 End Sub
         Public Shared ReadOnly CreateRecordFromTemplate As Action(Of EspressoForm) = Sub(f) f.LoadDesignTemplate()
         Public Shared ReadOnly CreateRecordFromCopy As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
         Public Shared ReadOnly CreateRecordFromArchive As Action(Of EspressoForm) = Sub(f) f.ImportArchive()
