@@ -74,8 +74,9 @@ Public Class DialogTests
     End Sub
 
     <Fact> Public Sub ErrorForm_OkClosesTheModelessErrorWindow()
+        Dim before = Application.OpenForms.OfType(Of ErrorDialog.ErrorForm)().ToList()
         Routines.ShowError(New InvalidOperationException("disk full"), True, False, False)
-        Dim shown As Form = Application.OpenForms.OfType(Of ErrorDialog.ErrorForm)().Single()
+        Dim shown As Form = Application.OpenForms.OfType(Of ErrorDialog.ErrorForm)().Except(before).Single()
         Click(shown.AcceptButton)
         Assert.True(shown.IsDisposed)
     End Sub
