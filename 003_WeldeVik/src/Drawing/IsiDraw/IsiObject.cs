@@ -243,7 +243,7 @@ namespace WeldeVik.Drawing.IsiDraw
 		}
 
 		/// <summary>
-		/// Runs draw in device pixels, clipped as before.
+		/// Runs draw in device pixels.
 		/// </summary>
 		static void InPixels(Graphics g, Action draw)
 		{
