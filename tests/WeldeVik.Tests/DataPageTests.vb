@@ -142,9 +142,8 @@ Public Class DataPageTests
                        Routines.PrinterName = d
                        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
                            MainWindowTests.SetMember(f, "ImageFormat", ImageFormat.Png)
-                           ' Eve is saved by selecting another record, and stays in the field grid.
+                           ' Eve is typed and not saved: the branch saves her first.
                            TypeNewRecord(f, "Eve")
-                           M(f, "GrdAllCardHolders").SelectedRows.Add(M(f, "GrdAllCardHolders").DataRows(0))
                            CType(M(f, "TabMain"), Crownwood.Magic.Controls.TabControl).SelectedIndex = 1
                            Application.DoEvents()
                            ' A click on the photo field's value cell makes it the field the image goes to.
@@ -159,8 +158,9 @@ Public Class DataPageTests
                            Next
                            ' The cell holds the saved file's name and the field's bounds.
                            Assert.StartsWith(Path.GetFileName(Directory.GetFiles(d).Single()), CStr(photo.Value))
-                           ' The branch started a new record for it: Eve keeps no photo.
+                           ' The branch started a new record for it: Eve is saved and keeps no photo.
                            Assert.Equal("", M(f, "GrdDataEdit").DataRows(1).Cells("clocurhd").Value)
+                           Assert.Equal({"Eve", ""}, {ds.Tables("Records").Rows(2)("Name"), ds.Tables("Records").Rows(2)("Photo")})
                        End Using
                        Routines.PrinterName = folder
                    End Sub)
@@ -191,6 +191,12 @@ Public Class DataPageTests
             TypeNewRecord(f, "Eve")
             Command(f, "[1051]")
             Assert.Equal("Eve", ds.Tables("Records").Rows(2)("Name"))
+            ' A value still in its editor is ended and saved too.
+            Dim cell As Object = M(f, "GrdDataEdit").DataRows(1).Cells("clocurhd")
+            cell.EnterEdit()
+            cell.CellEditorControl.Text = "Hal"
+            Command(f, "[1051]")
+            Assert.Equal("Hal", ds.Tables("Records").Rows(3)("Name"))
         End Using
     End Sub
 

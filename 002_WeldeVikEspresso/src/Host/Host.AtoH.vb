@@ -213,7 +213,11 @@ Namespace Host
         Public Shared ReadOnly awf As Action(Of Stopwatch) = Sub(w) w.Stop()
         Public Shared ReadOnly awg As Action(Of ArrayList) = Sub(l) l.Sort()
         Public Shared ReadOnly PrepareNewRecord As Action(Of EspressoForm) = Sub(f)
+                                                                                     ' The value being typed is ended first, and the picked field outlives the save's row selection.
+                                                                                     Dim field As Integer = f.FieldIndex
+                                                                                     f.ficheGrid.EndEdit()
                                                                                      If f.HasUnsavedChanges Then f.SaveRecord()
+                                                                                     f.FieldIndex = field
                                                                                      f.BuildRowEditors(f._dataSet.Tables(EspressoForm.INVESTOR_TABLE_NAME).NewRow())
                                                                                  End Sub
         Public Shared ReadOnly CreateRecordFromTemplate As Action(Of EspressoForm) = Sub(f) f.LoadDesignTemplate()
