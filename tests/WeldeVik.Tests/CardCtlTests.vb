@@ -212,6 +212,27 @@ Public Class CardCtlTests
     End Sub
 
     <Fact>
+    Public Sub PhotoIsTurnedAsItsOrientationTagSays()
+        ' A 40 x 20 photo with red top rows, tagged "row 0 is the visual right side" (EXIF orientation 6).
+        Dim jpeg As New MemoryStream()
+        Using b As New Bitmap(40, 20), g = Graphics.FromImage(b)
+            g.Clear(Color.White)
+            g.FillRectangle(Brushes.Red, 0, 0, 40, 3)
+            b.Save(jpeg, Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim exif As Byte() = {&HFF, &HE1, 0, 34, &H45, &H78, &H69, &H66, 0, 0, &H49, &H49, &H2A, 0, 8, 0, 0, 0,
+                              1, 0, &H12, 1, 3, 0, 1, 0, 0, 0, 6, 0, 0, 0, 0, 0, 0, 0}
+        Dim data = jpeg.ToArray()
+        Dim file = Path.Combine(TempDir(), "turned.jpg")
+        IO.File.WriteAllBytes(file, data.Take(2).Concat(exif).Concat(data.Skip(2)).ToArray())
+        Dim photo = Image.FromFile(file)
+        Dim upright = CType(CardCtl.ResizeRotateImage(photo, True, 1000), Bitmap)
+        Assert.Equal(New Size(20, 40), upright.Size)
+        Assert.True(upright.GetPixel(18, 20).G < 100)
+        Assert.True(upright.GetPixel(1, 20).G > 200)
+    End Sub
+
+    <Fact>
     Public Sub MultiFieldWritesSeparatorOnlyBetweenValues()
         Dim c As New TestCard()
         Dim m = c.AddObject(New Point(50, 50), New RectangleF(0, 0, 2, 0.3F), fnt, "Last", ", ", "First")

@@ -4045,10 +4045,21 @@ namespace WeldeVik.Controls
                 string sOrientation = pTable["Orientation"].ToString();
                 if (sOrientation.StartsWith("Row 0 (top)"))
                 {
-                    if (int.TryParse(sOrientation.Split('|')[0].Split(' ')[1], out iRotate) == false)
+                    if (sOrientation.StartsWith("Row 0 (top) is visual bottom"))
+                    {
+                        iRotate = 180;
+                    }
+                    else if (sOrientation.StartsWith("Row 0 (top) is visual left"))
+                    {
+                        iRotate = 90;
+                    }
+                    else if (sOrientation.StartsWith("Row 0 (top) is visual right"))
+                    {
+                        iRotate = 270;
+                    }
+                    else
                     {
                         iRotate = 0;
-
                     }
                 }
 
