@@ -306,10 +306,10 @@ namespace WeldeVik.Drawing.IsiDraw
 			set
 			{
 				try {
-					// The prefix check ignores case. The first five characters are dropped, and
+					// The prefix check ignores case. The first six characters are dropped, and
 					// the rest is treated as a file name relative to the data folder.
 					if (value.ToLower().StartsWith ("wmf://")) {
-						value = value.Substring (5);
+						value = value.Substring (6);
 					}
 					if (m_strFilename != value) 
 					{
@@ -1081,9 +1081,10 @@ namespace WeldeVik.Drawing.IsiDraw
 						rSource.Location = new PointF(m_crop.Location.X, m_crop.Location.Y);
 					}
 				}
-				// width and height are used even when either one is not positive, the case that
-				// took the crop-ratio branch above.
-				bm = new Bitmap(width, height, m_im.PixelFormat);
+				// width and height are used when both are positive; otherwise the source size is
+				// kept, the case that took the crop-ratio branch above.
+				bool useGivenSize = (width > 0) && (height > 0);
+				bm = new Bitmap(useGivenSize ? width : (int)rSource.Width, useGivenSize ? height : (int)rSource.Height, m_im.PixelFormat);
 				gr = Graphics.FromImage(bm);
 				RectangleF rDest = new RectangleF(new System.Drawing.PointF(0,0), bm.PhysicalDimension);
 				PointF[] ptsDest = GetParallelogram(rDest);
