@@ -1,4 +1,4 @@
-''' <summary>Carries a background licence activation onto a pool thread (EspressoForm.41).</summary>
+''' <summary>Carries a background licence activation onto a pool thread (EspressoForm.LicenseRenewal).</summary>
 Friend Class ActivationHolder
 
     Friend _activation As Xheo.Licensing.ActivateLicenseAsync

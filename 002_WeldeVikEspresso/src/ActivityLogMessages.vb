@@ -1,4 +1,4 @@
-''' <summary>The start-up and workspace log texts of OpenDocument (EspressoForm.40), looked up by name.</summary>
+''' <summary>The start-up and workspace log texts of OpenDocument (EspressoForm.OpenDocument), looked up by name.</summary>
 Friend NotInheritable Class ActivityLogMessages
     Friend Const ActiveTab As String = "[ActiveTab]"
     Friend Const AdminRibbonModeTitle As String = "[AdminRibbonModeTitle]"

@@ -2,7 +2,7 @@ Imports System.Drawing.Imaging
 Imports System.Linq
 Imports System.Runtime.CompilerServices
 
-''' <summary>TIFF saving with compression (EspressoForm.8's scan saving).</summary>
+''' <summary>TIFF saving with compression (EspressoForm.FieldListEvents's scan saving).</summary>
 Friend Module BitmapExtensions
 
     ''' <summary>Saves the bitmap as an LZW TIFF at the given quality; False when no TIFF encoder is found or the save fails.</summary>

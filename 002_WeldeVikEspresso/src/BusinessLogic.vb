@@ -1,4 +1,4 @@
-''' <summary>Field list, saving and status of the image import (EspressoForm.34).</summary>
+''' <summary>Field list, saving and status of the image import (EspressoForm.TextImport).</summary>
 Friend NotInheritable Class BusinessLogic
 
     ''' <summary>The window's field descriptors by name: static and/or variable, optionally image fields only.</summary>

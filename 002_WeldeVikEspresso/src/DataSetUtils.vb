@@ -1,5 +1,5 @@
 ''' <summary>
-''' Builds the tables of the query data set that the export (EspressoForm.19) fills: the main and
+''' Builds the tables of the query data set that the export (EspressoForm.QueryDataSetBuild) fills: the main and
 ''' filter tables get their columns from the fields, the sort and subtable tables hold one row per
 ''' field keyed by an automatic uid, the relation table links two uids.
 ''' </summary>

@@ -1,4 +1,4 @@
-''' <summary>Ids of the record-edit messages (EspressoForm.15); EspressoForm.GetDictMsg gives their placeholders.</summary>
+''' <summary>Ids of the record-edit messages (EspressoForm.EditorValueChange); EspressoForm.GetDictMsg gives their placeholders.</summary>
 Friend Enum DictReod
     wrnerexprdel
     msgdefnmcnfmdelete

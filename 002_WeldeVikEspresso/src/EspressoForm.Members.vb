@@ -2,7 +2,7 @@ Imports Crownwood.Magic.Menus
 
 Partial Public Class EspressoForm
 
-    ' Menu texts: hidden strings looked up by name; a command whose job OnMenuCommandClick (EspressoForm.32) runs carries that branch's number.
+    ' Menu texts: hidden strings looked up by name; a command whose job OnMenuCommandClick (EspressoForm.MenuCommands) runs carries that branch's number.
     Friend Const txtChangeSystemConfiguration As String = "[txtChangeSystemConfiguration]"
     Friend Const txtCloseDatabase As String = "[txtCloseDatabase]"
     Friend Const txtCreateNewIDCardFile As String = "[txtCreateNewIDCardFile]"
@@ -222,7 +222,7 @@ Partial Public Class EspressoForm
     Friend mcOptionsLanguage As MenuCommand
     Friend mcResetPrivateLicense As MenuCommand
 
-    ''' <summary>The command fields EspressoForm.31 names instead of finding them by text: set as their command is registered.</summary>
+    ''' <summary>The command fields EspressoForm.BuildMenus names instead of finding them by text: set as their command is registered.</summary>
     Friend Sub SetMenuField(ByVal cmd As MenuCommand)
         Select Case cmd.Text
             Case txtImageFormatBMP : BmpFormatItem = cmd

@@ -1,6 +1,6 @@
 Partial Public Class EspressoForm
 
-    ' The controls EspressoForm.2's BuildLayout creates.
+    ' The controls EspressoForm.Designer's BuildLayout creates.
 
     Friend WithEvents ColumnHeader22 As ColumnHeader
     Friend WithEvents ColumnHeader25 As ColumnHeader

@@ -1,7 +1,7 @@
 Imports System.Drawing.Imaging
 Imports WeldeVik.Drawing
 
-''' <summary>Writes the photo of an image shape to a file (EspressoForm.37).</summary>
+''' <summary>Writes the photo of an image shape to a file (EspressoForm.JpegPhotoExport).</summary>
 Friend NotInheritable Class ImageIO
 
     Friend Shared Sub ImportImageFromDB(ByVal shape As IsiDraw.ImageRect, ByVal path As String, ByVal format As ImageFormat, ByVal dpi As Single)

@@ -1,4 +1,4 @@
-''' <summary>Serialises the folder-security walks (EspressoForm.42): Claim before, Protect after.</summary>
+''' <summary>Serialises the folder-security walks (EspressoForm.FolderSecurity): Claim before, Protect after.</summary>
 Friend NotInheritable Class Keys1
 
     Private Shared ReadOnly _lock As New Object

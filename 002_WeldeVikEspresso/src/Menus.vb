@@ -1,6 +1,6 @@
 Imports Crownwood.Magic.Menus
 
-''' <summary>The menu builders' helpers (EspressoForm.31): commands are registered and found again by their text.</summary>
+''' <summary>The menu builders' helpers (EspressoForm.BuildMenus): commands are registered and found again by their text.</summary>
 Friend Module Menus
 
     Friend Const txtSeparator As String = "-"

@@ -1,4 +1,4 @@
-''' <summary>The table, column and filter names EspressoForm.35 looks up by name.</summary>
+''' <summary>The table, column and filter names EspressoForm.CardHolderPicker looks up by name.</summary>
 Friend NotInheritable Class PQ
     Friend Const aqk As String = "[aqk]"
     Friend Const apy As String = "[apy]"

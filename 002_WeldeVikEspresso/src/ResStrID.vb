@@ -1,4 +1,4 @@
-''' <summary>Ids of the export job's hidden strings (EspressoForm.19); TermResolver gives their placeholders.</summary>
+''' <summary>Ids of the export job's hidden strings (EspressoForm.QueryDataSetBuild); TermResolver gives their placeholders.</summary>
 Friend Enum ResStrID
     espresso001 = 1
     espresso006 = 6

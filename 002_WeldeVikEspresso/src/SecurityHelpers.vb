@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Folder and error helpers of the file security and print jobs (EspressoForm.42).</summary>
+''' <summary>Folder and error helpers of the file security and print jobs (EspressoForm.FolderSecurity).</summary>
 Friend Module SecurityHelpers
 
     Friend Function GetCommonAppDataFolder() As String

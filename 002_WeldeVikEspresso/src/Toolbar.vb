@@ -1,4 +1,4 @@
-''' <summary>The tool tip of a menu command, shown as its description (EspressoForm.31).</summary>
+''' <summary>The tool tip of a menu command, shown as its description (EspressoForm.BuildMenus).</summary>
 Friend Module Toolbar
 
     Friend Sub SetToolTip(ByVal cmd As Crownwood.Magic.Menus.MenuCommand, ByVal text As String)

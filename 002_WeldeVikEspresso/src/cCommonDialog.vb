@@ -1,4 +1,4 @@
-''' <summary>The save dialog of the export job (EspressoForm.37).</summary>
+''' <summary>The save dialog of the export job (EspressoForm.JpegPhotoExport).</summary>
 Friend NotInheritable Class cCommonDialog
 
     Friend Shared Function ShowSave(ByVal owner As Form, ByVal filter As String, ByRef path As String) As DialogResult

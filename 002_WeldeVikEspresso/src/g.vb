@@ -1,4 +1,4 @@
-''' <summary>String lookups and progress history of the export job (EspressoForm.37).</summary>
+''' <summary>String lookups and progress history of the export job (EspressoForm.JpegPhotoExport).</summary>
 Friend NotInheritable Class g
 
     Friend Shared Function GetString(ByVal id As Integer) As String

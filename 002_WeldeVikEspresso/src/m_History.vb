@@ -1,4 +1,4 @@
-''' <summary>Steps and closes the progress popup of the export job (EspressoForm.37).</summary>
+''' <summary>Steps and closes the progress popup of the export job (EspressoForm.JpegPhotoExport).</summary>
 Friend NotInheritable Class m_History
 
     Friend Shared Function StepPopupProgress(ByVal value As Integer, ByVal message As String) As Boolean

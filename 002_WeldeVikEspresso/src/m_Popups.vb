@@ -1,4 +1,4 @@
-''' <summary>Asks for the key and photo columns of the export job (EspressoForm.37).</summary>
+''' <summary>Asks for the key and photo columns of the export job (EspressoForm.JpegPhotoExport).</summary>
 Friend NotInheritable Class m_Popups
 
     Friend Shared Function GetLevelIndexValue(ByVal owner As Form, ByRef key As String) As Boolean

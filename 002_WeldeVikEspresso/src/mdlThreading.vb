@@ -1,4 +1,4 @@
-''' <summary>The progress popup under the names the folder-security walk uses (EspressoForm.42).</summary>
+''' <summary>The progress popup under the names the folder-security walk uses (EspressoForm.FolderSecurity).</summary>
 Friend NotInheritable Class mdlThreading
 
     Friend Shared Function PopupProgress(ByVal title As String, ByVal message As String, ByVal maximum As Integer, ByVal mode As Global.WeldeVik.Espresso.PopupProgress.ProgressMode, ByVal canCancel As Boolean, ByVal owner As Form) As Boolean

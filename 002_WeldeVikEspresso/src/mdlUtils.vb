@@ -1,4 +1,4 @@
-''' <summary>User notices of the update and licence jobs (EspressoForm.42).</summary>
+''' <summary>User notices of the update and licence jobs (EspressoForm.FolderSecurity).</summary>
 Friend Module mdlUtils
 
     Friend Sub NotifyUser(ByVal message As String)

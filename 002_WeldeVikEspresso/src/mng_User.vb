@@ -1,4 +1,4 @@
-''' <summary>The signed-in user of the export job (EspressoForm.37): the Windows account, ID 0 when none.</summary>
+''' <summary>The signed-in user of the export job (EspressoForm.JpegPhotoExport): the Windows account, ID 0 when none.</summary>
 Friend NotInheritable Class mng_User
 
     Friend Class User

@@ -1,6 +1,6 @@
 Imports WeldeVik.Controls
 
-''' <summary>Prepares the hidden cards the export job fills (EspressoForm.37).</summary>
+''' <summary>Prepares the hidden cards the export job fills (EspressoForm.JpegPhotoExport).</summary>
 Friend NotInheritable Class setup
 
     Friend Shared Sub SetUpControlForBackups(ByVal card As CardCtl, ByVal workSession As String)

@@ -80,7 +80,7 @@ Public Class DataPageTests
         Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
             TypeNewRecord(f, "Dora")
             DialogTests.Raise(f, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.D))
-            ' The copy itself then stops at the blank filter and column name (EspressoForm.23.vb:212-214).
+            ' The copy itself then stops at the blank filter and column name (EspressoForm.NewCardHolder.vb:212-214).
             Assert.Equal("Dora", ds.Tables("Records").Rows(2)("Name"))
         End Using
     End Sub
@@ -207,7 +207,7 @@ Public Class DataPageTests
             M(f, "GrdAllCardHolders").SelectedRows.Add(M(f, "GrdAllCardHolders").DataRows(0))
             Assert.Equal("Cleo", ds.Tables("Records").Rows(2)("Name"))
         End Using
-        ' Only the error reports of selecting a record remain (its blank cell name, EspressoForm.13.vb:313).
+        ' Only the error reports of selecting a record remain (its blank cell name, EspressoForm.CardHolderSelection.vb:313).
         Assert.All(seen, Sub(s) Assert.EndsWith("[2060]", s))
     End Sub
 

@@ -259,7 +259,7 @@ Public Class DialogTests
         Next
     End Sub
 
-    ' The print wizard's openers (EspressoForm.29/.30/.28): the field list for the wizard is filtered by the hidden
+    ' The print wizard's openers (EspressoForm.DocumentProduction, .LabelSheetPrinting, .PrintSelectedRecords): the field list for the wizard is filtered by the hidden
     ' string "[1008]0", a syntax error, so each ends in its own message before the wizard opens.
     <Theory, InlineData("PrintCards", "[ApplicationName]"), InlineData("PrintCards2", "[2442]"), InlineData("ShowPrintWizard", "[msg_report_ImportFailed_errtitle]")>
     Public Sub NUpWizard_OpenersStopAtTheFieldFilter(opener As String, title As String)
@@ -279,7 +279,7 @@ Public Class DialogTests
     End Sub
 
     ' RunImportWizard lists the cards and takes the CSV; its parser then stops at the blank literal of
-    ' ostring.Replace("", "") (EspressoForm.34): no row can land.
+    ' ostring.Replace("", "") (EspressoForm.TextImport): no row can land.
     <Fact> Public Sub ImportWizard_RunImportWizardTakesTheCsv()
         Dim csv As String = Path.GetTempFileName()
         File.WriteAllText(csv, "Name,Photo" & vbCrLf & "Ann,a.jpg" & vbCrLf)

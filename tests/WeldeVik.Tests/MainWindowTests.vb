@@ -110,7 +110,7 @@ Public Class MainWindowTests
             Dim templates As MenuCommandCollection = CType(Member(f, "McFileNew"), MenuCommand).MenuCommands
             Dim wired = all.Where(Function(c) click.GetValue(c) IsNot Nothing AndAlso Not templates.Contains(c)).ToList()
             Assert.True(wired.Count >= 10, wired.Count.ToString())
-            ' The licence commands run their routines directly (EspressoForm.31); the others go through OnMenuCommandClick.
+            ' The licence commands run their routines directly (EspressoForm.BuildMenus); the others go through OnMenuCommandClick.
             Assert.All(wired.Where(Function(c) Not c.Text.StartsWith("[txtHelpUpdate")), Sub(c) Assert.Equal("OnMenuCommandClick", CType(click.GetValue(c), [Delegate]).Method.Name))
             ' The end of a scan shows the photo bar; any menu command's handler first hides it.
             Dim others = Application.OpenForms.OfType(Of AcquireImage)().ToList()
@@ -150,7 +150,7 @@ Public Class MainWindowTests
             f.SaveCurrentRecord()
             Assert.Equal("Bea", ds.Tables("Records").Rows(1)("Name"))
             Assert.Equal("Bea", grid.DataRows(1).Cells("Name").Value)
-            ' (Selecting the saved row then reads its key by a blank-literal name, EspressoForm.13: an error form, closed by Watch.)
+            ' (Selecting the saved row then reads its key by a blank-literal name, EspressoForm.CardHolderSelection: an error form, closed by Watch.)
         End Using
     End Sub
 

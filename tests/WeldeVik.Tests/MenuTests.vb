@@ -132,7 +132,7 @@ Public Class MenuTests
         Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Answering(seen, Function(d) If(d.GetType().Name = "MessageBoxForm", DialogResult.Yes, DialogResult.Cancel))
             f.Show()
             Dim ds As DataSet = MainWindowTests.Records()
-            ' The archive's record list reads each row's hidden key as its 21st cell (EspressoForm.35).
+            ' The archive's record list reads each row's hidden key as its 21st cell (EspressoForm.CardHolderPicker).
             For i As Integer = 0 To 16
                 ds.Tables("Records").Columns.Add("F" & i)
                 For Each r As DataRow In ds.Tables("Records").Rows

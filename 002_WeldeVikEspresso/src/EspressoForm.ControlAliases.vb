@@ -47,7 +47,7 @@ Partial Public Class EspressoForm
     Friend Const FIELDS_TABLE As String = Routines.FieldInfoTableName
     Friend Const FIELDS_FILTER As String = ""
     Friend Const FIELDS_SORT As String = ""
-    ' The record selector of the data page (EspressoForm.16): its entries, and the filter expressions they make.
+    ' The record selector of the data page (EspressoForm.DataEntryGrid): its entries, and the filter expressions they make.
     Friend Const SELECTOR_ALL As String = "[SELECTOR_ALL]"
     Friend Const SELECTOR_FILTERED As String = "[SELECTOR_FILTERED]"
     Friend Const SELECTOR_WITH_IMAGE As String = "[SELECTOR_WITH_IMAGE]"
@@ -69,7 +69,7 @@ Partial Public Class EspressoForm
     Friend Const OTHER_FILTER_SUFFIX As String = ""
     Friend Const SELECTOR_FILTER_START As String = "[Template] = '"
 
-    ''' <summary>The card files of the data folder (set by EspressoForm.40).</summary>
+    ''' <summary>The card files of the data folder (set by EspressoForm.OpenDocument).</summary>
     Friend ReadOnly CardFileList As New FileListBox
 
     ''' <summary>The card files now in CardFileList's folder.</summary>
@@ -440,7 +440,7 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    ' The grids and card that the record-edit handlers (EspressoForm.15) work on.
+    ' The grids and card that the record-edit handlers (EspressoForm.EditorValueChange) work on.
     Private Shared Function djDtaGrdCol(ByVal f As EspressoForm) As Xceed.Grid.GridControl
         Return f.GrdDataEdit
     End Function

@@ -523,7 +523,7 @@ Partial Public Class EspressoForm
         Dim temp As String = Path.GetTempFileName()
         Try
             Dim enc As New System.Text.UTF8Encoding(), key As String = Localization.GetString(1381), iv As String = Localization.GetString(1382)
-            ' The keys of the backup archive that EspressoForm.39 writes.
+            ' The keys of the backup archive that EspressoForm.ProjectArchive writes.
             ISICrypto.LoadKeys(Localization.GetString(1383), key, iv)
             ISICrypto.EncryptFile(fileName, temp, ISICrypto.GetKeyBytes(key, 8, enc), ISICrypto.GetKeyBytes(iv, 8, enc), ISICrypto.CryptoMode.Decrypt)
             Return Routines.ExtractArchive(temp, folder, Me)

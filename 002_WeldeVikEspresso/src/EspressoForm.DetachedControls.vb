@@ -4,7 +4,7 @@ Imports WeldeVik.Controls
 
 Partial Public Class EspressoForm
 
-    ' Other names EspressoForm.34-42, WorkFlow and forms.espresso use for the window's controls.
+    ' Other names the import, export, backup, document, licence and folder-security pieces, WorkFlow and forms.espresso use for the window's controls.
 
     Friend ReadOnly Property Ribbon As Control
         Get
