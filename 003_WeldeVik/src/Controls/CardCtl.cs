@@ -374,15 +374,15 @@ namespace WeldeVik.Controls
         private void InitializeComponent()
         {
             this.Size = new System.Drawing.Size(496, 448);
-            this.Resize += new System.EventHandler(this.IDCardCtl_Resize);
-            this.Enter += new System.EventHandler(this.IDCardCtl_Enter);
-            this.MouseUp += new System.Windows.Forms.MouseEventHandler(this.IDCardCtl_MouseUp);
-            this.Paint += new System.Windows.Forms.PaintEventHandler(this.IDCardCtl_Paint);
-            this.DoubleClick += new System.EventHandler(this.IDCardCtl_DoubleClick);
-            this.MouseMove += new System.Windows.Forms.MouseEventHandler(this.IDCardCtl_MouseMove);
-            this.MouseDown += new System.Windows.Forms.MouseEventHandler(this.IDCardCtl_MouseDown);
-            this.KeyDown += new System.Windows.Forms.KeyEventHandler(this.IDCardCtl_KeyDown);
-            this.Leave += new System.EventHandler(this.IDCardCtl_Leave);
+            this.Resize += new System.EventHandler(this.CardCtl_Resize);
+            this.Enter += new System.EventHandler(this.CardCtl_Enter);
+            this.MouseUp += new System.Windows.Forms.MouseEventHandler(this.CardCtl_MouseUp);
+            this.Paint += new System.Windows.Forms.PaintEventHandler(this.CardCtl_Paint);
+            this.DoubleClick += new System.EventHandler(this.CardCtl_DoubleClick);
+            this.MouseMove += new System.Windows.Forms.MouseEventHandler(this.CardCtl_MouseMove);
+            this.MouseDown += new System.Windows.Forms.MouseEventHandler(this.CardCtl_MouseDown);
+            this.KeyDown += new System.Windows.Forms.KeyEventHandler(this.CardCtl_KeyDown);
+            this.Leave += new System.EventHandler(this.CardCtl_Leave);
         }
 
         protected override void Dispose(bool disposing)
@@ -1000,9 +1000,9 @@ namespace WeldeVik.Controls
         /// <summary>
         /// Paints the control.
         /// </summary>
-        private void IDCardCtl_Paint(System.Object sender, System.Windows.Forms.PaintEventArgs e)
+        private void CardCtl_Paint(System.Object sender, System.Windows.Forms.PaintEventArgs e)
         {
-            Trace.WriteLineIf(_trace, String.Format("IDCardCtl_Paint {0}", Name), "WeldeVik");
+            Trace.WriteLineIf(_trace, String.Format("CardCtl_Paint {0}", Name), "WeldeVik");
             System.Drawing.Graphics g = e.Graphics;
 
             SetGraphicsScale(g);
@@ -1946,7 +1946,7 @@ namespace WeldeVik.Controls
             return path;
         }
 
-        void IDCardCtl_Resize(object sender, System.EventArgs e)
+        void CardCtl_Resize(object sender, System.EventArgs e)
         {
             Invalidate(ClientRectangle);
         }
@@ -2001,11 +2001,11 @@ namespace WeldeVik.Controls
 
 #region Context Menu Handlers
 
-        private void IDCardCtl_Enter(object sender, System.EventArgs e)
+        private void CardCtl_Enter(object sender, System.EventArgs e)
         {
         }
 
-        private void IDCardCtl_Leave(object sender, System.EventArgs e)
+        private void CardCtl_Leave(object sender, System.EventArgs e)
         {
             if (m_selectedObject != null)
             {
@@ -2498,7 +2498,7 @@ namespace WeldeVik.Controls
 
 #region Mouse Event Handlers
 
-        private void IDCardCtl_MouseDown(object sender, System.Windows.Forms.MouseEventArgs e)
+        private void CardCtl_MouseDown(object sender, System.Windows.Forms.MouseEventArgs e)
         {
             if (Enabled)
             {
@@ -2613,7 +2613,7 @@ namespace WeldeVik.Controls
         }
 
 
-        private void IDCardCtl_MouseUp(object sender, System.Windows.Forms.MouseEventArgs e)
+        private void CardCtl_MouseUp(object sender, System.Windows.Forms.MouseEventArgs e)
         {
             this.Capture = false;
             Cursor.Clip = new Rectangle(0, 0, 0, 0);
@@ -2661,7 +2661,7 @@ namespace WeldeVik.Controls
             m_selectionMode = SelectionMode.None;
         }
 
-        private void IDCardCtl_MouseMove(object sender, System.Windows.Forms.MouseEventArgs e)
+        private void CardCtl_MouseMove(object sender, System.Windows.Forms.MouseEventArgs e)
         {
             if (Enabled)
             {
@@ -2764,7 +2764,7 @@ namespace WeldeVik.Controls
             }
         }
 
-        private void IDCardCtl_KeyDown(object sender, KeyEventArgs e)
+        private void CardCtl_KeyDown(object sender, KeyEventArgs e)
         {
             if (e.KeyCode == Keys.Escape)
             {
@@ -2834,7 +2834,7 @@ namespace WeldeVik.Controls
             return p;
         }
 
-        private void IDCardCtl_DoubleClick(object sender, System.EventArgs e)
+        private void CardCtl_DoubleClick(object sender, System.EventArgs e)
         {
             if (Enabled)
             {
