@@ -802,20 +802,20 @@ namespace WeldeVik.Controls
         {
             get
             {
-                if ((m_cardTemplate.m_pageSettings != null) 
-                    && (m_cardTemplate.m_pageSettings.PrinterSettings != null)
-                    && (m_cardTemplate.m_pageSettings.PrinterSettings.IsValid == false)
+                if ((m_cardTemplate.PageSettings != null) 
+                    && (m_cardTemplate.PageSettings.PrinterSettings != null)
+                    && (m_cardTemplate.PageSettings.PrinterSettings.IsValid == false)
                     )
                 {
-                    m_cardTemplate.m_pageSettings.PrinterSettings.PrinterName = null;
+                    m_cardTemplate.PageSettings.PrinterSettings.PrinterName = null;
                 }
-                return m_cardTemplate.m_pageSettings;
+                return m_cardTemplate.PageSettings;
             }
             set
             {
 
-                m_cardTemplate.m_pageSettings = value;
-                m_cardTemplate.m_pageSettings.PrinterSettings = value.PrinterSettings;
+                m_cardTemplate.PageSettings = value;
+                m_cardTemplate.PageSettings.PrinterSettings = value.PrinterSettings;
 
                 if (UseDefaultPrinter == false)
                 {
@@ -867,7 +867,7 @@ namespace WeldeVik.Controls
 
         string PrinterNameDefaulted()
         {
-            PageSettings ps = m_cardTemplate.m_pageSettings;
+            PageSettings ps = m_cardTemplate.PageSettings;
             if (ps != null)
             {
                 PrinterSettings psp = ps.PrinterSettings;
@@ -1387,7 +1387,7 @@ namespace WeldeVik.Controls
         /// Screen rectangle covered by the card.
         /// </summary>
         /// <returns></returns>
-        Rectangle TransformForTransparentBackground()
+        Rectangle CardScreenBounds()
         {
             Graphics g1 = this.CreateGraphics();
             SetGraphicsScale(g1);
@@ -1431,8 +1431,8 @@ namespace WeldeVik.Controls
             float cardWidth;
             float cardHeight;
 
-            float testw;
-            float testh;
+            float fitWidth;
+            float fitHeight;
             float dpix;
             float dpiy;
 
@@ -1453,16 +1453,16 @@ namespace WeldeVik.Controls
 
             cRect.Inflate(Margin * dpix, Margin * dpiy);
 
-            testw = Size.Width / cRect.Width;
-            testh = Size.Height / cRect.Height;
+            fitWidth = Size.Width / cRect.Width;
+            fitHeight = Size.Height / cRect.Height;
 
-            if (testh > testw)
+            if (fitHeight > fitWidth)
             {
-                return testw;
+                return fitWidth;
             }
             else
             {
-                return testh;
+                return fitHeight;
             }
         }
        
@@ -1951,7 +1951,7 @@ namespace WeldeVik.Controls
             Invalidate(ClientRectangle);
         }
 
-        PointF ConvertLogicalToDevice(int x, int y)
+        PointF ConvertDeviceToLogical(int x, int y)
         {
             using (Graphics g1 = this.CreateGraphics())
             {
@@ -1967,7 +1967,7 @@ namespace WeldeVik.Controls
             }
         }
 
-        PointF ConvertDeviceToLogical(PointF pIn)
+        PointF ConvertLogicalToDevice(PointF pIn)
         {
             Graphics g1 = this.CreateGraphics();
             SetGraphicsScale(g1);
@@ -2505,7 +2505,7 @@ namespace WeldeVik.Controls
                 this.Focus();
 
                 // Convert mouse position to user coordinates.
-                PointF pt = ConvertLogicalToDevice(e.X, e.Y);
+                PointF pt = ConvertDeviceToLogical(e.X, e.Y);
 
                 if (e.Button == MouseButtons.Left)
                 {
@@ -2519,7 +2519,7 @@ namespace WeldeVik.Controls
                         {
                             m_selectionMode = SelectionMode.Size;
                             this.Capture = true;
-                            Cursor.Clip = TransformForTransparentBackground();
+                            Cursor.Clip = CardScreenBounds();
                             // show the sizing cursor
                             Cursor.Current = m_selectedObject.GetHandleCursor(m_nDragHandle);
                             // remember where you clicked
@@ -2546,7 +2546,7 @@ namespace WeldeVik.Controls
                         m_downOffset = new PointF(m_down.X - m_selectedObject.Location.X, m_down.Y - m_selectedObject.Location.Y);
                         m_origin = new RectangleF(m_selectedObject.Location, m_selectedObject.Size);
                         this.Capture = true;
-                        Cursor.Clip = TransformForTransparentBackground();
+                        Cursor.Clip = CardScreenBounds();
                         Invalidate();
                         return;
                     }
@@ -2665,7 +2665,7 @@ namespace WeldeVik.Controls
         {
             if (Enabled)
             {
-                PointF pt = ConvertLogicalToDevice(e.X, e.Y);
+                PointF pt = ConvertDeviceToLogical(e.X, e.Y);
                 if (!Capture)
                 {
                     // set cursor to give feedback before they click
@@ -2787,7 +2787,7 @@ namespace WeldeVik.Controls
         /// <param name="sChange"></param>
         /// <returns></returns>
 
-        private PointF GridSnap(PointF pIn, SizeF sChange, bool bSize)
+        private PointF GridSnap(PointF pIn, SizeF sChange, bool keepInsideCard)
         {
             PointF p = new PointF(0, 0);
 
@@ -2795,7 +2795,7 @@ namespace WeldeVik.Controls
             p.Y = (int)Math.Round(pIn.Y / GridSize) * GridSize;
 
             //furthest right
-            if ((m_cardLayout == CardLayout.Landscape) & (bSize))
+            if ((m_cardLayout == CardLayout.Landscape) & (keepInsideCard))
             {
                 if (p.X >= m_cardTemplate.m_cardSize.Width)
                 {
@@ -2807,7 +2807,7 @@ namespace WeldeVik.Controls
                     p.Y -= GridSize;
                 }
             }
-            else if (bSize)
+            else if (keepInsideCard)
             {
                 //furthest right
                 if (p.X >= m_cardTemplate.m_cardSize.Height)
@@ -3222,8 +3222,8 @@ namespace WeldeVik.Controls
         {
             // Convert mouse position to user coordinates
             PointF[] pt = new PointF[2]{
-				ConvertLogicalToDevice(p1.X, p1.Y),
-				ConvertLogicalToDevice(p2.X, p2.Y)};
+				ConvertDeviceToLogical(p1.X, p1.Y),
+				ConvertDeviceToLogical(p2.X, p2.Y)};
 
             if (SnapToGrid)
             {
@@ -3249,7 +3249,7 @@ namespace WeldeVik.Controls
         public Line AddObject(Point p1, SizeF p2, Color color, int lineWidth)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3289,7 +3289,7 @@ namespace WeldeVik.Controls
         public Rect AddObject(Point p1, RectangleF rect, Color color, int lineWidth)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3339,7 +3339,7 @@ namespace WeldeVik.Controls
         public TextRect AddObject(Point p1, RectangleF rect, string text, Font font, bool showBorder)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3379,7 +3379,7 @@ namespace WeldeVik.Controls
         public MultiField AddObject(Point p1, RectangleF rect, Font font, string newText)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3419,7 +3419,7 @@ namespace WeldeVik.Controls
         public MultiField AddObject(Point p1, RectangleF rect, Font font, string field1, string sep1, string field2)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3439,7 +3439,7 @@ namespace WeldeVik.Controls
         public MultiField AddObject(Point p1, RectangleF rect, Font font, string field1, string sep1, string field2, string sep2, string field3)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3489,7 +3489,7 @@ namespace WeldeVik.Controls
         public BarcodeRect AddObject(Point p1, RectangleF rect, string text)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3529,7 +3529,7 @@ namespace WeldeVik.Controls
         public ImageRect AddObject(Point p1, RectangleF rect, string imageFile, bool showBorder)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3549,7 +3549,7 @@ namespace WeldeVik.Controls
         public Oval AddObject(Point p1, RectangleF rect, Color color, int lineWidth, bool filled)
         {
             // Convert mouse position to user coordinates
-            PointF[] pt = new PointF[1] { ConvertLogicalToDevice(p1.X, p1.Y) };
+            PointF[] pt = new PointF[1] { ConvertDeviceToLogical(p1.X, p1.Y) };
 
             if (SnapToGrid)
             {
@@ -3578,7 +3578,7 @@ namespace WeldeVik.Controls
         public bool HitTest(Point p)
         {
             // check whether it falls inside control
-            if (RectangleToClient(TransformForTransparentBackground()).Contains(p))
+            if (RectangleToClient(CardScreenBounds()).Contains(p))
                 return true;
             else
                 return false;
@@ -4147,7 +4147,7 @@ namespace WeldeVik.Controls
 
         public static Hashtable ParseExif(System.Drawing.Image img)
         {
-            Encoding ascii = Encoding.UTF8;
+            Encoding utf8 = Encoding.UTF8;
             string sTag = null;
             Hashtable tmpTable = new Hashtable();
             foreach (System.Drawing.Imaging.PropertyItem pItem in img.PropertyItems)
@@ -4157,22 +4157,22 @@ namespace WeldeVik.Controls
                     switch ((pItem.Id.ToString("X")))
                     {
                         case "10E":
-                            sTag = ascii.GetString(pItem.Value).Replace('\0'.ToString(), string.Empty).Trim();
+                            sTag = utf8.GetString(pItem.Value).Replace('\0'.ToString(), string.Empty).Trim();
                             if (string.IsNullOrEmpty(sTag) == false)
                             {
                                 tmpTable.Add("Description", sTag);
                             }
                             break;
                         case "10F":
-                            if (string.IsNullOrEmpty(ascii.GetString(pItem.Value).Trim()) == false)
+                            if (string.IsNullOrEmpty(utf8.GetString(pItem.Value).Trim()) == false)
                             {
-                                tmpTable.Add("Make", ascii.GetString(pItem.Value));
+                                tmpTable.Add("Make", utf8.GetString(pItem.Value));
                             }
                             break;
                         case "110":
-                            if (string.IsNullOrEmpty(ascii.GetString(pItem.Value).Trim()) == false)
+                            if (string.IsNullOrEmpty(utf8.GetString(pItem.Value).Trim()) == false)
                             {
-                                tmpTable.Add("Model", ascii.GetString(pItem.Value));
+                                tmpTable.Add("Model", utf8.GetString(pItem.Value));
                             }
                             break;
                         case "112":
@@ -4217,9 +4217,9 @@ namespace WeldeVik.Controls
                             tmpTable.Add("Orientation", sTag);
                             break;
                         case "131":
-                            if (string.IsNullOrEmpty(ascii.GetString(pItem.Value).Trim()) == false)
+                            if (string.IsNullOrEmpty(utf8.GetString(pItem.Value).Trim()) == false)
                             {
-                                tmpTable.Add("Software", ascii.GetString(pItem.Value));
+                                tmpTable.Add("Software", utf8.GetString(pItem.Value));
                             }
                             break;
                         case "9003":

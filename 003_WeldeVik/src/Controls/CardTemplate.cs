@@ -55,7 +55,7 @@ namespace WeldeVik.Controls
 			public Edges(float left, float top, float right, float bottom) { Left = left; Top = top; Right = right; Bottom = bottom; }
 		}
 
-		public PageSettings m_pageSettings
+		public PageSettings PageSettings
 		{
 			get
 			{

@@ -99,7 +99,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			using (Pen pen = new Pen(Color.Red, 0))
 			using (SolidBrush mask = new SolidBrush(Color.FromArgb(128, Color.Black)))
 			{
-				isiImageRect.PaintCropXPGIF(this, g, pen, mask);
+				isiImageRect.PaintCropMask(this, g, pen, mask);
 				isiImageRect.PaintCrop(this, g, pen);
 			}
 			isiImageRect.CropDrawHandles(this, g);

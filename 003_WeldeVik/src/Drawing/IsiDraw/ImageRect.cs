@@ -781,7 +781,7 @@ namespace WeldeVik.Drawing.IsiDraw
 		/// bands around the crop; the other modes fill a path made of the shape plus the whole clip
 		/// area.
 		/// </summary>
-		public void PaintCropXPGIF(System.Object sender, Graphics g, Pen pen, Brush mask)
+		public void PaintCropMask(System.Object sender, Graphics g, Pen pen, Brush mask)
 		{
 			RectangleF r = m_crop;
 			if ((m_croppingMode == CropMode.Rectangle) |

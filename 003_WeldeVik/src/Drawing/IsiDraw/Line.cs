@@ -15,7 +15,7 @@ namespace WeldeVik.Drawing.IsiDraw
 		protected Line(SerializationInfo si, StreamingContext context)
 			: base(si, context)
 		{
-			HandleSize = 2;
+			HandleCount = 2;
 		}
 
 		public Line(PointF p1, PointF p2, Color color, int lineWidth)
@@ -26,7 +26,7 @@ namespace WeldeVik.Drawing.IsiDraw
 		public Line(PointF p1, SizeF size, Color color, int lineWidth)
 			: base(new RectangleF(p1, size), color, lineWidth)
 		{
-			HandleSize = 2;
+			HandleCount = 2;
 		}
 
 		public PointF EndPoint

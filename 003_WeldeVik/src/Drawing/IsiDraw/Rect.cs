@@ -42,7 +42,7 @@ namespace WeldeVik.Drawing.IsiDraw
 
 		protected int _bgAlpha = 255;  // for opacity
 
-		protected int HandleSize = 8;
+		protected int HandleCount = 8;
 		protected Pen m_Pen;
 		protected Pen m_HandlePen;
 		protected SolidBrush m_Brush;	// fill for handles - remains
@@ -68,7 +68,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			m_Brush = new SolidBrush(Color.White);
 			_roundRadius = 0.0625f;
 			_bgAlpha = 255;
-			HandleSize = 8;
+			HandleCount = 8;
 			int ver = si.GetInt32("Version");
 			_borderwidth = si.GetInt32("BorderWidth");
 			_bordercolor = (Color) si.GetValue("BorderColor", typeof(Color));
@@ -90,7 +90,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			m_Brush = new SolidBrush(Color.White);
 			_roundRadius = 0.0625f;
 			_bgAlpha = 255;
-			HandleSize = 8;
+			HandleCount = 8;
 
 			m_Pen = new Pen(Color.Black);
 			_borderwidth = 1;
@@ -101,7 +101,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			m_Brush = new SolidBrush(Color.White);
 			_roundRadius = 0.0625f;
 			_bgAlpha = 255;
-			HandleSize = 8;
+			HandleCount = 8;
 
 			m_rect = rect;
 			_borderwidth = 1;
@@ -112,7 +112,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			m_Brush = new SolidBrush(Color.White);
 			_roundRadius = 0.0625f;
 			_bgAlpha = 255;
-			HandleSize = 8;
+			HandleCount = 8;
 
 			m_rect = rect;
 			BorderColor = color;
@@ -126,7 +126,7 @@ namespace WeldeVik.Drawing.IsiDraw
 			m_Brush = new SolidBrush(Color.White);
 			_roundRadius = 0.0625f;
 			_bgAlpha = 255;
-			HandleSize = 8;
+			HandleCount = 8;
 
 			m_rect = rect;
 			BorderColor = color;
@@ -499,8 +499,8 @@ namespace WeldeVik.Drawing.IsiDraw
 		// expand to take care of round rect selection
 		public override void DrawHandles(object sender, Graphics g)
 		{
-			// Handle numbers run 1..HandleSize, which must stay equal to the 8 cases in GetHandle.
-			for (int i = 1; i <= HandleSize; i++)
+			// Handle numbers run 1..HandleCount, which must stay equal to the 8 cases in GetHandle.
+			for (int i = 1; i <= HandleCount; i++)
 			{
 				// 1.2.5
 				PointF p = GetHandle(i);
@@ -531,27 +531,27 @@ namespace WeldeVik.Drawing.IsiDraw
 			}
 		
 			// for calculating hit region
-			mcx = g.DpiX;
+			dpiX = g.DpiX;
 			// HitTest divides by these values. They are set only after handles have been drawn
 			// once.
-			mcy = g.DpiY;
+			dpiY = g.DpiY;
 		}
 		#endregion
 		
 
-		protected float mcx, mcy;	// monitor capabilities
+		protected float dpiX, dpiY;	// resolution the handles were last drawn at
 		
 		public override int HitTest(PointF p)
         {
 		
 			// 1.2.5 adjust hit test for resolution
 			
-			for (int i = 1; i <= HandleSize; i++)
+			for (int i = 1; i <= HandleCount; i++)
 			{
 				PointF p1 = GetHandle(i);
 				RectangleF r = new RectangleF(p1, new Size(0,0));
 				// 1.2.5           GetResolutionCapabilities adjustment;
-				r.Inflate(4.0f/mcx, 4.0f/mcy);
+				r.Inflate(4.0f/dpiX, 4.0f/dpiY);
 				if (r.Contains(p))
 				{
 					// The first match in numbering order wins where handles overlap on a tiny
