@@ -427,7 +427,6 @@ namespace WeldeVik.Controls
         IsiObject m_selectedObject;
 
         RectangleF m_origin;
-        PointF m_last;
         PointF m_down;
         PointF m_downOffset;
         SelectionMode m_selectionMode;
@@ -873,7 +872,6 @@ namespace WeldeVik.Controls
                 PrinterSettings psp = ps.PrinterSettings;
                 if (psp != null)
                 {
-                    string s = psp.PrinterName;
                     if (!string.IsNullOrEmpty(psp.PrinterName))
                     {
                         return psp.PrinterName;
@@ -1147,7 +1145,6 @@ namespace WeldeVik.Controls
             }
 
             RectangleF r;
-            float fpw = 0.00625F;
             float ypos = 0.2F;
 
             if (CardLayout == CardLayout.Landscape)
@@ -1167,9 +1164,6 @@ namespace WeldeVik.Controls
 
             try
             {
-                Pen p = new Pen(Color.White);
-                p.Width = fpw;
-
                 g.FillRectangle(new SolidBrush(Color.Black), r.X, r.Y, r.Width, r.Height);
             }
             catch (Exception ex)
@@ -1672,8 +1666,7 @@ namespace WeldeVik.Controls
                                             imageAttr = new ImageAttributes();
                                         }
 
-                                        ColorMatrix cm = new ColorMatrix(values);
-                                        imageAttr.SetColorMatrix(cm, ColorMatrixFlag.Default,
+                                        imageAttr.SetColorMatrix(new ColorMatrix(values), ColorMatrixFlag.Default,
                                             ColorAdjustType.Bitmap);
                                     }
 
@@ -1882,8 +1875,7 @@ namespace WeldeVik.Controls
                                     imageAttr = new ImageAttributes();
                                 }
 
-                                ColorMatrix cm = new ColorMatrix(values);
-                                imageAttr.SetColorMatrix(cm, ColorMatrixFlag.Default,
+                                imageAttr.SetColorMatrix(new ColorMatrix(values), ColorMatrixFlag.Default,
                                     ColorAdjustType.Bitmap);
                             }
 
@@ -2576,7 +2568,7 @@ namespace WeldeVik.Controls
                         // an object is selected, it has a context menu
                         ContextMenu = new ContextMenu();
                         BuildContextMenu(ContextMenu);
-                        ContextMenu.Show((Control)this, new Point(e.X, e.Y));
+                        ContextMenu.Show(this, new Point(e.X, e.Y));
                     }
                     else
                     {
@@ -2606,7 +2598,7 @@ namespace WeldeVik.Controls
                         ContextMenu.MenuItems.Add(miSepCardProperties);
                         ContextMenu.MenuItems.Add(miCardProperties);
 
-                        ContextMenu.Show((Control)this, new Point(e.X, e.Y));
+                        ContextMenu.Show(this, new Point(e.X, e.Y));
                     }
                 }
             }
@@ -2704,7 +2696,6 @@ namespace WeldeVik.Controls
                                 return;
                             }
                         }
-                        m_last = pt;
 
                         // if holding the mouse button, we're doing something to the selected item
                         switch (m_selectionMode)
@@ -2725,10 +2716,6 @@ namespace WeldeVik.Controls
                                 {
                                     p = new PointF(pt.X - m_downOffset.X, pt.Y - m_downOffset.Y);
                                 }
-
-
-
-                                PointF p2 = m_selectedObject.Location;
 
                                 if (Math.Abs(m_down.X - pt.X) > 0.025 || Math.Abs(m_down.Y - pt.Y) > 0.025)
                                 {
@@ -2843,23 +2830,15 @@ namespace WeldeVik.Controls
 
                 if (m_selectedObject != null)
                 {
-                    if (m_selectedObject is TextRect)
-                    {
-                        string oldText = ((TextRect)m_selectedObject).Text;
-                        Font oldFont = ((TextRect)m_selectedObject).Font;
-                    }
-
                     m_selectedObject.ShowPropertyForm();
-                    IDCardEventArgs idCEA = new IDCardEventArgs(m_selectedObject);
-                    OnIsiObjChanged(idCEA);
+                    OnIsiObjChanged(new IDCardEventArgs(m_selectedObject));
                     m_bDirty = true;
                     Invalidate();
                     return;
                 }
                 else // no shape selected, show the card properties form
                 {
-                    EventArgs cardArgs = new EventArgs();
-                    OnTemplateProperties(cardArgs);
+                    OnTemplateProperties(new EventArgs());
                 }
             }
         }
@@ -3070,8 +3049,7 @@ namespace WeldeVik.Controls
 
                 if ((m_selectedObject is TextRect) && (oldText != ((TextRect)m_selectedObject).Text))
                 {
-                    IDCardEventArgs idCEA = new IDCardEventArgs(m_selectedObject);
-                    OnIsiObjChanged(idCEA);
+                    OnIsiObjChanged(new IDCardEventArgs(m_selectedObject));
                 }
                 m_bDirty = true;
                 Invalidate();
@@ -3083,8 +3061,7 @@ namespace WeldeVik.Controls
         /// </summary>
         public void mnuItemCardProperties_Click(object sender, System.EventArgs e)
         {
-            EventArgs cardArgs = new EventArgs();
-            OnTemplateProperties(cardArgs);
+            OnTemplateProperties(new EventArgs());
         }
 
         public void mnuItemBorder_Click(object sender, System.EventArgs e)
@@ -3707,8 +3684,7 @@ namespace WeldeVik.Controls
                     BackGroundTransparency = (float)(formatter.Deserialize(st));
                     m_cardTemplate = (CardTemplate)(formatter.Deserialize(st));
 
-                    int nCardColor = (int)(formatter.Deserialize(st));
-                    BackGroundColor = Color.FromArgb(nCardColor);
+                    BackGroundColor = Color.FromArgb((int)formatter.Deserialize(st));
 
                     if (version >= 4)
                     {
@@ -4002,8 +3978,7 @@ namespace WeldeVik.Controls
                         }
                     }
                     Dirty = true;
-                    IDCardEventArgs idCEA = new IDCardEventArgs(image);
-                    OnIsiObjChanged(idCEA);
+                    OnIsiObjChanged(new IDCardEventArgs(image));
                 }
                 else
                 {
@@ -4083,7 +4058,7 @@ namespace WeldeVik.Controls
                 {
                     if (imgOld.Width > MaxImageSize || imgOld.Height > MaxImageSize)
                     {
-                        fixedScale = Convert.ToSingle(Math.Max((float)imgOld.Width / MaxImageSize, (float)imgOld.Height / MaxImageSize));
+                        fixedScale = Math.Max((float)imgOld.Width / MaxImageSize, (float)imgOld.Height / MaxImageSize);
                     }
                 }
 

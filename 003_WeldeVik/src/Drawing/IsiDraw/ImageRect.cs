@@ -879,8 +879,7 @@ namespace WeldeVik.Drawing.IsiDraw
 				colorMatrixElements[4] = new float[]{0, 0, 0, 0, 1};
 				if (mIa == null)
 					mIa = new System.Drawing.Imaging.ImageAttributes();
-				ColorMatrix cm = new ColorMatrix(colorMatrixElements);
-				mIa.SetColorMatrix(cm, ColorMatrixFlag.Default, ColorAdjustType.Bitmap);
+				mIa.SetColorMatrix(new ColorMatrix(colorMatrixElements), ColorMatrixFlag.Default, ColorAdjustType.Bitmap);
 			}
 			return ptsDest;
 		}
