@@ -80,7 +80,6 @@ namespace WeldeVik.Drawing.IsiDraw
 			{
 				_rounded = si.GetBoolean("Rounded");
 				_roundRadius = si.GetSingle("RoundRadius");
-				//4.5
 				_bgAlpha = si.GetInt32("opacity");
 			}
 		}
@@ -152,7 +151,6 @@ namespace WeldeVik.Drawing.IsiDraw
 			// stuff that has been added - retain in order added
 			si.AddValue("Rounded", _rounded);
 			si.AddValue("RoundRadius", _roundRadius);
-			//4.5
 			si.AddValue("opacity", _bgAlpha);
 
 		}
@@ -344,7 +342,6 @@ namespace WeldeVik.Drawing.IsiDraw
 
 			ppRectDlg.Rounded = _rounded;
 			ppRectDlg.RoundRadius = _roundRadius;
-			//4.5
 			ppRectDlg.BackgroundAlpha = _bgAlpha;
 			// Ovals have no corners, so the rounding controls are hidden for them.
 			ppRectDlg.ShowRounded = !(this.GetType() == typeof(WeldeVik.Drawing.IsiDraw.Oval));
@@ -358,7 +355,6 @@ namespace WeldeVik.Drawing.IsiDraw
 				IsiObject.CustomColors = ppRectDlg.CustomColors;
 				_rounded = ppRectDlg.Rounded;
 				_roundRadius = ppRectDlg.RoundRadius;
-				//4.5
 				_bgAlpha = ppRectDlg.BackgroundAlpha;
 				return true;
 			}
@@ -376,30 +372,28 @@ namespace WeldeVik.Drawing.IsiDraw
 				{
 					m_Pen = new Pen(_bordercolor);
 				}
-				//4.5
 
 				m_Pen.Color = Color.FromArgb(this._bgAlpha, BorderColor);
 
 				using (SolidBrush brFill = new SolidBrush(Color.FromArgb(this._bgAlpha, FillColor)))
 				{
-					// 3.1 draw rounded rectangle
+					// draw rounded rectangle
 					if (_rounded)
 					{
 						// Rounded shapes are drawn in device pixels, so the rectangle and the
 						// radius are both converted first.
 						Rectangle r = GetPixelRect(g);
 
-						// 3.1.2 use roundradius to compute corner radius
+						// use roundradius to compute corner radius
 						int radius = GetPixelLength(g, _roundRadius);
 
-						// 3.1.3.1
 						if (radius > r.Width / 2) radius = r.Width / 2;
 						// The radius is capped at half the shorter side so opposite corner arcs
 						// never overlap. For example, a 40x20 pixel box with radius 15 draws with
 						// 10.
 						if (radius > r.Height / 2) radius = r.Height / 2;
 
-						// 3.1.4 Try to speed up printing
+						// Try to speed up printing
 						object gs = BeginPixels(g);
 						using (GraphicsPath gp = GetRoundedRectangle(r, radius))
 						{
@@ -502,7 +496,6 @@ namespace WeldeVik.Drawing.IsiDraw
 			// Handle numbers run 1..HandleCount, which must stay equal to the 8 cases in GetHandle.
 			for (int i = 1; i <= HandleCount; i++)
 			{
-				// 1.2.5
 				PointF p = GetHandle(i);
 				// Monitor resolution
 				PointF [] pf = new PointF[]
@@ -544,13 +537,13 @@ namespace WeldeVik.Drawing.IsiDraw
 		public override int HitTest(PointF p)
         {
 		
-			// 1.2.5 adjust hit test for resolution
+			// adjust hit test for resolution
 			
 			for (int i = 1; i <= HandleCount; i++)
 			{
 				PointF p1 = GetHandle(i);
 				RectangleF r = new RectangleF(p1, new Size(0,0));
-				// 1.2.5           GetResolutionCapabilities adjustment;
+				// GetResolutionCapabilities adjustment;
 				r.Inflate(4.0f/dpiX, 4.0f/dpiY);
 				if (r.Contains(p))
 				{
