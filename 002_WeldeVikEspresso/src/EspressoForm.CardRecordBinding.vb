@@ -58,14 +58,14 @@ Partial Public Class EspressoForm
                         Case Routines.FieldDescriptor.FieldDataTypes.Image.ToString
                             ' Only the file name of the stored value is used. For example,
                             ' "C:\pics\photo.jpg" becomes "photo.jpg", which is then looked up
-                            ' under the Routines.PrinterName prefix.
+                            ' under the Routines.ImageFolder prefix.
                             imageValue = myFrontSideRow(myFieldKey).ToString
                             imagePath = ""
                             If imageValue.Length > 0 Then
                                 imagePath = Path.GetFileName(imageValue)
                                 imagePath = New FileInfo(imagePath).Name
                             End If
-                            If File.Exists(Routines.PrinterName & imagePath) Then
+                            If File.Exists(Routines.ImageFolder & imagePath) Then
                                 imagePath = Routines.PaperSize & imagePath
                             Else
                                 imagePath = ""
@@ -231,9 +231,9 @@ Partial Public Class EspressoForm
                                     imagePath = New FileInfo(imagePath).Name
                                 End If
                                 ' Only the file name is kept. When no such file exists under the
-                                ' Routines.PrinterName prefix, the image gets an empty path, which
+                                ' Routines.ImageFolder prefix, the image gets an empty path, which
                                 ' clears it.
-                                If Not File.Exists(Routines.PrinterName & imagePath) Then
+                                If Not File.Exists(Routines.ImageFolder & imagePath) Then
                                     imagePath = ""
                                 Else
                                     imagePath = Routines.PaperSize & imagePath

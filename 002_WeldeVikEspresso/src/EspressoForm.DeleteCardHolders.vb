@@ -102,10 +102,10 @@ Partial Public Class EspressoForm
                             If CStr(fieldRow("")) = Routines.FieldDescriptor.FieldDataTypes.Image.ToString Then
                                 ' Only the file name is kept, so any directory stored with the
                                 ' card is ignored. Example: "C:\x\a.jpg" gives "a.jpg", looked
-                                ' up under Routines.PrinterName.
+                                ' up under Routines.ImageFolder.
                                 imagePath = Path.GetFileName(CStr(cardRow(fieldName)))
                                 If imagePath IsNot Nothing AndAlso imagePath.Length > 0 Then
-                                    imagePath = Routines.PrinterName & imagePath
+                                    imagePath = Routines.ImageFolder & imagePath
                                     If File.Exists(imagePath) Then
                                         imageFile = New FileInfo(imagePath)
                                         ' FileInfo.Delete throws on a read-only file, so the

@@ -308,7 +308,7 @@ Partial Public Class EspressoForm
                                 ' rectangle. Empty info gives an empty name and an empty
                                 ' RectangleF.
                                 ParseImageInfo(imageInfo, imageFile, imageRect)
-                                If Not File.Exists(Routines.PrinterName & imageFile) Then
+                                If Not File.Exists(Routines.ImageFolder & imageFile) Then
                                     imageFile = ""
                                 Else
                                     imageFile = Routines.PaperSize & imageFile

@@ -89,7 +89,7 @@ Partial Public Class EspressoForm
                 .DefaultExt = SAVE_TIFF
                 .Filter = Message(DB_MSG_SAVEIMAGEFILTER)
                 .FilterIndex = 1
-                .InitialDirectory = Routines.PrinterName
+                .InitialDirectory = Routines.ImageFolder
                 .RestoreDirectory = True
                 .OverwritePrompt = True
                 .Title = Message(DB_MSG_OPEN_STATUS)

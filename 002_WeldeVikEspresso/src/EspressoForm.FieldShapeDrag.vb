@@ -92,12 +92,12 @@ Partial Public Class EspressoForm
 
                         If fields(0).IsStatic Then
                             If (Not (fields(0).Caption Is Nothing)) AndAlso fields(0).Caption.Length > 0 Then
-                                If IO.File.Exists(Routines.PrinterName & fields(0).Caption) Then
+                                If IO.File.Exists(Routines.ImageFolder & fields(0).Caption) Then
 
                                     ' The file is opened here only to measure it and is released
                                     ' at once. It is opened again further down to draw the
                                     ' preview.
-                                    Dim picture As New Bitmap(Routines.PrinterName & fields(0).Caption)
+                                    Dim picture As New Bitmap(Routines.ImageFolder & fields(0).Caption)
 
                                     If picture.Width > picture.Height Then
                                         ' This keeps the aspect ratio with the longer side at 100,
@@ -138,9 +138,9 @@ Partial Public Class EspressoForm
                         If fields(0).IsStatic Then
                             If (Not (fields(0).Caption Is Nothing)) AndAlso fields(0).Caption.Length > 0 Then
 
-                                If IO.File.Exists(Routines.PrinterName & fields(0).Caption) Then
+                                If IO.File.Exists(Routines.ImageFolder & fields(0).Caption) Then
 
-                                    Dim picture As Bitmap = New Bitmap(Routines.PrinterName & fields(0).Caption)
+                                    Dim picture As Bitmap = New Bitmap(Routines.ImageFolder & fields(0).Caption)
                                     dragGraphics.DrawImage(picture, New Rectangle(0, 0, dragSize.Width, dragSize.Height))
                                     picture.Dispose()
                                     picture = Nothing
@@ -245,9 +245,9 @@ Partial Public Class EspressoForm
                             If fields(0).DataType = Routines.FieldDescriptor.FieldDataTypes.Image Then
                                 If fields(0).IsStatic Then
                                     If (Not (fields(0).Caption Is Nothing)) AndAlso fields(0).Caption.Length > 0 Then
-                                        If IO.File.Exists(Routines.PrinterName & fields(0).Caption) Then
+                                        If IO.File.Exists(Routines.ImageFolder & fields(0).Caption) Then
 
-                                            Dim picture As Bitmap = New Bitmap(Routines.PrinterName & fields(0).Caption)
+                                            Dim picture As Bitmap = New Bitmap(Routines.ImageFolder & fields(0).Caption)
                                             dragGraphics.DrawImage(picture, New Rectangle(0, 0, dragSize.Width, dragSize.Height))
                                             picture.Dispose()
                                             picture = Nothing

@@ -252,14 +252,14 @@ Partial Public Class EspressoForm
             If e.Length = 0 Then
                 Return
             End If
-            ' e is a name relative to Routines.PrinterName. Tag keeps that relative form, not the
+            ' e is a name relative to Routines.ImageFolder. Tag keeps that relative form, not the
             ' full path.
-            If Not File.Exists(Routines.PrinterName & e) Then
+            If Not File.Exists(Routines.ImageFolder & e) Then
                 Return
             End If
             Dim img As Image
             Try
-                img = Routines.LoadImage(Routines.PrinterName & e, True)
+                img = Routines.LoadImage(Routines.ImageFolder & e, True)
                 If img Is Nothing Then
                     MsgBox("", MsgBoxStyle.OkOnly, "")
                     Return

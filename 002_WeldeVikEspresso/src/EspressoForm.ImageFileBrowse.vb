@@ -42,7 +42,7 @@ Partial Public Class EspressoForm
         If dlgCreate.ShowDialog() = DialogResult.OK Then
             ' Picking the file that is already shown from the image folder does nothing. The
             ' test compares the choice against the folder prefix plus the stored tag.
-            If CurrentAnnotatedImageBox(Me).Tag Is Nothing OrElse Len(CStr(CurrentAnnotatedImageBox(Me).Tag)) = 0 OrElse dlgCreate.FileName <> Routines.PrinterName & CStr(CurrentAnnotatedImageBox(Me).Tag) Then
+            If CurrentAnnotatedImageBox(Me).Tag Is Nothing OrElse Len(CStr(CurrentAnnotatedImageBox(Me).Tag)) = 0 OrElse dlgCreate.FileName <> Routines.ImageFolder & CStr(CurrentAnnotatedImageBox(Me).Tag) Then
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
                 ' DoEvents lets the wait cursor show and the form repaint before the long work
                 ' starts.
@@ -203,7 +203,7 @@ Partial Public Class EspressoForm
         Try
             ' A file already inside the image folder is used where it is, and the function
             ' returns True without copying.
-            If Not Filename.StartsWith(Routines.PrinterName) Then
+            If Not Filename.StartsWith(Routines.ImageFolder) Then
                 ' With ShowToolbar on, the picture is decoded, shrunk and re-encoded.
                 ' Otherwise the bytes are copied unchanged.
                 If Routines.ShowToolbar Then
@@ -215,28 +215,28 @@ Partial Public Class EspressoForm
                     newImage = ResizeImage(newImage, Routines.LogLevel)
                     ' An existing file of the same name is replaced, not kept. Its attributes
                     ' are cleared before the delete.
-                    If File.Exists(Routines.PrinterName & New FileInfo(Filename).Name) Then
-                        ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                    If File.Exists(Routines.ImageFolder & New FileInfo(Filename).Name) Then
+                        ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                         Try
                             If newImage IsNot Nothing Then
-                                File.Delete(Routines.PrinterName & New FileInfo(Filename).Name)
+                                File.Delete(Routines.ImageFolder & New FileInfo(Filename).Name)
                                 ' Quality-controlled saving applies only when DefaultPadding
                                 ' is positive and the name ends with one of two extensions. A
                                 ' False result falls back to a plain save.
                                 If Routines.DefaultPadding > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
-                                    If Not Routines.SaveImageWithQuality(newImage, Routines.PrinterName & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
+                                    If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
                                         ' Save(String) picks the encoder from the image's own
                                         ' format, not from the extension. A bitmap made by
                                         ' ResizeImage has no encoder of its own, so it is
                                         ' written as PNG whatever the file name says.
-                                        newImage.Save(Routines.PrinterName & New FileInfo(Filename).Name)
+                                        newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                     End If
                                 Else
-                                    newImage.Save(Routines.PrinterName & New FileInfo(Filename).Name)
+                                    newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                 End If
                             Else
-                                File.Copy(Filename, Routines.PrinterName & New FileInfo(Filename).Name, True)
-                                ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                                File.Copy(Filename, Routines.ImageFolder & New FileInfo(Filename).Name, True)
+                                ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                             End If
                         Catch ex As UnauthorizedAccessException
                             MsgBox("<string 738>", MsgBoxStyle.Critical, Application.ProductName)
@@ -246,19 +246,19 @@ Partial Public Class EspressoForm
                             GC.Collect()
                             Try
                                 If newImage IsNot Nothing Then
-                                    If File.Exists(Routines.PrinterName & New FileInfo(Filename).Name) Then
-                                        File.Delete(Routines.PrinterName & New FileInfo(Filename).Name)
+                                    If File.Exists(Routines.ImageFolder & New FileInfo(Filename).Name) Then
+                                        File.Delete(Routines.ImageFolder & New FileInfo(Filename).Name)
                                     End If
                                     If Routines.DefaultPadding > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
-                                        If Not Routines.SaveImageWithQuality(newImage, Routines.PrinterName & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
-                                            newImage.Save(Routines.PrinterName & New FileInfo(Filename).Name)
+                                        If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
+                                            newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                         End If
                                     Else
-                                        newImage.Save(Routines.PrinterName & New FileInfo(Filename).Name)
+                                        newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                     End If
                                 Else
-                                    File.Copy(Filename, Routines.PrinterName & New FileInfo(Filename).Name, True)
-                                    ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                                    File.Copy(Filename, Routines.ImageFolder & New FileInfo(Filename).Name, True)
+                                    ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                                 End If
                             Catch ex As Exception
                                 MsgBox("<string 739>", MsgBoxStyle.Critical, Application.ProductName)
@@ -273,24 +273,24 @@ Partial Public Class EspressoForm
                     Else
                         Try
                             If newImage IsNot Nothing Then
-                                File.Delete(Routines.PrinterName & New FileInfo(Filename).Name)
+                                File.Delete(Routines.ImageFolder & New FileInfo(Filename).Name)
                                 If Routines.DefaultPadding > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
-                                    If Not Routines.SaveImageWithQuality(newImage, Routines.PrinterName & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
-                                        newImage.Save(Routines.PrinterName & New FileInfo(Filename).Name)
+                                    If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
+                                        newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                     End If
                                 Else
-                                    newImage.Save(Routines.PrinterName & New FileInfo(Filename).Name)
+                                    newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                 End If
                             Else
-                                File.Copy(Filename, Routines.PrinterName & New FileInfo(Filename).Name, True)
-                                ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                                File.Copy(Filename, Routines.ImageFolder & New FileInfo(Filename).Name, True)
+                                ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                             End If
                         Catch ex As UnauthorizedAccessException
                             MsgBox("<string 738>", MsgBoxStyle.Critical, Application.ProductName)
                             TryImportFile = False
                             Exit Function
                         Catch ex As Exception
-                            MsgBox("<string 740>" & Routines.PrinterName & "<string 260>", MsgBoxStyle.Critical, Application.ProductName)
+                            MsgBox("<string 740>" & Routines.ImageFolder & "<string 260>", MsgBoxStyle.Critical, Application.ProductName)
                             TryImportFile = False
                             Exit Function
                         End Try
@@ -300,17 +300,17 @@ Partial Public Class EspressoForm
                         newImage = Nothing
                     End If
 
-                ElseIf File.Exists(Routines.PrinterName & New FileInfo(Filename).Name) Then
+                ElseIf File.Exists(Routines.ImageFolder & New FileInfo(Filename).Name) Then
                     sourceFile = New FileInfo(Filename)
-                    destFile = New FileInfo(Routines.PrinterName & New FileInfo(Filename).Name)
+                    destFile = New FileInfo(Routines.ImageFolder & New FileInfo(Filename).Name)
                     ' File.Copy keeps the source's last write time. Importing the same
                     ' unchanged file again therefore finds equal length and time and skips the
                     ' copy.
                     If sourceFile.Length <> destFile.Length OrElse sourceFile.LastWriteTime <> destFile.LastWriteTime Then
-                        ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                        ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                         Try
-                            File.Copy(Filename, Routines.PrinterName & New FileInfo(Filename).Name, True)
-                            ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                            File.Copy(Filename, Routines.ImageFolder & New FileInfo(Filename).Name, True)
+                            ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                         Catch exp As UnauthorizedAccessException
                             MsgBox("<string 738>", MsgBoxStyle.Critical, Application.ProductName)
                             TryImportFile = False
@@ -318,8 +318,8 @@ Partial Public Class EspressoForm
                         Catch exIO As IOException
                             GC.Collect()
                             Try
-                                File.Copy(Filename, Routines.PrinterName & New FileInfo(Filename).Name, True)
-                                ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                                File.Copy(Filename, Routines.ImageFolder & New FileInfo(Filename).Name, True)
+                                ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                             Catch ex As Exception
                                 MsgBox("<string 739>", MsgBoxStyle.Critical, Application.ProductName)
                                 TryImportFile = False
@@ -335,10 +335,10 @@ Partial Public Class EspressoForm
                     destFile = Nothing
                 Else
                     Try
-                        FileCopy(Filename, Routines.PrinterName & New FileInfo(Filename).Name)
-                        ClearFileAttributes(Routines.PrinterName & New FileInfo(Filename).Name)
+                        FileCopy(Filename, Routines.ImageFolder & New FileInfo(Filename).Name)
+                        ClearFileAttributes(Routines.ImageFolder & New FileInfo(Filename).Name)
                     Catch ex As Exception
-                        MsgBox("<string 740>" & Routines.PrinterName & "<string 260>", MsgBoxStyle.Critical, Application.ProductName)
+                        MsgBox("<string 740>" & Routines.ImageFolder & "<string 260>", MsgBoxStyle.Critical, Application.ProductName)
                         TryImportFile = False
                         Exit Function
                     End Try

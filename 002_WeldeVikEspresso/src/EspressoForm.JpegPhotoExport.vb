@@ -161,7 +161,7 @@ Partial Public Class EspressoForm
                                 ' A row is written only when key and path are both non-empty
                                 ' and the photo file exists. Any other row is counted in
                                 ' ReadOnlyCount and reported as skipped.
-                                If Not IsDBNull(dr2(sKey)) AndAlso CStr(dr2(sKey)).Length > 0 AndAlso Not IsDBNull(dr2(sPath)) AndAlso CStr(dr2(sPath)).Length > 0 AndAlso File.Exists(Routines.PrinterName & Path.GetFileName(CStr(dr2(sPath)))) Then
+                                If Not IsDBNull(dr2(sKey)) AndAlso CStr(dr2(sKey)).Length > 0 AndAlso Not IsDBNull(dr2(sPath)) AndAlso CStr(dr2(sPath)).Length > 0 AndAlso File.Exists(Routines.ImageFolder & Path.GetFileName(CStr(dr2(sPath)))) Then
                                     Dim sWorksession As String = CStr(dr2(g.GetString(204)))
                                     If sWorksession.Length > 0 Then
                                         If htCards.ContainsKey(sWorksession) Then
@@ -227,14 +227,14 @@ Partial Public Class EspressoForm
                                                 ' Used when the design has no image object named
                                                 ' sPath. The stored photo is copied as-is,
                                                 ' overwriting any earlier file of the same name.
-                                                File.Copy(Routines.PrinterName & Path.GetFileName(CStr(dr2(sPath))), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), True)
+                                                File.Copy(Routines.ImageFolder & Path.GetFileName(CStr(dr2(sPath))), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), True)
                                             End If
 
                                         Else
                                             ' Used when the card design lacks the photo field.
                                             ' The raw file is copied instead of rendering
                                             ' through the card.
-                                            File.Copy(Routines.PrinterName & Path.GetFileName(CStr(dr2(sPath))), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), True)
+                                            File.Copy(Routines.ImageFolder & Path.GetFileName(CStr(dr2(sPath))), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), True)
 
                                         End If
                                     End If

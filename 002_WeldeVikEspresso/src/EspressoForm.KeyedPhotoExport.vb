@@ -204,7 +204,7 @@ Partial Public Class EspressoForm
                                     ' non-empty and the photo exists in the store folder. Only the
                                     ' file-name part of the stored image path is used. Any other
                                     ' row is counted as skipped.
-                                    If Not IsDBNull(row(keyField)) AndAlso Len(CStr(row(keyField))) > 0 AndAlso Not IsDBNull(row(imageField)) AndAlso Len(CStr(row(imageField))) > 0 AndAlso File.Exists(Routines.PrinterName & Path.GetFileName(CStr(row(imageField)))) Then
+                                    If Not IsDBNull(row(keyField)) AndAlso Len(CStr(row(keyField))) > 0 AndAlso Not IsDBNull(row(imageField)) AndAlso Len(CStr(row(imageField))) > 0 AndAlso File.Exists(Routines.ImageFolder & Path.GetFileName(CStr(row(imageField)))) Then
                                         If useKeyNames Then
                                             imageFile = CStr(row(keyField)) & ""
                                         Else
@@ -262,10 +262,10 @@ Partial Public Class EspressoForm
                                                 ' copied unchanged. Overwrite is on, so an export
                                                 ' run again replaces earlier files.
                                                 If Not found Then
-                                                    File.Copy(Routines.PrinterName & Path.GetFileName(CStr(row(imageField))), exportFolder & imageFile, True)
+                                                    File.Copy(Routines.ImageFolder & Path.GetFileName(CStr(row(imageField))), exportFolder & imageFile, True)
                                                 End If
                                             Else
-                                                File.Copy(Routines.PrinterName & Path.GetFileName(CStr(row(imageField))), exportFolder & imageFile, True)
+                                                File.Copy(Routines.ImageFolder & Path.GetFileName(CStr(row(imageField))), exportFolder & imageFile, True)
                                             End If
                                         End If
                                         fieldIndex = 0

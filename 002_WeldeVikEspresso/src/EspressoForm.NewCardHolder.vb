@@ -44,13 +44,13 @@ Partial Public Class EspressoForm
         Select Case MsgBox("This display item already has " & CStr(iTotalDocumentCount - 1) & " images attached to it." & vbCrLf & _
                            "Do you want to delete " & _
                            "the existing images from " & sKey & " and replace them with your new image selections?.", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel Or MsgBoxStyle.DefaultButton2, "Espresso2000")
-          ' Yes also deletes the image file under Routines.PrinterName; No only clears the cells
+          ' Yes also deletes the image file under Routines.ImageFolder; No only clears the cells
           ' and leaves the file on disk.
           Case MsgBoxResult.Yes
             HasUnsavedChanges = True
             gci.Cells(ciThumbNails).Value = ""
             gci.Cells(ciEmployeeImage).Value = ""
-            Kill(Routines.PrinterName & sKey)
+            Kill(Routines.ImageFolder & sKey)
           Case MsgBoxResult.No
             HasUnsavedChanges = True
             gci.Cells(ciThumbNails).Value = ""
@@ -67,7 +67,7 @@ Partial Public Class EspressoForm
           HasUnsavedChanges = True
           gci.Cells(ciThumbNails).Value = ""
           gci.Cells(ciEmployeeImage).Value = ""
-          Kill(Routines.PrinterName & sKey)
+          Kill(Routines.ImageFolder & sKey)
           evGrid.Refresh()
         Case MsgBoxResult.No
           HasUnsavedChanges = True

@@ -36,10 +36,10 @@ Partial Public Class EspressoForm
             path = path & ActivityLogMessages.PathSuffix
         End If
         ' Printer and export folders are derived from the base path and recomputed only when
-        ' it changes. For a base path P, PrinterName becomes P followed by PrinterPathSuffix.
+        ' it changes. For a base path P, ImageFolder becomes P followed by PrinterPathSuffix.
         If Routines.DefaultFilePath <> path Then
             Routines.DefaultFilePath = path
-            Routines.PrinterName = path & ActivityLogMessages.PrinterPathSuffix
+            Routines.ImageFolder = path & ActivityLogMessages.PrinterPathSuffix
             Routines.ExportFilePath = path & ActivityLogMessages.ExportPathSuffix
         End If
         CardFileList.Path = Routines.DefaultFilePath
@@ -49,9 +49,9 @@ Partial Public Class EspressoForm
             Directory.CreateDirectory(Routines.DefaultFilePath)
             FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.DefaultFilePath, False, False)
         End If
-        If Not Directory.Exists(Routines.PrinterName) Then
-            Directory.CreateDirectory(Routines.PrinterName)
-            FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.PrinterName, False, False)
+        If Not Directory.Exists(Routines.ImageFolder) Then
+            Directory.CreateDirectory(Routines.ImageFolder)
+            FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.ImageFolder, False, False)
         End If
         If Not Directory.Exists(Routines.ExportFilePath) Then
             Directory.CreateDirectory(Routines.ExportFilePath)

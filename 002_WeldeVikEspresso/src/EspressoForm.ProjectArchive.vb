@@ -148,8 +148,8 @@ Partial Public Class EspressoForm
                 If CBool(htCardFields(sCardFieldName)) AndAlso drProjectSecurity(sCardFieldName) IsNot Nothing AndAlso Len(CStr(drProjectSecurity(sCardFieldName))) > 0 Then
                   sFileName = Path.GetFileName(CStr(drProjectSecurity(sCardFieldName)))
 
-                  If File.Exists(Routines.PrinterName & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
-                    File.Copy(Routines.PrinterName & sFileName, Routines.ConnectionString & sFileName, True)
+                  If File.Exists(Routines.ImageFolder & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
+                    File.Copy(Routines.ImageFolder & sFileName, Routines.ConnectionString & sFileName, True)
                     File.Decrypt(Routines.ConnectionString & sFileName)
                   End If
 
@@ -220,8 +220,8 @@ Partial Public Class EspressoForm
                   If Not CBool(htCardFields(sCardFieldName)) AndAlso dr(sCardFieldName) IsNot Nothing AndAlso Len(CStr(dr(sCardFieldName))) > 0 Then
                     sFileName = Path.GetFileName(CStr(dr(sCardFieldName)))
 
-                    If File.Exists(Routines.PrinterName & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
-                      File.Copy(Routines.PrinterName & sFileName, Routines.ConnectionString & sFileName, True)
+                    If File.Exists(Routines.ImageFolder & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
+                      File.Copy(Routines.ImageFolder & sFileName, Routines.ConnectionString & sFileName, True)
                       File.Decrypt(Routines.ConnectionString & sFileName)
                     End If
 
@@ -260,8 +260,8 @@ Partial Public Class EspressoForm
                   If sFileName IsNot Nothing AndAlso Len(sFileName) > 0 Then
                     sFileName = New FileInfo(sFileName).Name
 
-                    If File.Exists(Routines.PrinterName & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
-                      File.Copy(Routines.PrinterName & sFileName, Routines.ConnectionString & sFileName, True)
+                    If File.Exists(Routines.ImageFolder & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
+                      File.Copy(Routines.ImageFolder & sFileName, Routines.ConnectionString & sFileName, True)
                       File.Decrypt(Routines.ConnectionString & sFileName)
                     End If
                   End If
@@ -271,8 +271,8 @@ Partial Public Class EspressoForm
                   If sFileName IsNot Nothing AndAlso Len(sFileName) > 0 Then
                     sFileName = New FileInfo(sFileName).Name
 
-                    If File.Exists(Routines.PrinterName & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
-                      File.Copy(Routines.PrinterName & sFileName, Routines.ConnectionString & sFileName, True)
+                    If File.Exists(Routines.ImageFolder & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
+                      File.Copy(Routines.ImageFolder & sFileName, Routines.ConnectionString & sFileName, True)
                       File.Decrypt(Routines.ConnectionString & sFileName)
                     End If
                   End If

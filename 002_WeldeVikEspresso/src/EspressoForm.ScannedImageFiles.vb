@@ -295,7 +295,7 @@ Partial Public Class EspressoForm
                                     ' saved again with Image.Save's default format, into the same
                                     ' folder and under the same file name.
                                     If Not Routines.SaveImageWithQuality(value, strcommand, Routines.DefaultPadding) Then
-                                        value.Save(Routines.PrinterName & New System.IO.FileInfo(strcommand).Name)
+                                        value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
                                     End If
 
                                 Else
@@ -343,7 +343,7 @@ Partial Public Class EspressoForm
                         If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
                             If Routines.DefaultPadding > 0L Then
                                 If Not Routines.SaveImageWithQuality(value, strcommand, Routines.DefaultPadding) Then
-                                    value.Save(Routines.PrinterName & New System.IO.FileInfo(strcommand).Name)
+                                    value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
                                 End If
 
                             Else
@@ -374,7 +374,7 @@ Partial Public Class EspressoForm
             ' confirmation.
             If (bmpImages.Length > 1) Then
 
-                strSavedFiles = GetString(1144) & CStr(bmpImages.Length) & GetString(1145) & Routines.PrinterName & Environment.NewLine & strSavedFiles
+                strSavedFiles = GetString(1144) & CStr(bmpImages.Length) & GetString(1145) & Routines.ImageFolder & Environment.NewLine & strSavedFiles
 
                 MsgBox(strSavedFiles, MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, GetString(1142))
 
@@ -394,7 +394,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     Public Function GetStaticImageFilename(ByVal FieldName As String, ByVal Index As Integer) As String
 
-        Dim strFolder As String = Routines.PrinterName
+        Dim strFolder As String = Routines.ImageFolder
         Dim strFieldName As String = FieldName
         ' Security is updated only when the folder is first created here.
         If Not Directory.Exists(strFolder) Then
@@ -471,7 +471,7 @@ Partial Public Class EspressoForm
                     If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
                         If Routines.DefaultPadding > 0L Then
                             If Not Routines.SaveImageWithQuality(value, strcommand, Routines.DefaultPadding) Then
-                                value.Save(Routines.PrinterName & New System.IO.FileInfo(strcommand).Name)
+                                value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
                             End If
 
                         Else
@@ -500,7 +500,7 @@ Partial Public Class EspressoForm
 
             If (bmpImages.Length > 1) Then
 
-                strSavedFiles = GetString(1144) & CStr(bmpImages.Length) & GetString(1145) & Routines.PrinterName & Environment.NewLine & strSavedFiles
+                strSavedFiles = GetString(1144) & CStr(bmpImages.Length) & GetString(1145) & Routines.ImageFolder & Environment.NewLine & strSavedFiles
 
                 MsgBox(strSavedFiles, MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, GetString(1142))
 
@@ -520,7 +520,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     Public Function GetImageFilename(ByVal FieldName As String, ByVal Index As Integer) As String
         Try
-            Dim ImageFullFolder As String = Routines.PrinterName
+            Dim ImageFullFolder As String = Routines.ImageFolder
 
             Dim strImageName As String
             Dim strFirstname As String

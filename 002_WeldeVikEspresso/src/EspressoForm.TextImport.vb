@@ -461,8 +461,8 @@ Partial Public Class EspressoForm
                                                     ' The picture is copied only when it exists and
                                                     ' resolves inside all three folders. AndAlso skips
                                                     ' the folder checks for missing files.
-                                                    If imageoption AndAlso hashtableBitmapField.Contains(columnName) AndAlso CBool(hashtableBitmapField(columnName)) AndAlso File.Exists(processed_dir & fieldValue) AndAlso IsUnderFolder(processed_dir, fieldValue) AndAlso IsUnderFolder(Routines.PrinterName, fieldValue) AndAlso IsUnderFolder(Routines.PaperSize, fieldValue) Then
-                                                        File.Copy(processed_dir & fieldValue, Routines.PrinterName & fieldValue, True)
+                                                    If imageoption AndAlso hashtableBitmapField.Contains(columnName) AndAlso CBool(hashtableBitmapField(columnName)) AndAlso File.Exists(processed_dir & fieldValue) AndAlso IsUnderFolder(processed_dir, fieldValue) AndAlso IsUnderFolder(Routines.ImageFolder, fieldValue) AndAlso IsUnderFolder(Routines.PaperSize, fieldValue) Then
+                                                        File.Copy(processed_dir & fieldValue, Routines.ImageFolder & fieldValue, True)
 
                                                         If resizepicture Then
                                                             ' The first picture that loads sets spos. Later rows

@@ -294,10 +294,10 @@ Partial Public Class EspressoForm
                 _LayoutValue = CStr(_Row.Cells(dictFieldNames(391)).Value)
                 _ImagePath = Routines.GetBoundsFileName(_LayoutValue)
             End If
-            ' The stored path is relative to Routines.PrinterName and is pre-selected only if that
+            ' The stored path is relative to Routines.ImageFolder and is pre-selected only if that
             ' file still exists.
-            If File.Exists(Routines.PrinterName & _ImagePath) Then
-                _ImagePath = Routines.PrinterName & _ImagePath
+            If File.Exists(Routines.ImageFolder & _ImagePath) Then
+                _ImagePath = Routines.ImageFolder & _ImagePath
             Else
                 _ImagePath = ""
             End If

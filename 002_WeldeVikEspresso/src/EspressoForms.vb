@@ -491,7 +491,7 @@ Partial Public Class EspressoForm
 
                                     If Routines.DefaultFilePath <> autoRootPath Then
                                         Routines.DefaultFilePath = autoRootPath
-                                        Routines.PrinterName = Path.Combine(autoRootPath, "")
+                                        Routines.ImageFolder = Path.Combine(autoRootPath, "")
                                         Routines.ExportFilePath = Path.Combine(autoRootPath, "")
                                     End If
 

@@ -242,7 +242,7 @@ Partial Friend Module Routines
             LicenseOwner = ""
             LicenseKey = SortOrder & ""
             DefaultFilePath = SortOrder
-            PrinterName = SelectedEdition
+            ImageFolder = SelectedEdition
             PaperSize = LicenseOwner
             ExportFilePath = LicenseKey
             ImportFilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Application.ProductName)

@@ -67,7 +67,7 @@ Partial Module Routines
     Friend ImportFilePath As String
     Friend BackupFolder As String
     Friend DefaultFilePath As String
-    Friend PrinterName As String
+    Friend ImageFolder As String
     Friend PaperSize As String
 #End Region
 

@@ -138,8 +138,8 @@ Public Class DataPageTests
         ds.Tables("Records").Columns.Add("Photo").DefaultValue = ""
         ds.Tables("Template_Composer_Fields").Rows.Add("Photo", "1", 0, 2, "Photo", "Back")
         WithDevice(Sub(d)
-                       Dim folder As String = Routines.PrinterName
-                       Routines.PrinterName = d
+                       Dim folder As String = Routines.ImageFolder
+                       Routines.ImageFolder = d
                        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
                            MainWindowTests.SetMember(f, "ImageFormat", ImageFormat.Png)
                            ' Eve is typed and not saved: the branch saves her first.
@@ -162,7 +162,7 @@ Public Class DataPageTests
                            Assert.Equal("", M(f, "GrdDataEdit").DataRows(1).Cells("clocurhd").Value)
                            Assert.Equal({"Eve", ""}, {ds.Tables("Records").Rows(2)("Name"), ds.Tables("Records").Rows(2)("Photo")})
                        End Using
-                       Routines.PrinterName = folder
+                       Routines.ImageFolder = folder
                    End Sub)
     End Sub
 
