@@ -286,7 +286,7 @@ Partial Public Class EspressoForm
                     End If
                 End If
 
-                If Not Routines.CreateProtectedArchive(Routines.DefaultFilePath, sTempFile, sComment, sPassword, sRole, Me, Routines.ShowSplash) Then
+                If Not Routines.CreateProtectedArchive(Routines.DefaultFilePath, sTempFile, sComment, sPassword, sRole, Me, Routines.CompressBackup) Then
                     MsgBox("", MsgBoxStyle.Critical, "")
                     Return Nothing
                 End If

@@ -106,10 +106,10 @@ Partial Public Class EspressoForm
                 If dlgSave.ShowDialog(Me) = DialogResult.OK Then
                     strFullPath = dlgSave.FileName
                     If strFullPath.ToUpper().EndsWith(SAVE_TIFF) OrElse strFullPath.ToUpper().EndsWith(SAVE_TIF) Then
-                        ' With DefaultPadding above zero, a compressed save is tried first. A
+                        ' With JpegQuality above zero, a compressed save is tried first. A
                         ' plain TIFF save happens only when GetBitmapCompressed returns False.
-                        If Routines.DefaultPadding > 0 Then
-                            If bmp.GetBitmapCompressed(strFullPath, Routines.DefaultPadding) = False Then
+                        If Routines.JpegQuality > 0 Then
+                            If bmp.GetBitmapCompressed(strFullPath, Routines.JpegQuality) = False Then
                                 bmp.Save(strFullPath, ImageFormat.Tiff)
                             End If
                         Else
@@ -140,8 +140,8 @@ Partial Public Class EspressoForm
                                 bmp.Save(strFullPath, ImageFormat.Png)
                             Case Else
                                 strFullPath = strFullPath & SAVE_TIFF
-                                If Routines.DefaultPadding > 0 Then
-                                    If bmp.GetBitmapCompressed(strFullPath, Routines.DefaultPadding) = False Then
+                                If Routines.JpegQuality > 0 Then
+                                    If bmp.GetBitmapCompressed(strFullPath, Routines.JpegQuality) = False Then
                                         bmp.Save(strFullPath, ImageFormat.Tiff)
                                     End If
                                 Else

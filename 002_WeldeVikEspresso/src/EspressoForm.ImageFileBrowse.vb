@@ -204,15 +204,15 @@ Partial Public Class EspressoForm
             ' A file already inside the image folder is used where it is, and the function
             ' returns True without copying.
             If Not Filename.StartsWith(Routines.ImageFolder) Then
-                ' With ShowToolbar on, the picture is decoded, shrunk and re-encoded.
+                ' With ScaleImportedImages on, the picture is decoded, shrunk and re-encoded.
                 ' Otherwise the bytes are copied unchanged.
-                If Routines.ShowToolbar Then
+                If Routines.ScaleImportedImages Then
                     newImage = Routines.LoadImage(Filename, False)
                     If newImage Is Nothing Then
                         MsgBox("<string 737>", MsgBoxStyle.OkOnly, "<string 719>")
                         Return False
                     End If
-                    newImage = ResizeImage(newImage, Routines.LogLevel)
+                    newImage = ResizeImage(newImage, Routines.ImageSizeLimit)
                     ' An existing file of the same name is replaced, not kept. Its attributes
                     ' are cleared before the delete.
                     If File.Exists(Routines.ImageFolder & New FileInfo(Filename).Name) Then
@@ -220,11 +220,11 @@ Partial Public Class EspressoForm
                         Try
                             If newImage IsNot Nothing Then
                                 File.Delete(Routines.ImageFolder & New FileInfo(Filename).Name)
-                                ' Quality-controlled saving applies only when DefaultPadding
+                                ' Quality-controlled saving applies only when JpegQuality
                                 ' is positive and the name ends with one of two extensions. A
                                 ' False result falls back to a plain save.
-                                If Routines.DefaultPadding > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
-                                    If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
+                                If Routines.JpegQuality > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
+                                    If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.JpegQuality) Then
                                         ' Save(String) picks the encoder from the image's own
                                         ' format, not from the extension. A bitmap made by
                                         ' ResizeImage has no encoder of its own, so it is
@@ -249,8 +249,8 @@ Partial Public Class EspressoForm
                                     If File.Exists(Routines.ImageFolder & New FileInfo(Filename).Name) Then
                                         File.Delete(Routines.ImageFolder & New FileInfo(Filename).Name)
                                     End If
-                                    If Routines.DefaultPadding > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
-                                        If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
+                                    If Routines.JpegQuality > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
+                                        If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.JpegQuality) Then
                                             newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                         End If
                                     Else
@@ -274,8 +274,8 @@ Partial Public Class EspressoForm
                         Try
                             If newImage IsNot Nothing Then
                                 File.Delete(Routines.ImageFolder & New FileInfo(Filename).Name)
-                                If Routines.DefaultPadding > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
-                                    If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.DefaultPadding) Then
+                                If Routines.JpegQuality > 0 AndAlso (LCase(Filename).EndsWith("<string 717>") OrElse LCase(Filename).EndsWith("<string 722>")) Then
+                                    If Not Routines.SaveImageWithQuality(newImage, Routines.ImageFolder & New FileInfo(Filename).Name, Routines.JpegQuality) Then
                                         newImage.Save(Routines.ImageFolder & New FileInfo(Filename).Name)
                                     End If
                                 Else
@@ -354,16 +354,16 @@ Partial Public Class EspressoForm
     End Function
 
     ''' <summary>
-    ''' Returns b itself when ShowToolbar is off or both sides are within e. Otherwise it
+    ''' Returns b itself when ScaleImportedImages is off or both sides are within e. Otherwise it
     ''' returns a new bitmap that the caller owns, and b is not disposed here. e must be above
     ''' zero.
     ''' </summary>
     Private Function ResizeImage(ByRef b As Image, ByVal e As Integer) As Image
-        If Routines.ShowToolbar Then
+        If Routines.ScaleImportedImages Then
             If b.Width > e OrElse b.Height > e Then
                 Dim imgDest As Bitmap
                 Dim scaleRatio As Single = 1
-                If Routines.ShowToolbar Then
+                If Routines.ScaleImportedImages Then
                     If b.Width > e OrElse b.Height > e Then
                         ' The larger of the two ratios is used so both sides fit within e and
                         ' the aspect is kept. For 3000 by 2000 with e = 1000 the ratio is 3

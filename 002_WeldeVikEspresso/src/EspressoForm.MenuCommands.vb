@@ -162,10 +162,10 @@ Partial Public Class EspressoForm
                         End If
                     End If
                 ElseIf cmd = NativeIntFactory.GetString(1039) Then
-                    ' SetAutoUpdate reads Routines.AutoUpdate after CheckData has run, so it uses
+                    ' SetAutoUpdate reads Routines.AlwaysOnTop after CheckData has run, so it uses
                     ' whatever value the check leaves.
                     UpdateServices.CheckData(_dataSet)
-                    WindowHandleSet.SetAutoUpdate(Me, Routines.AutoUpdate)
+                    WindowHandleSet.SetAutoUpdate(Me, Routines.AlwaysOnTop)
                 ElseIf cmd = NativeIntFactory.GetString(1090) Then
                     Routines.ShowReportForm(ReportBug.ReportTypes.FeatureSuggestion, FileReader.GetValue(LicenseKeys.GetValues(License), NativeIntFactory.GetString(98)), False, Me)
                 ElseIf cmd = NativeIntFactory.GetString(1092) Then

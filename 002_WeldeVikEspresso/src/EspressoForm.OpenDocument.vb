@@ -131,18 +131,18 @@ Partial Public Class EspressoForm
             ' The TypeOf test means the option must be stored as a Boolean. A string such as
             ' "True" passes the length check but is ignored.
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso TypeOf rValue Is Boolean Then
-                Routines.ShowToolbar = CBool(rValue)
+                Routines.ScaleImportedImages = CBool(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.LogLevel)
-            ' Only a boxed Integer is applied; a Long or a numeric string leaves LogLevel
+            ' Only a boxed Integer is applied; a Long or a numeric string leaves ImageSizeLimit
             ' unchanged.
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso TypeOf rValue Is Integer Then
-                Routines.LogLevel = CInt(rValue)
+                Routines.ImageSizeLimit = CInt(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.DefaultPadding)
-            ' Only a boxed Long is applied; an Integer value leaves DefaultPadding unchanged.
+            ' Only a boxed Long is applied; an Integer value leaves JpegQuality unchanged.
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso TypeOf rValue Is Long Then
-                Routines.DefaultPadding = CLng(rValue)
+                Routines.JpegQuality = CLng(rValue)
             End If
             ' In Visual Basic a string compared with Nothing also matches "", so these
             ' per-installation values are read when no profiler is given or it equals the
@@ -167,7 +167,7 @@ Partial Public Class EspressoForm
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.AutoUpdate)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso TypeOf rValue Is Boolean Then
-                Routines.AutoUpdate = CBool(rValue)
+                Routines.AlwaysOnTop = CBool(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.ConfirmExit)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso TypeOf rValue Is Boolean Then
@@ -175,7 +175,7 @@ Partial Public Class EspressoForm
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.ShowSplash)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso TypeOf rValue Is Boolean Then
-                Routines.ShowSplash = CBool(rValue)
+                Routines.CompressBackup = CBool(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.ImageAcquisition)
             Trace.WriteLine(ActivityLogMessages.ImageAcquisitionSetting & rValue, TraceLevel.Verbose.ToString)
@@ -209,7 +209,7 @@ Partial Public Class EspressoForm
         Else
             RibbonCaption.Text = ActivityLogMessages.RibbonTitle
         End If
-        Me.TopMost = Routines.AutoUpdate
+        Me.TopMost = Routines.AlwaysOnTop
 
         LogThis(ActivityLogMessages.DesignTabProperties)
         ' The shape list is rebuilt from the names of the Shapes enum, so a new enum member

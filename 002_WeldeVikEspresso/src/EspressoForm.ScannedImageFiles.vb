@@ -284,17 +284,17 @@ Partial Public Class EspressoForm
                         File.Delete(strcommand)
 
                         Try
-                            value = CompressImage(value, Routines.LogLevel)
+                            value = CompressImage(value, Routines.ImageSizeLimit)
 
                             Dim ImageTyp As String = ImageFormat.ToString
 
                             If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
-                                If Routines.DefaultPadding > 0L Then
-                                    ' For JPEG, a positive DefaultPadding is handed to
+                                If Routines.JpegQuality > 0L Then
+                                    ' For JPEG, a positive JpegQuality is handed to
                                     ' SaveImageWithQuality. If that returns False, the image is
                                     ' saved again with Image.Save's default format, into the same
                                     ' folder and under the same file name.
-                                    If Not Routines.SaveImageWithQuality(value, strcommand, Routines.DefaultPadding) Then
+                                    If Not Routines.SaveImageWithQuality(value, strcommand, Routines.JpegQuality) Then
                                         value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
                                     End If
 
@@ -336,13 +336,13 @@ Partial Public Class EspressoForm
                 Else
                     Try
 
-                        value = CompressImage(value, Routines.LogLevel)
+                        value = CompressImage(value, Routines.ImageSizeLimit)
 
                         Dim ImageTyp As String = ImageFormat.ToString
 
                         If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
-                            If Routines.DefaultPadding > 0L Then
-                                If Not Routines.SaveImageWithQuality(value, strcommand, Routines.DefaultPadding) Then
+                            If Routines.JpegQuality > 0L Then
+                                If Not Routines.SaveImageWithQuality(value, strcommand, Routines.JpegQuality) Then
                                     value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
                                 End If
 
@@ -464,13 +464,13 @@ Partial Public Class EspressoForm
 
                 Try
 
-                    value = CompressImage(value, Routines.LogLevel)
+                    value = CompressImage(value, Routines.ImageSizeLimit)
 
                     Dim ImageTyp As String = ImageFormat.ToString
 
                     If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
-                        If Routines.DefaultPadding > 0L Then
-                            If Not Routines.SaveImageWithQuality(value, strcommand, Routines.DefaultPadding) Then
+                        If Routines.JpegQuality > 0L Then
+                            If Not Routines.SaveImageWithQuality(value, strcommand, Routines.JpegQuality) Then
                                 value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
                             End If
 

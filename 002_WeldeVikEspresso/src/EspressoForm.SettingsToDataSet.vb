@@ -22,9 +22,9 @@ Partial Public Class EspressoForm
 
         ' From here on the values come from shared Routines members rather than this form's
         ' own fields.
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.ShowToolbar, Routines.ShowToolbar)
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.LogLevel, Routines.LogLevel)
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DefaultPadding, Routines.DefaultPadding)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.ShowToolbar, Routines.ScaleImportedImages)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.LogLevel, Routines.ImageSizeLimit)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DefaultPadding, Routines.JpegQuality)
 
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.CurrentFilePath, Routines.CurrentFilePath)
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.LastErrorMessage, Routines.LastErrorMessage)
@@ -33,11 +33,11 @@ Partial Public Class EspressoForm
 
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.IsTrialExpired, Routines.IsTrialExpired)
 
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.AutoUpdate, Routines.AutoUpdate)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.AutoUpdate, Routines.AlwaysOnTop)
 
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.ConfirmExit, Routines.ConfirmExit)
 
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.ShowSplash, Routines.ShowSplash)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.ShowSplash, Routines.CompressBackup)
     End Sub
 
     ' ****************************************************************************************************

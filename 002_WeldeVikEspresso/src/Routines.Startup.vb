@@ -148,9 +148,9 @@ Partial Friend Module Routines
             EspressoLib.Utilities.ArgumentParser.Parse(Environment.GetCommandLineArgs(), startupArgs, AddressOf UpdateLicenseFiles) Then
                 DetailedErrors = startupArgs.trace
                 VerboseLogging = startupArgs.licensedebug
-                ShowToolbar = Not startupArgs.noscale
-                LogLevel = startupArgs.maxsize
-                DefaultPadding = startupArgs.jpegquality
+                ScaleImportedImages = Not startupArgs.noscale
+                ImageSizeLimit = startupArgs.maxsize
+                JpegQuality = startupArgs.jpegquality
                 IsTrialExpired = startupArgs.proxyprompt
                 CurrentFilePath = startupArgs.proxyaddress
                 LastErrorMessage = startupArgs.proxyuserid
@@ -160,8 +160,8 @@ Partial Friend Module Routines
 
             ' Out-of-range values fall back to 0 rather than to the nearest bound, so 150
             ' becomes 0, not 100.
-            If DefaultPadding < 0 OrElse DefaultPadding > 100 Then
-                DefaultPadding = 0
+            If JpegQuality < 0 OrElse JpegQuality > 100 Then
+                JpegQuality = 0
             End If
             ' In Visual Basic a String compared with = Nothing is also true for an empty
             ' string, so both become String.Empty.

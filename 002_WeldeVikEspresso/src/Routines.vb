@@ -10,13 +10,13 @@ Imports Xceed.FileSystem
 Partial Module Routines
 
 #Region "Properties"
-    Friend LogLevel As Integer = 1920
-    Friend DefaultPadding As Long = 80L
-    Friend ShowSplash As Boolean = False
+    Friend ImageSizeLimit As Integer = 1920
+    Friend JpegQuality As Long = 80L
+    Friend CompressBackup As Boolean = False
     Friend VerboseLogging As Boolean = False
-    Friend ShowToolbar As Boolean = True
+    Friend ScaleImportedImages As Boolean = True
     Friend IsTrialExpired As Boolean = False
-    Friend AutoUpdate As Boolean
+    Friend AlwaysOnTop As Boolean
     Friend ConfirmExit As Boolean = True
     Friend ProxyPassword As String
     Friend CurrentFilePath As String

@@ -426,8 +426,8 @@ Namespace Host
 
     Friend NotInheritable Class UpdateServices
         Public Shared ReadOnly CheckData As Action(Of DataSet) = Sub(d)
-                                                                  Routines.AutoUpdate = Not Routines.AutoUpdate
-                                                                  Routines.SetDataSetField(d, Routines.DataSetField.AutoUpdate, Routines.AutoUpdate)
+                                                                  Routines.AlwaysOnTop = Not Routines.AlwaysOnTop
+                                                                  Routines.SetDataSetField(d, Routines.DataSetField.AutoUpdate, Routines.AlwaysOnTop)
                                                               End Sub
     End Class
 
