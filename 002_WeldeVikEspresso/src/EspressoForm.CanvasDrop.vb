@@ -169,10 +169,10 @@ Partial Public Class EspressoForm
                                 imagePath = fields(0).Caption
 
                                 ' Only the file name of a static caption is kept, and it is
-                                ' prefixed with Routines.PaperSize. Non-static images start
+                                ' prefixed with Routines.StaticImageFolder. Non-static images start
                                 ' with an empty path.
                                 imagePath = New FileInfo(imagePath).Name
-                                imagePath = Routines.PaperSize & imagePath
+                                imagePath = Routines.StaticImageFolder & imagePath
                             Else
                                 imagePath = ""
                             End If

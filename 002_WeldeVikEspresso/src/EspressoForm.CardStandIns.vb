@@ -236,8 +236,8 @@ Partial Public Class EspressoForm
     Friend ReadOnly Property CardList As Dictionary(Of String, String)
         Get
             Dim list As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-            If Directory.Exists(Routines.ExportFilePath) Then
-                For Each f As String In Directory.GetFiles(Routines.ExportFilePath)
+            If Directory.Exists(Routines.TemplateFolder) Then
+                For Each f As String In Directory.GetFiles(Routines.TemplateFolder)
                     list(Path.GetFileNameWithoutExtension(f)) = f
                 Next
             End If
@@ -433,12 +433,12 @@ Partial Public Class EspressoForm
     End Sub
 
     Private Sub UpdateTemplate(ByVal owner As EspressoForm, ByVal name As String, ByVal card As CardCtl)
-        Config.UpdateDatasetTable(card, Routines.ExportFilePath, name, 0)
+        Config.UpdateDatasetTable(card, Routines.TemplateFolder, name, 0)
     End Sub
 
     Private Sub MainformLoadCardPointer(ByVal owner As EspressoForm, ByVal name As String, ByVal card As CardCtl)
         Dim size As Integer
-        Esprit.FileIO.ReadInitializationFile(card, Routines.ExportFilePath, name, size)
+        Esprit.FileIO.ReadInitializationFile(card, Routines.TemplateFolder, name, size)
         owner.CurrentCard = card
     End Sub
 

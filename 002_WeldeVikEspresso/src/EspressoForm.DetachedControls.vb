@@ -290,8 +290,8 @@ Partial Public Class EspressoForm
     Friend Sub LoadCard(ByVal cardName As String, ByVal card As CardCtl)
         Dim result As Integer = 0
         ' A template not saved yet has no file to load; the card keeps what it holds.
-        If Not IO.File.Exists(Path.Combine(Routines.ExportFilePath, cardName)) Then Return
-        card.LoadCard(Routines.ExportFilePath, cardName, result)
+        If Not IO.File.Exists(Path.Combine(Routines.TemplateFolder, cardName)) Then Return
+        card.LoadCard(Routines.TemplateFolder, cardName, result)
     End Sub
 
     Friend Sub LoadDesignTemplate()
@@ -302,7 +302,7 @@ Partial Public Class EspressoForm
 
     Friend Function GetCardFilePath(ByVal cardName As String, ByVal index As Integer) As String
         If String.IsNullOrEmpty(cardName) Then Return Nothing
-        Dim file As String = Path.Combine(Routines.ExportFilePath, cardName)
+        Dim file As String = Path.Combine(Routines.TemplateFolder, cardName)
         If index > 0 Then file &= index.ToString()
         Return If(IO.File.Exists(file), file, Nothing)
     End Function

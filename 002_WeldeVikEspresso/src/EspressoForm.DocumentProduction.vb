@@ -46,11 +46,11 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                     ' A saved default format is read from the initialization file. Otherwise a
                     ' fresh default card is built below.
-                    If Database.CleanString(AppSettings.DefaultCardFormat(Routines.ExportFilePath, StartupCardFormatKey)) Then
+                    If Database.CleanString(AppSettings.DefaultCardFormat(Routines.TemplateFolder, StartupCardFormatKey)) Then
 
                         Me.CurrentCard = New WeldeVik.Controls.CardCtl
                         Dim nIniLine As Integer = 0
-                        Esprit.FileIO.ReadInitializationFile(Me.CurrentCard, Routines.ExportFilePath, StartupCardName, nIniLine)
+                        Esprit.FileIO.ReadInitializationFile(Me.CurrentCard, Routines.TemplateFolder, StartupCardName, nIniLine)
 
                         SmartUtils.LoadBaseTemplate(Me.CurrentCard, StartupCardName)
 
@@ -74,10 +74,10 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                 Else
 
                     If NUpWizard.AppDesiredCardType(wizard) = CardType.FOLDED_TAG Then
-                        If Database.CleanString(AppSettings.DefaultFoldedCardFormat(Routines.ExportFilePath, StartupFoldedCardFormatKey)) Then
+                        If Database.CleanString(AppSettings.DefaultFoldedCardFormat(Routines.TemplateFolder, StartupFoldedCardFormatKey)) Then
                             Me.CurrentCard = New WeldeVik.Controls.CardCtl
                             Dim nTemp As Integer = 0
-                            Esprit.FileIO.ReadInitializationFile(Me.CurrentCard, Routines.ExportFilePath, StartupCardNameFolded, nTemp)
+                            Esprit.FileIO.ReadInitializationFile(Me.CurrentCard, Routines.TemplateFolder, StartupCardNameFolded, nTemp)
 
                             SmartUtils.LoadBaseTemplate(Me.CurrentCard, StartupCardNameFolded)
 
@@ -227,7 +227,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                     cardmap = New CardCtl
                     Dim frontmapi As Integer = 0
 
-                    Esprit.FileIO.ReadInitializationFile(cardmap, Routines.ExportFilePath, CStr(row(StartupColumn7)), frontmapi)
+                    Esprit.FileIO.ReadInitializationFile(cardmap, Routines.TemplateFolder, CStr(row(StartupColumn7)), frontmapi)
 
                     If NUpWizard.AppDesiredCardType(cardmap) = CardType.MAP_BACK OrElse NUpWizard.AppDesiredCardType(cardmap) = CardType.MAP_FRONT Then
 

@@ -311,7 +311,7 @@ Partial Public Class EspressoForm
                                 If Not File.Exists(Routines.ImageFolder & imageFile) Then
                                     imageFile = ""
                                 Else
-                                    imageFile = Routines.PaperSize & imageFile
+                                    imageFile = Routines.StaticImageFolder & imageFile
                                 End If
                             End If
                             cdCrdCtl(Me).SetFieldImage(CStr(.Cells(CI_NMCTADRHID).Value), imageFile, imageRect)

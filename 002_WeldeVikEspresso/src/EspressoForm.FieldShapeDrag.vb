@@ -681,7 +681,7 @@ Partial Public Class EspressoForm
             If fields(0).DataType = Routines.FieldDescriptor.FieldDataTypes.Image AndAlso fields(0).IsStatic AndAlso Not fields(0).Caption Is Nothing AndAlso fields(0).Caption.Length > 0 Then
                 Dim fileName As String = fields(0).Caption
                 If b Is Me.FrontImageBox Then
-                    Me.CardDesigner.FrontImage.FileName = Routines.PaperSize & fileName
+                    Me.CardDesigner.FrontImage.FileName = Routines.StaticImageFolder & fileName
                     ' A scale below 0.1 is raised to 0.1, and a larger existing scale is kept.
                     If Me.CardDesigner.FrontImage.Scale < 0.1 Then
                         Me.CardDesigner.FrontImage.Scale = 0.1F
@@ -690,7 +690,7 @@ Partial Public Class EspressoForm
                     ' Copy is returned to DoDragDrop, so StartItemDrag then sets IsBusy.
                     e.Effect = DragDropEffects.Copy
                 ElseIf b Is Me.BackImageBox Then
-                    Me.CardDesigner.BackImage.FileName = Routines.PaperSize & fileName
+                    Me.CardDesigner.BackImage.FileName = Routines.StaticImageFolder & fileName
                     If Me.CardDesigner.BackImage.Scale < 0.1 Then
                         Me.CardDesigner.BackImage.Scale = 0.1F
                     End If

@@ -357,7 +357,7 @@ Partial Public Class EspressoForm
                             ' The index is reset so each file is loaded with the same starting
                             ' value.
                             index = 0
-                            card.LoadCard(Routines.ExportFilePath, cardFile, index)
+                            card.LoadCard(Routines.TemplateFolder, cardFile, index)
                             If card.ContainsField(fld.Name) Then
                                 card.RemoveField(fld.Name)
                                 ' A card file is rewritten only when the card actually held the

@@ -110,19 +110,19 @@ Partial Public Class EspressoForm
                                         Try
                                             blnUseExisting = False
                                             col = 0
-                                            card1.LoadFile(Routines.ExportFilePath, strDoc, col)
+                                            card1.LoadFile(Routines.TemplateFolder, strDoc, col)
 
                                             ' Both image slots are tested on their own, and
                                             ' either match marks the layout for rewriting. The
-                                            ' new path is Routines.PaperSize plus the new file
+                                            ' new path is Routines.StaticImageFolder plus the new file
                                             ' name.
                                             If card1.Image1.FileName.EndsWith("<string 735>" & strOldImage) Then
-                                                card1.Image1.FileName = Routines.PaperSize & strNewImage
+                                                card1.Image1.FileName = Routines.StaticImageFolder & strNewImage
                                                 blnUseExisting = True
                                             End If
 
                                             If card1.Image2.FileName.EndsWith("<string 735>" & strOldImage) Then
-                                                card1.Image2.FileName = Routines.PaperSize & strNewImage
+                                                card1.Image2.FileName = Routines.StaticImageFolder & strNewImage
                                                 blnUseExisting = True
                                             End If
 

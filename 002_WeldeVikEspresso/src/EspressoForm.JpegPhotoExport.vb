@@ -174,7 +174,7 @@ Partial Public Class EspressoForm
                                         Else
                                             ScannedCard = New CardCtl
                                             setup.SetUpControlForBackups(ScannedCard, sWorksession)
-                                            ScannedCard.LoadCard(Routines.ExportFilePath, sWorksession, 0)
+                                            ScannedCard.LoadCard(Routines.TemplateFolder, sWorksession, 0)
                                             ScannedCard.Version = Me.ActiveCard.Version
 
                                             Me.Controls.Add(ScannedCard)

@@ -224,7 +224,7 @@ Partial Public Class EspressoForm
                                                 card = New CardCtl
                                                 card.Name = cardFile
                                                 loadResult = 0
-                                                card.LoadCard(Routines.ExportFilePath, cardFile, loadResult)
+                                                card.LoadCard(Routines.TemplateFolder, cardFile, loadResult)
                                                 ' The form card's field definitions are shared
                                                 ' before values are loaded, so the layout resolves
                                                 ' the same fields.

@@ -55,7 +55,7 @@ Partial Public Class EspressoForm
 
             selpos = 0
 
-            g_Functions.InitInputCard(CurrentCard, Routines.ExportFilePath, TemplateName, selpos)
+            g_Functions.InitInputCard(CurrentCard, Routines.TemplateFolder, TemplateName, selpos)
             CurrentCard.ImagePath = Routines.DefaultFilePath
             LoadCardValues(CurrentCard)
 
@@ -348,7 +348,7 @@ Partial Public Class EspressoForm
                                     cardTemp = New CardCtl
                                     Dim selpos As Integer = 0
 
-                                    g_Functions.InitInputCard(cardTemp, Routines.ExportFilePath, CStr(drLocal("Layout")), selpos)
+                                    g_Functions.InitInputCard(cardTemp, Routines.TemplateFolder, CStr(drLocal("Layout")), selpos)
                                     If cardTemp.CardType = CardType.PCardFace OrElse cardTemp.CardType = CardType.IDCardFace Then
                                         LoadCardValues(cardTemp)
                                         cardTemp.ImagePath = Routines.DefaultFilePath

@@ -40,7 +40,7 @@ Partial Public Class EspressoForm
         If Routines.DefaultFilePath <> path Then
             Routines.DefaultFilePath = path
             Routines.ImageFolder = path & ActivityLogMessages.PrinterPathSuffix
-            Routines.ExportFilePath = path & ActivityLogMessages.ExportPathSuffix
+            Routines.TemplateFolder = path & ActivityLogMessages.ExportPathSuffix
         End If
         CardFileList.Path = Routines.DefaultFilePath
         DataFileList.Path = Routines.DefaultFilePath
@@ -53,9 +53,9 @@ Partial Public Class EspressoForm
             Directory.CreateDirectory(Routines.ImageFolder)
             FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.ImageFolder, False, False)
         End If
-        If Not Directory.Exists(Routines.ExportFilePath) Then
-            Directory.CreateDirectory(Routines.ExportFilePath)
-            FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.ExportFilePath, False, False)
+        If Not Directory.Exists(Routines.TemplateFolder) Then
+            Directory.CreateDirectory(Routines.TemplateFolder)
+            FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.TemplateFolder, False, False)
         End If
         If s IsNot Nothing Then s.SetStatus(ActivityLogMessages.UpdateName)
         LogThis(ActivityLogMessages.PrepareWorkspace)
@@ -150,7 +150,7 @@ Partial Public Class EspressoForm
             If profiler = Nothing OrElse Len(profiler) = 0 OrElse profiler = License.SerialNumber Then
                 rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.CurrentFilePath)
                 If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 Then
-                    Routines.CurrentFilePath = CStr(rValue)
+                    Routines.ProxyAddress = CStr(rValue)
                 End If
                 rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.LastErrorMessage)
                 If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 Then

@@ -253,7 +253,7 @@ Partial Public Class EspressoForm
                 Try
                   iFileSize = 0
 
-                  oPreIDFileData.LoadCard(Routines.ExportFilePath, k, iFileSize)
+                  oPreIDFileData.LoadCard(Routines.TemplateFolder, k, iFileSize)
 
                   sFileName = Trim(oPreIDFileData.PhotoPath)
 

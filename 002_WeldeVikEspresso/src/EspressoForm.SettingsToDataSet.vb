@@ -26,7 +26,7 @@ Partial Public Class EspressoForm
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.LogLevel, Routines.ImageSizeLimit)
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DefaultPadding, Routines.JpegQuality)
 
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.CurrentFilePath, Routines.CurrentFilePath)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.CurrentFilePath, Routines.ProxyAddress)
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.LastErrorMessage, Routines.LastErrorMessage)
 
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.ProxyPassword, Routines.ProxyPassword)

@@ -250,23 +250,23 @@ Partial Public Class EspressoForm
         If Len(fileName) = 0 Then Exit Sub
         ' Folder security is updated only when the export folder is created here, not for a
         ' folder that already exists.
-        If Not Directory.Exists(Routines.ExportFilePath) Then
-            Directory.CreateDirectory(Routines.ExportFilePath)
-            FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.ExportFilePath, False, False)
+        If Not Directory.Exists(Routines.TemplateFolder) Then
+            Directory.CreateDirectory(Routines.TemplateFolder)
+            FileAndFolderSecurity.UpdateFileFolderSecurity(Routines.TemplateFolder, False, False)
         End If
         Try
-            Xml_SaveDataQueryResultToFile(card, Routines.ExportFilePath, fileName)
+            Xml_SaveDataQueryResultToFile(card, Routines.TemplateFolder, fileName)
         Catch appEx As ApplicationException
             ' With detailed errors on, the export folder and every file starting with the
             ' card's file name are opened. Each open is tried on its own, so one failure does
             ' not stop the rest.
             If Routines.DetailedErrors Then
                 Try
-                    Process.Start(Routines.ExportFilePath, "")
+                    Process.Start(Routines.TemplateFolder, "")
                 Catch openEx As Exception
                     MessageBox.Show("Cannot open the file: " & openEx.Message)
                 End Try
-                Dim files As String() = Directory.GetFiles(Routines.ExportFilePath, card.FileName & "*")
+                Dim files As String() = Directory.GetFiles(Routines.TemplateFolder, card.FileName & "*")
                 For Each cardFile As String In files
                     Try
                         Process.Start(cardFile, "")
@@ -288,7 +288,7 @@ Partial Public Class EspressoForm
     ''<param name="card">CardCtl - target CardCtl to load the XML data into</param>
     Private Sub UpdateViewModes(ByVal fileName As String, ByRef card As CardCtl)
         Dim loadedCount As Integer
-        Dim folder As String = Routines.ExportFilePath
+        Dim folder As String = Routines.TemplateFolder
         ' In Visual Basic a string compared with Nothing is compared as an empty string, so
         ' both Nothing and "" skip the whole load.
         If fileName <> Nothing Then

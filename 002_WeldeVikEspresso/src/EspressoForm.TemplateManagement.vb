@@ -32,8 +32,8 @@ Partial Public Class EspressoForm
             Case DialogResult.OK
 
                 ' Stops before any card is touched when a file for the new name already exists
-                ' under ExportFilePath, so an existing template is never overwritten.
-                If Host.StringChecks.PathExists.Invoke(Host.FilterBuilder.Concat.Invoke(Routines.ExportFilePath, Host.ModuleHandleSet.GetTemplateName.Invoke(ADt), Host.NativeIntFactory.GetString.Invoke(895))) Then
+                ' under TemplateFolder, so an existing template is never overwritten.
+                If Host.StringChecks.PathExists.Invoke(Host.FilterBuilder.Concat.Invoke(Routines.TemplateFolder, Host.ModuleHandleSet.GetTemplateName.Invoke(ADt), Host.NativeIntFactory.GetString.Invoke(895))) Then
                     Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.GetString.Invoke(896), MsgBoxStyle.Information, Host.NativeIntFactory.GetString.Invoke(298))
                     Exit Sub
                 End If
@@ -152,7 +152,7 @@ Partial Public Class EspressoForm
 
                         ' This is the same collision check as in CreateNewTemplate, so a rename
                         ' cannot replace an existing template file.
-                        If Host.StringChecks.PathExists.Invoke(Host.FilterBuilder.Concat.Invoke(Routines.ExportFilePath, TemFnFil, Host.NativeIntFactory.GetString.Invoke(895))) Then
+                        If Host.StringChecks.PathExists.Invoke(Host.FilterBuilder.Concat.Invoke(Routines.TemplateFolder, TemFnFil, Host.NativeIntFactory.GetString.Invoke(895))) Then
                             Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.GetString.Invoke(896), MsgBoxStyle.Information, Host.NativeIntFactory.GetString.Invoke(296))
                             Exit Sub
                         End If
@@ -242,9 +242,9 @@ Partial Public Class EspressoForm
         If Host.ApiHandleSet.GetLength.Invoke(Host.ModuleHandleSet.GetControlTemplateName.Invoke(Host.DocumentAccessor.GetMainCard.Invoke(Me))) > 0 _
             AndAlso Host.MessageBoxes.MsgBoxDefault.Invoke(Host.FilterBuilder.Concat.Invoke(Host.NativeIntFactory.GetString.Invoke(899), Host.ModuleHandleSet.GetCardTemplateName.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)), Host.NativeIntFactory.GetString.Invoke(900)), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, Host.NativeIntFactory.GetString.Invoke(901)) = MsgBoxResult.Yes Then
 
-            Dim fn As String = Routines.ExportFilePath
+            Dim fn As String = Routines.TemplateFolder
 
-            ' The file to remove is ExportFilePath combined with the primary card's template name.
+            ' The file to remove is TemplateFolder combined with the primary card's template name.
             fn = Host.StringOps.CombinePath.Invoke(fn, Host.ModuleHandleSet.GetCardTemplateName.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)))
 
             Host.ItemHandleSet.RemoveTemplate.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me), fn)

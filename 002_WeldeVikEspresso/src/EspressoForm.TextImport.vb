@@ -461,7 +461,7 @@ Partial Public Class EspressoForm
                                                     ' The picture is copied only when it exists and
                                                     ' resolves inside all three folders. AndAlso skips
                                                     ' the folder checks for missing files.
-                                                    If imageoption AndAlso hashtableBitmapField.Contains(columnName) AndAlso CBool(hashtableBitmapField(columnName)) AndAlso File.Exists(processed_dir & fieldValue) AndAlso IsUnderFolder(processed_dir, fieldValue) AndAlso IsUnderFolder(Routines.ImageFolder, fieldValue) AndAlso IsUnderFolder(Routines.PaperSize, fieldValue) Then
+                                                    If imageoption AndAlso hashtableBitmapField.Contains(columnName) AndAlso CBool(hashtableBitmapField(columnName)) AndAlso File.Exists(processed_dir & fieldValue) AndAlso IsUnderFolder(processed_dir, fieldValue) AndAlso IsUnderFolder(Routines.ImageFolder, fieldValue) AndAlso IsUnderFolder(Routines.StaticImageFolder, fieldValue) Then
                                                         File.Copy(processed_dir & fieldValue, Routines.ImageFolder & fieldValue, True)
 
                                                         If resizepicture Then
@@ -469,10 +469,10 @@ Partial Public Class EspressoForm
                                                             ' reuse that rectangle without loading their own
                                                             ' picture, unless keeppropotion is set.
                                                             If spos.Width = 0 OrElse spos.Height = 0 Then
-                                                                iw.Card.LoadImage(columnName, Routines.PaperSize & fieldValue)
+                                                                iw.Card.LoadImage(columnName, Routines.StaticImageFolder & fieldValue)
                                                                 spos = iw.Card.GetImageRectangle(columnName, False)
                                                             ElseIf keeppropotion Then
-                                                                iw.Card.LoadImage(columnName, Routines.PaperSize & fieldValue, spos)
+                                                                iw.Card.LoadImage(columnName, Routines.StaticImageFolder & fieldValue, spos)
                                                                 spos = iw.Card.GetImageRectangle(columnName, False)
                                                             End If
 

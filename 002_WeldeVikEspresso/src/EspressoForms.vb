@@ -492,7 +492,7 @@ Partial Public Class EspressoForm
                                     If Routines.DefaultFilePath <> autoRootPath Then
                                         Routines.DefaultFilePath = autoRootPath
                                         Routines.ImageFolder = Path.Combine(autoRootPath, "")
-                                        Routines.ExportFilePath = Path.Combine(autoRootPath, "")
+                                        Routines.TemplateFolder = Path.Combine(autoRootPath, "")
                                     End If
 
                                     ' Open the imported data.

@@ -15,7 +15,7 @@ Partial Module Routines
 #Region " UI Functions "
 
     ''' <summary>
-    ''' Returns one entry per distinct name prefix found under ExportFilePath, optionally
+    ''' Returns one entry per distinct name prefix found under TemplateFolder, optionally
     ''' filtered by card type. A file that fails to load is left out rather than thrown.
     ''' </summary>
     Public Function GetCardFiles(ByVal includeIdCards As Boolean, ByVal includeLargeCards As Boolean) As ArrayList
@@ -25,13 +25,13 @@ Partial Module Routines
         Dim template As CardTemplate
         Dim cardKind As CardType
 
-        Dim fileName As String = ExportFilePath
+        Dim fileName As String = TemplateFolder
         If Not StringChecks.bve.Invoke(fileName) Then Return files
 
         Dim card As CardCtl
         Dim pageCount As Integer
         Dim loadError As Exception
-        ' fileName is reused as the loop variable, so ExportFilePath must be passed to the
+        ' fileName is reused as the loop variable, so TemplateFolder must be passed to the
         ' loader below.
         For Each fileName In Splitter2.bck.Invoke(fileName, NativeIntFactory.bch.Invoke(2059))
             fileInfo = New IO.FileInfo(fileName)
@@ -53,7 +53,7 @@ Partial Module Routines
                 ' Reset for every file; cardKind and template are not, and still hold the
                 ' previous file's values when passed in.
                 pageCount = 0
-                ahc.erf.Invoke(card, ExportFilePath, fileName, cardKind, template, pageCount)
+                ahc.erf.Invoke(card, TemplateFolder, fileName, cardKind, template, pageCount)
                 ' Clearing the name is how a file is rejected; only names left non-empty are
                 ' added at the end.
                 If Not includeIdCards AndAlso cardKind = CardType.ID_2_0_CARD Then

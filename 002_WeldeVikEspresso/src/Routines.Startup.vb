@@ -152,7 +152,7 @@ Partial Friend Module Routines
                 ImageSizeLimit = startupArgs.maxsize
                 JpegQuality = startupArgs.jpegquality
                 IsTrialExpired = startupArgs.proxyprompt
-                CurrentFilePath = startupArgs.proxyaddress
+                ProxyAddress = startupArgs.proxyaddress
                 LastErrorMessage = startupArgs.proxyuserid
                 ProxyPassword = startupArgs.proxypassword
                 TempFolder = startupArgs.cameratype.ToLower()
@@ -165,7 +165,7 @@ Partial Friend Module Routines
             End If
             ' In Visual Basic a String compared with = Nothing is also true for an empty
             ' string, so both become String.Empty.
-            If CurrentFilePath = Nothing Then CurrentFilePath = String.Empty
+            If ProxyAddress = Nothing Then ProxyAddress = String.Empty
             If LastErrorMessage = Nothing Then LastErrorMessage = String.Empty
             If ProxyPassword = Nothing Then ProxyPassword = String.Empty
 
@@ -198,7 +198,7 @@ Partial Friend Module Routines
                     If File.Exists(traceFilePath) Then
                         File.Delete(traceFilePath)
                     End If
-                    DataFolderPath = traceFilePath
+                    TraceLogFile = traceFilePath
                     TraceListener = New ISITraceListeners.ISITraceListener("", ISITraceListeners.ISITraceListener.TraceStyle.LogFile, traceFilePath, Nothing, Nothing)
                     Trace.Listeners.Add(TraceListener)
                     Exit Do
@@ -243,8 +243,8 @@ Partial Friend Module Routines
             LicenseKey = SortOrder & ""
             DefaultFilePath = SortOrder
             ImageFolder = SelectedEdition
-            PaperSize = LicenseOwner
-            ExportFilePath = LicenseKey
+            StaticImageFolder = LicenseOwner
+            TemplateFolder = LicenseKey
             ImportFilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), Application.ProductName)
             BackupFolder = ImportFilePath & ""
             ConnectionString = BackupFolder & ""
@@ -425,10 +425,10 @@ Partial Friend Module Routines
             Application.Run(MainForm)
             MainForm = Nothing
 
-            ' After the main window closes, an existing file named by DownloadUrl is started
+            ' After the main window closes, an existing file named by PendingSetupFile is started
             ' elevated with InstallFolder as its arguments.
-            If DownloadUrl IsNot Nothing AndAlso DownloadUrl.Length > 0 AndAlso File.Exists(DownloadUrl) Then
-                StartProcessAsAdmin(DownloadUrl, InstallFolder)
+            If PendingSetupFile IsNot Nothing AndAlso PendingSetupFile.Length > 0 AndAlso File.Exists(PendingSetupFile) Then
+                StartProcessAsAdmin(PendingSetupFile, InstallFolder)
             End If
 
         Catch lex As LicenseException

@@ -207,14 +207,14 @@ Partial Module Routines
                                                                         If File.Exists(downloadedFile) AndAlso setupFile <> downloadedFile Then
                                                                             File.Delete(downloadedFile)
                                                                         End If
-                                                                        DownloadUrl = setupFile
+                                                                        PendingSetupFile = setupFile
                                                                         If answer = DialogResult.No Then
                                                                             MainForm.mcUpdate.Visible = False
                                                                         ElseIf answer = DialogResult.Yes Then
                                                                             MainForm.Close()
                                                                         End If
                                                                     Case DialogResult.Cancel
-                                                                        DownloadUrl = ""
+                                                                        PendingSetupFile = ""
                                                                         If File.Exists(downloadedFile) Then
                                                                             File.Delete(downloadedFile)
                                                                         End If

@@ -47,10 +47,10 @@ Partial Friend Module Routines
       sProxyUserID = InputBox("Proxy User ID", "Config", LastErrorMessage)
       sProxyPW = InputBox("Proxy Password", "Config", "")
       If Len(sProxyUserID) > 0 OrElse Len(sProxyPW) > 0 Then
-        ffdDownloader.Proxy = New System.Net.WebProxy(CurrentFilePath, False, Nothing, New System.Net.NetworkCredential(sProxyUserID, sProxyPW))
+        ffdDownloader.Proxy = New System.Net.WebProxy(ProxyAddress, False, Nothing, New System.Net.NetworkCredential(sProxyUserID, sProxyPW))
       End If
-    ElseIf CurrentFilePath <> Nothing AndAlso Len(CurrentFilePath) > 0 Then
-      ffdDownloader.Proxy = New System.Net.WebProxy(CurrentFilePath, False, Nothing, New System.Net.NetworkCredential(LastErrorMessage, ProxyPassword))
+    ElseIf ProxyAddress <> Nothing AndAlso Len(ProxyAddress) > 0 Then
+      ffdDownloader.Proxy = New System.Net.WebProxy(ProxyAddress, False, Nothing, New System.Net.NetworkCredential(LastErrorMessage, ProxyPassword))
     Else
       ffdDownloader.Proxy = System.Net.WebProxy.GetDefaultProxy()
     End If

@@ -19,7 +19,7 @@ Partial Module Routines
     Friend AlwaysOnTop As Boolean
     Friend ConfirmExit As Boolean = True
     Friend ProxyPassword As String
-    Friend CurrentFilePath As String
+    Friend ProxyAddress As String
     Friend LastErrorMessage As String
     Friend DetailedErrors As Boolean = False
     Friend HighlightColor As Color = Color.Yellow
@@ -33,12 +33,12 @@ Partial Module Routines
     Friend Const Printer8UpSettingsKey As String = "esp_8upPrinterSettings"
     Friend AppVersion As Version = New Version(1, 0, 0, 2)
     Friend TraceListener As ISITraceListeners.ISITraceListener
-    Friend DataFolderPath As String
+    Friend TraceLogFile As String
     Friend MainForm As EspressoForm
 
     Friend Const LicenseKeyPrimary As String = "<LICENSE_SERIAL_PRIMARY>"
     Friend Const LicenseKeySecondary As String = "<LICENSE_SERIAL_SECONDARY>"
-    Friend DownloadUrl As String
+    Friend PendingSetupFile As String
     Friend Downloader As FileDownloader
     Friend IsUpdateAvailable As Boolean
     Friend ActiveForm As Form = Nothing
@@ -63,12 +63,12 @@ Partial Module Routines
     Friend IsDataLoaded As Boolean
     Friend IsSaveRequired As Boolean
     Friend Const AllFilesFilter As String = "All Files (*.*)|*.*"
-    Friend ExportFilePath As String
+    Friend TemplateFolder As String
     Friend ImportFilePath As String
     Friend BackupFolder As String
     Friend DefaultFilePath As String
     Friend ImageFolder As String
-    Friend PaperSize As String
+    Friend StaticImageFolder As String
 #End Region
 
 #Region "Constants"

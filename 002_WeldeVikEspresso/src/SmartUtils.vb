@@ -6,7 +6,7 @@ Friend Module SmartUtils
     ' Loads the stored layout "name" from the export folder when the card has none yet.
     Friend Sub LoadBaseTemplate(ByVal card As CardCtl, ByVal name As String)
         Dim size As Integer
-        If card.Fields.Count = 0 Then Esprit.FileIO.ReadInitializationFile(card, Routines.ExportFilePath, name, size)
+        If card.Fields.Count = 0 Then Esprit.FileIO.ReadInitializationFile(card, Routines.TemplateFolder, name, size)
         card.TemplateName = name
     End Sub
 

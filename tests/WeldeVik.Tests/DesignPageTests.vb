@@ -140,12 +140,12 @@ Public Class DesignPageTests
     Private Shared Sub InFolder(ByVal body As Action(Of String))
         Dim dir As String = Path.Combine(Path.GetTempPath(), "design_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
-        Dim data As String = Routines.DefaultFilePath, export As String = Routines.ExportFilePath
-        Routines.DefaultFilePath = dir : Routines.ExportFilePath = dir
+        Dim data As String = Routines.DefaultFilePath, export As String = Routines.TemplateFolder
+        Routines.DefaultFilePath = dir : Routines.TemplateFolder = dir
         Try
             body(dir)
         Finally
-            Routines.DefaultFilePath = data : Routines.ExportFilePath = export
+            Routines.DefaultFilePath = data : Routines.TemplateFolder = export
             Directory.Delete(dir, True)
         End Try
     End Sub
