@@ -175,7 +175,7 @@ Partial Public Class EspressoForm
             Try
                 Dim sfd As SaveFileDialog = SaveFileDialog1
                 sfd.Title = ""
-                sfd.InitialDirectory = BackImagePath
+                sfd.InitialDirectory = LastBackupFolder
                 sfd.FileName = Me.GetType().Assembly.GetName().Name & "" & Now.ToString("") & ""
                 sfd.DefaultExt = ""
                 sfd.Filter = ""
@@ -194,7 +194,7 @@ Partial Public Class EspressoForm
                 If sFileName Is Nothing OrElse sFileName.Length = 0 Then
                     Return Nothing
                 End If
-                BackImagePath = New FileInfo(sFileName).DirectoryName
+                LastBackupFolder = New FileInfo(sFileName).DirectoryName
                 sfd = Nothing
 
                 If File.Exists(sFileName) Then

@@ -155,9 +155,9 @@ Partial Public Class EspressoForm
                 ' The next dialog opens in the folder of the file just saved.
                 If strFullPath IsNot Nothing AndAlso Len(strFullPath) <> 0 Then dlgSave.InitialDirectory = New FileInfo(strFullPath).Directory.FullName
             Next
-            ' DataName keeps the last folder used, or the starting folder if every dialog was
+            ' LastImageFolder keeps the last folder used, or the starting folder if every dialog was
             ' cancelled.
-            DataName = dlgSave.InitialDirectory
+            LastImageFolder = dlgSave.InitialDirectory
 
         Catch unau As UnauthorizedAccessException
             MsgBox(Message(DB_MSG_SAVERIGHTS), MsgBoxStyle.Critical, Application.ProductName)

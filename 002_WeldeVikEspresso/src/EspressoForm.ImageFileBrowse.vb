@@ -36,7 +36,7 @@ Partial Public Class EspressoForm
             .FilterIndex = 1
             ' With no filter every file is listed. The extension is checked after the choice.
             .Filter = ""
-            .FileName = DataName
+            .FileName = LastImageFolder
         End With
 
         If dlgCreate.ShowDialog() = DialogResult.OK Then
@@ -58,9 +58,9 @@ Partial Public Class EspressoForm
                     End If
 
                     strFullPath = dlgCreate.FileName
-                    ' DataName now holds the folder of the chosen picture and seeds the
+                    ' LastImageFolder now holds the folder of the chosen picture and seeds the
                     ' dialog's FileName next time.
-                    DataName = New FileInfo(strFullPath).DirectoryName
+                    LastImageFolder = New FileInfo(strFullPath).DirectoryName
                     strExtension = New FileInfo(strFullPath).Extension
 
                     ' An unsupported extension returns here after the old picture has already

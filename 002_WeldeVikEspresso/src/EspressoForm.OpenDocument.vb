@@ -113,11 +113,11 @@ Partial Public Class EspressoForm
             ' Each path option is kept only when it names an existing directory. An empty,
             ' missing or non-existent value leaves the field with whatever it held before.
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso Directory.Exists(CStr(rValue)) Then
-                DataName = CStr(rValue)
+                LastImageFolder = CStr(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.BackImagePath)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso Directory.Exists(CStr(rValue)) Then
-                BackImagePath = CStr(rValue)
+                LastBackupFolder = CStr(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.Body)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso Directory.Exists(CStr(rValue)) Then
@@ -125,7 +125,7 @@ Partial Public Class EspressoForm
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.DataOwner)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso Directory.Exists(CStr(rValue)) Then
-                DataOwner = CStr(rValue)
+                LastArchiveFile = CStr(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.ShowToolbar)
             ' The TypeOf test means the option must be stored as a Boolean. A string such as

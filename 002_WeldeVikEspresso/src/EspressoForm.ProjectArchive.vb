@@ -66,7 +66,7 @@ Partial Public Class EspressoForm
           dlg.DefaultExt = Localization.GetString(1362)
           dlg.Filter = Localization.GetString(1363)
           dlg.InitialDirectory = Localization.GetString(1364)
-          dlg.FileName = DataOwner
+          dlg.FileName = LastArchiveFile
           dlg.FilterIndex = 1
           dlg.AddExtension = True
           dlg.CheckPathExists = True
@@ -95,7 +95,7 @@ Partial Public Class EspressoForm
               Return
             End If
 
-            DataOwner = New FileInfo(strSelectedArchiveFile).FullName
+            LastArchiveFile = New FileInfo(strSelectedArchiveFile).FullName
 
             If File.Exists(strSelectedArchiveFile) Then
               Try

@@ -15,10 +15,10 @@ Partial Public Class EspressoForm
     Private Sub WriteFieldsToDataSet(ByRef b As System.Data.DataSet)
         ' Or rather than OrElse, so every field below is still written after an earlier call
         ' returns True; any True result leaves ExportFailed True for the rest of the method.
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DataName, DataName)
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.BackImagePath, BackImagePath)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DataName, LastImageFolder)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.BackImagePath, LastBackupFolder)
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.Body, Body)
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DataOwner, DataOwner)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DataOwner, LastArchiveFile)
 
         ' From here on the values come from shared Routines members rather than this form's
         ' own fields.

@@ -302,7 +302,7 @@ Partial Public Class EspressoForm
                 _ImagePath = ""
             End If
 
-            OpenDialog.InitialDirectory = DataName
+            OpenDialog.InitialDirectory = LastImageFolder
             If _ImagePath IsNot Nothing AndAlso _ImagePath.Length > 0 Then
                 OpenDialog.FileName = New FileInfo(_ImagePath).FullName
             Else
@@ -315,9 +315,9 @@ Partial Public Class EspressoForm
                 ' whatever filter it already had.
                 Try
                     _CardFile = New FileInfo(_CardFile).FullName
-                    ' Filter index 1 is chosen when DataName already holds files matching this
+                    ' Filter index 1 is chosen when LastImageFolder already holds files matching this
                     ' card's pattern, otherwise 3. Without a card file, index 2 is used.
-                    If Directory.GetFiles(DataName, _CardFile.Substring(0, _CardFile.IndexOf(CStr(CardsGrid.Tag)) + CStr(CardsGrid.Tag).Length + 1) & dictStrings(890)).Length > 0 Then
+                    If Directory.GetFiles(LastImageFolder, _CardFile.Substring(0, _CardFile.IndexOf(CStr(CardsGrid.Tag)) + CStr(CardsGrid.Tag).Length + 1) & dictStrings(890)).Length > 0 Then
                         OpenDialog.FilterIndex = 1
                     Else
                         OpenDialog.FilterIndex = 3
@@ -344,8 +344,8 @@ Partial Public Class EspressoForm
                         Return
                 End Select
 
-                ' The picked folder becomes DataName so the next dialog opens there.
-                DataName = New FileInfo(_ImagePath).DirectoryName
+                ' The picked folder becomes LastImageFolder so the next dialog opens there.
+                LastImageFolder = New FileInfo(_ImagePath).DirectoryName
                 _CardName = CardViewer.CardName
                 _Row.Cells(dictFieldNames(391)).Value = Nothing
                 If TryImportFile(_ImagePath) Then

@@ -192,7 +192,7 @@ Partial Public Class EspressoForm
 #Region " Selection "
 
        Friend SelectedItems As New ArrayList
-       Friend DataName As String
+       Friend LastImageFolder As String
        Friend IsDropHintShown As Boolean
        ''' <summary>
        ''' Friend Const, so code anywhere in this assembly can use the same hint text.
@@ -221,8 +221,8 @@ Partial Public Class EspressoForm
        Friend WithEvents BmpFormatCommand As MenuCommand
        Friend WithEvents McImageFormatPng As MenuCommand
 
-       Friend DataOwner As String
-       Friend BackImagePath As String
+       Friend LastArchiveFile As String
+       Friend LastBackupFolder As String
        Friend Body As String
        Friend FieldCount As Integer
 

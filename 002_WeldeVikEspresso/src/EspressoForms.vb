@@ -48,7 +48,7 @@ Partial Public Class EspressoForm
                     ' Create an import file dialog.
                     With Routines.CreateOpenFileDialog(Me)
                         .Title = ""
-                        .InitialDirectory = BackImagePath
+                        .InitialDirectory = LastBackupFolder
                         .FileName = Path.GetFileNameWithoutExtension(Me.GetType().Assembly.Location) & ""
                         .DefaultExt = ""
                         .Filter = "*.espressozip"
@@ -64,7 +64,7 @@ Partial Public Class EspressoForm
                         impFile = .FileName
                         If impFile Is Nothing OrElse impFile.Length = 0 Then Return False
 
-                        BackImagePath = New FileInfo(impFile).DirectoryName
+                        LastBackupFolder = New FileInfo(impFile).DirectoryName
                     End With 'Import File Dialog
                 End If
 
@@ -538,7 +538,7 @@ Partial Public Class EspressoForm
                 MsgBox("" & Environment.NewLine & Environment.NewLine & ex.Message, MsgBoxStyle.Critical, "")
             Finally
                 If impFile IsNot Nothing AndAlso impFile.Length > 0 AndAlso Directory.Exists(New FileInfo(impFile).DirectoryName) Then
-                    BackImagePath = New FileInfo(impFile).DirectoryName
+                    LastBackupFolder = New FileInfo(impFile).DirectoryName
                 End If
 
                 If showPopup Then
