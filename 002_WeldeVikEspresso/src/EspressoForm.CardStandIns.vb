@@ -4,7 +4,7 @@ Imports Crownwood.Magic.Menus
 
 Partial Public Class EspressoForm
 
-    ' Other names pieces 20-33 use for the window's controls.
+    ' Other names the field-table, template, record, print, menu and image-file pieces use for the window's controls.
 
     Friend ReadOnly Property lv_compListLayout As ListView
         Get

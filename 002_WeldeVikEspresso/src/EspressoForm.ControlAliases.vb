@@ -5,7 +5,7 @@ Imports WeldeVik.Drawing.IsiDraw
 
 Partial Public Class EspressoForm
 
-    ' Hidden strings and keys of pieces 8, 15, 16 (looked up by name); those naming a field-grid cell carry its name.
+    ' Hidden strings and keys of the field-list, editor-value and data-entry-grid pieces (looked up by name); those naming a field-grid cell carry its name.
     Friend Const CI_CONTROL As String = columnCell
     Friend Const CI_NMCTADRHID As String = Name__cell
     Friend Const CI_FNAME As String = "[CI_FNAME]"
