@@ -46,7 +46,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                     ' A saved default format is read from the initialization file. Otherwise a
                     ' fresh default card is built below.
-                    If Database.CleanString(AppSettings.DefaultCardFormat(Routines.TemplateFolder, StartupCardFormatKey)) Then
+                    If Not String.IsNullOrWhiteSpace(AppSettings.DefaultCardFormat(Routines.TemplateFolder, StartupCardFormatKey)) Then
 
                         Me.CurrentCard = New WeldeVik.Controls.CardCtl
                         Dim nIniLine As Integer = 0
@@ -74,7 +74,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                 Else
 
                     If NUpWizard.AppDesiredCardType(wizard) = CardType.FOLDED_TAG Then
-                        If Database.CleanString(AppSettings.DefaultFoldedCardFormat(Routines.TemplateFolder, StartupFoldedCardFormatKey)) Then
+                        If Not String.IsNullOrWhiteSpace(AppSettings.DefaultFoldedCardFormat(Routines.TemplateFolder, StartupFoldedCardFormatKey)) Then
                             Me.CurrentCard = New WeldeVik.Controls.CardCtl
                             Dim nTemp As Integer = 0
                             Esprit.FileIO.ReadInitializationFile(Me.CurrentCard, Routines.TemplateFolder, StartupCardNameFolded, nTemp)

@@ -268,7 +268,7 @@ Public Class ISICrypto
 
         ' Convert our ciphertext into a byte array. 
         Dim cipherTextBytes() As Byte
-        cipherTextBytes = Utilities.StringToByteArray(cipherText)
+        cipherTextBytes = Convert.FromBase64String(cipherText)
 
         ' First, we must create a password, from which the key will 
         ' be derived.  This password will be generated from the specified 
@@ -487,9 +487,9 @@ Public Class ISICrypto
 
             Select Case cryptProvider
                 Case CryptoMode.Encrypt2
-                    bData = Utilities.RSAEncryption(RSAObj, bData, False)
+                    bData = RSAObj.Encrypt(bData, False)
                 Case CryptoMode.Decrypt2
-                    bData = Utilities.RSADecryption(RSAObj, bData, False)
+                    bData = RSAObj.Decrypt(bData, False)
             End Select
 
             outstream.Write(bData, totalBytesWritten, BytesRead)

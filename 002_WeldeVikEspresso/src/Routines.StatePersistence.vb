@@ -51,7 +51,7 @@ Partial Module Routines
 
       End Try
 
-      Generate.LoadGenerateRegistry(AppDataSet)
+      If AppDataSet IsNot Nothing Then AppDataSet.AcceptChanges()
 
       dataPath = Esp.Datafile
       dataFile = New System.IO.FileInfo(dataPath)
