@@ -450,14 +450,14 @@ Public Class FileAndFolderSecurity
                                 ' File progress appears only for folders with more than 100 files.
                                 ' Folder progress below appears whenever ShowProgress is set.
                                 If ShowProgress AndAlso aryFiles.Length > 100 Then
-                                    bCancelled = mdlThreading.PopupProgress(LoadString(1459), LoadString(1460, ItemPath(diParent), Environment.NewLine), aryFiles.Length, PopupProgress.ProgressMode.Indeterminate, True, Nothing)
+                                    bCancelled = PopupProgress.ShowProgress(LoadString(1459), LoadString(1460, ItemPath(diParent), Environment.NewLine), aryFiles.Length, PopupProgress.ProgressMode.Indeterminate, True, Nothing)
                                 End If
 
                                 For Each fi In aryFiles
                                     ' bCancelled holds whether the popup was shown. A False reply
                                     ' from PopupProgress(-1, ...) means the user cancelled, so the
                                     ' walk stops with False.
-                                    If bCancelled AndAlso Not mdlThreading.PopupProgress(-1, String.Empty) Then
+                                    If bCancelled AndAlso Not PopupProgress.UpdateProgress(-1, String.Empty) Then
                                         Return False
                                     End If
 
@@ -466,7 +466,7 @@ Public Class FileAndFolderSecurity
                                 Next
                             Finally
                                 If bCancelled Then
-                                    mdlThreading.PopupProgress("")
+                                    PopupProgress.CloseProgress("")
                                     bCancelled = False
                                 End If
                             End Try
@@ -475,11 +475,11 @@ Public Class FileAndFolderSecurity
                                 Dim aryFolders() As DirectoryInfo = diParent.GetDirectories()
 
                                 If ShowProgress Then
-                                    bCancelled = mdlThreading.PopupProgress(LoadString(1459), LoadString(1461), aryFolders.Length, PopupProgress.ProgressMode.Indeterminate, True, Nothing)
+                                    bCancelled = PopupProgress.ShowProgress(LoadString(1459), LoadString(1461), aryFolders.Length, PopupProgress.ProgressMode.Indeterminate, True, Nothing)
                                 End If
 
                                 For Each di In aryFolders
-                                    If bCancelled AndAlso Not mdlThreading.PopupProgress(-1, LoadString(734, ItemPath(di)), "") Then
+                                    If bCancelled AndAlso Not PopupProgress.UpdateProgress(-1, LoadString(734, ItemPath(di)), "") Then
                                         Return False
                                     End If
 
@@ -490,7 +490,7 @@ Public Class FileAndFolderSecurity
 
                             Finally
                                 If bCancelled Then
-                                    mdlThreading.PopupProgress(String.Empty)
+                                    PopupProgress.CloseProgress(String.Empty)
                                     bCancelled = False
                                 End If
                             End Try

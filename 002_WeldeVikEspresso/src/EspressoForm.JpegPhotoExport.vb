@@ -154,7 +154,7 @@ Partial Public Class EspressoForm
                         If bSuspend Then
                             ' A False result from StepPopupProgress ends the loop early. The
                             ' summary message is still shown afterwards.
-                            If iProgress Mod iAutoNumb = 0 OrElse iProgress >= lvi.Length - 1 Then If Not m_History.StepPopupProgress(iProgress, "") Then Exit For
+                            If iProgress Mod iAutoNumb = 0 OrElse iProgress >= lvi.Length - 1 Then If Not PopupProgress.UpdateProgress(iProgress, "") Then Exit For
                         End If
                         For Each dr2 As DataRow In dt.Select(g.GetString(776) & CStr(lvi2.Tag))
                             Try
@@ -280,7 +280,7 @@ Partial Public Class EspressoForm
 
                     ' The popup is closed before the message box opens. Clearing bSuspend
                     ' stops the outer Finally from closing it a second time.
-                    If bSuspend Then m_History.ClosePopupProgress("") : bSuspend = False
+                    If bSuspend Then PopupProgress.CloseProgress("") : bSuspend = False
                     MsgBox(g.GetString(1212) & CStr(lvi.Length - ReadOnlyCount) & g.GetString(1213) & CStr(IIf(ReadOnlyCount > 0, g.GetString(1214) & CStr(ReadOnlyCount) & g.GetString(1213), "")), MsgBoxStyle.OkOnly)
 
 
@@ -316,7 +316,7 @@ Partial Public Class EspressoForm
             Routines.ShowError(ex, True, False, True)
         Finally
             If bSuspend Then
-                m_History.ClosePopupProgress("") : bSuspend = False
+                PopupProgress.CloseProgress("") : bSuspend = False
             End If
             ' Restores the cursor on every exit path, including the early Exit Sub returns
             ' after the wait cursor was set.

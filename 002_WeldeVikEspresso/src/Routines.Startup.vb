@@ -373,10 +373,10 @@ Partial Friend Module Routines
                         ' Nothing from here to the backup copy sits in a Try. A failure ends
                         ' startup through the general handler and the main window is not
                         ' shown.
-                        Dim localData As DataSet = StreamFile.FileOpen(localInfo.FullName, Nothing)
+                        Dim localData As DataSet = LoadEncryptedDataSet(localInfo.FullName, Nothing)
                         ' Only TriState.False stops here. True and UseDefault go on to the
                         ' backup copy.
-                        If StreamFile.IsFileStreamV2(localData) = TriState.False Then
+                        If GetStorageMode(localData) = TriState.False Then
                             Exit For
                         End If
 

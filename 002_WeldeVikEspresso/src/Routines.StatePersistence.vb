@@ -745,7 +745,7 @@ Partial Module Routines
 
         p_objza_apr.DefaultCompressionMethod = CompressionMethod.Stored
         p_objza_apr.DefaultCompressionLevel = CompressionLevel.None
-        p_obj_securefolder.CopyFilesTo(ZipCtl.FsEvents, Esp.GetMessage(2022), p_objza_apr, True, True,
+        p_obj_securefolder.CopyFilesTo(Routines.FileEvents, Esp.GetMessage(2022), p_objza_apr, True, True,
                           Esp.GetMessage(890))
 
       End If

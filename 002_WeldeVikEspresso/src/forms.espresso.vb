@@ -373,9 +373,9 @@ Partial Public Class EspressoForm
 
             ' The Settings hooks run after AddRange, so these commands are already on the menu
             ' when they are configured.
-            Settings.SetFile(Me, McOpenTemplate)
-            Settings.SetTemplateSetup(Me, McFileNew)
-            Settings.SetCheckUpdate(Me, mcUpdate)
+            Menus.SetMenuMain(Me, McOpenTemplate)
+            Menus.SetMenuMain(Me, McFileNew)
+            Menus.SetMenuMain(Me, mcUpdate)
 
             MainMenu().Dock = DockStyle.Top
         Catch ex As Exception
