@@ -115,11 +115,10 @@ Public Class SecurityUtilities
         ' These functions return the error code directly rather than through the last-error
         ' value.
         If RetVal = ERROR_SUCCESS Then
-            ' Inheritance 3 is SUB_OBJECTS_ONLY_INHERIT (1) Or SUB_CONTAINERS_ONLY_INHERIT
-            ' (2), so a folder passes the entry on to both files and subfolders. SET_ACCESS
-            ' replaces any explicit rights the current user already holds in the list instead
-            ' of adding to them.
-            BuildExplicitAccessWithName(EA, Security.Principal.WindowsIdentity.GetCurrent.Name, GENERIC_READ, SET_ACCESS, 3)
+            ' With both inheritance flags a folder passes the entry on to both files and
+            ' subfolders. SET_ACCESS replaces any explicit rights the current user already holds
+            ' in the list instead of adding to them.
+            BuildExplicitAccessWithName(EA, Security.Principal.WindowsIdentity.GetCurrent.Name, GENERIC_READ, SET_ACCESS, SUB_OBJECTS_ONLY_INHERIT Or SUB_CONTAINERS_ONLY_INHERIT)
 
             ' pDacl points into the buffer behind pSD, so pSD must stay allocated until the
             ' new list has been built from it.

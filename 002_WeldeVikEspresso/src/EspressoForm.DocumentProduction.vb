@@ -117,7 +117,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
             SmartUtils.SetPageSizeFromProperty(Me.CurrentCard, Routines.DefaultFilePath)
             SmartUtils.InheritPropertiesForAllObjects(Me.CurrentCard, AppContext)
 
-            CType(Me.CurrentCard, WeldeVik.Controls.IParagonHost).Paragon = WizardControls.ParagonSQLStatement(wizard)
+            Me.CurrentCard.Paragon = WizardControls.ParagonSQLStatement(wizard)
             Me.LayoutOrder = WizardControls.DatabaseDrillDownType(wizard)
             Me.BackgroundImagePath = WizardControls.BackgroundTemplate(wizard)
             Me.IsTemplateLoaded = WizardControls.ExcludeDuplicateNames(wizard)

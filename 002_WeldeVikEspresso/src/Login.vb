@@ -185,7 +185,7 @@ Public Class Login
 
     Public Property UserID() As String
         Get
-            UserID = CStr(Me.UserIdBox.Text)
+            UserID = Me.UserIdBox.Text
         End Get
         Set(ByVal Value As String)
             Me.UserIdBox.Text = Value
@@ -194,7 +194,7 @@ Public Class Login
 
     Public Property Password() As String
         Get
-            Password = CStr(Me.PasswordBox.Text)
+            Password = Me.PasswordBox.Text
         End Get
         Set(ByVal Value As String)
             Me.PasswordBox.Text = Value
@@ -203,7 +203,7 @@ Public Class Login
 
     Public Property OldPassword() As String
         Get
-            OldPassword = CStr(Me.OldPasswordBox.Text)
+            OldPassword = Me.OldPasswordBox.Text
         End Get
         Set(ByVal Value As String)
             Me.OldPasswordBox.Text = Value
