@@ -98,7 +98,7 @@ Module DataSetStorage
 
     End Function
 
-    Public Function CreateIdOnlyTable(ByRef ds As DataSet) As DataTable
+    Public Function CreateDocumentsTable(ByRef ds As DataSet) As DataTable
         '----------------------------------------------------------------------------
         '   Function to create the Documents table
         '----------------------------------------------------------------------------
@@ -136,7 +136,7 @@ Module DataSetStorage
 
     End Function
 
-    Public Function CreateDateStampedTable(ByRef ds As DataSet) As DataTable
+    Public Function CreatePinSourceTable(ByRef ds As DataSet) As DataTable
         '----------------------------------------------------------------------------
         '   Function to create the PinSource table
         '----------------------------------------------------------------------------
@@ -197,7 +197,7 @@ Module DataSetStorage
 
     End Function
 
-    Public Function CreateNamedTable(ByRef ds As DataSet) As DataTable
+    Public Function CreateSettingsTable(ByRef ds As DataSet) As DataTable
         '----------------------------------------------------------------------------
         '   Function to create the Settings table
         '----------------------------------------------------------------------------
@@ -240,7 +240,7 @@ Module DataSetStorage
 
     End Function
 
-    Public Function CreateVersionedTable(ByRef ds As DataSet) As DataTable
+    Public Function CreateUsersTable(ByRef ds As DataSet) As DataTable
         '----------------------------------------------------------------------------
         '   Function to create the Users table
         '----------------------------------------------------------------------------
@@ -302,7 +302,7 @@ Module DataSetStorage
 
     End Function
 
-    Public Function CreateRelatedTable(ByRef ds As DataSet) As DataTable
+    Public Function CreateFieldLinksTable(ByRef ds As DataSet) As DataTable
         '----------------------------------------------------------------------------
         '   Function to create the FieldLinks table and its relations
         '----------------------------------------------------------------------------

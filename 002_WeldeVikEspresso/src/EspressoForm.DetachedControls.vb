@@ -283,7 +283,7 @@ Partial Public Class EspressoForm
 
     Friend Sub CreateDefaultRecords()
         If _dataSet Is Nothing Then _dataSet = New DataSet
-        DataSetStorage.CreateIdOnlyTable(_dataSet)
+        DataSetStorage.CreateDocumentsTable(_dataSet)
         LoadRecords(_dataSet)
     End Sub
 

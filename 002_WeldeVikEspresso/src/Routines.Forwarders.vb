@@ -110,28 +110,28 @@ Partial Friend Module Routines
         SaveDataSet(ds)
     End Sub
 
-    Public Function AddCardsTable(ByVal ds As DataSet) As DataTable
+    Public Function AddFieldsTable(ByVal ds As DataSet) As DataTable
         Return CreateFieldTable(ds)
     End Function
 
-    Public Function AddLayoutsTable(ByVal ds As DataSet) As DataTable
-        Return CreateIdOnlyTable(ds)
+    Public Function AddDocumentsTable(ByVal ds As DataSet) As DataTable
+        Return CreateDocumentsTable(ds)
     End Function
 
-    Public Function AddImagesTable(ByVal ds As DataSet) As DataTable
-        Return CreateDateStampedTable(ds)
+    Public Function AddPinSourceTable(ByVal ds As DataSet) As DataTable
+        Return CreatePinSourceTable(ds)
     End Function
 
-    Public Function AddGroupsTable(ByVal ds As DataSet) As DataTable
-        Return If(ds.Tables.Contains("Settings"), ds.Tables("Settings"), CreateNamedTable(ds))
+    Public Function AddSettingsTable(ByVal ds As DataSet) As DataTable
+        Return If(ds.Tables.Contains("Settings"), ds.Tables("Settings"), CreateSettingsTable(ds))
     End Function
 
-    Public Function AddRolesTable(ByVal ds As DataSet) As DataTable
-        Return If(ds.Tables.Contains("Users"), ds.Tables("Users"), CreateVersionedTable(ds))
+    Public Function AddUsersTable(ByVal ds As DataSet) As DataTable
+        Return If(ds.Tables.Contains("Users"), ds.Tables("Users"), CreateUsersTable(ds))
     End Function
 
-    Public Function AddHistoryTable(ByVal ds As DataSet) As DataTable
-        Return If(ds.Tables.Contains("FieldLinks"), ds.Tables("FieldLinks"), CreateRelatedTable(ds))
+    Public Function AddFieldLinksTable(ByVal ds As DataSet) As DataTable
+        Return If(ds.Tables.Contains("FieldLinks"), ds.Tables("FieldLinks"), CreateFieldLinksTable(ds))
     End Function
 
     Public Function GetDataSetValue(ByVal ds As DataSet, ByVal field As DataSetField) As Object

@@ -207,19 +207,19 @@ Partial Module Routines
                 Dim dataVersion As Version = GetDataSetVersion(ds)
                 If dataVersion Is Nothing OrElse dataVersion.CompareTo(New Version(1, 0, 0, 1)) < 0 Then
                     If Not ds.Tables.Contains("[207]") Then
-                        AddGroupsTable(ds)
+                        AddSettingsTable(ds)
                         ' The file is saved after each added table, so a failure between the two
                         ' keeps the first addition.
                         SaveDataSet(ds, folder)
                     End If
                     If Not ds.Tables.Contains("[209]") Then
-                        AddRolesTable(ds)
+                        AddUsersTable(ds)
                         SaveDataSet(ds, folder)
                     End If
                 End If
                 If dataVersion Is Nothing OrElse dataVersion.CompareTo(New Version(1, 0, 0, 2)) < 0 Then
                     ' The history table is added in memory only and is not saved here.
-                    AddHistoryTable(ds)
+                    AddFieldLinksTable(ds)
                 End If
             ElseIf allowCreate Then
                 ' Both dates are read before any new dataset is built. The install-date check
@@ -239,12 +239,12 @@ Partial Module Routines
                         End If
                     Else
                         ds = New DataSet("[220]")
-                        AddCardsTable(ds)
-                        AddLayoutsTable(ds)
-                        AddImagesTable(ds)
-                        AddGroupsTable(ds)
-                        AddRolesTable(ds)
-                        AddHistoryTable(ds)
+                        AddFieldsTable(ds)
+                        AddDocumentsTable(ds)
+                        AddPinSourceTable(ds)
+                        AddSettingsTable(ds)
+                        AddUsersTable(ds)
+                        AddFieldLinksTable(ds)
                         SetDataSetValue(ds, DataSetField.InstallDate, MainForm.InstallDate)
                         SetDataSetValue(ds, DataSetField.LastAccessDate, Now)
                     End If
@@ -275,12 +275,12 @@ Partial Module Routines
                             End
                         Else
                             ds = New DataSet("[220]")
-                            AddCardsTable(ds)
-                            AddLayoutsTable(ds)
-                            AddImagesTable(ds)
-                            AddGroupsTable(ds)
-                            AddRolesTable(ds)
-                            AddHistoryTable(ds)
+                            AddFieldsTable(ds)
+                            AddDocumentsTable(ds)
+                            AddPinSourceTable(ds)
+                            AddSettingsTable(ds)
+                            AddUsersTable(ds)
+                            AddFieldLinksTable(ds)
                             SetDataSetValue(ds, DataSetField.InstallDate, MainForm.InstallDate)
                             SetDataSetValue(ds, DataSetField.LastAccessDate, Now)
                         End If

@@ -28,13 +28,13 @@ Public Class DataFileTests
 
     Private Shared Function NewData(Optional ByVal current As Boolean = True) As DataSet
         Dim ds As New DataSet("[220]")
-        Routines.AddCardsTable(ds)
-        Routines.AddLayoutsTable(ds)
-        Routines.AddImagesTable(ds)
-        Routines.AddGroupsTable(ds)
+        Routines.AddFieldsTable(ds)
+        Routines.AddDocumentsTable(ds)
+        Routines.AddPinSourceTable(ds)
+        Routines.AddSettingsTable(ds)
         If current Then
-            Routines.AddRolesTable(ds)
-            Routines.AddHistoryTable(ds)
+            Routines.AddUsersTable(ds)
+            Routines.AddFieldLinksTable(ds)
         End If
         Dim r As DataRow = ds.Tables("Fields").NewRow()
         r("Name") = "Name"

@@ -24,7 +24,7 @@ Public Class DataPageTests
         For Each c As DataColumn In r.Columns
             If c.DataType Is GetType(String) Then c.DefaultValue = ""
         Next
-        DataSetStorage.CreateNamedTable(ds)
+        DataSetStorage.CreateSettingsTable(ds)
         Return ds
     End Function
 

@@ -38,7 +38,7 @@ Public Class DeviceTests
     ''' <summary>The window's own AcquireImage: the data set's AcquisitionMode picks camera or scanner.</summary>
     Private Sub Acquire(f As EspressoForm, mode As EspressoForm.ImageAcquisition, got As List(Of Bitmap), cancels As List(Of String))
         f._dataSet = New DataSet()
-        DataSetStorage.CreateNamedTable(f._dataSet)
+        DataSetStorage.CreateSettingsTable(f._dataSet)
         Routines.SetDataSetValue(f._dataSet, Routines.DataSetField.AcquisitionMode, mode.ToString())
         Dim done As EspressoForm.ImageAcquiredDelegate = Sub(images) got.AddRange(images.Select(Function(b) New Bitmap(b)))
         Dim cancel As EspressoForm.AcquireCancelDelegate = Sub() cancels.Add("cancel")

@@ -247,7 +247,7 @@ Public Class DialogTests
 
     <Fact> Public Sub Login_AsPromptPasswordOpensIt()
         Dim ds As New DataSet()
-        DataSetStorage.CreateVersionedTable(ds)
+        DataSetStorage.CreateUsersTable(ds)
         Dismissing(Sub() Routines.ChangePwd(ds, "Administrator", "secret", Routines.Role.Administrator))
         For Each typed In {"secret", "wrong1"}
             Dim ok As Boolean
