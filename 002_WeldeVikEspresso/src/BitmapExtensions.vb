@@ -7,7 +7,7 @@ Friend Module BitmapExtensions
 
     ''' <summary>Saves the bitmap as an LZW TIFF at the given quality; False when no TIFF encoder is found or the save fails.</summary>
     <Extension()>
-    Friend Function GetBitmapCompressed(ByVal bmp As Bitmap, ByVal path As String, ByVal quality As Integer) As Boolean
+    Friend Function SaveCompressedTiff(ByVal bmp As Bitmap, ByVal path As String, ByVal quality As Integer) As Boolean
         Dim codec As ImageCodecInfo = ImageCodecInfo.GetImageEncoders().FirstOrDefault(Function(c) c.FormatID = ImageFormat.Tiff.Guid)
         If codec Is Nothing Then Return False
         Try

@@ -8,7 +8,7 @@ Friend Module Config
     End Function
 
     ' Saves the card's layout as "name" in the folder.
-    Friend Sub UpdateDatasetTable(ByVal card As CardCtl, ByVal folder As String, ByVal name As String, ByVal index As Integer)
+    Friend Sub SaveCardLayout(ByVal card As CardCtl, ByVal folder As String, ByVal name As String, ByVal index As Integer)
         If String.IsNullOrEmpty(name) Then Return
         card.SerializeCards(IO.Path.Combine(folder, name))
         card.Modified = False

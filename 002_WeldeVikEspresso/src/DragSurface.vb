@@ -7,11 +7,11 @@ Friend Module DragSurface
         End Get
     End Property
 
-    Friend Sub corrcetDragCursorPosition(ByVal x As Integer, ByVal y As Integer)
+    Friend Sub ShowDragImage(ByVal x As Integer, ByVal y As Integer)
         DialogSupport.ImageList_DragEnter(Owner, x, y)
     End Sub
 
-    Friend Sub Refresh()
+    Friend Sub HideDragImage()
         DialogSupport.ImageList_DragLeave(Owner)
     End Sub
 

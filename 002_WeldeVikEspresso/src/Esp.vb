@@ -35,7 +35,7 @@ Friend NotInheritable Class Esp
     End Function
 
     ''' <summary>Rewinds the serialized stream so the encryption reads it from its start.</summary>
-    Public Shared Sub EncryptStream(ByVal stream As Stream)
+    Public Shared Sub RewindStream(ByVal stream As Stream)
         stream.Flush()
         stream.Position = 0
     End Sub

@@ -13,7 +13,7 @@ Partial Public Class EspressoForm
         If DragActive Then
             ' e.X and e.Y are screen coordinates; subtracting Left and Top makes them relative to
             ' the form's outer edge.
-            DragSurface.corrcetDragCursorPosition(e.X - Left, e.Y - Top)
+            DragSurface.ShowDragImage(e.X - Left, e.Y - Top)
         End If
 
         ' handle Dragging blocks from Block Library
@@ -44,7 +44,7 @@ Partial Public Class EspressoForm
 
     Private Sub HandleDragLeave2(ByVal b As Object, ByVal e As EventArgs)
         If DragActive Then
-            DragSurface.Refresh()
+            DragSurface.HideDragImage()
         End If
     End Sub
 

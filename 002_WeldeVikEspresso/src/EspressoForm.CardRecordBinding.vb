@@ -422,7 +422,7 @@ Partial Public Class EspressoForm
                             ' for placeholders.
                             If printCard.TemplateName = otherCard.TemplateName Then
                                 selectIndex = 0
-                                DataCardTemplates.SelectIndex(otherCard, Routines.TemplateFolder, printCard.TemplateName, selectIndex)
+                                DataCardTemplates.LoadTemplate(otherCard, Routines.TemplateFolder, printCard.TemplateName, selectIndex)
                                 LoadCardValues(otherCard)
                                 If otherCard Is uiPanelEspresso.RightControl Then
                                     BindCardRecord(otherCard, CInt(SelectedCardTab.Tag))
@@ -545,7 +545,7 @@ Partial Public Class EspressoForm
 
                             If printCard.TemplateName = otherCard.TemplateName Then
                                 selectIndex = 0
-                                DataCardTemplates.SelectIndex(otherCard, Routines.TemplateFolder, printCard.TemplateName, selectIndex)
+                                DataCardTemplates.LoadTemplate(otherCard, Routines.TemplateFolder, printCard.TemplateName, selectIndex)
                                 LoadCardValues(otherCard)
                                 If otherCard Is uiPanelEspresso.RightControl Then
                                     BindCardRecord(otherCard, CInt(SelectedCardTab.Tag))
@@ -569,7 +569,7 @@ Partial Public Class EspressoForm
                                     currentRecno = 0
                                     ' Reads the card type of the template shown on the left
                                     ' control. Its page-flip flags are the reference for matching.
-                                    DataCardTemplates.SelectNext(uiPanelEspresso.LeftControl, Routines.TemplateFolder, uiPanelEspresso.LeftControl.TemplateName, myCardType, myCardTemplate, currentRecno)
+                                    DataCardTemplates.ReadTemplateInfo(uiPanelEspresso.LeftControl, Routines.TemplateFolder, uiPanelEspresso.LeftControl.TemplateName, myCardType, myCardTemplate, currentRecno)
 
                                     disableOld = myCardType.ToString.Contains(CardDisablePageFlip)
                                     availableOld = myCardType.ToString.Contains(CardIsAvailablePageFlip)
@@ -585,8 +585,8 @@ Partial Public Class EspressoForm
                                             ' which serves as the working copy while settings are
                                             ' applied. The left control is put back on the current
                                             ' template after the loop.
-                                            DataCardTemplates.SelectIndex(uiPanelEspresso.LeftControl, Routines.TemplateFolder, cardFile.ToString, currentRecno)
-                                            DataCardTemplates.SelectNext(uiPanelEspresso.LeftControl, Routines.TemplateFolder, uiPanelEspresso.LeftControl.TemplateName, myCardType, myCardTemplate, currentRecno)
+                                            DataCardTemplates.LoadTemplate(uiPanelEspresso.LeftControl, Routines.TemplateFolder, cardFile.ToString, currentRecno)
+                                            DataCardTemplates.ReadTemplateInfo(uiPanelEspresso.LeftControl, Routines.TemplateFolder, uiPanelEspresso.LeftControl.TemplateName, myCardType, myCardTemplate, currentRecno)
                                             disableNew = myCardType.ToString.Contains(CardDisablePageFlip)
                                             availableNew = myCardType.ToString.Contains(CardIsAvailablePageFlip)
                                             allowNew = myCardType.ToString.Contains(CardAllowPageFlip)
@@ -612,7 +612,7 @@ Partial Public Class EspressoForm
                                     ' Restores the template that was on the left control before
                                     ' the loop, so the visible card is the one the user started
                                     ' from.
-                                    DataCardTemplates.SelectIndex(uiPanelEspresso.LeftControl, Routines.TemplateFolder, currentTemplateName, currentRecno)
+                                    DataCardTemplates.LoadTemplate(uiPanelEspresso.LeftControl, Routines.TemplateFolder, currentTemplateName, currentRecno)
                                 End If
                             End If
 

@@ -433,7 +433,7 @@ Partial Public Class EspressoForm
     End Sub
 
     Private Sub UpdateTemplate(ByVal owner As EspressoForm, ByVal name As String, ByVal card As CardCtl)
-        Config.UpdateDatasetTable(card, Routines.TemplateFolder, name, 0)
+        Config.SaveCardLayout(card, Routines.TemplateFolder, name, 0)
     End Sub
 
     Private Sub MainformLoadCardPointer(ByVal owner As EspressoForm, ByVal name As String, ByVal card As CardCtl)
@@ -459,7 +459,7 @@ Partial Public Class EspressoForm
     End Function
 
     Private Function AppIncludeUnmergedCardsInView(ByVal wizard As NUpWizard) As Boolean
-        Return WizardControls.IncludeUnmergedRecords(wizard)
+        Return WizardControls.PrintsSelectedOnly(wizard)
     End Function
 
     ' Prints the card (preview first when asked); False when no printer or the user cancels.

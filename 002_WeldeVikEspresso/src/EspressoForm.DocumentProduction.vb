@@ -31,10 +31,10 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
             CType(wizard, WeldeVik.Controls.ISmartCtlHost).SmartInitialize(CardType.IXC_X10)
 
             ' Image and conditional fields are left out of the choices the wizard offers.
-            WizardFactory.GetWizard(wizard,
+            WizardFactory.SetWizardFields(wizard,
                                     GetFieldValuesExcluding(False, True, New Routines.FieldDescriptor.FieldDataTypes() {Routines.FieldDescriptor.FieldDataTypes.Image, Routines.FieldDescriptor.FieldDataTypes.Conditional}))
-            WizardControls.SaveHistory(wizard, True)
-            WizardControls.SaveHistoryList(wizard, True)
+            WizardControls.RememberTemplate(wizard, True)
+            WizardControls.RestoreLastTemplate(wizard, True)
 
             ' Cancelling the wizard leaves the current card and the data set untouched.
             If NUpWizard.AppShowWizard(wizard, Me) = DialogResult.Cancel Then
@@ -117,16 +117,16 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
             SmartUtils.SetPageSizeFromProperty(Me.CurrentCard, Routines.DefaultFilePath)
             SmartUtils.InheritPropertiesForAllObjects(Me.CurrentCard, AppContext)
 
-            Me.CurrentCard.Paragon = WizardControls.ParagonSQLStatement(wizard)
-            Me.LayoutOrder = WizardControls.DatabaseDrillDownType(wizard)
-            Me.BackgroundImagePath = WizardControls.BackgroundTemplate(wizard)
-            Me.IsTemplateLoaded = WizardControls.ExcludeDuplicateNames(wizard)
+            Me.CurrentCard.Paragon = WizardControls.SortColumnList(wizard)
+            Me.LayoutOrder = WizardControls.PrintLayout(wizard)
+            Me.BackgroundImagePath = WizardControls.WizardBackgroundImage(wizard)
+            Me.IsTemplateLoaded = WizardControls.UsesTemplate(wizard)
 
             ' Only a subset of the table is printed, namely the selected rows or the rows the grid
             ' shows. Otherwise the whole table is used.
             If Me.cardviewFindResults.SelectedRows.Count < Me._dataSet.Tables(startupFilterList).Rows.Count Then
 
-                If WizardControls.IncludeUnmergedRecords(wizard) Then
+                If WizardControls.PrintsSelectedOnly(wizard) Then
 
                     If Me.cardviewFindResults.SelectedRows.Count = 0 Then
 
@@ -294,7 +294,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                 ' exactly the printed set is stamped.
                 If Me.cardviewFindResults.SelectedRows.Count < Me._dataSet.Tables(startupFilterList).Rows.Count Then
 
-                    If WizardControls.IncludeUnmergedRecords(wizard) Then
+                    If WizardControls.PrintsSelectedOnly(wizard) Then
 
                         'add the current datetime to the selected card rows
 

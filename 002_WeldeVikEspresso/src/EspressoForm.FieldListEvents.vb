@@ -107,9 +107,9 @@ Partial Public Class EspressoForm
                     strFullPath = dlgSave.FileName
                     If strFullPath.ToUpper().EndsWith(SAVE_TIFF) OrElse strFullPath.ToUpper().EndsWith(SAVE_TIF) Then
                         ' With JpegQuality above zero, a compressed save is tried first. A
-                        ' plain TIFF save happens only when GetBitmapCompressed returns False.
+                        ' plain TIFF save happens only when SaveCompressedTiff returns False.
                         If Routines.JpegQuality > 0 Then
-                            If bmp.GetBitmapCompressed(strFullPath, Routines.JpegQuality) = False Then
+                            If bmp.SaveCompressedTiff(strFullPath, Routines.JpegQuality) = False Then
                                 bmp.Save(strFullPath, ImageFormat.Tiff)
                             End If
                         Else
@@ -141,7 +141,7 @@ Partial Public Class EspressoForm
                             Case Else
                                 strFullPath = strFullPath & SAVE_TIFF
                                 If Routines.JpegQuality > 0 Then
-                                    If bmp.GetBitmapCompressed(strFullPath, Routines.JpegQuality) = False Then
+                                    If bmp.SaveCompressedTiff(strFullPath, Routines.JpegQuality) = False Then
                                         bmp.Save(strFullPath, ImageFormat.Tiff)
                                     End If
                                 Else

@@ -308,7 +308,7 @@ Partial Public Class EspressoForm
                 ' The flag set here makes the next QueryPageSettings cancel the job before any
                 ' page is printed.
                 CType(document, PageSettingsPrintDocument)._printFailed = True
-                gsm_rrsgndratr(exc.Message)
+                LogFileError(exc.Message)
             End Try
         End Sub
 
@@ -395,7 +395,7 @@ Public Class FileAndFolderSecurity
             Return True
 
         Catch exc As Exception
-            gsm_rrsgndrwmsg(LoadString(1458), filename, exc.Message)
+            ReportFileError(LoadString(1458), filename, exc.Message)
             Return False
         End Try
     End Function

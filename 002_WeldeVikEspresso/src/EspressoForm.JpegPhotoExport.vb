@@ -37,8 +37,8 @@ Partial Public Class EspressoForm
 
             If Not Me.ExportCardHolders(lvi, g.GetString(1193), g.GetString(1194), g.GetString(1195), g.GetString(1196)) Then Exit Sub
 
-            If Not m_Popups.GetLevelIndexValue(Me, sKey) Then Exit Sub
-            If Not m_Popups.GetFieldForDefaultPageCount(Me, sPath) Then Exit Sub
+            If Not m_Popups.AskKeyColumn(Me, sKey) Then Exit Sub
+            If Not m_Popups.AskPhotoColumn(Me, sPath) Then Exit Sub
             Try
 
                 If cCommonDialog.ShowSave(Me, g.GetString(1216), sFilePath) = DialogResult.Cancel Then Exit Sub
@@ -173,7 +173,7 @@ Partial Public Class EspressoForm
                                             End If
                                         Else
                                             ScannedCard = New CardCtl
-                                            setup.SetUpControlForBackups(ScannedCard, sWorksession)
+                                            setup.PrepareHiddenCard(ScannedCard, sWorksession)
                                             ScannedCard.LoadCard(Routines.TemplateFolder, sWorksession, 0)
                                             ScannedCard.Version = Me.ActiveCard.Version
 
@@ -184,7 +184,7 @@ Partial Public Class EspressoForm
                                         If ScannedCard.HasField(sPath) Then
 
 
-                                            setup.UpdateSetupForOtherScreens(Me, ScannedCard, dr2)
+                                            setup.FillCardFromRow(Me, ScannedCard, dr2)
                                             Dim imgflag As Boolean = False
                                             For Each g1 As IsiDraw.IsiObject In collections.Grids(ScannedCard.DrawControl)
                                                 If g1.ObjectName = sPath Then
@@ -194,9 +194,9 @@ Partial Public Class EspressoForm
                                                         ' must match the name written into image columns
                                                         ' further down, or the text file will point at the
                                                         ' wrong photo.
-                                                        ImageIO.ImportImageFromDB(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 96, 134)
+                                                        ImageIO.SaveShapeImage(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 96, 134)
                                                     Else
-                                                        ImageIO.ImportImageFromDB(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 0.0!)
+                                                        ImageIO.SaveShapeImage(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 0.0!)
                                                     End If
 
                                                     imgflag = True
@@ -209,9 +209,9 @@ Partial Public Class EspressoForm
                                                     If g1.ObjectName = sPath Then
 
                                                         If b Then
-                                                            ImageIO.ImportImageFromDB(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 96, 134)
+                                                            ImageIO.SaveShapeImage(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 96, 134)
                                                         Else
-                                                            ImageIO.ImportImageFromDB(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 0.0!)
+                                                            ImageIO.SaveShapeImage(DirectCast(g1, IsiDraw.ImageRect), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), ImageFormat.Jpeg, 0.0!)
                                                         End If
 
                                                         imgflag = True

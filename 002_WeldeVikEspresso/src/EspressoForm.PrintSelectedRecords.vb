@@ -52,7 +52,7 @@ Partial Public Class EspressoForm
                         ' The edited card is reloaded only when it shows the same design, so
                         ' it picks up the settings just saved.
                         If Me.GetEditedCard.CardName = Me.GetCurrentCard.CardName Then
-                            Config.UpdateDatasetTable(Me.GetEditedCard, Routines.TemplateFolder, Me.GetCurrentCard.CardName, 0)
+                            Config.SaveCardLayout(Me.GetEditedCard, Routines.TemplateFolder, Me.GetCurrentCard.CardName, 0)
                         End If
                     End If
 
@@ -118,7 +118,7 @@ Partial Public Class EspressoForm
                             End If
                             card = New CardCtl
                             card.CardName = cardForeignKey
-                            Config.UpdateDatasetTable(card, Routines.TemplateFolder, cardForeignKey, 0)
+                            Config.SaveCardLayout(card, Routines.TemplateFolder, cardForeignKey, 0)
                             card.ViewMode = Me.GetCurrentCard.ViewMode
                             LoadCardValues(card)
                             loadedCards.Add(cardForeignKey, card)
@@ -146,7 +146,7 @@ Partial Public Class EspressoForm
                                 card.PrintStyle.PrinterSettings.Copies = 1
                                 CopyCardFile(card.CardName, card)
                                 If Me.GetEditedCard.CardName = card.CardName Then
-                                    Config.UpdateDatasetTable(Me.GetEditedCard, Routines.TemplateFolder, card.CardName, 0)
+                                    Config.SaveCardLayout(Me.GetEditedCard, Routines.TemplateFolder, card.CardName, 0)
                                 End If
                             End If
                         End If
@@ -238,7 +238,7 @@ Partial Public Class EspressoForm
 
             CurrentCard = New CardCtl
             CurrentCard.CardName = TemplateName
-            Config.UpdateDatasetTable(CurrentCard, Routines.TemplateFolder, TemplateName, 0)
+            Config.SaveCardLayout(CurrentCard, Routines.TemplateFolder, TemplateName, 0)
             CurrentCard.FilePath = Routines.DefaultFilePath
             LoadCardValues(CurrentCard)
             CurrentCard.DisplayControls = False

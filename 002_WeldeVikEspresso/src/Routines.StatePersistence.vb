@@ -73,7 +73,7 @@ Partial Module Routines
 
         serializer.Serialize(memStream, AppDataSet)
 
-        Esp.EncryptStream(memStream)
+        Esp.RewindStream(memStream)
 
         Dim name As String = Esp.GetMessage(218)
         Dim ext As String = Esp.GetMessage(219)

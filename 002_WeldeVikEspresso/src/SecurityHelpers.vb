@@ -12,12 +12,12 @@ Friend Module SecurityHelpers
     End Function
 
     ''' <summary>Logs a failed file operation; shows it when detailed errors are on.</summary>
-    Friend Sub gsm_rrsgndrwmsg(ByVal message As String, ByVal fileName As String, ByVal detail As String)
+    Friend Sub ReportFileError(ByVal message As String, ByVal fileName As String, ByVal detail As String)
         Trace.TraceError(message & " " & fileName & " " & detail)
         If Routines.DetailedErrors Then mdlUtils.NotifyUserOfFailure(message & " " & fileName & Environment.NewLine & detail)
     End Sub
 
-    Friend Sub gsm_rrsgndratr(ByVal message As String)
+    Friend Sub LogFileError(ByVal message As String)
         Trace.TraceError(message)
     End Sub
 

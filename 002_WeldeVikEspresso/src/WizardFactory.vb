@@ -3,7 +3,7 @@ Imports WeldeVik.Controls
 ''' <summary>Prepares the n-up print wizard and fresh cards for it.</summary>
 Friend Module WizardFactory
 
-    Friend Sub GetWizard(ByVal wizard As NUpWizard, ByVal fields As SortedList)
+    Friend Sub SetWizardFields(ByVal wizard As NUpWizard, ByVal fields As SortedList)
         wizard.Fields = fields
     End Sub
 

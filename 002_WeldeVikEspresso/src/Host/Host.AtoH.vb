@@ -606,7 +606,7 @@ Namespace Host
 
     Friend NotInheritable Class ahc
         Friend Delegate Sub Loader(ByVal card As CardCtl, ByVal folder As String, ByVal name As String, ByRef kind As CardType, ByRef template As CardTemplate, ByRef pageCount As Integer)
-        Public Shared ReadOnly erf As Loader = AddressOf DataCardTemplates.SelectNext
+        Public Shared ReadOnly erf As Loader = AddressOf DataCardTemplates.ReadTemplateInfo
     End Class
 
     Friend NotInheritable Class cw
