@@ -564,7 +564,7 @@ Partial Public Class EspressoForm
     End Sub
 
     Private Function IsDragImageSupported() As Boolean
-        Return ImageTypes.ContainsImage()
+        Return DragImages.IsSupported()
     End Function
 
     Private Sub MoveDragCursor(ByVal x As Integer, ByVal y As Integer)

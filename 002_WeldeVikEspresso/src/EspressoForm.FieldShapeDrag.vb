@@ -67,7 +67,7 @@ Partial Public Class EspressoForm
 
         Try
             ' Any exception while checking for image support simply disables the preview.
-            Me.CanRenderPreview = ImageTypes.ContainsImage()
+            Me.CanRenderPreview = DragImages.IsSupported()
         Catch ex As Exception
             Me.CanRenderPreview = False
         End Try
@@ -437,7 +437,7 @@ Partial Public Class EspressoForm
         data.SetData(GetType(Routines.Shapes), shape)
 
         Try
-            Me.CanRenderPreview = ImageTypes.ContainsImage()
+            Me.CanRenderPreview = DragImages.IsSupported()
         Catch ex As Exception
             Me.CanRenderPreview = False
         End Try

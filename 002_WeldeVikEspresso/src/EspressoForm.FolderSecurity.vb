@@ -407,9 +407,9 @@ Public Class FileAndFolderSecurity
         Try
             Dim bMigratingPermissions As Boolean
 
-            ' Paired with Protect in the outer Finally, which runs on every exit, including the
+            ' Paired with Release in the outer Finally, which runs on every exit, including the
             ' early returns inside.
-            Keys1.Claim()
+            FolderSecurityLock.Acquire()
 
             Dim strAppData As String = GetCommonAppDataFolder()
 
@@ -526,7 +526,7 @@ Public Class FileAndFolderSecurity
             End If
             Return False
         Finally
-            Keys1.Protect()
+            FolderSecurityLock.Release()
         End Try
 
     End Function

@@ -1,7 +1,7 @@
 ''' <summary>Whether drag images (the comctl32 ImageList_Drag* calls) can be drawn here.</summary>
-Friend Module ImageTypes
+Friend Module DragImages
 
-    Friend Function ContainsImage() As Boolean
+    Friend Function IsSupported() As Boolean
         Return Environment.OSVersion.Platform = PlatformID.Win32NT
     End Function
 
