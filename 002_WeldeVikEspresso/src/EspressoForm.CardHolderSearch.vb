@@ -303,40 +303,40 @@ Partial Public Class EspressoForm
         editMergeFilter.Tag = editMergeFilter.Text
         comboMerge.Tag = comboMerge.Text
 
-        menuItemList.Enabled = False
-        menuItemTree.Enabled = False
+        MiFieldDefinitionMoveUp.Enabled = False
+        MiFieldDefinitionMoveDown.Enabled = False
         menuItemEdit.Enabled = False
 
         ' Items are cleared before BeginUpdate and added between BeginUpdate and EndUpdate.
-        commandBarMerge.Items.Clear()
-        commandBarMerge.BeginUpdate()
+        LbStaticFields.Items.Clear()
+        LbStaticFields.BeginUpdate()
 
         Dim field As Routines.FieldDescriptor = New Routines.FieldDescriptor(ResourcesText.GetString(824), Routines.FieldDescriptor.FieldDataTypes.Text, True, False, 5)
-        commandBarMerge.Items.Add(field)
+        LbStaticFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(825), Routines.FieldDescriptor.FieldDataTypes.Image, True, False, 6)
-        commandBarMerge.Items.Add(field)
+        LbStaticFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(826), Routines.FieldDescriptor.FieldDataTypes.Image, True, False, 7)
-        commandBarMerge.Items.Add(field)
+        LbStaticFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(827), Routines.FieldDescriptor.FieldDataTypes.Text, True, False, 8)
-        commandBarMerge.Items.Add(field)
+        LbStaticFields.Items.Add(field)
 
-        commandBarMerge.EndUpdate()
+        LbStaticFields.EndUpdate()
 
-        commandBarEdit.Items.Clear()
-        commandBarEdit.BeginUpdate()
+        LbDynamicFields.Items.Clear()
+        LbDynamicFields.BeginUpdate()
 
         field = New Routines.FieldDescriptor(ResourcesText.GetString(747), Routines.FieldDescriptor.FieldDataTypes.Text, False, False, 0)
-        commandBarEdit.Items.Add(field)
+        LbDynamicFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(746), Routines.FieldDescriptor.FieldDataTypes.Text, False, True, 1)
-        commandBarEdit.Items.Add(field)
+        LbDynamicFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(705), Routines.FieldDescriptor.FieldDataTypes.Text, False, False, 2)
-        commandBarEdit.Items.Add(field)
+        LbDynamicFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(828), Routines.FieldDescriptor.FieldDataTypes.BarCode, False, False, 3)
-        commandBarEdit.Items.Add(field)
+        LbDynamicFields.Items.Add(field)
         field = New Routines.FieldDescriptor(ResourcesText.GetString(829), Routines.FieldDescriptor.FieldDataTypes.Image, False, False, 4)
-        commandBarEdit.Items.Add(field)
+        LbDynamicFields.Items.Add(field)
 
-        commandBarEdit.EndUpdate()
+        LbDynamicFields.EndUpdate()
 
         ImageLoaded = False
         DataChanged = False
@@ -352,8 +352,8 @@ Partial Public Class EspressoForm
         comboMerge.Text = ""
         comboMerge.Tag = comboMerge.Text
 
-        menuItemList.Enabled = False
-        menuItemTree.Enabled = False
+        MiFieldDefinitionMoveUp.Enabled = False
+        MiFieldDefinitionMoveDown.Enabled = False
         menuItemEdit.Enabled = False
 
         Dim field As Routines.FieldDescriptor
@@ -367,12 +367,12 @@ Partial Public Class EspressoForm
         Dim mergeCodeRows As System.Data.DataRow()
 
         Try
-            commandBarMerge.Items.Clear()
+            LbStaticFields.Items.Clear()
 
             mergeTable = dataSet.Tables(ResourcesText.GetString(202))
             rootTable = dataSet.Tables(ResourcesText.GetString(194))
 
-            commandBarMerge.BeginUpdate()
+            LbStaticFields.BeginUpdate()
 
             ' One merge field is added per merge-table column, except the excluded column. It
             ' is added only if the root table has a row for that column name. The first
@@ -395,7 +395,7 @@ Partial Public Class EspressoForm
                                     field.Caption = CStr(mergeTable.Rows(0)(column.ColumnName))
                                 End If
 
-                                itemIndex = commandBarMerge.Items.Add(field)
+                                itemIndex = LbStaticFields.Items.Add(field)
                             Case Routines.FieldDescriptor.FieldDataTypes.BarCode
                                 field = New Routines.FieldDescriptor(column.ColumnName, Routines.FieldDescriptor.FieldDataTypes.BarCode, True, False, 0)
 
@@ -403,7 +403,7 @@ Partial Public Class EspressoForm
                                     field.Caption = CStr(mergeTable.Rows(0)(column.ColumnName))
                                 End If
 
-                                itemIndex = commandBarMerge.Items.Add(field)
+                                itemIndex = LbStaticFields.Items.Add(field)
                             Case Routines.FieldDescriptor.FieldDataTypes.Image
                                 field = New Routines.FieldDescriptor(column.ColumnName, Routines.FieldDescriptor.FieldDataTypes.Image, True, False, 0)
 
@@ -411,7 +411,7 @@ Partial Public Class EspressoForm
                                     field.Caption = CStr(mergeTable.Rows(0)(column.ColumnName))
                                 End If
 
-                                itemIndex = commandBarMerge.Items.Add(field)
+                                itemIndex = LbStaticFields.Items.Add(field)
                             Case Routines.FieldDescriptor.FieldDataTypes.Conditional
                                 field = New Routines.FieldDescriptor(column.ColumnName, Routines.FieldDescriptor.FieldDataTypes.Conditional, True, False, 0)
 
@@ -422,19 +422,19 @@ Partial Public Class EspressoForm
                                 ' Only conditional fields get their value list, looked up by
                                 ' field name.
                                 field.Items = GetMergeValue(field.Name)
-                                itemIndex = commandBarMerge.Items.Add(field)
+                                itemIndex = LbStaticFields.Items.Add(field)
                         End Select
 
                     End If
                 End If
             Next column
 
-            commandBarMerge.EndUpdate()
+            LbStaticFields.EndUpdate()
             column = Nothing
 
-            commandBarEdit.Items.Clear()
+            LbDynamicFields.Items.Clear()
             layoutTable = dataSet.Tables(ResourcesText.GetString(203))
-            commandBarEdit.BeginUpdate()
+            LbDynamicFields.BeginUpdate()
 
             ' Edit fields come from the root rows matched by this filter, in the order of this
             ' sort expression. Each row supplies the field name, the flag and the number
@@ -444,21 +444,21 @@ Partial Public Class EspressoForm
                 Select Case DirectCast([Enum].Parse(GetType(Routines.FieldDescriptor.FieldDataTypes), CStr(layoutRow(ResourcesText.GetString(198)))), Routines.FieldDescriptor.FieldDataTypes)
                     Case Routines.FieldDescriptor.FieldDataTypes.Text
                         field = New Routines.FieldDescriptor(CStr(layoutRow(ResourcesText.GetString(196))), Routines.FieldDescriptor.FieldDataTypes.Text, False, CBool(layoutRow(ResourcesText.GetString(201))), CInt(layoutRow(ResourcesText.GetString(200))))
-                        itemIndex = commandBarEdit.Items.Add(field)
+                        itemIndex = LbDynamicFields.Items.Add(field)
                     Case Routines.FieldDescriptor.FieldDataTypes.BarCode
                         field = New Routines.FieldDescriptor(CStr(layoutRow(ResourcesText.GetString(196))), Routines.FieldDescriptor.FieldDataTypes.BarCode, False, CBool(layoutRow(ResourcesText.GetString(201))), CInt(layoutRow(ResourcesText.GetString(200))))
-                        itemIndex = commandBarEdit.Items.Add(field)
+                        itemIndex = LbDynamicFields.Items.Add(field)
                     Case Routines.FieldDescriptor.FieldDataTypes.Image
                         field = New Routines.FieldDescriptor(CStr(layoutRow(ResourcesText.GetString(196))), Routines.FieldDescriptor.FieldDataTypes.Image, False, CBool(layoutRow(ResourcesText.GetString(201))), CInt(layoutRow(ResourcesText.GetString(200))))
-                        itemIndex = commandBarEdit.Items.Add(field)
+                        itemIndex = LbDynamicFields.Items.Add(field)
                     Case Routines.FieldDescriptor.FieldDataTypes.Conditional
                         field = New Routines.FieldDescriptor(CStr(layoutRow(ResourcesText.GetString(196))), Routines.FieldDescriptor.FieldDataTypes.Conditional, False, CBool(layoutRow(ResourcesText.GetString(201))), CInt(layoutRow(ResourcesText.GetString(200))))
                         field.Items = GetMergeValue(field.Name)
-                        itemIndex = commandBarEdit.Items.Add(field)
+                        itemIndex = LbDynamicFields.Items.Add(field)
                 End Select
             Next layoutRow
 
-            commandBarEdit.EndUpdate()
+            LbDynamicFields.EndUpdate()
             layoutRows = Nothing
             layoutRow = Nothing
         Catch myException As Exception

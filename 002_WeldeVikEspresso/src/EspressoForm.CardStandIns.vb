@@ -54,17 +54,7 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property chkShowPrinted As RadioButton
-        Get
-            Return RbPrintViewBoth
-        End Get
-    End Property
 
-    Friend ReadOnly Property lp_WordCount As Label
-        Get
-            Return LblCardHolderCount
-        End Get
-    End Property
 
     Friend ReadOnly Property lp_CharCount As Label
         Get
@@ -102,11 +92,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property txtXPosition As TextBox
-        Get
-            Return TxtFindCardHolder
-        End Get
-    End Property
 
     Friend ReadOnly Property pnlCard As Panel
         Get
@@ -132,11 +117,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property tsSignature As Button
-        Get
-            Return BtnDataView
-        End Get
-    End Property
 
     ' The window builds no save command (McSave is the Help menu, forms.espresso): a detached one.
     Friend ReadOnly Property btnSave As MenuCommand

@@ -168,17 +168,7 @@ Partial Public Class EspressoForm
             Return TbFrontBackground
         End Get
     End Property
-    Friend ReadOnly Property tsbZoomIn As TrackBar
-        Get
-            Return TbFrontBackground
-        End Get
-    End Property
     Friend ReadOnly Property trkZoomBack As TrackBar
-        Get
-            Return TbBackBackground
-        End Get
-    End Property
-    Friend ReadOnly Property tsbZoomOut As TrackBar
         Get
             Return TbBackBackground
         End Get
@@ -314,16 +304,6 @@ Partial Public Class EspressoForm
             Return CboDataEntryTemplate
         End Get
     End Property
-    Friend ReadOnly Property menuItemList As MenuItem
-        Get
-            Return MiFieldDefinitionMoveUp
-        End Get
-    End Property
-    Friend ReadOnly Property menuItemTree As MenuItem
-        Get
-            Return MiFieldDefinitionMoveDown
-        End Get
-    End Property
     Friend ReadOnly Property menuItemEdit As MenuItem
         Get
             Return MiFieldDefinitionProperties
@@ -355,16 +335,6 @@ Partial Public Class EspressoForm
     Friend ReadOnly Property btnNext As Button
         Get
             Return NextRecordButton
-        End Get
-    End Property
-    Friend ReadOnly Property DefaultProfile As ListView
-        Get
-            Return LvSelectedFields
-        End Get
-    End Property
-    Friend ReadOnly Property RecordPosition As Xceed.Grid.GridControl
-        Get
-            Return GrdDataEdit
         End Get
     End Property
 

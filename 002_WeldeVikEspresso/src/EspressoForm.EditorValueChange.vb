@@ -89,8 +89,8 @@ Partial Public Class EspressoForm
                                     grpCardOptions.Enabled = True
                                     btnPrintCard.Enabled = True
                                     tsbPreview.Visible = True
-                                    tsbZoomIn.Visible = True
-                                    tsbZoomOut.Visible = True
+                                    TbFrontBackground.Visible = True
+                                    TbBackBackground.Visible = True
                                 End If
                             Else
                                 cdCrdCtl(Me).ChkSoftLinkOnEdit = False
@@ -107,8 +107,8 @@ Partial Public Class EspressoForm
                                 grpCardOptions.Enabled = False
                                 btnPrintCard.Enabled = False
                                 tsbPreview.Visible = False
-                                tsbZoomIn.Visible = False
-                                tsbZoomOut.Visible = False
+                                TbFrontBackground.Visible = False
+                                TbBackBackground.Visible = False
                             End If
                         End If
                         ' The column grid's Tag keeps the CI_FNAME id of the current record. The
@@ -140,8 +140,8 @@ Partial Public Class EspressoForm
                                 grpCardOptions.Enabled = True
                                 btnPrintCard.Enabled = True
                                 tsbPreview.Visible = True
-                                tsbZoomIn.Visible = True
-                                tsbZoomOut.Visible = True
+                                TbFrontBackground.Visible = True
+                                TbBackBackground.Visible = True
                             End If
                         Else
                             cdCrdCtl(Me).ChkSoftLinkOnEdit = False
@@ -153,8 +153,8 @@ Partial Public Class EspressoForm
                             grpCardOptions.Enabled = False
                             btnPrintCard.Enabled = False
                             tsbPreview.Visible = False
-                            tsbZoomIn.Visible = False
-                            tsbZoomOut.Visible = False
+                            TbFrontBackground.Visible = False
+                            TbBackBackground.Visible = False
                         End If
 
                     Else

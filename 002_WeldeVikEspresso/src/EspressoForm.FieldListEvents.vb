@@ -36,12 +36,12 @@ Partial Public Class EspressoForm
         Dim oRow As Xceed.Grid.DataRow
         ' Any exception ends the loop for the remaining rows and shows no message.
         Try
-            If _isLoading OrElse CStr(gEspSSTAB.Tag) = "UNREADABLE" Then Return
+            If _isLoading OrElse CStr(GrdDataEdit.Tag) = "UNREADABLE" Then Return
 
-            For Each oRow In gEspSSTAB.DataRows
+            For Each oRow In GrdDataEdit.DataRows
                 If CStr(oRow.Cells(gDBTBLURL).Value) = Routines.FieldDescriptor.FieldDataTypes.Image.ToString() Then
-                    If gEspSSTAB.CurrentCell IsNot oRow.Cells(gDBTBLURL) Then _
-                       gEspSSTAB.CurrentCell = oRow.Cells(gDBTBLURL)
+                    If GrdDataEdit.CurrentCell IsNot oRow.Cells(gDBTBLURL) Then _
+                       GrdDataEdit.CurrentCell = oRow.Cells(gDBTBLURL)
 
                     ' Handles pending messages so the change of current cell is processed before
                     ' the acquisition starts.

@@ -145,10 +145,10 @@ Partial Public Class EspressoForm
                                                     LoadSecondCardValues(card)
                                                     RebuildColumns(CardCtl2)
                                                     ' The second card is rebound only when
-                                                    ' RecordPosition.Tag holds a number. The first card
+                                                    ' GrdDataEdit.Tag holds a number. The first card
                                                     ' always binds with -1.
-                                                    If RecordPosition.Tag IsNot Nothing AndAlso IsNumeric(CStr(RecordPosition.Tag)) Then
-                                                        BindCardRecord(CardCtl2, CInt(RecordPosition.Tag))
+                                                    If GrdDataEdit.Tag IsNot Nothing AndAlso IsNumeric(CStr(GrdDataEdit.Tag)) Then
+                                                        BindCardRecord(CardCtl2, CInt(GrdDataEdit.Tag))
                                                     End If
                                                 End If
                                             End If
@@ -419,11 +419,11 @@ Partial Public Class EspressoForm
     Private Sub OnSelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
         ' With zero or one row selected, the tracked list is emptied and rebuilt by the loop
         ' below.
-        If Me.DefaultProfile.SelectedItems.Count <= 1 Then
+        If Me.LvSelectedFields.SelectedItems.Count <= 1 Then
             SelectedItems.Clear()
 
-        ElseIf Me.DefaultProfile.SelectedItems.Count < SelectedItems.Count Then
-            For Each lvi As ListViewItem In Me.DefaultProfile.SelectedItems
+        ElseIf Me.LvSelectedFields.SelectedItems.Count < SelectedItems.Count Then
+            For Each lvi As ListViewItem In Me.LvSelectedFields.SelectedItems
                 For i As Integer = 0 To SelectedItems.Count
                     If Not SelectedItems.Contains(lvi) Then
                         SelectedItems.Add(lvi)
@@ -434,7 +434,7 @@ Partial Public Class EspressoForm
         End If
 
 
-        For Each lvi As ListViewItem In Me.DefaultProfile.SelectedItems
+        For Each lvi As ListViewItem In Me.LvSelectedFields.SelectedItems
 
 
             ' The first tracked item is the reference, and its field type decides whether

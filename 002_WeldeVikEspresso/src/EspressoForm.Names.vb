@@ -212,11 +212,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property ficheGrid As Xceed.Grid.GridControl
-        Get
-            Return GrdDataEdit
-        End Get
-    End Property
 
     Friend ReadOnly Property gridFields As Xceed.Grid.GridControl
         Get
@@ -242,11 +237,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property gEspSSTAB As Xceed.Grid.GridControl
-        Get
-            Return GrdDataEdit
-        End Get
-    End Property
 
     Friend ReadOnly Property CardDataGrid As Xceed.Grid.GridControl
         Get
@@ -332,11 +322,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property lcCardID As WeldeVik.Controls.CardCtl
-        Get
-            Return CcPrint
-        End Get
-    End Property
 
     Friend ReadOnly Property dataCardCtl As WeldeVik.Controls.CardCtl
         Get
@@ -488,11 +473,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property commandBarMerge As ListBox
-        Get
-            Return LbStaticFields
-        End Get
-    End Property
 
     Friend ReadOnly Property lstMergedFields As ListBox
         Get
@@ -518,11 +498,6 @@ Partial Public Class EspressoForm
         End Get
     End Property
 
-    Friend ReadOnly Property commandBarEdit As ListBox
-        Get
-            Return LbDynamicFields
-        End Get
-    End Property
 
     Friend ReadOnly Property lstFields As ListBox
         Get

@@ -94,7 +94,7 @@ Partial Public Class EspressoForm
       gci = evGrid.DataRows(FieldIndex)
       ' The card's image for this key is cleared before the new files are saved, and DoEvents
       ' lets the card repaint first.
-      lcCardID.SetFieldImage(CStr(gci.Cells(ciKey).Value), "")
+      CcPrint.SetFieldImage(CStr(gci.Cells(ciKey).Value), "")
       Application.DoEvents()
       sFileNames = SaveImagesNumbered(bmImages, CStr(gci.Cells(ciKey).Value), False)
       If Not (sFileNames Is Nothing) AndAlso sFileNames.Length > 0 Then
@@ -109,8 +109,8 @@ Partial Public Class EspressoForm
           ' field for this key.
           gci.Cells(ciEmployeeImage).Value = Routines.SerializeBounds(sImage, New RectangleF(0, 0, 0, 0))
           Application.DoEvents()
-          If lcCardID.HasField(CStr(gci.Cells(ciKey).Value)) Then
-            r = lcCardID.GetFieldBounds(CStr(gci.Cells(ciKey).Value), False)
+          If CcPrint.HasField(CStr(gci.Cells(ciKey).Value)) Then
+            r = CcPrint.GetFieldBounds(CStr(gci.Cells(ciKey).Value), False)
             ' The zero bounds are replaced with the field's real bounds on the card.
             gci.Cells(ciEmployeeImage).Value = Routines.SerializeBounds(sImage, r)
           End If
@@ -152,12 +152,12 @@ Partial Public Class EspressoForm
 
       drType = _dataSet.Tables(INVESTOR_TABLE_NAME).NewRow()
       ' TextLength is never negative, so only the Like test decides the branch.
-      If txtXPosition.TextLength > -1 AndAlso Not (txtXPosition.Text Like ctCardIDScanTerminator) Then
-        drType.Item(INVESTOR_CARD_ACCESS_CODE) = txtXPosition.Text
-        CopyCardFile(txtXPosition.Text, lcCardID)
-        RebuildColumns(lcCardID)
-        BindCardRecord(lcCardID, -1)
-        lcCardID.Enabled = True
+      If TxtFindCardHolder.TextLength > -1 AndAlso Not (TxtFindCardHolder.Text Like ctCardIDScanTerminator) Then
+        drType.Item(INVESTOR_CARD_ACCESS_CODE) = TxtFindCardHolder.Text
+        CopyCardFile(TxtFindCardHolder.Text, CcPrint)
+        RebuildColumns(CcPrint)
+        BindCardRecord(CcPrint, -1)
+        CcPrint.Enabled = True
         ' In design mode, only pnlCard.Tag records the state and the panels are left as they
         ' are.
         If IsDesignMode Then
@@ -167,14 +167,14 @@ Partial Public Class EspressoForm
           pnlCard.Enabled = True
           tsPictures.Enabled = True
           tsFiles.Enabled = True
-          tsSignature.Enabled = True
+          BtnDataView.Enabled = True
         End If
       Else
         ' Without a layout, the preview image is cleared and every editing panel is disabled,
         ' whatever the mode.
-        McCardCtl.ImportImage(lcCardID, Nothing)
-        BitsBytes.OnRowChanged(lcCardID)
-        lcCardID.Enabled = False
+        McCardCtl.ImportImage(CcPrint, Nothing)
+        BitsBytes.OnRowChanged(CcPrint)
+        CcPrint.Enabled = False
         If IsDesignMode Then
           pnlCard.Tag = False
         End If
@@ -182,7 +182,7 @@ Partial Public Class EspressoForm
         pnlCard.Enabled = False
         tsPictures.Enabled = False
         tsFiles.Enabled = False
-        tsSignature.Enabled = False
+        BtnDataView.Enabled = False
       End If
       BuildRowEditors(drType)
       evGrid.Refresh()
@@ -218,12 +218,12 @@ Partial Public Class EspressoForm
       evCardsGrid.SelectedRows.Clear()
       Application.DoEvents()
 
-      If txtXPosition.TextLength > -1 AndAlso Not (txtXPosition.Text Like ctCardIDScanTerminator) Then
-        drType.Item(INVESTOR_CARD_ACCESS_CODE) = txtXPosition.Text
-        CopyCardFile(txtXPosition.Text, lcCardID)
-        RebuildColumns(lcCardID)
-        BindCardRecord(lcCardID, -1)
-        lcCardID.Enabled = True
+      If TxtFindCardHolder.TextLength > -1 AndAlso Not (TxtFindCardHolder.Text Like ctCardIDScanTerminator) Then
+        drType.Item(INVESTOR_CARD_ACCESS_CODE) = TxtFindCardHolder.Text
+        CopyCardFile(TxtFindCardHolder.Text, CcPrint)
+        RebuildColumns(CcPrint)
+        BindCardRecord(CcPrint, -1)
+        CcPrint.Enabled = True
         If IsDesignMode Then
           pnlCard.Tag = True
         Else
@@ -231,12 +231,12 @@ Partial Public Class EspressoForm
           pnlCard.Enabled = True
           tsPictures.Enabled = True
           tsFiles.Enabled = True
-          tsSignature.Enabled = True
+          BtnDataView.Enabled = True
         End If
       Else
-        McCardCtl.ImportImage(lcCardID, Nothing)
-        BitsBytes.OnRowChanged(lcCardID)
-        lcCardID.Enabled = False
+        McCardCtl.ImportImage(CcPrint, Nothing)
+        BitsBytes.OnRowChanged(CcPrint)
+        CcPrint.Enabled = False
         If IsDesignMode Then
           pnlCard.Tag = False
         End If
@@ -244,7 +244,7 @@ Partial Public Class EspressoForm
         pnlCard.Enabled = False
         tsPictures.Enabled = False
         tsFiles.Enabled = False
-        tsSignature.Enabled = False
+        BtnDataView.Enabled = False
       End If
       BuildRowEditors(drType)
 
@@ -264,23 +264,23 @@ Partial Public Class EspressoForm
         If Not btnDelete.Enabled Then btnDelete.Enabled = True
         ' The layout file is copied again only when it differs. Loading stays True until the
         ' binding finishes.
-        If lcCardID.FileName <> CStr(drType.Item(INVESTOR_CARD_ACCESS_CODE)) Then
-          lcCardID.Loading = True
-          CopyCardFile(CStr(drType.Item(INVESTOR_CARD_ACCESS_CODE)), lcCardID)
+        If CcPrint.FileName <> CStr(drType.Item(INVESTOR_CARD_ACCESS_CODE)) Then
+          CcPrint.Loading = True
+          CopyCardFile(CStr(drType.Item(INVESTOR_CARD_ACCESS_CODE)), CcPrint)
         End If
-        RebuildColumns(lcCardID)
-        BindCardRecord(lcCardID, iRecord)
+        RebuildColumns(CcPrint)
+        BindCardRecord(CcPrint, iRecord)
         If IsDesignMode Then
           pnlCard.Tag = True
         Else
           pnlCard.Enabled = True
           tsPictures.Enabled = True
           tsFiles.Enabled = True
-          tsSignature.Enabled = True
+          BtnDataView.Enabled = True
           sxLayout.Enabled = True
         End If
-        lcCardID.Enabled = True
-        lcCardID.Loading = False
+        CcPrint.Enabled = True
+        CcPrint.Loading = False
       End If
 
       evGrid.Refresh()

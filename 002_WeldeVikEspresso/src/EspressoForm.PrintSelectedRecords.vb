@@ -374,9 +374,9 @@ Partial Public Class EspressoForm
                             recordRow("PrintDate") = Now
                             recordRow.AcceptChanges()
                         Next recordRow
-                        ' After every row is marked, this re-runs the chkShowPrinted click
+                        ' After every row is marked, this re-runs the RbPrintViewBoth click
                         ' handler.
-                        HandleCheckBoxClick(Me.chkShowPrinted, New EventArgs())
+                        HandleCheckBoxClick(Me.RbPrintViewBoth, New EventArgs())
                     End If
                 Else
                     For Each recordRow As System.Data.DataRow In _dataSet.Tables("Records").Rows
@@ -384,7 +384,7 @@ Partial Public Class EspressoForm
                         recordRow("PrintDate") = Now
                         recordRow.AcceptChanges()
                     Next recordRow
-                    HandleCheckBoxClick(Me.chkShowPrinted, New EventArgs())
+                    HandleCheckBoxClick(Me.RbPrintViewBoth, New EventArgs())
                 End If
                 SaveData(_dataSet)
             End If

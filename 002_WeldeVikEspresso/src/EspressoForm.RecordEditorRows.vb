@@ -40,19 +40,19 @@ Partial Public Class EspressoForm
 #Region "Fiche"
 
     ''' <summary>
-    ''' Fills ficheGrid with one row for the key chooser, then one row per field described in the
+    ''' Fills GrdDataEdit with one row for the key chooser, then one row per field described in the
     ''' tables table, laid out by the field's type.
     ''' </summary>
     Friend Sub BuildRowEditors(ByVal record As System.Data.DataRow)
         Try
             ' Tag stays "" while the grid is being built and after a failure; it is only set to
             ' Nothing or the record key once every row is built.
-            ficheGrid.Tag = ""
-            If (ficheGrid.DataRows.Count > 0) Then
+            GrdDataEdit.Tag = ""
+            If (GrdDataEdit.DataRows.Count > 0) Then
                 ' Handlers are detached from every existing row before Clear, so the discarded
                 ' cells no longer call back into the form.
                 RefreshEditors(Nothing)
-                ficheGrid.DataRows.Clear()
+                GrdDataEdit.DataRows.Clear()
             End If
 
             Dim verbose As Boolean = False
@@ -67,7 +67,7 @@ Partial Public Class EspressoForm
                 Dim linename As String = CStr(line.Item(TableName_colonne))
                 Dim retrieveField As Boolean = True
                 If (retrieveField) Then
-                    Dim gridRow As Xceed.Grid.DataRow = ficheGrid.DataRows.AddNew()
+                    Dim gridRow As Xceed.Grid.DataRow = GrdDataEdit.DataRows.AddNew()
                     gridRow.BeginEdit()
                     gridRow.Cells(Name__cell).Value = linename
                     gridRow.Cells(Type_cell).Value = CStr(line.Item(c_Type))
@@ -120,9 +120,9 @@ Partial Public Class EspressoForm
             ' A detached record has no key to keep yet, so the Tag is cleared instead of being
             ' given the key value.
             If (record.RowState = DataRowState.Detached) Then
-                ficheGrid.Tag = Nothing
+                GrdDataEdit.Tag = Nothing
             Else
-                ficheGrid.Tag = record.Item(Table__colonne)
+                GrdDataEdit.Tag = record.Item(Table__colonne)
             End If
             Me.Refresh()
         Catch ex As Exception
@@ -136,7 +136,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     Private Sub BuildComboColumn(ByVal tableName As String, ByRef verbose As Boolean)
         Try
-            Dim gridRow As Xceed.Grid.DataRow = ficheGrid.DataRows.AddNew()
+            Dim gridRow As Xceed.Grid.DataRow = GrdDataEdit.DataRows.AddNew()
             gridRow.BeginEdit()
             gridRow.Cells(Name__cell).Value = reservedFieldName
             gridRow.Cells(columnCell).Value = tableName
@@ -168,7 +168,7 @@ Partial Public Class EspressoForm
             ec.Items.Add(reservedFieldName)
 
             gridRow.EndEdit()
-            ficheGrid.SelectedRows.Clear()
+            GrdDataEdit.SelectedRows.Clear()
             ' Handlers are attached after EndEdit, so the initial value does not raise
             ' OnEditorValueChanged.
             AddHandler ec.ActivatingControl, AddressOf BindCellEditor
@@ -184,7 +184,7 @@ Partial Public Class EspressoForm
     End Sub
 
     ''' <summary>
-    ''' With no row given, every row of ficheGrid is handled in turn. Removing a handler that was
+    ''' With no row given, every row of GrdDataEdit is handled in turn. Removing a handler that was
     ''' never attached does nothing, so every row goes through the full set of removals.
     ''' </summary>
     Private Sub RefreshEditors(Optional ByVal gridRow As Xceed.Grid.DataRow = Nothing)
@@ -222,7 +222,7 @@ Partial Public Class EspressoForm
             End Try
         Else
             Dim item As Xceed.Grid.DataRow
-            For Each item In ficheGrid.DataRows
+            For Each item In GrdDataEdit.DataRows
                 RefreshEditors(item)
             Next
         End If

@@ -341,7 +341,7 @@ Partial Public Class EspressoForm
                 End If
                 ' Both status texts show the same RecordCount, and they are only updated for
                 ' the layout card.
-                lp_WordCount.Text = "Records: " & CStr(card.RecordCount)
+                LblCardHolderCount.Text = "Records: " & CStr(card.RecordCount)
                 lp_CharCount.Text = "Cards: " & CStr(card.RecordCount)
             End If
             card.Visible = True

@@ -215,7 +215,7 @@ Namespace Host
         Public Shared ReadOnly PrepareNewRecord As Action(Of EspressoForm) = Sub(f)
                                                                                      ' The value being typed is ended first, and the picked field outlives the save's row selection.
                                                                                      Dim field As Integer = f.FieldIndex
-                                                                                     f.ficheGrid.EndEdit()
+                                                                                     f.GrdDataEdit.EndEdit()
                                                                                      If f.HasUnsavedChanges Then f.SaveRecord()
                                                                                      f.FieldIndex = field
                                                                                      f.BuildRowEditors(f._dataSet.Tables(EspressoForm.INVESTOR_TABLE_NAME).NewRow())
