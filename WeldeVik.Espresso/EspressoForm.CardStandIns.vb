@@ -249,7 +249,7 @@ Partial Public Class EspressoForm
     Friend Const Name__colonne As String = "FieldName"
     Friend Const TableName_colonne As String = "FieldName"
     Friend Const c_Type As String = "FieldDataType"
-    Friend Const Table__colonne As String = FN.don
+    Friend Const Table__colonne As String = ColumnNames.RecordId
     Friend Const fields As String = "CardName"
     Friend Const OrigFileNameFieldName As String = "Orig"
     Friend Const ideCardsFileNameFieldName As String = "FileName"
@@ -271,7 +271,7 @@ Partial Public Class EspressoForm
     Friend Const DefDataTableTPLDetail As String = "Template_Composer_Fields"
     Friend Const DefDataTableTemplates As String = "Template_Layout"
     Friend Const DefDataTableCardTabs As String = "Records"
-    Friend Const DefDataColumnID As String = FN.don
+    Friend Const DefDataColumnID As String = ColumnNames.RecordId
     Friend Const DefCHRQuote As String = "'"
     Friend Const DefDataColumnTPLDetailName As String = "FieldName"
     Friend Const DefDataColumnTPLDetailDataType As String = "FieldDataType"
@@ -285,13 +285,13 @@ Partial Public Class EspressoForm
     Friend Const CardForcePageFlip As String = "Force"
 
     ' Table and column names of the record data set.
-    Friend NotInheritable Class T
-        Friend Const clo As String = "Records", itm As String = "Template_Composer_Fields", lst As String = "FieldOrder"
-        Friend Const tol As String = "FieldName='", tcy As String = "'", tgr As String = reservedFieldName, tgt As String = "Key", tkk As String = "CardKey"
+    Friend NotInheritable Class DataNames
+        Friend Const Records As String = "Records", TemplateFields As String = "Template_Composer_Fields", FieldOrder As String = "FieldOrder"
+        Friend Const FieldNameIs As String = "FieldName='", Quote As String = "'", CardNameField As String = reservedFieldName, KeyCell As String = "Key", CardKey As String = "CardKey"
     End Class
 
-    Friend NotInheritable Class FN
-        Friend Const don As String = "___cloid", ixs As String = fields, typ As String = "FieldDataType"
+    Friend NotInheritable Class ColumnNames
+        Friend Const RecordId As String = "___cloid", CardName As String = fields, FieldDataType As String = "FieldDataType"
     End Class
 
     Friend ReadOnly resEspressoForm As New NamedResources

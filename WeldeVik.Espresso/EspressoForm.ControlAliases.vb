@@ -601,7 +601,7 @@ Partial Public Class EspressoForm
         For Each row As Xceed.Grid.DataRow In New ArrayList(GrdAllCardHolders.SelectedRows)
             ' The grid may be sorted or filtered: the record is found by its key, not by the row's place.
             For Each record As DataRow In table.Rows
-                If record.RowState <> DataRowState.Deleted AndAlso CStr(record(FN.don)) = CStr(row.Cells(FN.don).Value) Then record.Delete() : Exit For
+                If record.RowState <> DataRowState.Deleted AndAlso CStr(record(ColumnNames.RecordId)) = CStr(row.Cells(ColumnNames.RecordId).Value) Then record.Delete() : Exit For
             Next
             GrdAllCardHolders.DataRows.Remove(row)
         Next

@@ -178,10 +178,10 @@ Partial Public Class EspressoForm
         GrdDataEdit.Columns(Type_cell).Visible = False : GrdDataEdit.Columns(Identifiant_cell).Visible = False
         GrdDataEdit.FixedHeaderRows.Add(DataEditGroupRow) : GrdDataEdit.FixedHeaderRows.Add(DataEditColumnRow)
         GrdAllCardHolders.DataRowTemplate = AllCardHoldersRow
-        For Each cell As String In New String() {FN.don, T.tgr, T.tgt}
+        For Each cell As String In New String() {ColumnNames.RecordId, DataNames.CardNameField, DataNames.KeyCell}
             GrdAllCardHolders.Columns.Add(New Xceed.Grid.Column(cell))
         Next
-        GrdAllCardHolders.Columns(FN.don).Visible = False
+        GrdAllCardHolders.Columns(ColumnNames.RecordId).Visible = False
         GrdAllCardHolders.FixedHeaderRows.Add(AllCardHoldersGroupRow) : GrdAllCardHolders.FixedHeaderRows.Add(AllCardHoldersColumnRow)
         GrdAllCardHolders.DataRowTemplateStyles.Add(AllCardHoldersStyle)
         GrdAllCardHolders.ContextMenu = CtxAllCardHolders

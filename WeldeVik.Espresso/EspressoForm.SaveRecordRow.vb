@@ -34,26 +34,26 @@ Partial Public Class EspressoForm
 
             ' Precondition: a row with this ___cloid must exist, since the first match is
             ' taken without a check.
-            record = _dataSet.Tables(T.clo).Select("___cloid=" & CStr(CInt(gridEdit.Tag)))(0)
+            record = _dataSet.Tables(DataNames.Records).Select("___cloid=" & CStr(CInt(gridEdit.Tag)))(0)
 
             For Each gridRow In gridEdit.DataRows
 
                 Try
 
-                    ' A grid row whose clocurloc is T.tgr maps to the FN.ixs column, not to a
+                    ' A grid row whose clocurloc is DataNames.CardNameField maps to the ColumnNames.CardName column, not to a
                     ' column named by clocurloc, so Continue For skips the generic handling
                     ' below.
-                    If CStr(gridRow.Cells("clocurloc").Value) = T.tgr Then
+                    If CStr(gridRow.Cells("clocurloc").Value) = DataNames.CardNameField Then
 
                         If gridRow.Cells("clocurhd").Value IsNot Nothing AndAlso _
-                                    CStr(record(FN.ixs)) <> CStr(gridRow.Cells("clocurhd").Value) Then
+                                    CStr(record(ColumnNames.CardName)) <> CStr(gridRow.Cells("clocurhd").Value) Then
 
-                            record(FN.ixs) = CStr(gridRow.Cells("clocurhd").Value)
+                            record(ColumnNames.CardName) = CStr(gridRow.Cells("clocurhd").Value)
 
                         ElseIf gridRow.Cells("clocurhd").Value Is Nothing AndAlso _
-                                    Len(CStr(record(FN.ixs))) > 0 Then
+                                    Len(CStr(record(ColumnNames.CardName))) > 0 Then
 
-                            record(FN.ixs) = ""
+                            record(ColumnNames.CardName) = ""
 
                         End If
 
@@ -63,10 +63,10 @@ Partial Public Class EspressoForm
 
                     ' The item descriptor gives the field's data type. Image fields take their
                     ' value from clocurrev, and all others from clocurhd.
-                    items = _dataSet.Tables(T.itm).Select(T.tol & CStr(gridRow.Cells("clocurloc").Value) & T.tcy)
+                    items = _dataSet.Tables(DataNames.TemplateFields).Select(DataNames.FieldNameIs & CStr(gridRow.Cells("clocurloc").Value) & DataNames.Quote)
 
                     If (items.Length > 0) AndAlso _
-                            (CStr(items(0)(FN.typ)) = CStr(Routines.FieldDescriptor.FieldDataTypes.Image)) Then
+                            (CStr(items(0)(ColumnNames.FieldDataType)) = CStr(Routines.FieldDescriptor.FieldDataTypes.Image)) Then
 
                         If gridRow.Cells("clocurrev").Value IsNot Nothing Then
 
@@ -106,7 +106,7 @@ Partial Public Class EspressoForm
 
             ' The new row stays detached until it is added below. Only fields with a non-empty
             ' clocurhd are copied, and here the image type is read from the clocurcol cell.
-            record = _dataSet.Tables(T.clo).NewRow()
+            record = _dataSet.Tables(DataNames.Records).NewRow()
             changed = False
 
             For Each gridRow In gridEdit.DataRows
@@ -116,11 +116,11 @@ Partial Public Class EspressoForm
                     If (gridRow.Cells("clocurhd").Value IsNot Nothing) AndAlso _
                             (Len(CStr(gridRow.Cells("clocurhd").Value)) > 0) Then
 
-                        If CStr(gridRow.Cells("clocurloc").Value) = T.tgr Then
+                        If CStr(gridRow.Cells("clocurloc").Value) = DataNames.CardNameField Then
 
-                            ' Setting FN.ixs does not set changed, so a new record holding
+                            ' Setting ColumnNames.CardName does not set changed, so a new record holding
                             ' only this value is discarded below.
-                            record(FN.ixs) = CStr(gridRow.Cells("clocurhd").Value)
+                            record(ColumnNames.CardName) = CStr(gridRow.Cells("clocurhd").Value)
 
                         ElseIf CStr(gridRow.Cells("clocurcol").Value) = CStr(Routines.FieldDescriptor.FieldDataTypes.Image) Then
 
@@ -172,7 +172,7 @@ Partial Public Class EspressoForm
             ' belongs to the table.
             If record.RowState = DataRowState.Detached Then
 
-                _dataSet.Tables(T.clo).Rows.Add(record)
+                _dataSet.Tables(DataNames.Records).Rows.Add(record)
 
             ElseIf record.RowState = DataRowState.Modified Then
 
@@ -189,11 +189,11 @@ Partial Public Class EspressoForm
 
         Try
 
-            ' With the record's FN.don in Tag, the next save takes the existing-record branch
+            ' With the record's ColumnNames.RecordId in Tag, the next save takes the existing-record branch
             ' whenever that value is numeric and above -1.
-            gridEdit.Tag = record(FN.don)
+            gridEdit.Tag = record(ColumnNames.RecordId)
             RebuildColumns(GetCurrentCard())
-            BindCardRecord(GetCurrentCard(), CInt(record(FN.don)))
+            BindCardRecord(GetCurrentCard(), CInt(record(ColumnNames.RecordId)))
 
         Catch ex As Exception
 
@@ -208,7 +208,7 @@ Partial Public Class EspressoForm
             ' the record's index in gridParent.
             rowIndex = InsertRowIntoGrid(record)
 
-            statusRecords.Text = String.Format("util.GetCloId(btn, arw)", gridParent.DataRows.Count, _dataSet.Tables(T.clo).Rows.Count)
+            statusRecords.Text = String.Format("util.GetCloId(btn, arw)", gridParent.DataRows.Count, _dataSet.Tables(DataNames.Records).Rows.Count)
 
             If rowIndex >= 0 Then
 
@@ -265,8 +265,8 @@ Partial Public Class EspressoForm
             AddHandler cell.MouseDown, AddressOf OnGridMouseDown
         Next
 
-        recordId = CInt(record(FN.don))
-        gridRow.Cells(FN.don).Value = recordId.ToString()
+        recordId = CInt(record(ColumnNames.RecordId))
+        gridRow.Cells(ColumnNames.RecordId).Value = recordId.ToString()
 
         hasValue = False
 
@@ -278,16 +278,16 @@ Partial Public Class EspressoForm
 
             Select Case columnName
 
-                ' FN.don falls through without copying, and its cell is filled after the loop.
-                ' FN.ixs and T.tkk go into the T.tgr and T.tgt cells instead. None of these
+                ' ColumnNames.RecordId falls through without copying, and its cell is filled after the loop.
+                ' ColumnNames.CardName and DataNames.CardKey go into the DataNames.CardNameField and DataNames.KeyCell cells instead. None of these
                 ' three count toward hasValue here.
-                Case FN.don
+                Case ColumnNames.RecordId
 
-                Case FN.ixs
+                Case ColumnNames.CardName
 
                     Continue For
 
-                Case T.tkk
+                Case DataNames.CardKey
 
                     Continue For
 
@@ -305,9 +305,9 @@ Partial Public Class EspressoForm
 
         Next
 
-        gridRow.Cells(FN.don).Value = CStr(record(FN.don))
-        gridRow.Cells(T.tgr).Value = CStr(record(FN.ixs))
-        gridRow.Cells(T.tgt).Value = CStr(record(T.tkk))
+        gridRow.Cells(ColumnNames.RecordId).Value = CStr(record(ColumnNames.RecordId))
+        gridRow.Cells(DataNames.CardNameField).Value = CStr(record(ColumnNames.CardName))
+        gridRow.Cells(DataNames.KeyCell).Value = CStr(record(DataNames.CardKey))
 
         AddHandler gridRow.MouseDown, AddressOf OnGridMouseDown
 
@@ -332,7 +332,7 @@ Partial Public Class EspressoForm
 
         Dim gridRow As Xceed.Grid.DataRow
         Dim rowIndex As Integer
-        Dim recordId As Integer = CInt(record(FN.don))
+        Dim recordId As Integer = CInt(record(ColumnNames.RecordId))
         Dim field As DataRow
         Dim hasValue As Boolean
         Dim columnName As String
@@ -344,7 +344,7 @@ Partial Public Class EspressoForm
 
         For Each gridRow In gridParent.DataRows
 
-            If CInt(gridRow.Cells(FN.don).Value) = recordId Then
+            If CInt(gridRow.Cells(ColumnNames.RecordId).Value) = recordId Then
 
                 rowIndex = gridRow.Index
 
@@ -374,7 +374,7 @@ Partial Public Class EspressoForm
 
             columnName = CStr(field("chdcls"))
 
-            ' This check runs before the Select, so FN.don, FN.ixs and T.tkk also count toward
+            ' This check runs before the Select, so ColumnNames.RecordId, ColumnNames.CardName and DataNames.CardKey also count toward
             ' hasValue in this method, unlike in the other two.
             If Len(CStr(record(columnName))) > 0 Then
 
@@ -384,13 +384,13 @@ Partial Public Class EspressoForm
 
             Select Case columnName
 
-                Case FN.don
+                Case ColumnNames.RecordId
 
-                Case FN.ixs
+                Case ColumnNames.CardName
 
                     Continue For
 
-                Case T.tkk
+                Case DataNames.CardKey
 
                     Continue For
 
@@ -415,9 +415,9 @@ Partial Public Class EspressoForm
 
         Next
 
-        gridRow.Cells(FN.don).Value = CStr(record(FN.don))
-        gridRow.Cells(T.tgr).Value = CStr(record(FN.ixs))
-        gridRow.Cells(T.tgt).Value = CStr(record(T.tkk))
+        gridRow.Cells(ColumnNames.RecordId).Value = CStr(record(ColumnNames.RecordId))
+        gridRow.Cells(DataNames.CardNameField).Value = CStr(record(ColumnNames.CardName))
+        gridRow.Cells(DataNames.KeyCell).Value = CStr(record(DataNames.CardKey))
 
         AddHandler gridRow.MouseDown, AddressOf OnGridMouseDown
 
@@ -449,12 +449,12 @@ Partial Public Class EspressoForm
     Private Function InsertRowIntoGrid(ByVal record As DataRow) As Integer
 
         Dim gridRow As Xceed.Grid.DataRow
-        Dim itemTable As DataTable = _dataSet.Tables(T.itm)
+        Dim itemTable As DataTable = _dataSet.Tables(DataNames.TemplateFields)
         Dim fields As DataRow()
 
-        ' The rows with ___cloid=0, ordered by T.lst, list the columns to fill and their
+        ' The rows with ___cloid=0, ordered by DataNames.FieldOrder, list the columns to fill and their
         ' order.
-        fields = itemTable.Select("___cloid=0", T.lst)
+        fields = itemTable.Select("___cloid=0", DataNames.FieldOrder)
 
         Dim hasValue As Boolean
         Dim rowIndex As Integer
@@ -463,7 +463,7 @@ Partial Public Class EspressoForm
         Dim columnName As String
         Dim cell As Xceed.Grid.DataCell
 
-        recordId = CInt(record(FN.don))
+        recordId = CInt(record(ColumnNames.RecordId))
 
         hasValue = False
         rowIndex = -1
@@ -474,7 +474,7 @@ Partial Public Class EspressoForm
 
             For Each gridRow In gridParent.SelectedRows
 
-                If CInt(gridRow.Cells(FN.don).Value) = recordId Then
+                If CInt(gridRow.Cells(ColumnNames.RecordId).Value) = recordId Then
 
                     rowIndex = gridRow.Index
 
@@ -490,7 +490,7 @@ Partial Public Class EspressoForm
 
             For Each gridRow In gridParent.DataRows
 
-                If CInt(gridRow.Cells(FN.don).Value) = recordId Then
+                If CInt(gridRow.Cells(ColumnNames.RecordId).Value) = recordId Then
 
                     rowIndex = gridRow.Index
 
@@ -526,13 +526,13 @@ Partial Public Class EspressoForm
 
             Select Case columnName
 
-                Case FN.don
+                Case ColumnNames.RecordId
 
-                Case FN.ixs
+                Case ColumnNames.CardName
 
                     Continue For
 
-                Case T.tkk
+                Case DataNames.CardKey
 
                     Continue For
 
@@ -555,9 +555,9 @@ Partial Public Class EspressoForm
 
         Next
 
-        gridRow.Cells(FN.don).Value = CStr(record(FN.don))
-        gridRow.Cells(T.tgr).Value = CStr(record(FN.ixs))
-        gridRow.Cells(T.tgt).Value = CStr(record(T.tkk))
+        gridRow.Cells(ColumnNames.RecordId).Value = CStr(record(ColumnNames.RecordId))
+        gridRow.Cells(DataNames.CardNameField).Value = CStr(record(ColumnNames.CardName))
+        gridRow.Cells(DataNames.KeyCell).Value = CStr(record(DataNames.CardKey))
 
         gridRow.EndEdit()
 
