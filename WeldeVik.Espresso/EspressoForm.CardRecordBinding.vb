@@ -28,7 +28,7 @@ Partial Public Class EspressoForm
 
         Try
             ' A missing table ends the load silently, leaving the card unchanged.
-            myTplDetailTable = _dataSet.Tables(DefDataTableTPLDetail)
+            myTplDetailTable = _dataSet.Tables(DataNames.TemplateFields)
             myTemplatesTable = _dataSet.Tables(DefDataTableTemplates)
 
             'if there are no rows in the Template table, there are no values to load
@@ -111,7 +111,7 @@ Partial Public Class EspressoForm
 
             Dim errTab As Exception
             Try
-                myCardTabs = _dataSet.Tables(DefDataTableCardTabs)
+                myCardTabs = _dataSet.Tables(DataNames.Records)
                 ' The tab is found by its ID column. Only the first match is used.
                 myFoundRows = myCardTabs.Select(DefDataColumnID & " = " & tabID.ToString)
             Catch exTable As Exception
@@ -149,7 +149,7 @@ Partial Public Class EspressoForm
         Dim errTable As Exception
 
         Try
-            myTplDetailTable = _dataSet.Tables(DefDataTableTPLDetail)
+            myTplDetailTable = _dataSet.Tables(DataNames.TemplateFields)
         Catch exTables As Exception
             errTable = exTables
             Exit Sub

@@ -41,9 +41,7 @@ Partial Public Class EspressoForm
     Friend Const SAVE_GIF As String = "GIF"
     Friend Const SAVE_BMP As String = "BMP"
     Friend Const SAVE_EMF As String = "EMF"
-    ' Tables: the card holders' records and the field definitions; all rows in their stored order.
-    Friend Const CardIDTable As String = "Records"
-    Friend Const TbprExprnm As String = "Records"
+    ' The field definitions' table; all rows in their stored order.
     Friend Const FIELDS_TABLE As String = Routines.FieldInfoTableName
     Friend Const FIELDS_FILTER As String = ""
     Friend Const FIELDS_SORT As String = ""
@@ -595,9 +593,9 @@ Partial Public Class EspressoForm
 
     ''' <summary>Deletes the selected card holders (after a Yes) from the records table and the grid.</summary>
     Private Sub DeleteSelectedRows()
-        If _dataSet Is Nothing OrElse Not _dataSet.Tables.Contains(CardIDTable) OrElse GrdAllCardHolders.SelectedRows.Count = 0 Then Return
+        If _dataSet Is Nothing OrElse Not _dataSet.Tables.Contains(DataNames.Records) OrElse GrdAllCardHolders.SelectedRows.Count = 0 Then Return
         If MsgBox(LoadString(1700, GrdAllCardHolders.SelectedRows.Count), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, Application.ProductName) <> MsgBoxResult.Yes Then Return
-        Dim table As DataTable = _dataSet.Tables(CardIDTable)
+        Dim table As DataTable = _dataSet.Tables(DataNames.Records)
         For Each row As Xceed.Grid.DataRow In New ArrayList(GrdAllCardHolders.SelectedRows)
             ' The grid may be sorted or filtered: the record is found by its key, not by the row's place.
             For Each record As DataRow In table.Rows

@@ -307,13 +307,13 @@ Partial Public Class EspressoForm
             End If
 
             ' Records load only on tab index 2 and only when the record table has rows.
-            If tabMain.SelectedIndex <> 2 OrElse _dataSet.Tables(CardIDTable).Rows.Count = 0 Then
+            If tabMain.SelectedIndex <> 2 OrElse _dataSet.Tables(DataNames.Records).Rows.Count = 0 Then
                 Return
             End If
 
             System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
 
-            Dim dtCardInfo As DataTable = _dataSet.Tables(CardIDTable)
+            Dim dtCardInfo As DataTable = _dataSet.Tables(DataNames.Records)
             Dim dtCardInfo_Fields As DataTable = _dataSet.Tables(FIELDS_TABLE)
             ' These field definitions are passed to ImportRow for every record and also drive the
             ' image filters.
@@ -456,8 +456,8 @@ Partial Public Class EspressoForm
         Finally
             ' This runs on every exit, including the early returns and exceptions. The status
             ' text, the cursor and the progress popup are always put back.
-            If _dataSet IsNot Nothing AndAlso _dataSet.Tables.Contains(CardIDTable) Then
-                statusPanelRecords.Text = String.Format(RECORD_COUNT_FORMAT, gridCitizensIndex.DataRows.Count, _dataSet.Tables(CardIDTable).Rows.Count)
+            If _dataSet IsNot Nothing AndAlso _dataSet.Tables.Contains(DataNames.Records) Then
+                statusPanelRecords.Text = String.Format(RECORD_COUNT_FORMAT, gridCitizensIndex.DataRows.Count, _dataSet.Tables(DataNames.Records).Rows.Count)
             End If
             System.Windows.Forms.Cursor.Current = Cursors.Default
             If showProgress Then

@@ -124,7 +124,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
             ' Only a subset of the table is printed, namely the selected rows or the rows the grid
             ' shows. Otherwise the whole table is used.
-            If Me.cardviewFindResults.SelectedRows.Count < Me._dataSet.Tables(startupFilterList).Rows.Count Then
+            If Me.cardviewFindResults.SelectedRows.Count < Me._dataSet.Tables(DataNames.Records).Rows.Count Then
 
                 If WizardControls.PrintsSelectedOnly(wizard) Then
 
@@ -137,11 +137,11 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                     ' Clone copies only the schema. ImportRow then fills it with copies, so the
                     ' original rows stay as they are until marking.
-                    results = Me._dataSet.Tables(startupFilterList).Clone()
+                    results = Me._dataSet.Tables(DataNames.Records).Clone()
 
                     ' The view is sorted on the key so that Find can look up each grid row. Find
                     ' returns -1 for rows not in the table, and those rows are skipped.
-                    Dim sort As New DataView(Me._dataSet.Tables(startupFilterList))
+                    Dim sort As New DataView(Me._dataSet.Tables(DataNames.Records))
                     sort.Sort = startupPrimaryKey
 
                     For Each cardRow As Xceed.Grid.DataRow In Me.cardviewFindResults.SelectedRows
@@ -159,11 +159,11 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                     Next
 
-                ElseIf Me.cardviewFindResults.DataRows.Count < Me._dataSet.Tables(startupFilterList).Rows.Count Then
+                ElseIf Me.cardviewFindResults.DataRows.Count < Me._dataSet.Tables(DataNames.Records).Rows.Count Then
 
-                    results = Me._dataSet.Tables(startupFilterList).Clone()
+                    results = Me._dataSet.Tables(DataNames.Records).Clone()
 
-                    Dim goodLastNames As New DataView(Me._dataSet.Tables(startupFilterList))
+                    Dim goodLastNames As New DataView(Me._dataSet.Tables(DataNames.Records))
                     goodLastNames.Sort = startupPrimaryKey
 
                     For Each cardRow As Xceed.Grid.DataRow In Me.cardviewFindResults.DataRows
@@ -180,12 +180,12 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                 Else
 
                     ' Here no copy is made and the live table is printed directly.
-                    results = Me._dataSet.Tables(startupFilterList)
+                    results = Me._dataSet.Tables(DataNames.Records)
 
                 End If
             Else
 
-                results = Me._dataSet.Tables(startupFilterList)
+                results = Me._dataSet.Tables(DataNames.Records)
 
             End If
 
@@ -222,12 +222,12 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                 ' Only rows naming a card that exists in mCards.CardList are read. The first one
                 ' whose card is a map front or back sets the layout mode, and the loop stops
                 ' there.
-                If CStr(row(StartupColumn7)) <> Nothing AndAlso CStr(row(StartupColumn7)).Length > 0 AndAlso Me.mCards.CardList.ContainsKey(CStr(row(StartupColumn7))) Then
+                If CStr(row(ColumnNames.CardName)) <> Nothing AndAlso CStr(row(ColumnNames.CardName)).Length > 0 AndAlso Me.mCards.CardList.ContainsKey(CStr(row(ColumnNames.CardName))) Then
 
                     cardmap = New CardCtl
                     Dim frontmapi As Integer = 0
 
-                    Esprit.FileIO.ReadInitializationFile(cardmap, Routines.TemplateFolder, CStr(row(StartupColumn7)), frontmapi)
+                    Esprit.FileIO.ReadInitializationFile(cardmap, Routines.TemplateFolder, CStr(row(ColumnNames.CardName)), frontmapi)
 
                     If NUpWizard.AppDesiredCardType(cardmap) = CardType.MAP_BACK OrElse NUpWizard.AppDesiredCardType(cardmap) = CardType.MAP_FRONT Then
 
@@ -292,7 +292,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                 ' The marking repeats the same choice of rows made before printing, so that
                 ' exactly the printed set is stamped.
-                If Me.cardviewFindResults.SelectedRows.Count < Me._dataSet.Tables(startupFilterList).Rows.Count Then
+                If Me.cardviewFindResults.SelectedRows.Count < Me._dataSet.Tables(DataNames.Records).Rows.Count Then
 
                     If WizardControls.PrintsSelectedOnly(wizard) Then
 
@@ -303,12 +303,12 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
                             Dim currentCardID As Integer = CInt(cardRow.Cells(startupPrimaryKey).Value)
                             ' Rows.Find needs a primary key on the table. Rows already removed
                             ' from the table return Nothing and are skipped.
-                            Dim selectedcard As System.Data.DataRow = Me._dataSet.Tables(startupFilterList).Rows.Find(currentCardID)
+                            Dim selectedcard As System.Data.DataRow = Me._dataSet.Tables(DataNames.Records).Rows.Find(currentCardID)
 
                             If selectedcard IsNot Nothing Then
 
                                 selectedcard(StartupColumnPrinted) = True
-                                selectedcard(StartupColumnDocumentID) = Date.Now
+                                selectedcard(GridColumnPrintDate) = Date.Now
                                 ' AcceptChanges leaves each stamped row in the Unchanged state, so
                                 ' it no longer shows as a pending edit.
                                 selectedcard.AcceptChanges()
@@ -318,17 +318,17 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                         Next
 
-                    ElseIf Me.cardviewFindResults.DataRows.Count < Me._dataSet.Tables(startupFilterList).Rows.Count Then
+                    ElseIf Me.cardviewFindResults.DataRows.Count < Me._dataSet.Tables(DataNames.Records).Rows.Count Then
 
                         For Each cardRow As Xceed.Grid.DataRow In Me.cardviewFindResults.DataRows
 
                             Dim currentCardID As Integer = CInt(cardRow.Cells(startupPrimaryKey).Value)
-                            Dim selectedcard As System.Data.DataRow = Me._dataSet.Tables(startupFilterList).Rows.Find(currentCardID)
+                            Dim selectedcard As System.Data.DataRow = Me._dataSet.Tables(DataNames.Records).Rows.Find(currentCardID)
 
                             If selectedcard IsNot Nothing Then
 
                                 selectedcard(StartupColumnPrinted) = True
-                                selectedcard(StartupColumnDocumentID) = Date.Now
+                                selectedcard(GridColumnPrintDate) = Date.Now
                                 selectedcard.AcceptChanges()
                                 cardRow.Cells(GridColumnPrintDate).Value = Date.Now.ToString()
 
@@ -340,10 +340,10 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                         ' In the whole-table case no grid cells are updated here, so the view is
                         ' repainted afterwards.
-                        For Each selectedcard As System.Data.DataRow In Me._dataSet.Tables(startupFilterList).Rows
+                        For Each selectedcard As System.Data.DataRow In Me._dataSet.Tables(DataNames.Records).Rows
 
                             selectedcard(StartupColumnPrinted) = True
-                            selectedcard(StartupColumnDocumentID) = Date.Now
+                            selectedcard(GridColumnPrintDate) = Date.Now
                             selectedcard.AcceptChanges()
 
                         Next
@@ -354,10 +354,10 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                 Else
 
-                    For Each selectedcard As System.Data.DataRow In Me._dataSet.Tables(startupFilterList).Rows
+                    For Each selectedcard As System.Data.DataRow In Me._dataSet.Tables(DataNames.Records).Rows
 
                         selectedcard(StartupColumnPrinted) = True
-                        selectedcard(StartupColumnDocumentID) = Date.Now
+                        selectedcard(GridColumnPrintDate) = Date.Now
                         selectedcard.AcceptChanges()
 
                     Next

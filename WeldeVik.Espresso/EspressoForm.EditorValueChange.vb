@@ -203,7 +203,7 @@ Partial Public Class EspressoForm
                                                     ' Rows saved before that stay saved, UpdateDataSet
                                                     ' is skipped, and the Finally below still hides the
                                                     ' popup.
-                                                    fieldRecord = _dataSet.Tables(TbprExprnm).Select("" & CStr(selRow.Cells(CI_FNAME).Value))(0)
+                                                    fieldRecord = _dataSet.Tables(DataNames.Records).Select("" & CStr(selRow.Cells(CI_FNAME).Value))(0)
                                                     ' Only fields edited through a ComboBoxEditor are
                                                     ' cleared, and only where the column is not already
                                                     ' DBNull.
@@ -250,7 +250,7 @@ Partial Public Class EspressoForm
                                                 End If
 
                                                 For Each fieldRow As Xceed.Grid.DataRow In djDtaGrdCol(Me).DataRows
-                                                    fieldRecord = _dataSet.Tables(TbprExprnm).Select("" & CStr(selRow.Cells(CI_FNAME).Value))(0)
+                                                    fieldRecord = _dataSet.Tables(DataNames.Records).Select("" & CStr(selRow.Cells(CI_FNAME).Value))(0)
                                                     ' Copies each combo-box field's current cell value
                                                     ' into every selected record. A value is written
                                                     ' only where the stored text differs.
@@ -361,9 +361,9 @@ Partial Public Class EspressoForm
                             End If
                         End If
                     ElseIf djDtaGrdCol(Me).Tag IsNot Nothing AndAlso IsNumeric(djDtaGrdCol(Me).Tag) AndAlso CInt(djDtaGrdCol(Me).Tag) > -1 Then
-                        deletedRows = _dataSet.Tables(TbprExprnm).Select("" & CStr(CInt(djDtaGrdCol(Me).Tag)))
+                        deletedRows = _dataSet.Tables(DataNames.Records).Select("" & CStr(CInt(djDtaGrdCol(Me).Tag)))
                         If deletedRows.Length > 0 Then
-                            _dataSet.Tables(TbprExprnm).Rows.Remove(deletedRows(0))
+                            _dataSet.Tables(DataNames.Records).Rows.Remove(deletedRows(0))
                         End If
                         selectedId = CInt(djDtaGrdCol(Me).Tag)
                         For Each candidate As Xceed.Grid.DataRow In djDtaGrdRow(Me).DataRows

@@ -27,8 +27,8 @@ Partial Public Class EspressoForm
       ' lookups.
       sKey = Trim(sKey)
 
-      drDocsSubTables = _dataSet.Tables(SUB_TABLE_NAMES)
-      drImagesSubTables = _dataSet.Tables(INVESTOR_TABLE_NAME)
+      drDocsSubTables = _dataSet.Tables(DataNames.TemplateFields)
+      drImagesSubTables = _dataSet.Tables(DataNames.Records)
       For Each drType In drDocsSubTables.Select("" & Routines.FieldDescriptor.FieldDataTypes.Image & "")
         sFileName = drType.Item(SUB_LABEL)
         iTotalDocumentCount += drImagesSubTables.Select("" & sFileName & "" & sKey & "").Length
@@ -150,10 +150,10 @@ Partial Public Class EspressoForm
       evCardsGrid.SelectedRows.Clear()
       Application.DoEvents()
 
-      drType = _dataSet.Tables(INVESTOR_TABLE_NAME).NewRow()
+      drType = _dataSet.Tables(DataNames.Records).NewRow()
       ' TextLength is never negative, so only the Like test decides the branch.
       If TxtFindCardHolder.TextLength > -1 AndAlso Not (TxtFindCardHolder.Text Like ctCardIDScanTerminator) Then
-        drType.Item(INVESTOR_CARD_ACCESS_CODE) = TxtFindCardHolder.Text
+        drType.Item(ColumnNames.CardName) = TxtFindCardHolder.Text
         CopyCardFile(TxtFindCardHolder.Text, CcPrint)
         RebuildColumns(CcPrint)
         BindCardRecord(CcPrint, -1)
@@ -210,8 +210,8 @@ Partial Public Class EspressoForm
       ' evGrid.Tag holds the current record id. The row's values are copied into a new row so
       ' editing does not change the source row.
       If evGrid.Tag IsNot Nothing AndAlso IsNumeric(evGrid.Tag) AndAlso CInt(evGrid.Tag) > -1 Then
-        drSource = _dataSet.Tables(INVESTOR_TABLE_NAME).Select(String.Format("", "", CInt(evGrid.Tag)))(0)
-        drType = _dataSet.Tables(INVESTOR_TABLE_NAME).NewRow()
+        drSource = _dataSet.Tables(DataNames.Records).Select(String.Format("", "", CInt(evGrid.Tag)))(0)
+        drType = _dataSet.Tables(DataNames.Records).NewRow()
         drType.ItemArray = drSource.ItemArray
         drType.Item("") = DBNull.Value
       End If
@@ -219,7 +219,7 @@ Partial Public Class EspressoForm
       Application.DoEvents()
 
       If TxtFindCardHolder.TextLength > -1 AndAlso Not (TxtFindCardHolder.Text Like ctCardIDScanTerminator) Then
-        drType.Item(INVESTOR_CARD_ACCESS_CODE) = TxtFindCardHolder.Text
+        drType.Item(ColumnNames.CardName) = TxtFindCardHolder.Text
         CopyCardFile(TxtFindCardHolder.Text, CcPrint)
         RebuildColumns(CcPrint)
         BindCardRecord(CcPrint, -1)
@@ -264,9 +264,9 @@ Partial Public Class EspressoForm
         If Not btnDelete.Enabled Then btnDelete.Enabled = True
         ' The layout file is copied again only when it differs. Loading stays True until the
         ' binding finishes.
-        If CcPrint.FileName <> CStr(drType.Item(INVESTOR_CARD_ACCESS_CODE)) Then
+        If CcPrint.FileName <> CStr(drType.Item(ColumnNames.CardName)) Then
           CcPrint.Loading = True
-          CopyCardFile(CStr(drType.Item(INVESTOR_CARD_ACCESS_CODE)), CcPrint)
+          CopyCardFile(CStr(drType.Item(ColumnNames.CardName)), CcPrint)
         End If
         RebuildColumns(CcPrint)
         BindCardRecord(CcPrint, iRecord)

@@ -218,7 +218,7 @@ Namespace Host
                                                                                      f.GrdDataEdit.EndEdit()
                                                                                      If f.HasUnsavedChanges Then f.SaveRecord()
                                                                                      f.FieldIndex = field
-                                                                                     f.BuildRowEditors(f._dataSet.Tables(EspressoForm.INVESTOR_TABLE_NAME).NewRow())
+                                                                                     f.BuildRowEditors(f._dataSet.Tables(EspressoForm.DataNames.Records).NewRow())
                                                                                  End Sub
         Public Shared ReadOnly CreateRecordFromTemplate As Action(Of EspressoForm) = Sub(f) f.LoadDesignTemplate()
         Public Shared ReadOnly CreateRecordFromCopy As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
