@@ -160,7 +160,6 @@ Partial Public Class EspressoForm
         Try
             Dim sFileName As String
             Dim lTempSize, lOutSize As Long
-            Dim dsState As Routines.DataState
             Dim sKey2 As String
             Dim sPassword As String
             Dim sRole As String
@@ -239,8 +238,7 @@ Partial Public Class EspressoForm
                 If bProgress Then
                     PopupProgress.Advance(-1, "", "")
                 End If
-                dsState = GetDataState()
-                Routines.SaveDataState(dsState, Routines.DefaultFilePath)
+                Routines.SaveDataState(GetDataState(), Routines.DefaultFilePath)
                 sTempFile = Routines.ImportFilePath & ""
                 If File.Exists(sTempFile) Then
                     Trace.WriteLine(sTempFile)

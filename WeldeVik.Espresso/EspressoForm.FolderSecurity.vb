@@ -162,13 +162,11 @@ Partial Public Class EspressoForm
     ''' </summary>
     Private Function GetFirstRecordNumber(ByVal ods As DataSet, ByVal sType As String) As Integer
         Dim drTypes() As DataRow
-        Dim iRetVal As Integer
 
         drTypes = ods.Tables(SPECIES_TYPES_TABLE).Select(MakeWhereClause(SPECIES_TYPE_CONTROL, sType, DATA_TYPE_STRING))
         If drTypes.Length = 0 Then Return -1
 
-        iRetVal = CInt(drTypes(0)(SPECIES_TYPE_INDEX))
-        Return iRetVal
+        Return CInt(drTypes(0)(SPECIES_TYPE_INDEX))
     End Function
 
     ''' <summary>

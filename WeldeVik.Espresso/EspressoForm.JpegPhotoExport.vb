@@ -19,7 +19,6 @@ Partial Public Class EspressoForm
         Dim sKey As String
         Dim sFilePath, sPath As String
         Dim spath_folder, sHistory, sFile As String
-        Dim sLine As String
         Dim bSuspend As Boolean
         Dim sw As StreamWriter
         Dim ScannedCard As CardCtl
@@ -263,8 +262,7 @@ Partial Public Class EspressoForm
                                             i += 1
                                         End If
                                     Next
-                                    sLine = String.Join(g.GetString(802), s2)
-                                    sw.WriteLine(sLine)
+                                    sw.WriteLine(String.Join(g.GetString(802), s2))
                                 Else
                                     ReadOnlyCount += 1
                                 End If

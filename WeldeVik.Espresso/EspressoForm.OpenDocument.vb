@@ -217,7 +217,6 @@ Partial Public Class EspressoForm
         ' keep the default ImageIndex.
         If ShapeList.Items.Count > 0 Then ShapeList.Items.Clear()
         Dim sp As Routines.Shapes
-        Dim timeStamp As DateTime
         For Each dt In [Enum].GetNames(GetType(Routines.Shapes))
             sp = CType([Enum].Parse(GetType(Routines.Shapes), dt), Routines.Shapes)
             lvi = New ListViewItem(sp.ToString)
@@ -246,8 +245,7 @@ Partial Public Class EspressoForm
         ' Acquisition is turned off and logged when the system reports no layered-window
         ' support.
         If IsAcquiring AndAlso OSFeature.Feature.GetVersionPresent(OSFeature.LayeredWindows) Is Nothing Then
-            timeStamp = Now
-            LogThis(timeStamp.ToString & ActivityLogMessages.LayeredWindowsUnavailable)
+            LogThis(Now.ToString & ActivityLogMessages.LayeredWindowsUnavailable)
             IsAcquiring = False
         End If
 

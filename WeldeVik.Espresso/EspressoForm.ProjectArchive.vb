@@ -29,7 +29,6 @@ Partial Public Class EspressoForm
       Dim strSelectedArchiveFile As String
       Dim lTempFileSize As Long
       Dim lArchiveFileSize As Long
-      Dim oDataState As Routines.DataState
       Dim dtProjects As DataTable
       Dim dtProjectsSecurity As DataTable
       Dim dtProjectDocumentsSecurity As DataTable
@@ -304,8 +303,7 @@ Partial Public Class EspressoForm
 
             Routines.SaveDataSet(dsArchivedFilesAndFolders, Routines.BackupFolder)
 
-            oDataState = Me.CurrentDataState
-            oDataState.Save(Routines.BackupFolder)
+            Me.CurrentDataState.Save(Routines.BackupFolder)
 
             sTempArchiveFilePath = Routines.ImportFilePath & Localization.GetString(1236)
 

@@ -55,9 +55,8 @@ Partial Public Class EspressoForm
                 GrdDataEdit.DataRows.Clear()
             End If
 
-            Dim verbose As Boolean = False
             ' The chooser row is always added first, above the field rows.
-            BuildComboColumn(CStr(record.Item(fields)), verbose)
+            BuildComboColumn(CStr(record.Item(fields)), False)
 
             Dim line As System.Data.DataRow
             ' Field rows are shown in ascending order of the name column, limited to the rows

@@ -81,8 +81,7 @@ Partial Public Class EspressoForm
                     ' the one after it. For example, step 9 means the Select on the fields
                     ' table threw, and step 6 means the fields table could not be read from
                     ' the data set.
-                    Dim msg As String = "Cannot load template composer fields at step " & CStr(stepNo) & missing
-                    Throw New ApplicationException(msg, loadEx)
+                    Throw New ApplicationException("Cannot load template composer fields at step " & CStr(stepNo) & missing, loadEx)
                 End Try
                 ' Rows whose IsLayoutField is true go to the desktop list and take their
                 ' caption from the layout table. All other rows go to the layout list and

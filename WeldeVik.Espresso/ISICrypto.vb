@@ -314,11 +314,9 @@ Public Class ISICrypto
 
         ' Convert decrypted data into a string.  
         ' Let us assume that the original plaintext string was UTF8-encoded.  
-        Dim plainText As String
 
         ' Return decrypted string.  
-        plainText = System.Text.Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
-        Return plainText
+        Return System.Text.Encoding.UTF8.GetString(plainTextBytes, 0, decryptedByteCount)
     End Function
 
     ''' <summary>
