@@ -17,16 +17,16 @@ Partial Public Class EspressoForm
 #Region " Functii & Proceduri Form & Controale "
 
     ''' <summary>
-    ''' Re-applies the stored proportions in a fixed order: efm, then efo against what efn leaves,
-    ''' then efn against what efo leaves, then efo again if either changed. Each limit reads the
-    ''' other pane's current eig, so reordering these steps changes the result.
+    ''' Re-applies the stored proportions in a fixed order: DesignCardSplitter, then VariableShapesSplitter against what StaticVariableSplitter leaves,
+    ''' then StaticVariableSplitter against what VariableShapesSplitter leaves, then VariableShapesSplitter again if either changed. Each limit reads the
+    ''' other pane's current GetSplitPosition, so reordering these steps changes the result.
     ''' </summary>
     Friend Sub RefreshPaneLayout()
         ' Nothing is resized while minimized; the first call after restoring does the work.
-        If Host.WindowStateGetter.crk.Invoke(Me) = FormWindowState.Minimized Then Return
+        If Host.WindowStateGetter.WindowState.Invoke(Me) = FormWindowState.Minimized Then Return
         If SeparatorSettings Is Nothing Then Return
-        ' Same gate as SavePaneSizes: proportions are read only while eif gives 5 for the table.
-        If Host.ApiHandleSet.eif.Invoke(SeparatorSettings) <> 5 Then Return
+        ' Same gate as SavePaneSizes: proportions are read only while GetCount gives 5 for the table.
+        If Host.ApiHandleSet.GetCount.Invoke(SeparatorSettings) <> 5 Then Return
         If _isLoading Then Return
 
         Dim frontVisible As Boolean
@@ -34,115 +34,115 @@ Partial Public Class EspressoForm
         Dim newSize As Integer
         Dim changed As Boolean
 
-        ' Captured before byb forces both sides to True below; the Finally gives these values
+        ' Captured before SetLayoutSuspended forces both sides to True below; the Finally gives these values
         ' back.
-        backVisible = Host.ProcessHandleSet.bjf.Invoke(Host.CardLocator.beg.Invoke(Me))
-        frontVisible = Host.ProcessHandleSet.bjf.Invoke(Host.CardLocator.bef.Invoke(Me))
+        backVisible = Host.ProcessHandleSet.IsLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me))
+        frontVisible = Host.ProcessHandleSet.IsLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))
         Try
-            Host.ComponentServices.apz.Invoke(Me)
-            Host.WindowHandleSet.byd.Invoke(Me, True)
+            Host.ComponentServices.SuspendLayout.Invoke(Me)
+            Host.WindowHandleSet.SetUseWaitCursor.Invoke(Me, True)
             IsDropHintShown = True
-            newSize = Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efm.Invoke(Me))
-            newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efm.Invoke(Me)))
-            newSize = Host.pt.com.Invoke(newSize, Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bff.Invoke(Me)) - Host.ApiHandleSet.eii.Invoke(Host.ViewModelAccessor.efm.Invoke(Me)) - Host.ApiHandleSet.ehq.Invoke(Host.ViewModelAccessor.efm.Invoke(Me)))
-            ' dym is called only when the value differs, so an unchanged layout triggers no
+            newSize = Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me))
+            newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me)))
+            newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetDesignCardPanel.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me)) - Host.ApiHandleSet.GetControlWidth.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me)))
+            ' SetSplitPosition is called only when the value differs, so an unchanged layout triggers no
             ' resize.
-            If Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efm.Invoke(Me)) <> newSize Then Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efm.Invoke(Me), newSize)
+            If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me)) <> newSize Then Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me), newSize)
 
-            Host.ComponentServices.apz.Invoke(Host.ViewModelAccessor.efn.Invoke(Me))
-            Host.ComponentServices.apz.Invoke(Host.ViewModelAccessor.efo.Invoke(Me))
+            Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me))
+            Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))
 
-            Host.WindowHandleSet.byb.Invoke(Host.CardLocator.bef.Invoke(Me), True)
+            Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), True)
 
-            ' efo is stored as an absolute size, so it is read back with dmr rather than
+            ' VariableShapesSplitter is stored as an absolute size, so it is read back with ToInt32 rather than
             ' multiplied by a container size.
-            newSize = Host.EnumConverter.dmr.Invoke(Host.DictionaryAccessor.cxb.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efo.Invoke(Me))))
-            newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)))
-            newSize = Host.pt.com.Invoke(newSize, Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me)) - Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) - Host.ApiHandleSet.eii.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)))
-            If Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)) <> newSize Then
-                Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efo.Invoke(Me), newSize)
+            newSize = Host.EnumConverter.ToInt32.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))))
+            newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
+            newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))
+            If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) <> newSize Then
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me), newSize)
                 changed = True
-                ' If po.clj of efo's eig minus newSize still exceeds 10 after dym, ede gets the
-                ' remainder through dxv and dym is repeated. Example: bfk ehj 900, edf 100, efn
-                ' 200, efo 150 and newSize 300 give ede 900 - 100 - 200 - 150 - 300 = 150.
-                If Host.po.clj.Invoke(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)) - newSize) > 10 Then
-                    Host.GridRowRemover.dxv.Invoke(Host.aej.ede.Invoke(Me), Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.aej.edf.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)) - newSize)
-                    Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efo.Invoke(Me), newSize)
+                ' If po.Abs of VariableShapesSplitter's GetSplitPosition minus newSize still exceeds 10 after SetSplitPosition, GetSelectedFieldsList gets the
+                ' remainder through SetHeight and SetSplitPosition is repeated. Example: GetFieldsPanel GetHeight 900, GetSelectedStaticFieldsList 100, StaticVariableSplitter
+                ' 200, VariableShapesSplitter 150 and newSize 300 give GetSelectedFieldsList 900 - 100 - 200 - 150 - 300 = 150.
+                If Host.po.Abs.Invoke(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) - newSize) > 10 Then
+                    Host.GridRowRemover.SetHeight.Invoke(Host.aej.GetSelectedFieldsList.Invoke(Me), Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.aej.GetSelectedStaticFieldsList.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) - newSize)
+                    Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me), newSize)
                 End If
             End If
 
-            ' efn is stored as a fraction of bfk's ehj. Example: if pl.clg of the stored value
-            ' gives 0.4 and ehj is 500, the product is 200 before dgh and the pt limits apply.
-            newSize = CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.clg.Invoke(Host.DictionaryAccessor.cxb.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)))) * Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me)))))
-            newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)))
-            newSize = Host.pt.com.Invoke(newSize, Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me)) - Host.ApiHandleSet.eii.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) - Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)))
-            If Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) <> newSize Then
-                Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efn.Invoke(Me), newSize)
+            ' StaticVariableSplitter is stored as a fraction of GetFieldsPanel's GetHeight. Example: if pl.ToDouble of the stored value
+            ' gives 0.4 and GetHeight is 500, the product is 200 before dgh and the pt limits apply.
+            newSize = CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))) * Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)))))
+            newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))
+            newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
+            If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) <> newSize Then
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me), newSize)
                 changed = True
-                ' Same retry as for efo, but with 25 as the limit, and edf gets newSize instead of
-                ' ede getting a remainder.
-                If Host.po.clj.Invoke(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) - newSize) > 25 Then
-                    Host.GridRowRemover.dxv.Invoke(Host.aej.edf.Invoke(Me), newSize)
-                    Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efn.Invoke(Me), newSize)
+                ' Same retry as for VariableShapesSplitter, but with 25 as the limit, and GetSelectedStaticFieldsList gets newSize instead of
+                ' GetSelectedFieldsList getting a remainder.
+                If Host.po.Abs.Invoke(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - newSize) > 25 Then
+                    Host.GridRowRemover.SetHeight.Invoke(Host.aej.GetSelectedStaticFieldsList.Invoke(Me), newSize)
+                    Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me), newSize)
                 End If
             End If
 
-            ' A change to either pane alters the room left for the other, so efo is sized again.
-            ' This time only efo's own eii is subtracted from bfk's ehj.
+            ' A change to either pane alters the room left for the other, so VariableShapesSplitter is sized again.
+            ' This time only VariableShapesSplitter's own GetMinExtra is subtracted from GetFieldsPanel's GetHeight.
             If changed Then
-                newSize = Host.EnumConverter.dmr.Invoke(Host.DictionaryAccessor.cxb.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efo.Invoke(Me))))
-                newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)))
-                newSize = Host.pt.com.Invoke(newSize, Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me)) - Host.ApiHandleSet.eii.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)))
-                If Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)) <> newSize Then
-                    Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efo.Invoke(Me), newSize)
-                    If Host.po.clj.Invoke(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)) - newSize) > 10 Then
-                        Host.GridRowRemover.dxv.Invoke(Host.aej.ede.Invoke(Me), Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.aej.edf.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)) - newSize)
-                        Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efo.Invoke(Me), newSize)
+                newSize = Host.EnumConverter.ToInt32.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))))
+                newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
+                newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
+                If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) <> newSize Then
+                    Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me), newSize)
+                    If Host.po.Abs.Invoke(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) - newSize) > 10 Then
+                        Host.GridRowRemover.SetHeight.Invoke(Host.aej.GetSelectedFieldsList.Invoke(Me), Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.aej.GetSelectedStaticFieldsList.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) - newSize)
+                        Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me), newSize)
                     End If
                 End If
 
-                Host.ComponentServices.aqy.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me))
+                Host.ComponentServices.InvalidateControl.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me))
             End If
 
             ' In design mode the back panes keep the sizes OnFormLoad gave them.
             If IsDesignMode = False Then
-                Host.ComponentServices.apz.Invoke(Host.ViewModelAccessor.efq.Invoke(Me))
-                Host.ComponentServices.apz.Invoke(Host.ContextAccessor.erc.Invoke(Me))
-                Host.ComponentServices.apz.Invoke(Host.ViewModelAccessor.efp.Invoke(Me))
-                Host.ComponentServices.apz.Invoke(Host.ContextAccessor.erb.Invoke(Me))
+                Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))
+                Host.ComponentServices.SuspendLayout.Invoke(Host.ContextAccessor.GetDataEditGrid.Invoke(Me))
+                Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))
+                Host.ComponentServices.SuspendLayout.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
 
-                Host.WindowHandleSet.byb.Invoke(Host.CardLocator.beg.Invoke(Me), True)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), True)
 
-                ' efq is a fraction of bfg's ehq, and efp is a fraction of what efq leaves.
-                ' Example: ehq 800 and 0.25 for efq give 200; 0.5 for efp of the remaining 600
-                ' gives 300. efq must be set first because efp's base reads efq's eig.
-                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.clg.Invoke(Host.DictionaryAccessor.cxb.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efq.Invoke(Me)))) * Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bfg.Invoke(Me))))), Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efq.Invoke(Me)))
-                If Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efq.Invoke(Me)) <> newSize Then Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efq.Invoke(Me), newSize)
+                ' AddData1Splitter is a fraction of GetAddDataPanel's GetControlWidth, and AddData2Splitter is a fraction of what AddData1Splitter leaves.
+                ' Example: GetControlWidth 800 and 0.25 for AddData1Splitter give 200; 0.5 for AddData2Splitter of the remaining 600
+                ' gives 300. AddData1Splitter must be set first because AddData2Splitter's base reads AddData1Splitter's GetSplitPosition.
+                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))) * Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me))))), Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))
+                If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)) <> newSize Then Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), newSize)
 
-                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.clg.Invoke(Host.DictionaryAccessor.cxb.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efp.Invoke(Me)))) * (Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bfg.Invoke(Me)) - Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efq.Invoke(Me)))))), Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efp.Invoke(Me)))
-                If Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efp.Invoke(Me)) <> newSize Then Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efp.Invoke(Me), newSize)
+                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))) * (Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))))), Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))
+                If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)) <> newSize Then Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), newSize)
 
             End If
         Catch ex As Exception
         Finally
-            ' Runs whether or not sizing threw. efn, efo and, outside design mode, efq, erc, efp
-            ' and erb, all passed to apz in the Try, are passed to arr here. IsDropHintShown drops
+            ' Runs whether or not sizing threw. StaticVariableSplitter, VariableShapesSplitter and, outside design mode, AddData1Splitter, GetDataEditGrid, AddData2Splitter
+            ' and GetCardHoldersGrid, all passed to SuspendLayout in the Try, are passed to ResumeLayout here. IsDropHintShown drops
             ' back to False so SavePaneSizes works again. An error here goes to
             ' Routines.ShowError.
             Try
-                Host.ComponentServices.arr.Invoke(Host.ViewModelAccessor.efo.Invoke(Me))
-                Host.ComponentServices.arr.Invoke(Host.ViewModelAccessor.efn.Invoke(Me))
-                Host.WindowHandleSet.byb.Invoke(Host.CardLocator.bef.Invoke(Me), frontVisible)
+                Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))
+                Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me))
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), frontVisible)
                 If IsDesignMode = False Then
-                    Host.ComponentServices.arr.Invoke(Host.ViewModelAccessor.efq.Invoke(Me))
-                    Host.ComponentServices.arr.Invoke(Host.ContextAccessor.erc.Invoke(Me))
-                    Host.ComponentServices.arr.Invoke(Host.ViewModelAccessor.efp.Invoke(Me))
-                    Host.ComponentServices.ars.Invoke(Me)
-                    Host.ComponentServices.arr.Invoke(Host.ContextAccessor.erb.Invoke(Me))
-                    Host.WindowHandleSet.byb.Invoke(Host.CardLocator.beg.Invoke(Me), backVisible)
+                    Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))
+                    Host.ComponentServices.ResumeLayout.Invoke(Host.ContextAccessor.GetDataEditGrid.Invoke(Me))
+                    Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))
+                    Host.ComponentServices.InvalidateWithChildren.Invoke(Me)
+                    Host.ComponentServices.ResumeLayout.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), backVisible)
                 End If
-                Host.WindowHandleSet.bwk.Invoke(Me, True)
-                Host.WindowHandleSet.byd.Invoke(Me, False)
+                Host.WindowHandleSet.ResumeLayout.Invoke(Me, True)
+                Host.WindowHandleSet.SetUseWaitCursor.Invoke(Me, False)
                 IsDropHintShown = False
             Catch ex As Exception
                 Routines.ShowError(ex, True, True, True)
@@ -151,99 +151,99 @@ Partial Public Class EspressoForm
     End Sub
 
     ''' <summary>
-    ''' Stores sizes under the same bne keys RefreshPaneLayout reads. Nothing is saved while
-    ''' IsDropHintShown is set, in design mode, while loading, or unless eif gives 5, so sizes set
+    ''' Stores sizes under the same GetControlName keys RefreshPaneLayout reads. Nothing is saved while
+    ''' IsDropHintShown is set, in design mode, while loading, or unless GetCount gives 5, so sizes set
     ''' by code here are never recorded.
     ''' </summary>
     Private Sub SavePaneSizes()
-        If Not IsDropHintShown AndAlso Not IsDesignMode AndAlso SeparatorSettings IsNot Nothing AndAlso Host.ApiHandleSet.eif.Invoke(SeparatorSettings) = 5 AndAlso Not _isLoading Then
+        If Not IsDropHintShown AndAlso Not IsDesignMode AndAlso SeparatorSettings IsNot Nothing AndAlso Host.ApiHandleSet.GetCount.Invoke(SeparatorSettings) = 5 AndAlso Not _isLoading Then
             ' These divisions are Double, so a zero container stores Infinity or NaN instead of
             ' throwing, and RefreshPaneLayout reads that back.
-            Host.DictionaryWriter.dtc.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efm.Invoke(Me)), CDbl(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efm.Invoke(Me))) / CDbl(Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bff.Invoke(Me))))
-            Host.DictionaryWriter.dtc.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efn.Invoke(Me)), CDbl(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efn.Invoke(Me))) / CDbl(Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfk.Invoke(Me))))
-            Host.DictionaryWriter.dtc.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)), Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efo.Invoke(Me)))
+            Host.DictionaryWriter.SetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me)), CDbl(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me))) / CDbl(Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetDesignCardPanel.Invoke(Me))))
+            Host.DictionaryWriter.SetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)), CDbl(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me))) / CDbl(Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me))))
+            Host.DictionaryWriter.SetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)), Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
             If Not IsDesignMode Then
-                Host.DictionaryWriter.dtc.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efq.Invoke(Me)), CDbl(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efq.Invoke(Me))) / CDbl(Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bfg.Invoke(Me))))
-                ' efp is stored against bfg's ehq minus efq's eig, the same base RefreshPaneLayout
+                Host.DictionaryWriter.SetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)), CDbl(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))) / CDbl(Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me))))
+                ' AddData2Splitter is stored against GetAddDataPanel's GetControlWidth minus AddData1Splitter's GetSplitPosition, the same base RefreshPaneLayout
                 ' rebuilds it from.
-                Host.DictionaryWriter.dtc.Invoke(SeparatorSettings, Host.ModuleHandleSet.bne.Invoke(Host.ViewModelAccessor.efp.Invoke(Me)), CDbl(Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efp.Invoke(Me))) / CDbl(Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bfg.Invoke(Me)) - Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efq.Invoke(Me))))
+                Host.DictionaryWriter.SetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)), CDbl(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))) / CDbl(Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))))
             End If
         End If
 
         ' Called whether or not anything was saved.
-        Host.ComponentServices.ars.Invoke(Me)
+        Host.ComponentServices.InvalidateWithChildren.Invoke(Me)
 
     End Sub
 
     ''' <summary>
-    ''' Toggles design mode on each call. Entering hides ceb, ctn, cea, doe, dof and dog and gives
-    ''' efq the whole ehq of emk; leaving puts back what entering recorded. IsDropHintShown stays
+    ''' Toggles design mode on each call. Entering hides NewCardHolderButton, GetPrintViewBox, PrintButton, GetDeleteButton, GetAcquireButton and GetBrowseButton and gives
+    ''' AddData1Splitter the whole GetControlWidth of MainTabs; leaving puts back what entering recorded. IsDropHintShown stays
     ''' True in between so SavePaneSizes ignores the sizes set here.
     ''' </summary>
     Private Sub OnFormLoad(ByVal sender As Object, ByVal e As EventArgs)
         SetAcquireVisible(False, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
 
         ' 0 means not captured yet, so a real value of 0 is read again on every call.
-        If _savedX = 0 Then _savedX = Host.ApiHandleSet.eih.Invoke(Host.ViewModelAccessor.efp.Invoke(Me))
-        If _pageIndex = 0 Then _pageIndex = Host.ApiHandleSet.eii.Invoke(Host.ViewModelAccessor.efp.Invoke(Me))
+        If _savedX = 0 Then _savedX = Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))
+        If _pageIndex = 0 Then _pageIndex = Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))
 
         Try
 
-            Host.ComponentServices.apz.Invoke(Me)
+            Host.ComponentServices.SuspendLayout.Invoke(Me)
 
             IsDropHintShown = True
 
             If IsDesignMode = False Then
 
-                Host.WindowHandleSet.byb.Invoke(Host.CardLocator.beg.Invoke(Me), True)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), True)
 
-                ' efp's and efq's current eig go to dqt here; the Else branch sets their eig from
-                ' ber through dmr.
-                Host.GridColumnsSetter.dqt.Invoke(Host.ViewModelAccessor.efp.Invoke(Me), Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efp.Invoke(Me)))
-                Host.GridColumnsSetter.dqt.Invoke(Host.ViewModelAccessor.efq.Invoke(Me), Host.ApiHandleSet.eig.Invoke(Host.ViewModelAccessor.efq.Invoke(Me)))
+                ' AddData2Splitter's and AddData1Splitter's current GetSplitPosition go to SetTag here; the Else branch sets their GetSplitPosition from
+                ' GetControlTag through ToInt32.
+                Host.GridColumnsSetter.SetTag.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))
+                Host.GridColumnsSetter.SetTag.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))
 
-                Host.GridRowRemover.dyg.Invoke(Host.ViewModelAccessor.efp.Invoke(Me), 0)
-                Host.GridRowRemover.dyf.Invoke(Host.ViewModelAccessor.efq.Invoke(Me), 0)
-                Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efp.Invoke(Me), 0)
-                Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efq.Invoke(Me), Host.ApiHandleSet.ehq.Invoke(Host.TabControlProvider.emk.Invoke(Me)))
+                Host.GridRowRemover.SetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), 0)
+                Host.GridRowRemover.SetMinExtra.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), 0)
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), 0)
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.ApiHandleSet.GetControlWidth.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me)))
 
-                Host.ItemHandleSet.enm.Invoke(Host.ValueHandleSet.ced.Invoke(Me), Host.NativeIntFactory.bch.Invoke(713))
+                Host.ItemHandleSet.SetButtonText.Invoke(Host.ValueHandleSet.DataViewButton.Invoke(Me), Host.NativeIntFactory.bch.Invoke(713))
 
                 IsDesignMode = True
 
-                Host.WindowHandleSet.bws.Invoke(Host.ValueHandleSet.ceb.Invoke(Me), False)
-                Host.WindowHandleSet.bws.Invoke(Host.GroupBoxProvider.ctn.Invoke(Me), False)
-                ' cea's bji goes to dqt before bws gets False for it. Leaving design mode, bws
-                ' gets eqr of ber instead, and doe, dof and dog follow cea's bji.
-                Host.GridColumnsSetter.dqt.Invoke(Host.ValueHandleSet.cea.Invoke(Me), Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.cea.Invoke(Me)))
-                Host.WindowHandleSet.bws.Invoke(Host.ValueHandleSet.cea.Invoke(Me), False)
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.NewCardHolderButton.Invoke(Me), False)
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.GroupBoxProvider.GetPrintViewBox.Invoke(Me), False)
+                ' PrintButton's IsOwnVisible goes to SetTag before SetControlVisible gets False for it. Leaving design mode, SetControlVisible
+                ' gets ToBoolean of GetControlTag instead, and GetDeleteButton, GetAcquireButton and GetBrowseButton follow PrintButton's IsOwnVisible.
+                Host.GridColumnsSetter.SetTag.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), False)
 
-                Host.WindowHandleSet.bxt.Invoke(Host.ControlRegistry.doe.Invoke(Me), False)
-                Host.WindowHandleSet.bxt.Invoke(Host.ControlRegistry.dof.Invoke(Me), False)
-                Host.WindowHandleSet.bxt.Invoke(Host.ControlRegistry.dog.Invoke(Me), False)
+                Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetDeleteButton.Invoke(Me), False)
+                Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetAcquireButton.Invoke(Me), False)
+                Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetBrowseButton.Invoke(Me), False)
 
             Else
 
-                ' efq and efp get their eig back before dyg and dyf receive _savedX and
+                ' AddData1Splitter and AddData2Splitter get their GetSplitPosition back before SetMinSize and SetMinExtra receive _savedX and
                 ' _pageIndex.
-                Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efq.Invoke(Me), Host.EnumConverter.dmr.Invoke(Host.EnumeratorCurrent.ber.Invoke(Host.ViewModelAccessor.efq.Invoke(Me))))
-                Host.GridRowRemover.dym.Invoke(Host.ViewModelAccessor.efp.Invoke(Me), Host.EnumConverter.dmr.Invoke(Host.EnumeratorCurrent.ber.Invoke(Host.ViewModelAccessor.efp.Invoke(Me))))
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.EnumConverter.ToInt32.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))))
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), Host.EnumConverter.ToInt32.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))))
 
-                Host.GridRowRemover.dyg.Invoke(Host.ViewModelAccessor.efp.Invoke(Me), _savedX)
-                Host.GridRowRemover.dyf.Invoke(Host.ViewModelAccessor.efq.Invoke(Me), _pageIndex)
+                Host.GridRowRemover.SetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), _savedX)
+                Host.GridRowRemover.SetMinExtra.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), _pageIndex)
 
-                Host.ItemHandleSet.enm.Invoke(Host.ValueHandleSet.ced.Invoke(Me), Host.NativeIntFactory.bch.Invoke(339))
+                Host.ItemHandleSet.SetButtonText.Invoke(Host.ValueHandleSet.DataViewButton.Invoke(Me), Host.NativeIntFactory.bch.Invoke(339))
 
                 IsDesignMode = False
 
-                Host.WindowHandleSet.bws.Invoke(Host.ValueHandleSet.ceb.Invoke(Me), True)
-                Host.WindowHandleSet.bws.Invoke(Host.GroupBoxProvider.ctn.Invoke(Me), True)
-                Host.WindowHandleSet.bws.Invoke(Host.ValueHandleSet.cea.Invoke(Me), Host.DateChecks.eqr.Invoke(Host.EnumeratorCurrent.ber.Invoke(Host.ValueHandleSet.cea.Invoke(Me))))
-                Host.WindowHandleSet.bxt.Invoke(Host.ControlRegistry.doe.Invoke(Me), Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.cea.Invoke(Me)))
-                Host.WindowHandleSet.bxt.Invoke(Host.ControlRegistry.dof.Invoke(Me), Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.cea.Invoke(Me)))
-                Host.WindowHandleSet.bxt.Invoke(Host.ControlRegistry.dog.Invoke(Me), Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.cea.Invoke(Me)))
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.NewCardHolderButton.Invoke(Me), True)
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.GroupBoxProvider.GetPrintViewBox.Invoke(Me), True)
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), Host.DateChecks.ToBoolean.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me))))
+                Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetDeleteButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
+                Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetAcquireButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
+                Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetBrowseButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
 
-                Host.WindowHandleSet.byb.Invoke(Host.CardLocator.beg.Invoke(Me), False)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), False)
 
             End If
 
@@ -253,59 +253,59 @@ Partial Public Class EspressoForm
 
             ' Reset in Finally, so a failed toggle does not leave SavePaneSizes blocked.
             IsDropHintShown = False
-            Host.WindowHandleSet.bwk.Invoke(Me, True)
+            Host.WindowHandleSet.ResumeLayout.Invoke(Me, True)
         End Try
 
     End Sub
 
     ''' <summary>
-    ''' Positions ctk and ctl only while emk's eia is 1. IsBackgroundDragging is set to True here
+    ''' Positions GetFrontBackgroundBox and GetBackBackgroundBox only while MainTabs's GetSelectedTabIndex is 1. IsBackgroundDragging is set to True here
     ''' and left that way.
     ''' </summary>
     Private Sub ArrangePanels()
         Try
             IsBackgroundDragging = True
 
-            If Host.ApiHandleSet.eia.Invoke(Host.TabControlProvider.emk.Invoke(Me)) = 1 Then
+            If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me)) = 1 Then
 
-                ' Map view with too little height splits bfj's ehj between both boxes, keeping 50
-                ' back. Example: ehj 350 and AcquireCount 200: 350 < 450, so dxv gets (350 - 50) \
-                ' 2 = 150 for each box, dxq gets 10 for ctk and 350 - 150 - 10 = 190 for ctl. \
+                ' Map view with too little height splits GetDesignCenterPanel's GetHeight between both boxes, keeping 50
+                ' back. Example: GetHeight 350 and AcquireCount 200: 350 < 450, so SetHeight gets (350 - 50) \
+                ' 2 = 150 for each box, SetTop gets 10 for GetFrontBackgroundBox and 350 - 150 - 10 = 190 for GetBackBackgroundBox. \
                 ' truncates, so an odd remainder loses one pixel.
-                If Host.ph.clb.Invoke(Host.CardLocator.bef.Invoke(Me)) = ViewMode.ViewModeMap AndAlso Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfj.Invoke(Me)) < AcquireCount + AcquireCount + 50 Then
-                    Host.GridRowRemover.dxv.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me), (Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfj.Invoke(Me)) - 50) \ 2)
-                    Host.GridRowRemover.dxq.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me), 10)
+                If Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap AndAlso Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) < AcquireCount + AcquireCount + 50 Then
+                    Host.GridRowRemover.SetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), (Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) - 50) \ 2)
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), 10)
 
-                    Host.GridRowRemover.dxv.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me), (Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfj.Invoke(Me)) - 50) \ 2)
-                    Host.GridRowRemover.dxq.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me), Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfj.Invoke(Me)) - Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me)) - 10)
+                    Host.GridRowRemover.SetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), (Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) - 50) \ 2)
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)) - 10)
 
-                ElseIf Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me)) < AcquireCount OrElse Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me)) < AcquireCount Then
-                    ' Otherwise both boxes get AcquireCount through dxv whenever either one's ehj
+                ElseIf Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)) < AcquireCount OrElse Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)) < AcquireCount Then
+                    ' Otherwise both boxes get AcquireCount through SetHeight whenever either one's GetHeight
                     ' is below it.
-                    Host.GridRowRemover.dxv.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me), AcquireCount)
-                    Host.GridRowRemover.dxv.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me), AcquireCount)
+                    Host.GridRowRemover.SetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), AcquireCount)
+                    Host.GridRowRemover.SetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), AcquireCount)
 
                 End If
 
-                ' Portrait map view ends ctl level with dmt and places ctk 25 above ctl. Every
-                ' other case ends ctk level with dms and ctl level with dmt.
-                If Host.LayoutModeProvider.ckx.Invoke(Host.CardLocator.bef.Invoke(Me)) = CardLayout.CardLayoutPortrait AndAlso Host.ph.clb.Invoke(Host.CardLocator.bef.Invoke(Me)) = ViewMode.ViewModeMap Then
-                    Host.GridRowRemover.dxq.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me), Host.ApiHandleSet.ehr.Invoke(Host.yp.dmt.Invoke(Host.CardLocator.bef.Invoke(Me))) + Host.ApiHandleSet.ehj.Invoke(Host.yp.dmt.Invoke(Host.CardLocator.bef.Invoke(Me))) - Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me)))
-                    Host.GridRowRemover.dxq.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me), Host.ApiHandleSet.ehr.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me)) - 25 - Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me)))
+                ' Portrait map view ends GetBackBackgroundBox level with GetParent and places GetFrontBackgroundBox 25 above GetBackBackgroundBox. Every
+                ' other case ends GetFrontBackgroundBox level with AsControl and GetBackBackgroundBox level with GetParent.
+                If Host.LayoutModeProvider.GetCardOrientation.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = CardLayout.CardLayoutPortrait AndAlso Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap Then
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)))
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)) - 25 - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)))
                 Else
-                    Host.GridRowRemover.dxq.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me), Host.ApiHandleSet.ehr.Invoke(Host.yp.dms.Invoke(Host.CardLocator.bef.Invoke(Me))) + Host.ApiHandleSet.ehj.Invoke(Host.yp.dms.Invoke(Host.CardLocator.bef.Invoke(Me))) - Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me)))
-                    Host.GridRowRemover.dxq.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me), Host.ApiHandleSet.ehr.Invoke(Host.yp.dmt.Invoke(Host.CardLocator.bef.Invoke(Me))) + Host.ApiHandleSet.ehj.Invoke(Host.yp.dmt.Invoke(Host.CardLocator.bef.Invoke(Me))) - Host.ApiHandleSet.ehj.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me)))
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.AsControl.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.AsControl.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)))
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)))
                 End If
 
-                ' AndAlso short-circuits, so ehk is never called on a Nothing bnb.
-                Host.GroupBoxProvider.ctk.Invoke(Me).Visible = Host.ProcessHandleSet.bjb.Invoke(Host.CardLocator.bef.Invoke(Me)) AndAlso (Host.ph.clb.Invoke(Host.CardLocator.bef.Invoke(Me)) = ViewMode.ViewModeCardModify OrElse _
-                           Host.ph.clb.Invoke(Host.CardLocator.bef.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.bnb.Invoke(Host.CardLocator.bef.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.bnb.Invoke(Host.CardLocator.bef.Invoke(Me))) > 0)
-                Host.GroupBoxProvider.ctl.Invoke(Me).Visible = Host.ProcessHandleSet.bjb.Invoke(Host.CardLocator.bef.Invoke(Me)) AndAlso (Host.ph.clb.Invoke(Host.CardLocator.bef.Invoke(Me)) = ViewMode.ViewModeCardExpress OrElse _
-                           Host.ph.clb.Invoke(Host.CardLocator.bef.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.bnb.Invoke(Host.CardLocator.bef.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.bnb.Invoke(Host.CardLocator.bef.Invoke(Me))) > 0)
+                ' AndAlso short-circuits, so ehk is never called on a Nothing GetCardBackground.
+                Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me).Visible = Host.ProcessHandleSet.IsVisible.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) AndAlso (Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeCardModify OrElse _
+                           Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) > 0)
+                Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me).Visible = Host.ProcessHandleSet.IsVisible.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) AndAlso (Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeCardExpress OrElse _
+                           Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) > 0)
 
 
-                Host.ComponentServices.aqy.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me))
-                Host.ComponentServices.aqy.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me))
+                Host.ComponentServices.InvalidateControl.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me))
+                Host.ComponentServices.InvalidateControl.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me))
             End If
 
         Catch ex As Exception
@@ -315,42 +315,42 @@ Partial Public Class EspressoForm
     End Sub
 
     Private Sub DrawRotatedTitles()
-        If Host.ProcessHandleSet.bjb.Invoke(Host.GroupBoxProvider.ctk.Invoke(Me)) Then
+        If Host.ProcessHandleSet.IsVisible.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)) Then
 
             Dim title As String = Host.NativeIntFactory.bch.Invoke(714)
             Dim textSize As SizeF
             Dim textFont As Font
-            Dim titleGraphics As Graphics = Host.GraphicsGetter.cpp.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me))
-            textFont = New Font(Host.rf.cqo.Invoke(Me), FontStyle.Bold)
-            textSize = Host.TextMeasurer.cpl.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
+            Dim titleGraphics As Graphics = Host.GraphicsGetter.CreateGraphics.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me))
+            textFont = New Font(Host.rf.GetFont.Invoke(Me), FontStyle.Bold)
+            textSize = Host.TextMeasurer.MeasureString.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
             ' The bold font shrinks one point at a time until the measured vertical height fits.
             ' Font rejects a size of zero or less, so a target too short for any size ends in an
             ' exception.
-            While Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me)) < textSize.Height
-                textFont = New Font(Host.FontFactory.cpd.Invoke(textFont), Host.FontSizeGetter.cqc.Invoke(textFont) - 1.0F, FontStyle.Bold)
-                textSize = Host.TextMeasurer.cpl.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
+            While Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me)) < textSize.Height
+                textFont = New Font(Host.FontFactory.GetFontFamily.Invoke(textFont), Host.FontSizeGetter.GetFontSize.Invoke(textFont) - 1.0F, FontStyle.Bold)
+                textSize = Host.TextMeasurer.MeasureString.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
             End While
-            ' (ehq - width) / 2 and (ehj - height) / 2 are Single, so the offset can be
+            ' (GetControlWidth - width) / 2 and (GetHeight - height) / 2 are Single, so the offset can be
             ' fractional, and negative when the text is wider than the target.
-            Host.TextDrawer.cop.Invoke(titleGraphics, title, textFont, Host.LayoutAccessor.cot.Invoke(), (Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me)) - textSize.Width) / 2.0F, (Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me)) - textSize.Height) / 2.0F, New StringFormat(StringFormatFlags.DirectionVertical))
-            Host.ComponentServices.art.Invoke(titleGraphics)
+            Host.TextDrawer.DrawString.Invoke(titleGraphics, title, textFont, Host.LayoutAccessor.ControlTextBrush.Invoke(), (Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me)) - textSize.Width) / 2.0F, (Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me)) - textSize.Height) / 2.0F, New StringFormat(StringFormatFlags.DirectionVertical))
+            Host.ComponentServices.DisposeGraphics.Invoke(titleGraphics)
             titleGraphics = Nothing
         End If
 
-        If Host.ProcessHandleSet.bjb.Invoke(Host.GroupBoxProvider.ctl.Invoke(Me)) Then
+        If Host.ProcessHandleSet.IsVisible.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)) Then
 
             Dim title As String = Host.NativeIntFactory.bch.Invoke(714)
             Dim textSize As SizeF
             Dim textFont As Font
-            Dim titleGraphics As Graphics = Host.GraphicsGetter.cpp.Invoke(Host.ClientAreaGetter.bfr.Invoke(Me))
-            textFont = New Font(Host.rf.cqo.Invoke(Me), FontStyle.Bold)
-            textSize = Host.TextMeasurer.cpl.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
-            While Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me)) < textSize.Height
-                textFont = New Font(Host.FontFactory.cpd.Invoke(textFont), Host.FontSizeGetter.cqc.Invoke(textFont) - 1.0F, FontStyle.Bold)
-                textSize = Host.TextMeasurer.cpl.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
+            Dim titleGraphics As Graphics = Host.GraphicsGetter.CreateGraphics.Invoke(Host.ClientAreaGetter.GetBackBackgroundPanel.Invoke(Me))
+            textFont = New Font(Host.rf.GetFont.Invoke(Me), FontStyle.Bold)
+            textSize = Host.TextMeasurer.MeasureString.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
+            While Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me)) < textSize.Height
+                textFont = New Font(Host.FontFactory.GetFontFamily.Invoke(textFont), Host.FontSizeGetter.GetFontSize.Invoke(textFont) - 1.0F, FontStyle.Bold)
+                textSize = Host.TextMeasurer.MeasureString.Invoke(titleGraphics, title, textFont, New PointF(0, 0), New StringFormat(StringFormatFlags.DirectionVertical))
             End While
-            Host.TextDrawer.cop.Invoke(titleGraphics, title, textFont, Host.LayoutAccessor.cot.Invoke(), (Host.ApiHandleSet.ehq.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me)) - textSize.Width) / 2.0F, (Host.ApiHandleSet.ehj.Invoke(Host.ClientAreaGetter.bfq.Invoke(Me)) - textSize.Height) / 2.0F, New StringFormat(StringFormatFlags.DirectionVertical))
-            Host.ComponentServices.art.Invoke(titleGraphics)
+            Host.TextDrawer.DrawString.Invoke(titleGraphics, title, textFont, Host.LayoutAccessor.ControlTextBrush.Invoke(), (Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me)) - textSize.Width) / 2.0F, (Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFrontBackgroundPanel.Invoke(Me)) - textSize.Height) / 2.0F, New StringFormat(StringFormatFlags.DirectionVertical))
+            Host.ComponentServices.DisposeGraphics.Invoke(titleGraphics)
             titleGraphics = Nothing
         End If
 
@@ -358,46 +358,46 @@ Partial Public Class EspressoForm
 
     ''' <summary>
     ''' Acts only when a flag changes, although it runs on every idle. With no flag set and neither
-    ''' loading nor splash shown, it calls byb with True for the current side and sets IsBackSide,
-    ''' which WndProc waits for. A pending IsFrontSide is consumed here with a single arf.
+    ''' loading nor splash shown, it calls SetLayoutSuspended with True for the current side and sets IsBackSide,
+    ''' which WndProc waits for. A pending IsFrontSide is consumed here with a single RefreshPaneLayout.
     ''' </summary>
     Private Sub OnIdle(ByVal sender As Object, ByVal e As EventArgs)
         If Not IsBackSide AndAlso Not IsFrontSide AndAlso Not _isLoading AndAlso Not IsSplashShown Then
 
-            ' 1 maps to bef and 2 to beg, the same mapping WndProc uses to undo this.
-            Select Case Host.ApiHandleSet.eia.Invoke(Host.TabControlProvider.emk.Invoke(Me))
+            ' 1 maps to GetDesignCard and 2 to GetPrintCard, the same mapping WndProc uses to undo this.
+            Select Case Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me))
                 Case 1
-                    Host.WindowHandleSet.byb.Invoke(Host.CardLocator.bef.Invoke(Me), True)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), True)
                 Case 2
-                    Host.WindowHandleSet.byb.Invoke(Host.CardLocator.beg.Invoke(Me), True)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), True)
             End Select
 
             IsBackSide = True
 
         ElseIf IsFrontSide Then
             IsFrontSide = False
-            Host.ComponentServices.arf.Invoke(Me)
+            Host.ComponentServices.RefreshPaneLayout.Invoke(Me)
         End If
 
     End Sub
 
     Protected Overrides Sub WndProc(ByRef m As Message)
-        Dim intWParam As UInteger = Host.ox.ckn.Invoke(m.WParam)
+        Dim intWParam As UInteger = Host.ox.ToUInt32.Invoke(m.WParam)
 
         If m.Msg = WM_EXITSIZEMOVE And IsBackSide Then
             'use exitsizemove only if resize event was triggered
-            Host.ErrorReporter.axw.Invoke(Host.StringOps.bhu.Invoke(Host.NativeIntFactory.bch.Invoke(715), m.ToString()))
+            Host.ErrorReporter.DebugWriteLine.Invoke(Host.StringOps.bhu.Invoke(Host.NativeIntFactory.bch.Invoke(715), m.ToString()))
 
             IsBackSide = False
 
-            Select Case Host.ApiHandleSet.eia.Invoke(Host.TabControlProvider.emk.Invoke(Me))
+            Select Case Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me))
                 Case 1
-                    Host.WindowHandleSet.byb.Invoke(Host.CardLocator.bef.Invoke(Me), False)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), False)
                 Case 2
-                    Host.WindowHandleSet.byb.Invoke(Host.CardLocator.beg.Invoke(Me), False)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), False)
             End Select
 
-            Host.ComponentServices.arf.Invoke(Me)
+            Host.ComponentServices.RefreshPaneLayout.Invoke(Me)
 
         ElseIf m.Msg = WM_SYSCOMMAND And intWParam = &HF020 Then
             ' Minimize, maximize and restore change the size without a modal size loop, so no
@@ -430,51 +430,51 @@ Partial Public Class EspressoForm
     End Sub
 
     ''' <summary>
-    ''' Active only while emk's eia is 2. F, F3 and A pass True to bye; the other shortcuts do not.
+    ''' Active only while MainTabs's GetSelectedTabIndex is 2. F, F3 and A pass True to SetHandled; the other shortcuts do not.
     ''' </summary>
     Private Sub HandleShortcuts(ByVal sender As Object, ByVal e As KeyEventArgs)
-        If Host.ApiHandleSet.eia.Invoke(Host.TabControlProvider.emk.Invoke(Me)) = 2 Then
+        If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me)) = 2 Then
 
-            If Host.ou.ckh.Invoke(e) = Keys.F AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                Host.ProcessHandleSet.bjc.Invoke(Host.acq.dwi.Invoke(Me))
+            If Host.ou.GetKeyCode.Invoke(e) = Keys.F AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                Host.ProcessHandleSet.Focus.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))
 
-                Host.WindowHandleSet.bye.Invoke(e, True)
+                Host.WindowHandleSet.SetHandled.Invoke(e, True)
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.F3 Then
-                Host.ProcessHandleSet.bjc.Invoke(Host.acq.dwi.Invoke(Me))
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.F3 Then
+                Host.ProcessHandleSet.Focus.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))
 
-                If Host.ComparisonHelper.bel.Invoke(Host.ModuleHandleSet.bmp.Invoke(Host.acq.dwi.Invoke(Me)), Host.ModuleHandleSet.blz.Invoke(Host.EnumeratorCurrent.ber.Invoke(Host.acq.dwi.Invoke(Me))), False) <> 0 Then
-                    Host.ComponentServices.aru.Invoke(Host.ValueHandleSet.cee.Invoke(Me))
+                If Host.ComparisonHelper.bel.Invoke(Host.ModuleHandleSet.GetControlText.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me)), Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))), False) <> 0 Then
+                    Host.ComponentServices.ClickButton.Invoke(Host.ValueHandleSet.FindCardHolderButton.Invoke(Me))
                 End If
 
-                Host.WindowHandleSet.bye.Invoke(e, True)
+                Host.WindowHandleSet.SetHandled.Invoke(e, True)
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.A AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                Host.ComponentServices.arv.Invoke(Me)
-                Host.WindowHandleSet.bye.Invoke(e, True)
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.A AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                Host.ComponentServices.SelectAllRecords.Invoke(Me)
+                Host.WindowHandleSet.SetHandled.Invoke(e, True)
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.P AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                If Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.cea.Invoke(Me)) Then Host.ComponentServices.arw.Invoke(Me)
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.P AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                If Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)) Then Host.ComponentServices.ClickPrint.Invoke(Me)
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.N AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                ' Ctrl+N calls SetAcquireVisible as OnFormLoad does, even when ceb's bji is False
-                ' and arx is skipped.
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.N AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                ' Ctrl+N calls SetAcquireVisible as OnFormLoad does, even when NewCardHolderButton's IsOwnVisible is False
+                ' and ClickNewCardHolder is skipped.
                 SetAcquireVisible(False, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
-                If Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.ceb.Invoke(Me)) Then Host.ComponentServices.arx.Invoke(Me)
+                If Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.NewCardHolderButton.Invoke(Me)) Then Host.ComponentServices.ClickNewCardHolder.Invoke(Me)
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.D AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                If Host.ProcessHandleSet.bji.Invoke(Host.ValueHandleSet.cef.Invoke(Me)) Then Host.ComponentServices.ary.Invoke(Me)
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.D AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                If Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.DeleteCardHolderButton.Invoke(Me)) Then Host.ComponentServices.ClickDuplicate.Invoke(Me)
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.E AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                Host.ProcessHandleSet.bjc.Invoke(Host.ContextAccessor.erb.Invoke(Me))
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.E AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                Host.ProcessHandleSet.Focus.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.T AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                Host.ProcessHandleSet.bjc.Invoke(Host.ContextAccessor.erb.Invoke(Me))
-                Host.ComponentServices.arz.Invoke(Host.GridRowsAccessor2.crp.Invoke(Host.ContextAccessor.erb.Invoke(Me)))
-                Host.GridRowInserter.dun.Invoke(Host.GridRowsAccessor2.crp.Invoke(Host.ContextAccessor.erb.Invoke(Me)), Host.GridRowLocator.cka.Invoke(Host.GridRowsAccessor.ckd.Invoke(Host.ContextAccessor.erb.Invoke(Me)), 0))
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.T AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                Host.ProcessHandleSet.Focus.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
+                Host.ComponentServices.ClearSelectedRows.Invoke(Host.GridRowsAccessor2.GetGridSelectedRows.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me)))
+                Host.GridRowInserter.AddRow.Invoke(Host.GridRowsAccessor2.GetGridSelectedRows.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me)), Host.GridRowLocator.GetRowAt.Invoke(Host.GridRowsAccessor.GetGridDataRows.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me)), 0))
 
-            ElseIf Host.ou.ckh.Invoke(e) = Keys.I AndAlso Host.ou.cki.Invoke(e) = Keys.Control Then
-                Host.ComponentServices.asa.Invoke(Me)
+            ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.I AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
+                Host.ComponentServices.RunImportWizard.Invoke(Me)
 
             End If
         End If

@@ -26,7 +26,7 @@ Partial Module Routines
         Dim cardKind As CardType
 
         Dim fileName As String = TemplateFolder
-        If Not StringChecks.bve.Invoke(fileName) Then Return files
+        If Not StringChecks.DirectoryExists.Invoke(fileName) Then Return files
 
         Dim card As CardCtl
         Dim pageCount As Integer
@@ -35,33 +35,33 @@ Partial Module Routines
         ' loader below.
         For Each fileName In Splitter2.bck.Invoke(fileName, NativeIntFactory.bch.Invoke(2059))
             fileInfo = New IO.FileInfo(fileName)
-            fileName = ModuleHandleSet.bmj.Invoke(fileInfo)
+            fileName = ModuleHandleSet.GetFileName.Invoke(fileInfo)
             ' Everything from the position cxh gives for the underscore onward is dropped, so
             ' several files sharing a prefix collapse into one entry.
-            fileName = StringCutter.aww.Invoke(fileName, 0, ts.cxh.Invoke(fileName, "_"c))
+            fileName = StringCutter.aww.Invoke(fileName, 0, ts.IndexOf.Invoke(fileName, "_"c))
             ' Duplicate prefixes are skipped before any loading, so each card is opened at
             ' most once.
-            If HashtableAccessor.duw.Invoke(files, fileName) Then Continue For
+            If HashtableAccessor.ListContains.Invoke(files, fileName) Then Continue For
             If ComparisonHelper.bel.Invoke(fileName, NativeIntFactory.bch.Invoke(978), False) = 0 Then Continue For
             If ComparisonHelper.bel.Invoke(fileName, NativeIntFactory.bch.Invoke(980), False) = 0 Then Continue For
             ' With both kinds wanted nothing is filtered, so the load is skipped and the name
             ' kept as is.
             If includeIdCards AndAlso includeLargeCards Then GoTo aExitIf
             card = New CardCtl
-            ItemHandleSet.eom.Invoke(card, fileName)
+            ItemHandleSet.SetCardName.Invoke(card, fileName)
             Try
                 ' Reset for every file; cardKind and template are not, and still hold the
                 ' previous file's values when passed in.
                 pageCount = 0
-                ahc.erf.Invoke(card, TemplateFolder, fileName, cardKind, template, pageCount)
+                ahc.ReadTemplateInfo.Invoke(card, TemplateFolder, fileName, cardKind, template, pageCount)
                 ' Clearing the name is how a file is rejected; only names left non-empty are
                 ' added at the end.
                 If Not includeIdCards AndAlso cardKind = CardType.ID_2_0_CARD Then
                     fileName = ""
-                ElseIf Not includeLargeCards AndAlso cardKind <> CardType.ID_2_0_CARD AndAlso Not StringMatches.dro.Invoke(ModuleHandleSet.bmo.Invoke(cardKind), NativeIntFactory.bch.Invoke(816)) Then
+                ElseIf Not includeLargeCards AndAlso cardKind <> CardType.ID_2_0_CARD AndAlso Not StringMatches.StartsWith.Invoke(ModuleHandleSet.CardTypeToString.Invoke(cardKind), NativeIntFactory.bch.Invoke(816)) Then
                     ' Non-ID cards that don't match the string-table kind name are dropped
-                    ' only when elc or elb of the template exceeds 1.
-                    If afu.elc.Invoke(template) > 1 OrElse afu.elb.Invoke(template) > 1 Then
+                    ' only when GetColumnCount or GetRowCount of the template exceeds 1.
+                    If afu.GetColumnCount.Invoke(template) > 1 OrElse afu.GetRowCount.Invoke(template) > 1 Then
                         fileName = ""
                     End If
                 End If
@@ -69,7 +69,7 @@ Partial Module Routines
                 ' A load failure drops only this file; the scan goes on with the next one.
                 ErrorLogger.bdj.Invoke(loadError)
                 fileName = ""
-                NodeHandleSet.cgv.Invoke()
+                NodeHandleSet.ClearError.Invoke()
             Finally
                 ' Runs for every loaded file, so no CardCtl outlives its iteration.
                 If card IsNot Nothing Then
@@ -80,9 +80,9 @@ Partial Module Routines
 aExitIf:
             ' Also reached directly from the GoTo; rejected files arrive here with an empty
             ' name and are not added.
-            If ApiHandleSet.ehk.Invoke(fileName) > 0 Then us.czn.Invoke(files, fileName)
+            If ApiHandleSet.ehk.Invoke(fileName) > 0 Then us.Add.Invoke(files, fileName)
         Next fileName
-        ComponentServices.awg.Invoke(files)
+        ComponentServices.SortArrayList.Invoke(files)
         Return files
 
     End Function
@@ -104,23 +104,23 @@ aExitIf:
 #Region " Control Functions "
 
     ''' <summary>
-    ''' Returns parent itself when its name matches, else the first non-Nothing result of mw.cdb
+    ''' Returns parent itself when its name matches, else the first non-Nothing result of mw.FindControlByName
     ''' over its children in order, or Nothing when none matches.
     ''' </summary>
     Public Function FindControlByName(ByVal parent As Control, ByVal name As String) As Control
-        If ComparisonHelper.bel.Invoke(ModuleHandleSet.blz.Invoke(EnumeratorCurrent.ber.Invoke(parent)), name, False) = 0 Then Return parent
+        If ComparisonHelper.bel.Invoke(ModuleHandleSet.ObjectToString.Invoke(EnumeratorCurrent.GetControlTag.Invoke(parent)), name, False) = 0 Then Return parent
         Dim children As IEnumerator = Nothing
         Try
-            children = Enumerables.esg.Invoke(ContentAccessor.dsa.Invoke(parent))
-            While ProcessHandleSet.biz.Invoke(children)
-                Dim child As Control = EnumeratorCurrent.bep.Invoke(children)
-                Dim found As Control = mw.cdb.Invoke(child, name)
+            children = Enumerables.GetEnumerator.Invoke(ContentAccessor.GetControls.Invoke(parent))
+            While ProcessHandleSet.MoveNext.Invoke(children)
+                Dim child As Control = EnumeratorCurrent.GetCurrentControl.Invoke(children)
+                Dim found As Control = mw.FindControlByName.Invoke(child, name)
                 If Not found Is Nothing Then Return found
             End While
         Finally
             ' Runs even when a match returns early from inside the loop.
             If TypeOf children Is IDisposable Then
-                ComponentServices.apx.Invoke(TryCast(children, IDisposable))
+                ComponentServices.DisposeServer.Invoke(TryCast(children, IDisposable))
             End If
         End Try
         Return Nothing
@@ -144,7 +144,7 @@ aExitIf:
                 If modal Then
                     DialogRunner.bts.Invoke(errorDialog)
                 Else
-                    ComponentServices.aqx.Invoke(errorDialog)
+                    ComponentServices.ShowForm.Invoke(errorDialog)
                 End If
                 ' Set only once the form has been displayed, so a later failure in the send
                 ' steps does not bring up a second, fallback message.
@@ -153,114 +153,114 @@ aExitIf:
                     Dim server As ActivationService.EspressoIDLicensingActivationServer
                     Dim sendError As Exception
                     Try
-                        ProgressDialog.btd.Invoke(NativeIntFactory.bch.Invoke(2063), NativeIntFactory.bch.Invoke(2064), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
+                        ProgressDialog.ShowProgressPopup.Invoke(NativeIntFactory.bch.Invoke(2063), NativeIntFactory.bch.Invoke(2064), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
                         server = New ActivationService.EspressoIDLicensingActivationServer
                         Try
                             ' Built with the stack trace and as top level, so the sent report
-                            ' carries the system details, followed by the trace listener's bpt
+                            ' carries the system details, followed by the trace listener's ReadTraceLog
                             ' value.
-                            If MainForm Is Nothing OrElse ModuleHandleSet.bom.Invoke(MainForm) Is Nothing Then
-                                FieldMapper.efy.Invoke(server, Nothing, StringFormatter2.ccy.Invoke(BuildErrorReport(ex, True, False), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, ModuleHandleSet.bpt.Invoke(TraceListener)))
+                            If MainForm Is Nothing OrElse ModuleHandleSet.GetLicense.Invoke(MainForm) Is Nothing Then
+                                FieldMapper.ReportServerError.Invoke(server, Nothing, StringFormatter2.Concat.Invoke(BuildErrorReport(ex, True, False), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, ModuleHandleSet.ReadTraceLog.Invoke(TraceListener)))
                             Else
-                                FieldMapper.efy.Invoke(server, ModuleHandleSet.bom.Invoke(MainForm), StringFormatter2.ccy.Invoke(BuildErrorReport(ex, True, False), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, ModuleHandleSet.bpt.Invoke(TraceListener)))
+                                FieldMapper.ReportServerError.Invoke(server, ModuleHandleSet.GetLicense.Invoke(MainForm), StringFormatter2.Concat.Invoke(BuildErrorReport(ex, True, False), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, ModuleHandleSet.ReadTraceLog.Invoke(TraceListener)))
                             End If
                         Finally
                             ' The server object is disposed even when the call throws; the
                             ' outer Catch then logs the failure.
                             If server IsNot Nothing Then
-                                ComponentServices.apx.Invoke(server)
+                                ComponentServices.DisposeServer.Invoke(server)
                             End If
                         End Try
                     Catch sendError
                         ErrorLogger.bdj.Invoke(sendError)
-                        NodeHandleSet.cgv.Invoke()
+                        NodeHandleSet.ClearError.Invoke()
                     Finally
-                        ' Runs whether or not sending succeeded, pairing with the btd call at
+                        ' Runs whether or not sending succeeded, pairing with the ShowProgressPopup call at
                         ' the start.
-                        StringChecks.bvg.Invoke("")
+                        StringChecks.CloseProgressPopup.Invoke("")
                     End Try
                     Dim reportError As Exception
-                    If MessageBoxes.MsgBoxDefault.Invoke(StringFormatter2.ccy.Invoke(NativeIntFactory.bch.Invoke(2065), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, NativeIntFactory.bch.Invoke(2066)), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, NativeIntFactory.bch.Invoke(2060)) = MsgBoxResult.Yes Then
+                    If MessageBoxes.MsgBoxDefault.Invoke(StringFormatter2.Concat.Invoke(NativeIntFactory.bch.Invoke(2065), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, NativeIntFactory.bch.Invoke(2066)), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, NativeIntFactory.bch.Invoke(2060)) = MsgBoxResult.Yes Then
                         Try
                             ShowReportForm(ReportBug.ReportTypes.BugReport, Nothing, True, Nothing)
                         Catch reportError
                             ErrorLogger.bdj.Invoke(reportError)
-                            NodeHandleSet.cgv.Invoke()
+                            NodeHandleSet.ClearError.Invoke()
                         End Try
                     End If
                 End If
             Catch
                 ' If the dialog was already shown, a failure in the later steps is only passed
-                ' to cgv and nothing more is displayed.
+                ' to ClearError and nothing more is displayed.
                 If Not shown Then
                     Dim caption As String
                     If DetailedErrors Then
                         ' StackFrame(1) is the frame that called ShowError, not ShowError
                         ' itself.
-                        caption = FilterBuilder.cbv.Invoke(AppEnvironment.ekc.Invoke(), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.bmt.Invoke(nv.cjf.Invoke(New StackFrame(1))))
+                        caption = FilterBuilder.ConcatStrings.Invoke(AppEnvironment.ekc.Invoke(), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetFrameMethod.Invoke(New StackFrame(1))))
                         MessageBoxes.MsgBoxDefault.Invoke(BuildErrorReport(ex, True), MsgBoxStyle.Exclamation, caption)
                     Else
                         caption = AppEnvironment.ekc.Invoke()
                         MessageBoxes.MsgBoxDefault.Invoke(BuildErrorReport(ex, False), MsgBoxStyle.Exclamation, caption)
                     End If
                 End If
-                NodeHandleSet.cgv.Invoke()
+                NodeHandleSet.ClearError.Invoke()
             End Try
         Else
             Dim caption As String = AppEnvironment.ekc.Invoke()
             Dim report As String = BuildErrorReport(ex, DetailedErrors)
-            If DetailedErrors Then caption = FilterBuilder.cbv.Invoke(caption, NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.bmt.Invoke(nv.cjf.Invoke(New StackFrame(1))))
-            ErrorReporter2.brn.Invoke(NativeIntFactory.bch.Invoke(2068), New Object() {caption, report})
+            If DetailedErrors Then caption = FilterBuilder.ConcatStrings.Invoke(caption, NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetFrameMethod.Invoke(New StackFrame(1))))
+            ErrorReporter2.TraceErrorFormat.Invoke(NativeIntFactory.bch.Invoke(2068), New Object() {caption, report})
             MessageBoxes.MsgBoxDefault.Invoke(report, MsgBoxStyle.Exclamation, caption)
         End If
     End Sub
 
     ''' <summary>
-    ''' Builds a text report for ex and, recursively, for the exception dsc returns. Never
+    ''' Builds a text report for ex and, recursively, for the exception GetInnerException returns. Never
     ''' throws: on failure it returns a fixed prefix plus the failure's bmd text.
     ''' </summary>
     Public Function BuildErrorReport(ByVal ex As Exception, Optional ByVal includeStackTrace As Boolean = False, Optional ByVal nested As Boolean = False) As String
         Try
             Dim indent As String = NativeIntFactory.bch.Invoke(2069)
             Dim builder As New StringBuilder
-            gp.bll.Invoke(builder, ModuleHandleSet.blz.Invoke(PromptFactory.etd.Invoke(nested, indent, "")))
-            If Not ComparisonHelper.bel.Invoke(ModuleHandleSet.bmu.Invoke(ex), Nothing, False) = 0 AndAlso ApiHandleSet.ehk.Invoke(ModuleHandleSet.bmu.Invoke(ex)) > 0 Then
-                gp.bll.Invoke(builder, ModuleHandleSet.bmu.Invoke(ex))
+            gp.bll.Invoke(builder, ModuleHandleSet.ObjectToString.Invoke(PromptFactory.ChooseValue.Invoke(nested, indent, "")))
+            If Not ComparisonHelper.bel.Invoke(ModuleHandleSet.GetExceptionSource.Invoke(ex), Nothing, False) = 0 AndAlso ApiHandleSet.ehk.Invoke(ModuleHandleSet.GetExceptionSource.Invoke(ex)) > 0 Then
+                gp.bll.Invoke(builder, ModuleHandleSet.GetExceptionSource.Invoke(ex))
                 gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(222))
             End If
-            gp.bll.Invoke(builder, ModuleHandleSet.bmt.Invoke(TypeNameProvider.bso.Invoke(ex)))
+            gp.bll.Invoke(builder, ModuleHandleSet.GetMemberName.Invoke(TypeNameProvider.GetExceptionType.Invoke(ex)))
             gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(222))
             gp.bll.Invoke(builder, ModuleHandleSet.bmd.Invoke(ex))
             gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
-            Dim summary As String = mv.cda.Invoke(ex)
+            Dim summary As String = mv.GetTargetSiteName.Invoke(ex)
             If Not ComparisonHelper.bel.Invoke(summary, Nothing, False) = 0 AndAlso ApiHandleSet.ehk.Invoke(summary) > 0 Then
                 gp.bll.Invoke(builder, summary)
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             End If
-            Dim properties As Hashtable = Host.ms.ccx.Invoke(ex)
-            If ApiHandleSet.eif.Invoke(properties) > 0 Then
-                Dim entries As IDictionaryEnumerator = mr.ccw.Invoke(properties)
-                While ProcessHandleSet.biz.Invoke(entries)
-                    gp.bll.Invoke(builder, ModuleHandleSet.blz.Invoke(EnumeratorCurrent.bfc.Invoke(entries)))
-                    If EnumeratorCurrent.bfd.Invoke(entries) IsNot Nothing Then
+            Dim properties As Hashtable = Host.ms.GetExceptionProperties.Invoke(ex)
+            If ApiHandleSet.GetCount.Invoke(properties) > 0 Then
+                Dim entries As IDictionaryEnumerator = mr.GetEnumerator.Invoke(properties)
+                While ProcessHandleSet.MoveNext.Invoke(entries)
+                    gp.bll.Invoke(builder, ModuleHandleSet.ObjectToString.Invoke(EnumeratorCurrent.GetEntryKey.Invoke(entries)))
+                    If EnumeratorCurrent.GetEntryValue.Invoke(entries) IsNot Nothing Then
                         gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(1152))
-                        gp.bll.Invoke(builder, ModuleHandleSet.blz.Invoke(EnumeratorCurrent.bfd.Invoke(entries)))
+                        gp.bll.Invoke(builder, ModuleHandleSet.ObjectToString.Invoke(EnumeratorCurrent.GetEntryValue.Invoke(entries)))
                     End If
                     gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 End While
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             End If
             If includeStackTrace Then
-                gp.bll.Invoke(builder, ModuleHandleSet.bod.Invoke(ex))
+                gp.bll.Invoke(builder, ModuleHandleSet.GetStackTrace.Invoke(ex))
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             End If
             ' includeStackTrace is passed down unchanged, so either every level carries its
             ' stack text or none does.
-            If Not ExceptionArgs.dsc.Invoke(ex) Is Nothing Then
+            If Not ExceptionArgs.GetInnerException.Invoke(ex) Is Nothing Then
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
-                gp.bll.Invoke(builder, BuildErrorReport(ExceptionArgs.dsc.Invoke(ex), includeStackTrace, True))
+                gp.bll.Invoke(builder, BuildErrorReport(ExceptionArgs.GetInnerException.Invoke(ex), includeStackTrace, True))
             End If
             ' Nested parts skip this section, so the system details appear once, at the end of
             ' the top-level report.
@@ -268,22 +268,22 @@ aExitIf:
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 gp.bll.Invoke(builder, AppEnvironment.ekc.Invoke())
                 gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2070))
-                gp.bll.Invoke(builder, ModuleHandleSet.bme.Invoke(AppEnvironment.ekd.Invoke()))
+                gp.bll.Invoke(builder, ModuleHandleSet.bme.Invoke(AppEnvironment.GetProductVersion.Invoke()))
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2071))
-                gp.bll.Invoke(builder, ModuleHandleSet.bmf.Invoke(MachineInfo.btk.Invoke()))
+                gp.bll.Invoke(builder, ModuleHandleSet.FormatVersion.Invoke(MachineInfo.GetRuntimeVersion.Invoke()))
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2072))
-                gp.bll.Invoke(builder, ModuleHandleSet.bpi.Invoke(ProductInfo.bij.Invoke()))
+                gp.bll.Invoke(builder, ModuleHandleSet.GetOSVersionText.Invoke(ProductInfo.GetOSVersion.Invoke()))
                 Dim versions As String
                 ' Has its own Try so a failure reading the framework folders loses only the
                 ' version line, not the report.
                 Try
                     versions = ""
-                    Dim frameworkFolder As String = StringOps.bhu.Invoke(ModuleHandleSet.bmx.Invoke(FolderOps.dmx.Invoke(SpecialFolders.bim.Invoke(Environment.SpecialFolder.System))), NativeIntFactory.bch.Invoke(1882))
-                    For Each folderName As String In DirectoryQuery.cpe.Invoke(frameworkFolder)
-                        folderName = ModuleHandleSet.bos.Invoke(New IO.DirectoryInfo(folderName))
-                        If TextSearch.bsz.Invoke(folderName, NativeIntFactory.bch.Invoke(1877), CompareMethod.Binary) Then
+                    Dim frameworkFolder As String = StringOps.bhu.Invoke(ModuleHandleSet.GetFullPath.Invoke(FolderOps.GetParentDirectory.Invoke(SpecialFolders.GetFolderPath.Invoke(Environment.SpecialFolder.System))), NativeIntFactory.bch.Invoke(1882))
+                    For Each folderName As String In DirectoryQuery.GetDirectories.Invoke(frameworkFolder)
+                        folderName = ModuleHandleSet.GetFolderName.Invoke(New IO.DirectoryInfo(folderName))
+                        If TextSearch.MatchesPattern.Invoke(folderName, NativeIntFactory.bch.Invoke(1877), CompareMethod.Binary) Then
                             If ApiHandleSet.ehk.Invoke(versions) > 0 Then versions = StringOps.bhu.Invoke(versions, NativeIntFactory.bch.Invoke(802))
                             versions = StringOps.bhu.Invoke(versions, folderName)
                         End If
@@ -292,13 +292,13 @@ aExitIf:
                     gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2073))
                     gp.bll.Invoke(builder, versions)
                 Catch
-                    NodeHandleSet.cgv.Invoke()
+                    NodeHandleSet.ClearError.Invoke()
                 End Try
             End If
             Dim report As String = ModuleHandleSet.bnp.Invoke(builder)
             ' Every ekg in a nested report gets the indent after it, so each level of nesting
             ' indents its lines once more.
-            If nested Then report = StringReplacer.cxl.Invoke(report, AppEnvironment.ekg.Invoke, StringOps.bhu.Invoke(AppEnvironment.ekg.Invoke, indent))
+            If nested Then report = StringReplacer.Replace.Invoke(report, AppEnvironment.ekg.Invoke, StringOps.bhu.Invoke(AppEnvironment.ekg.Invoke, indent))
             ' Called at every level of nesting, so one top-level call passes each inner part
             ' to axq as well as the whole.
             ErrorReporter.axq.Invoke(report)
@@ -306,35 +306,35 @@ aExitIf:
         Catch reportError As Exception
             ErrorLogger.bdj.Invoke(reportError)
             Dim failure As String = StringOps.bhu.Invoke(NativeIntFactory.bch.Invoke(2074), ModuleHandleSet.bmd.Invoke(reportError))
-            NodeHandleSet.cgv.Invoke()
+            NodeHandleSet.ClearError.Invoke()
             Return failure
         End Try
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when cjg yields Nothing, since the function value is then never set, and
+    ''' Returns Nothing when GetTargetSite yields Nothing, since the function value is then never set, and
     ''' an empty string when building the text fails.
     ''' </summary>
     Private Function GetExceptionSummary(ByVal ex As Exception) As String
         Try
-            If Not nv.cjg.Invoke(ex) Is Nothing Then
-                Return ArrayConverter.bhx.Invoke(New String() {NativeIntFactory.bch.Invoke(744), ModuleHandleSet.bmk.Invoke(cw.bbf.Invoke(adr.eab.Invoke(TypeNameProvider.bsp.Invoke(nv.cjg.Invoke(ex))))), NativeIntFactory.bch.Invoke(745), ModuleHandleSet.bmt.Invoke(TypeNameProvider.bsp.Invoke(nv.cjg.Invoke(ex))), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.bmt.Invoke(nv.cjg.Invoke(ex)), NativeIntFactory.bch.Invoke(2075)})
+            If Not nv.GetTargetSite.Invoke(ex) Is Nothing Then
+                Return ArrayConverter.bhx.Invoke(New String() {NativeIntFactory.bch.Invoke(744), ModuleHandleSet.ConvertToString.Invoke(cw.GetAssemblyName.Invoke(adr.GetAssembly.Invoke(TypeNameProvider.GetDeclaringType.Invoke(nv.GetTargetSite.Invoke(ex))))), NativeIntFactory.bch.Invoke(745), ModuleHandleSet.GetMemberName.Invoke(TypeNameProvider.GetDeclaringType.Invoke(nv.GetTargetSite.Invoke(ex))), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetTargetSite.Invoke(ex)), NativeIntFactory.bch.Invoke(2075)})
             End If
         Catch
             GetExceptionSummary = ""
-            NodeHandleSet.cgv.Invoke()
+            NodeHandleSet.ClearError.Invoke()
         End Try
     End Function
 
     ''' <summary>
-    ''' Keeps only properties for which mo.cct finds nothing on System.Exception, so base
+    ''' Keeps only properties for which mo.GetProperty finds nothing on System.Exception, so base
     ''' members already in the report are not repeated. Keys are property names.
     ''' </summary>
     Private Function GetExceptionProperties(ByVal ex As Exception) As Hashtable
         Dim properties As New Hashtable
-        For Each prop As System.Reflection.PropertyInfo In mp.ccu.Invoke(TypeNameProvider.bso.Invoke(ex))
+        For Each prop As System.Reflection.PropertyInfo In mp.GetProperties.Invoke(TypeNameProvider.GetExceptionType.Invoke(ex))
             Dim baseType As Type = ResourceLocator.eca.Invoke(GetType(Exception).TypeHandle)
-            If mo.cct.Invoke(baseType, ModuleHandleSet.bmt.Invoke(prop)) Is Nothing Then DictionaryWriter.dta.Invoke(properties, ModuleHandleSet.bmt.Invoke(prop), mj.cci.Invoke(prop, ex, Nothing))
+            If mo.GetProperty.Invoke(baseType, ModuleHandleSet.GetMemberName.Invoke(prop)) Is Nothing Then DictionaryWriter.AddEntry.Invoke(properties, ModuleHandleSet.GetMemberName.Invoke(prop), mj.GetPropertyValue.Invoke(prop, ex, Nothing))
         Next prop
         Return properties
     End Function
@@ -346,7 +346,7 @@ aExitIf:
     Public Function ToAsciiBytes(ByVal text As String) As Byte()
         Dim bytes(ApiHandleSet.ehk.Invoke(text) - 1) As Byte
         For index As Integer = 0 To ApiHandleSet.ehk.Invoke(text) - 1
-            bytes(index) = NumberConverter.cbd.Invoke(StringCutter.aww.Invoke(text, index, 1))
+            bytes(index) = NumberConverter.ToAsciiByte.Invoke(StringCutter.aww.Invoke(text, index, 1))
         Next index
         Return bytes
     End Function
@@ -358,10 +358,10 @@ aExitIf:
     Public Function ShowReportForm(ByVal reportType As ReportBug.ReportTypes, ByVal extraInfo As String, _
     Optional ByVal hideOptions As Boolean = False, Optional ByVal owner As Form = Nothing) As Boolean
         Dim reportForm As New ReportBug
-        mh.cch.Invoke(reportForm, reportType)
-        If hideOptions Then WindowHandleSet.bws.Invoke(GroupBoxProvider.cts.Invoke(reportForm), False)
-        If DialogShowers.cfu.Invoke(reportForm, owner) = DialogResult.OK Then mf.ccf.Invoke(ua.cxq.Invoke(reportForm), ModuleHandleSet.bpu.Invoke(reportForm), ModuleHandleSet.bpv.Invoke(reportForm), ModuleHandleSet.bpw.Invoke(reportForm), ModuleHandleSet.bpx.Invoke(reportForm), ModuleHandleSet.bpy.Invoke(reportForm), ModuleHandleSet.bpz.Invoke(reportForm), extraInfo)
-        ComponentServices.aqa.Invoke(reportForm)
+        mh.SetReportType.Invoke(reportForm, reportType)
+        If hideOptions Then WindowHandleSet.SetControlVisible.Invoke(GroupBoxProvider.GetFirstGroupBox.Invoke(reportForm), False)
+        If DialogShowers.ShowOwnedDialog.Invoke(reportForm, owner) = DialogResult.OK Then mf.SendReport.Invoke(ua.GetReportType.Invoke(reportForm), ModuleHandleSet.GetSenderName.Invoke(reportForm), ModuleHandleSet.GetSenderEmail.Invoke(reportForm), ModuleHandleSet.GetSenderCompany.Invoke(reportForm), ModuleHandleSet.GetSenderPhone.Invoke(reportForm), ModuleHandleSet.GetSubject.Invoke(reportForm), ModuleHandleSet.GetReportMessage.Invoke(reportForm), extraInfo)
+        ComponentServices.CloseForm.Invoke(reportForm)
         ComponentServices.aqd.Invoke(reportForm)
     End Function
 
@@ -373,7 +373,7 @@ aExitIf:
     ByVal subject As String, ByVal message As String, ByVal extraInfo As String)
         Try
             Dim isSuggestion As Boolean
-            ProgressDialog.btd.Invoke(NativeIntFactory.bch.Invoke(2076), NativeIntFactory.bch.Invoke(2077), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
+            ProgressDialog.ShowProgressPopup.Invoke(NativeIntFactory.bch.Invoke(2076), NativeIntFactory.bch.Invoke(2077), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
             Select Case reportType
                 ' Only FeatureSuggestion is flagged; every other type, bug reports included,
                 ' sends False.
@@ -382,34 +382,34 @@ aExitIf:
             End Select
             Dim server As New ActivationService.EspressoIDLicensingActivationServer
             Try
-                ' The ekg separator goes in only when the user typed something; ekn is
+                ' The ekg separator goes in only when the user typed something; GetVersionLine is
                 ' appended in every case.
                 If Not ComparisonHelper.bel.Invoke(message, Nothing, False) = 0 AndAlso ApiHandleSet.ehk.Invoke(message) > 0 Then message = StringOps.bhu.Invoke(message, AppEnvironment.ekg.Invoke())
-                message = StringOps.bhu.Invoke(message, AppEnvironment.ekn.Invoke())
+                message = StringOps.bhu.Invoke(message, AppEnvironment.GetVersionLine.Invoke())
                 Select Case reportType
                     Case ReportBug.ReportTypes.BugReport
-                        ' extraInfo is added only when the bvd check on the string-table entry
-                        ' fails; the trace listener's bpt value is added to every bug report.
-                        If Not StringChecks.bvd.Invoke(NativeIntFactory.bch.Invoke(98)) Then
-                            message = StringFormatter2.ccy.Invoke(message, extraInfo, AppEnvironment.ekg.Invoke(), AppEnvironment.ekg.Invoke())
+                        ' extraInfo is added only when the IsNullOrEmpty check on the string-table entry
+                        ' fails; the trace listener's ReadTraceLog value is added to every bug report.
+                        If Not StringChecks.IsNullOrEmpty.Invoke(NativeIntFactory.bch.Invoke(98)) Then
+                            message = StringFormatter2.Concat.Invoke(message, extraInfo, AppEnvironment.ekg.Invoke(), AppEnvironment.ekg.Invoke())
                         End If
-                        message = StringFormatter2.ccy.Invoke(message, AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, ModuleHandleSet.bpt.Invoke(TraceListener))
+                        message = StringFormatter2.Concat.Invoke(message, AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, ModuleHandleSet.ReadTraceLog.Invoke(TraceListener))
                 End Select
-                If MainForm Is Nothing OrElse ModuleHandleSet.bom.Invoke(MainForm) Is Nothing Then
+                If MainForm Is Nothing OrElse ModuleHandleSet.GetLicense.Invoke(MainForm) Is Nothing Then
                     [me].cce.Invoke(server, Nothing, isSuggestion, senderName, senderEmail, senderCompany, senderPhone, subject, message)
                 Else
-                    [me].cce.Invoke(server, ModuleHandleSet.bom.Invoke(MainForm), isSuggestion, senderName, senderEmail, senderCompany, senderPhone, subject, message)
+                    [me].cce.Invoke(server, ModuleHandleSet.GetLicense.Invoke(MainForm), isSuggestion, senderName, senderEmail, senderCompany, senderPhone, subject, message)
                 End If
             Finally
                 If Not server Is Nothing Then
-                    ComponentServices.apx.Invoke(server)
+                    ComponentServices.DisposeServer.Invoke(server)
                 End If
             End Try
         Catch sendError As Exception
             ErrorLogger.bdj.Invoke(sendError)
-            NodeHandleSet.cgv.Invoke()
+            NodeHandleSet.ClearError.Invoke()
         Finally
-            StringChecks.bvg.Invoke("")
+            StringChecks.CloseProgressPopup.Invoke("")
         End Try
     End Sub
 
@@ -424,20 +424,20 @@ aExitIf:
             gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             gp.bll.Invoke(builder, AppEnvironment.ekc.Invoke())
             gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2070))
-            gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(ModuleHandleSet.bme.Invoke(AppEnvironment.ekd.Invoke())))
+            gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(ModuleHandleSet.bme.Invoke(AppEnvironment.GetProductVersion.Invoke())))
             gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2071))
-            gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(ModuleHandleSet.bmf.Invoke(MachineInfo.btk.Invoke())))
+            gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(ModuleHandleSet.FormatVersion.Invoke(MachineInfo.GetRuntimeVersion.Invoke())))
             gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2072))
-            gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(ModuleHandleSet.bpi.Invoke(ProductInfo.bij.Invoke())))
+            gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(ModuleHandleSet.GetOSVersionText.Invoke(ProductInfo.GetOSVersion.Invoke())))
             Dim versions As String
             Try
                 versions = ""
-                Dim frameworkFolder As String = StringOps.bhu.Invoke(ModuleHandleSet.bmx.Invoke(FolderOps.dmx.Invoke(SpecialFolders.bim.Invoke(Environment.SpecialFolder.System))), NativeIntFactory.bch.Invoke(1882))
-                For Each folderName As String In DirectoryQuery.cpe.Invoke(frameworkFolder)
-                    folderName = ModuleHandleSet.bos.Invoke(New IO.DirectoryInfo(folderName))
-                    If TextSearch.bsz.Invoke(folderName, NativeIntFactory.bch.Invoke(1877), CompareMethod.Binary) Then
+                Dim frameworkFolder As String = StringOps.bhu.Invoke(ModuleHandleSet.GetFullPath.Invoke(FolderOps.GetParentDirectory.Invoke(SpecialFolders.GetFolderPath.Invoke(Environment.SpecialFolder.System))), NativeIntFactory.bch.Invoke(1882))
+                For Each folderName As String In DirectoryQuery.GetDirectories.Invoke(frameworkFolder)
+                    folderName = ModuleHandleSet.GetFolderName.Invoke(New IO.DirectoryInfo(folderName))
+                    If TextSearch.MatchesPattern.Invoke(folderName, NativeIntFactory.bch.Invoke(1877), CompareMethod.Binary) Then
                         If ApiHandleSet.ehk.Invoke(versions) > 0 Then versions = StringOps.bhu.Invoke(versions, NativeIntFactory.bch.Invoke(802))
                         versions = StringOps.bhu.Invoke(versions, folderName)
                     End If
@@ -446,10 +446,10 @@ aExitIf:
                 gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(2073))
                 gp.bll.Invoke(builder, ModuleHandleSet.bmn.Invoke(versions))
             Catch
-                NodeHandleSet.cgv.Invoke()
+                NodeHandleSet.ClearError.Invoke()
             End Try
         Catch
-            NodeHandleSet.cgv.Invoke()
+            NodeHandleSet.ClearError.Invoke()
         End Try
         Return ModuleHandleSet.bnp.Invoke(builder)
     End Function
@@ -460,37 +460,37 @@ aExitIf:
 
     Public Sub SortListView(ByVal list As ListView, ByVal column As Int32, Optional ByVal keepOrder As Boolean = False)
         ' Static, so it lives for the whole process and remembers the last sorted column per
-        ' list, keyed by the list's bne value. Lists sharing that value share one entry.
+        ' list, keyed by the list's GetControlName value. Lists sharing that value share one entry.
         Static LocalCache As New Hashtable
         ' -1 is never a column index, so the first sort of a list always counts as a new
         ' column and starts ascending.
-        If Not HashtableAccessor.duv.Invoke(LocalCache, ModuleHandleSet.bne.Invoke(list)) Then DictionaryWriter.dta.Invoke(LocalCache, ModuleHandleSet.bne.Invoke(list), -1)
-        Dim previousColumn As Int32 = EnumConverter.dmr.Invoke(DictionaryAccessor.cxb.Invoke(LocalCache, ModuleHandleSet.bne.Invoke(list)))
+        If Not HashtableAccessor.HasKey.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list)) Then DictionaryWriter.AddEntry.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list), -1)
+        Dim previousColumn As Int32 = EnumConverter.ToInt32.Invoke(DictionaryAccessor.GetValue.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list)))
         ' Stored before the order check, so the next call compares against this column even
         ' when keepOrder is True.
-        DictionaryWriter.dtc.Invoke(LocalCache, ModuleHandleSet.bne.Invoke(list), column)
+        DictionaryWriter.SetValue.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list), column)
         If Not keepOrder Then
             If Not column = previousColumn Then
-                xa.djj.Invoke(list, Windows.Forms.SortOrder.Ascending)
+                xa.SetSorting.Invoke(list, Windows.Forms.SortOrder.Ascending)
             Else
-                If wy.djh.Invoke(list) = Windows.Forms.SortOrder.Ascending Then
-                    xa.djj.Invoke(list, Windows.Forms.SortOrder.Descending)
+                If wy.GetSorting.Invoke(list) = Windows.Forms.SortOrder.Ascending Then
+                    xa.SetSorting.Invoke(list, Windows.Forms.SortOrder.Descending)
                 Else
-                    xa.djj.Invoke(list, Windows.Forms.SortOrder.Ascending)
+                    xa.SetSorting.Invoke(list, Windows.Forms.SortOrder.Ascending)
                 End If
             End If
         End If
-        ' The comparer follows the list's bne value, not the column, so a date or Boolean list
+        ' The comparer follows the list's GetControlName value, not the column, so a date or Boolean list
         ' compares every column that way.
-        Select Case ModuleHandleSet.bne.Invoke(list)
+        Select Case ModuleHandleSet.GetControlName.Invoke(list)
             Case NativeIntFactory.bch.Invoke(902)
-                wx.djg.Invoke(list, New ListviewItemComparers.ListViewDateComparer(column, wy.djh.Invoke(list)))
+                wx.SetSorter.Invoke(list, New ListviewItemComparers.ListViewDateComparer(column, wy.GetSorting.Invoke(list)))
             Case NativeIntFactory.bch.Invoke(1515)
-                wx.djg.Invoke(list, New ListviewItemComparers.ListViewBooleanComparer(column, wy.djh.Invoke(list)))
+                wx.SetSorter.Invoke(list, New ListviewItemComparers.ListViewBooleanComparer(column, wy.GetSorting.Invoke(list)))
             Case Else
-                wx.djg.Invoke(list, New ListviewItemComparers.ListViewStringComparer(column, wy.djh.Invoke(list)))
+                wx.SetSorter.Invoke(list, New ListviewItemComparers.ListViewStringComparer(column, wy.GetSorting.Invoke(list)))
         End Select
-        ComponentServices.avh.Invoke(list)
+        ComponentServices.SortListView.Invoke(list)
     End Sub
 
 #End Region

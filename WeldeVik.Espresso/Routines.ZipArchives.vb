@@ -38,27 +38,27 @@ Partial Friend Module Routines
                 zipFile = New DiskFile(archivePath)
                 Dim archive As New ZipArchive(zipFile)
                 If password IsNot Nothing Then
-                    Host.ItemHandleSet.eqg.Invoke(archive, password)
+                    Host.ItemHandleSet.SetDecryptionPassword.Invoke(archive, password)
                 End If
                 Dim folder As New DiskFolder(targetPath)
-                If Not Host.ProcessHandleSet.bld.Invoke(folder) Then
-                    Host.ComponentServices.awb.Invoke(folder)
+                If Not Host.ProcessHandleSet.ItemExists.Invoke(folder) Then
+                    Host.ComponentServices.CreateFolder.Invoke(folder)
                 End If
                 ' The figure read from the archive is scaled by 2.1 and truncated with Fix, so
                 ' 100,000,000 asks for 210,000,000. Only Cancel aborts; OK goes on with
                 ' extraction despite the shortfall.
-                If Not Host.aby.dui.Invoke(targetPath, CLng(Fix(Host.MathFunctions.dgh.Invoke(Host.StreamInfo.cxw.Invoke(Host.ny.cjj.Invoke(archive)) * 2.1)))) AndAlso Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.bch.Invoke(2016), MsgBoxStyle.OkCancel, Host.AppEnvironment.ekc.Invoke()) = MsgBoxResult.Cancel Then
+                If Not Host.aby.HasFreeSpace.Invoke(targetPath, CLng(Fix(Host.MathFunctions.dgh.Invoke(Host.StreamInfo.GetFileSize.Invoke(Host.ny.GetZipFile.Invoke(archive)) * 2.1)))) AndAlso Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.bch.Invoke(2016), MsgBoxStyle.OkCancel, Host.AppEnvironment.ekc.Invoke()) = MsgBoxResult.Cancel Then
                     Return False
                 End If
                 ' Only archives whose figure is below 10,000,000 get paired with a
                 ' MemoryFolder before extraction; larger ones skip this step.
-                If Host.StreamInfo.cxw.Invoke(Host.ny.cjj.Invoke(archive)) < 10000000L Then
+                If Host.StreamInfo.GetFileSize.Invoke(Host.ny.GetZipFile.Invoke(archive)) < 10000000L Then
                     Dim memoryFolder As New MemoryFolder()
-                    Host.oh.cju.Invoke(archive, memoryFolder)
+                    Host.oh.SetTempFolder.Invoke(archive, memoryFolder)
                 End If
-                Host.ComponentServices.avz.Invoke(archive)
-                Host.ob.cjm.Invoke(archive, Host.oa.cjl.Invoke(), Host.NativeIntFactory.bch.Invoke(2030), folder, True, True, New Object() {Host.NativeIntFactory.bch.Invoke(890)})
-                Host.ComponentServices.awa.Invoke(archive)
+                Host.ComponentServices.BeginArchiveUpdate.Invoke(archive)
+                Host.ob.CopyFilesTo.Invoke(archive, Host.oa.NewFileSystemEvents.Invoke(), Host.NativeIntFactory.bch.Invoke(2030), folder, True, True, New Object() {Host.NativeIntFactory.bch.Invoke(890)})
+                Host.ComponentServices.EndArchiveUpdate.Invoke(archive)
                 folder = Nothing
                 archive = Nothing
                 Return True
@@ -72,7 +72,7 @@ Partial Friend Module Routines
             ' The progress handler may leave its popup open if extraction stopped early or
             ' threw. Close it and reset the flag so the next operation starts a new popup.
             If IsInitialized Then
-                Host.StringChecks.bvg.Invoke("")
+                Host.StringChecks.CloseProgressPopup.Invoke("")
                 IsInitialized = False
             End If
             ' Cleared so a later event does not parent dialogs to the form of a finished
@@ -93,19 +93,19 @@ Partial Friend Module Routines
         Try
             Try
                 ActiveForm = owner
-                If Not Host.ProcessHandleSet.bld.Invoke(archive) Then
+                If Not Host.ProcessHandleSet.ItemExists.Invoke(archive) Then
                     Return False
                 End If
-                If Not Host.ProcessHandleSet.bld.Invoke(folder) Then
+                If Not Host.ProcessHandleSet.ItemExists.Invoke(folder) Then
                     Return False
                 End If
-                Dim files As AbstractFile() = Host.nx.cji.Invoke(archive, True, New Object() {})
+                Dim files As AbstractFile() = Host.nx.GetFiles.Invoke(archive, True, New Object() {})
                 ' Both listings are recursive. A count mismatch returns False before any entry
                 ' is read or any popup is shown.
-                If files.Length <> Host.nx.cji.Invoke(folder, True, New Object() {}).Length Then
+                If files.Length <> Host.nx.GetFiles.Invoke(folder, True, New Object() {}).Length Then
                     Return False
                 End If
-                progressShown = Host.ProgressDialog.btd.Invoke(Host.NativeIntFactory.bch.Invoke(2031), Host.NativeIntFactory.bch.Invoke(2032), files.Length, PopupProgress.ProgressMode.Normal, True, ActiveForm)
+                progressShown = Host.ProgressDialog.ShowProgressPopup.Invoke(Host.NativeIntFactory.bch.Invoke(2031), Host.NativeIntFactory.bch.Invoke(2032), files.Length, PopupProgress.ProgressMode.Normal, True, ActiveForm)
                 Dim total As Integer = files.Length
                 Dim stepSize As Integer
                 ' Sets the update interval: every 2nd item below 100 entries, every 5th below
@@ -126,16 +126,16 @@ Partial Friend Module Routines
                         If count Mod stepSize = 0 OrElse count = files.Length Then
                             ' A cancel in the popup leaves the loop at once, and the function
                             ' still returns True.
-                            If Not Host.ProgressCanceller.bgo.Invoke(count, "") Then
+                            If Not Host.ProgressCanceller.ReportProgress.Invoke(count, "") Then
                                 Return True
                             End If
                         End If
                     End If
-                    Dim entryStream As Stream = Host.he.bql.Invoke(entry)
+                    Dim entryStream As Stream = Host.he.OpenRead.Invoke(entry)
                     ' The loop body is empty; the condition does the reading. It keeps reading
                     ' until a read returns 0.
                     Do
-                    Loop While Host.StreamReader2.ekq.Invoke(entryStream, buffer, 0, buffer.Length) > 0
+                    Loop While Host.StreamReader2.Read.Invoke(entryStream, buffer, 0, buffer.Length) > 0
                     Host.ComponentServices.aqk.Invoke(entryStream)
                     entryStream = Nothing
                 Next
@@ -146,7 +146,7 @@ Partial Friend Module Routines
             End Try
         Finally
             If progressShown Then
-                Host.StringChecks.bvg.Invoke("")
+                Host.StringChecks.CloseProgressPopup.Invoke("")
                 progressShown = False
             End If
             ActiveForm = Nothing
@@ -162,16 +162,16 @@ Partial Friend Module Routines
         Host.ErrorReporter.ayc.Invoke(Host.NativeIntFactory.bch.Invoke(2013))
         Try
             Try
-                If Not Host.StringChecks.bvh.Invoke(archivePath) Then
+                If Not Host.StringChecks.FileExists.Invoke(archivePath) Then
                     Return False
                 End If
                 zipFile = New DiskFile(archivePath)
-                If Not Host.ProcessHandleSet.bld.Invoke(zipFile) Then
+                If Not Host.ProcessHandleSet.ItemExists.Invoke(zipFile) Then
                     Return False
                 End If
                 Dim archive As New ZipArchive(zipFile)
                 Dim folder As New DiskFolder(folderPath)
-                If Not Host.ProcessHandleSet.bld.Invoke(folder) Then
+                If Not Host.ProcessHandleSet.ItemExists.Invoke(folder) Then
                     Return False
                 End If
                 Return CopyZipEntries(folder, archive, owner)
@@ -200,7 +200,7 @@ Partial Friend Module Routines
                     fileStream = New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
                     ' New Byte(2) gives three bytes, but only the first two are compared.
                     Dim header As Byte() = New Byte(2) {}
-                    Host.StreamReader2.eks.Invoke(fileStream, header, 0, 3)
+                    Host.StreamReader2.ReadBytes.Invoke(fileStream, header, 0, 3)
                     If Host.no.cgi.Invoke(header(0)) <> "P"c OrElse Host.no.cgi.Invoke(header(1)) <> "K"c Then
                         Return False
                     End If
@@ -215,11 +215,11 @@ Partial Friend Module Routines
                     End If
                 End Try
                 zipFile = New DiskFile(path)
-                If Not Host.ProcessHandleSet.bld.Invoke(zipFile) Then
+                If Not Host.ProcessHandleSet.ItemExists.Invoke(zipFile) Then
                     Return False
                 End If
                 Dim archive As New ZipArchive(zipFile)
-                Dim files As AbstractFile() = Host.nx.cji.Invoke(archive, True, New Object() {})
+                Dim files As AbstractFile() = Host.nx.GetFiles.Invoke(archive, True, New Object() {})
                 Return files.Length > 0
             Catch ex As Exception
                 Return False
@@ -301,8 +301,8 @@ Partial Friend Module Routines
         ' IsInitialized is False. If the popup fails to open, the next event tries again.
         Static StaticInitCount As Integer
         If Not IsInitialized Then
-            IsInitialized = Host.ProgressDialog.btd.Invoke(Host.ModuleHandleSet.blz.Invoke(Host.EnumeratorCurrent.bfb.Invoke(e)), Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.blz.Invoke(Host.EnumeratorCurrent.bfb.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034)), Host.StreamInfo.cxx.Invoke(Host.nl.cgf.Invoke(e)), PopupProgress.ProgressMode.Normal, True, ActiveForm)
-            Dim total As Long = Host.StreamInfo.cxx.Invoke(Host.nl.cgf.Invoke(e))
+            IsInitialized = Host.ProgressDialog.ShowProgressPopup.Invoke(Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034)), Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)), PopupProgress.ProgressMode.Normal, True, ActiveForm)
+            Dim total As Long = Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e))
             ' The thresholds here are 200 and 500, not the 100 and 500 used in CopyZipEntries.
             If total < 200L Then
                 StaticInitCount = 2
@@ -311,25 +311,25 @@ Partial Friend Module Routines
             Else
                 StaticInitCount = 10
             End If
-        ElseIf Host.StreamInfo.cxy.Invoke(Host.nl.cgf.Invoke(e)) < Host.StreamInfo.cxx.Invoke(Host.nl.cgf.Invoke(e)) Then
+        ElseIf Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) < Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)) Then
             ' Current is zero-based, so total - 1 is the last item and is always shown. The
             ' popup receives current + 1.
-            If Host.StreamInfo.cxy.Invoke(Host.nl.cgf.Invoke(e)) Mod StaticInitCount = 0L OrElse Host.StreamInfo.cxy.Invoke(Host.nl.cgf.Invoke(e)) = Host.StreamInfo.cxx.Invoke(Host.nl.cgf.Invoke(e)) - 1L Then
-                If Not Host.ProgressCanceller.bgo.Invoke(Host.StreamInfo.cxy.Invoke(Host.nl.cgf.Invoke(e)) + 1L, "") Then
+            If Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) Mod StaticInitCount = 0L OrElse Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) = Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)) - 1L Then
+                If Not Host.ProgressCanceller.ReportProgress.Invoke(Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) + 1L, "") Then
                     ' Yes ends the operation; No resumes it after the cancel.
-                    If Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.bch.Invoke(2035), MsgBoxStyle.YesNo, Host.FilterBuilder.cbv.Invoke(Host.NativeIntFactory.bch.Invoke(2036), Host.ModuleHandleSet.blz.Invoke(Host.EnumeratorCurrent.bfb.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034))) = MsgBoxResult.Yes Then
-                        Host.StringChecks.bvg.Invoke("")
+                    If Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.bch.Invoke(2035), MsgBoxStyle.YesNo, Host.FilterBuilder.ConcatStrings.Invoke(Host.NativeIntFactory.bch.Invoke(2036), Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034))) = MsgBoxResult.Yes Then
+                        Host.StringChecks.CloseProgressPopup.Invoke("")
                         IsInitialized = False
                         ' The popup is closed and the flag reset before throwing. This way the
                         ' Finally in ExtractArchive does not close it a second time, and its
                         ' Catch returns False.
                         Throw New ZipException(Host.NativeIntFactory.bch.Invoke(2037))
                     End If
-                    Host.ErrorReporter.ayd.Invoke("")
+                    Host.ErrorReporter.TraceWrite.Invoke("")
                 End If
             End If
-        ElseIf Host.StreamInfo.cxy.Invoke(Host.nl.cgf.Invoke(e)) = Host.StreamInfo.cxx.Invoke(Host.nl.cgf.Invoke(e)) Then
-            Host.StringChecks.bvg.Invoke("")
+        ElseIf Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) = Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)) Then
+            Host.StringChecks.CloseProgressPopup.Invoke("")
             IsInitialized = False
         End If
     End Sub
@@ -339,17 +339,17 @@ Partial Friend Module Routines
     ''' prompt Abort, Retry or Ignore for the failing item.
     ''' </summary>
     Public Sub OnItemException(ByVal sender As Object, ByVal e As ItemExceptionEventArgs) Handles FileEvents.ItemException
-        If Host.StringMatches.drr.Invoke(Host.ModuleHandleSet.bmd.Invoke(Host.ExceptionArgs.dse.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2038)) Then
-            Host.nk.cge.Invoke(e, ItemExceptionAction.Ignore)
+        If Host.StringMatches.Contains.Invoke(Host.ModuleHandleSet.bmd.Invoke(Host.ExceptionArgs.GetItemException.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2038)) Then
+            Host.nk.SetAction.Invoke(e, ItemExceptionAction.Ignore)
         Else
             ' The prompt is joined from 15 pieces. The item name appears at both index 1 and
             ' index 14.
             Dim parts As String() = New String(14) {}
             parts(0) = Host.NativeIntFactory.bch.Invoke(2039)
-            parts(1) = Host.ModuleHandleSet.bpr.Invoke(Host.nh.cga.Invoke(e))
+            parts(1) = Host.ModuleHandleSet.GetItemFullName.Invoke(Host.nh.GetCurrentItem.Invoke(e))
             parts(2) = Host.AppEnvironment.ekg.Invoke()
             parts(3) = Host.NativeIntFactory.bch.Invoke(2040)
-            parts(4) = Host.ModuleHandleSet.bmd.Invoke(Host.ExceptionArgs.dse.Invoke(e))
+            parts(4) = Host.ModuleHandleSet.bmd.Invoke(Host.ExceptionArgs.GetItemException.Invoke(e))
             parts(5) = Host.AppEnvironment.ekg.Invoke()
             parts(6) = Host.AppEnvironment.ekg.Invoke()
             parts(7) = Host.NativeIntFactory.bch.Invoke(2041)
@@ -359,20 +359,20 @@ Partial Friend Module Routines
             parts(11) = Host.NativeIntFactory.bch.Invoke(2043)
             parts(12) = Host.AppEnvironment.ekg.Invoke()
             parts(13) = Host.NativeIntFactory.bch.Invoke(2044)
-            parts(14) = Host.ModuleHandleSet.bpr.Invoke(Host.nh.cga.Invoke(e))
-            Select Case Host.MessageBoxes.MsgBoxDefault.Invoke(Host.ArrayConverter.bhx.Invoke(parts), MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question, Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.blz.Invoke(Host.EnumeratorCurrent.bfb.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2045)))
+            parts(14) = Host.ModuleHandleSet.GetItemFullName.Invoke(Host.nh.GetCurrentItem.Invoke(e))
+            Select Case Host.MessageBoxes.MsgBoxDefault.Invoke(Host.ArrayConverter.bhx.Invoke(parts), MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question, Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2045)))
                 Case MsgBoxResult.Abort
                     ' Abort also closes an open progress popup, since no later progress event
                     ' will do it.
-                    Host.nk.cge.Invoke(e, ItemExceptionAction.Abort)
+                    Host.nk.SetAction.Invoke(e, ItemExceptionAction.Abort)
                     If IsInitialized Then
-                        Host.StringChecks.bvg.Invoke("")
+                        Host.StringChecks.CloseProgressPopup.Invoke("")
                         IsInitialized = False
                     End If
                 Case MsgBoxResult.Retry
-                    Host.nk.cge.Invoke(e, ItemExceptionAction.Retry)
+                    Host.nk.SetAction.Invoke(e, ItemExceptionAction.Retry)
                 Case MsgBoxResult.Ignore
-                    Host.nk.cge.Invoke(e, ItemExceptionAction.Ignore)
+                    Host.nk.SetAction.Invoke(e, ItemExceptionAction.Ignore)
             End Select
         End If
     End Sub
@@ -381,9 +381,9 @@ Partial Friend Module Routines
     ''' Returns the first codec whose MIME type compares equal, or Nothing when none does.
     ''' </summary>
     Private Function FindImageCodec(ByVal mimeType As String) As ImageCodecInfo
-        Dim codecs As ImageCodecInfo() = Host.ng.cfz.Invoke()
+        Dim codecs As ImageCodecInfo() = Host.ng.GetImageEncoders.Invoke()
         For index As Integer = 0 To codecs.Length - 1
-            If Host.ComparisonHelper.bel.Invoke(Host.ModuleHandleSet.bps.Invoke(codecs(index)), mimeType, False) = 0 Then
+            If Host.ComparisonHelper.bel.Invoke(Host.ModuleHandleSet.GetMimeType.Invoke(codecs(index)), mimeType, False) = 0 Then
                 Return codecs(index)
             End If
         Next
@@ -397,10 +397,10 @@ Partial Friend Module Routines
     Public Function SaveImageWithQuality(ByVal picture As Image, ByVal path As String, ByVal quality As Long) As Boolean
         Try
             Dim parameters As New EncoderParameters(1)
-            Host.ne.cfx.Invoke(parameters)(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, quality)
-            Dim codec As ImageCodecInfo = Host.nd.cfw.Invoke(Host.NativeIntFactory.bch.Invoke(2046))
+            Host.ne.GetParams.Invoke(parameters)(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, quality)
+            Dim codec As ImageCodecInfo = Host.nd.FindImageEncoder.Invoke(Host.NativeIntFactory.bch.Invoke(2046))
             If codec IsNot Nothing Then
-                Host.mz.cde.Invoke(picture, path, codec, parameters)
+                Host.mz.SaveImage.Invoke(picture, path, codec, parameters)
                 Return True
             End If
             Return False
@@ -410,7 +410,7 @@ Partial Friend Module Routines
     End Function
 
     Public Function ArePathsEqual(ByVal targetPath As String, ByVal sourcePath As String) As Boolean
-        Return Host.aby.dui.Invoke(targetPath, Host.abz.duj.Invoke(sourcePath, True))
+        Return Host.aby.HasFreeSpace.Invoke(targetPath, Host.abz.GetDirectorySize.Invoke(sourcePath, True))
     End Function
 
     ''' <summary>
@@ -420,11 +420,11 @@ Partial Friend Module Routines
     Public Function IsDirectoryLargerThan(ByVal path As String, ByVal size As Long) As Boolean
         Dim result As Boolean
         Try
-            Dim root As String = Host.ModuleHandleSet.bmx.Invoke(Host.fq.bhq.Invoke(New DirectoryInfo(path)))
-            If Host.StringMatches.drn.Invoke(root, Host.NativeIntFactory.bch.Invoke(735)) Then
+            Dim root As String = Host.ModuleHandleSet.GetFullPath.Invoke(Host.fq.GetRoot.Invoke(New DirectoryInfo(path)))
+            If Host.StringMatches.EndsWith.Invoke(root, Host.NativeIntFactory.bch.Invoke(735)) Then
                 root = Host.StringCutter.aww.Invoke(root, 0, Host.ApiHandleSet.ehk.Invoke(root) - 1)
             End If
-            result = Host.my.cdd.Invoke(root) > size
+            result = Host.my.GetVolumeFreeSpace.Invoke(root) > size
         Catch ex As Exception
         End Try
         Return result
@@ -438,14 +438,14 @@ Partial Friend Module Routines
         Dim disk As ManagementObject = Nothing
         Try
             Try
-                If Host.StringMatches.dro.Invoke(path, Host.NativeIntFactory.bch.Invoke(2047)) Then
+                If Host.StringMatches.StartsWith.Invoke(path, Host.NativeIntFactory.bch.Invoke(2047)) Then
                     Return Long.MaxValue
                 End If
-                disk = New ManagementObject(Host.afe.egy.Invoke(Host.NativeIntFactory.bch.Invoke(2048), path))
-                Host.ComponentServices.awc.Invoke(disk)
-                Return Long.Parse(Host.ModuleHandleSet.blz.Invoke(Host.CellValueReader.caz.Invoke(disk, Host.NativeIntFactory.bch.Invoke(2049))))
+                disk = New ManagementObject(Host.afe.Format.Invoke(Host.NativeIntFactory.bch.Invoke(2048), path))
+                Host.ComponentServices.LoadManagementObject.Invoke(disk)
+                Return Long.Parse(Host.ModuleHandleSet.ObjectToString.Invoke(Host.CellValueReader.ReadProperty.Invoke(disk, Host.NativeIntFactory.bch.Invoke(2049))))
             Catch ex As Exception
-                If Host.gb.bif.Invoke(Host.ProductInfo.bij.Invoke()) = PlatformID.Win32Windows Then
+                If Host.gb.GetPlatform.Invoke(Host.ProductInfo.GetOSVersion.Invoke()) = PlatformID.Win32Windows Then
                     Return Long.MaxValue
                 End If
                 Return Long.MaxValue
@@ -454,7 +454,7 @@ Partial Friend Module Routines
             If disk IsNot Nothing Then
                 ' Runs on every path, including the early returns, so the management object is
                 ' always released.
-                Host.ComponentServices.awd.Invoke(disk)
+                Host.ComponentServices.DisposeManagementObject.Invoke(disk)
             End If
         End Try
     End Function
@@ -465,11 +465,11 @@ Partial Friend Module Routines
         If folder IsNot Nothing Then
             ' Sums only the files directly in this folder. Each subfolder adds whatever the
             ' call on the next line returns for its full name.
-            For Each fileItem As FileInfo In Host.ya.dll.Invoke(folder)
-                size += Host.StreamInfo.cxt.Invoke(fileItem)
+            For Each fileItem As FileInfo In Host.ya.GetFiles.Invoke(folder)
+                size += Host.StreamInfo.GetFileLength.Invoke(fileItem)
             Next
-            For Each subFolder As DirectoryInfo In Host.xr.dkx.Invoke(folder)
-                size += Host.abz.duj.Invoke(Host.ModuleHandleSet.bmx.Invoke(subFolder), recursive)
+            For Each subFolder As DirectoryInfo In Host.xr.GetDirectories.Invoke(folder)
+                size += Host.abz.GetDirectorySize.Invoke(Host.ModuleHandleSet.GetFullPath.Invoke(subFolder), recursive)
             Next
         End If
         Return size
@@ -482,7 +482,7 @@ Partial Friend Module Routines
         StrFormatByteSizeA(CInt(size), buffer, 20)
         ' The result is in kilobytes from a Double division, so 1,536 becomes 1.5 before
         ' rounding and formatting.
-        Return Host.MathFunctions.dgi.Invoke(size / 1024).ToString(Host.NativeIntFactory.bch.Invoke(2050))
+        Return Host.MathFunctions.Ceiling.Invoke(size / 1024).ToString(Host.NativeIntFactory.bch.Invoke(2050))
     End Function
 
     ''' <summary>
@@ -494,28 +494,28 @@ Partial Friend Module Routines
     Public Function FormatByteCount(ByVal size As Long) As String
         Dim text As String
         If size >= 1073741824L Then
-            text = Host.acm.dwa.Invoke(size / 1024 / 1024 / 1024, Host.NativeIntFactory.bch.Invoke(2051))
-            If Host.StringMatches.drn.Invoke(text, Host.NativeIntFactory.bch.Invoke(2052)) Then
+            text = Host.acm.FormatDouble.Invoke(size / 1024 / 1024 / 1024, Host.NativeIntFactory.bch.Invoke(2051))
+            If Host.StringMatches.EndsWith.Invoke(text, Host.NativeIntFactory.bch.Invoke(2052)) Then
                 text = Host.StringCutter.aww.Invoke(text, 0, Host.ApiHandleSet.ehk.Invoke(text) - 3)
             End If
             Return Host.StringOps.bhu.Invoke(text, Host.NativeIntFactory.bch.Invoke(2053))
         End If
         If size >= 1048576L Then
-            text = Host.acm.dwa.Invoke(size / 1024 / 1024, Host.NativeIntFactory.bch.Invoke(2051))
-            If Host.StringMatches.drn.Invoke(text, Host.NativeIntFactory.bch.Invoke(2052)) Then
+            text = Host.acm.FormatDouble.Invoke(size / 1024 / 1024, Host.NativeIntFactory.bch.Invoke(2051))
+            If Host.StringMatches.EndsWith.Invoke(text, Host.NativeIntFactory.bch.Invoke(2052)) Then
                 text = Host.StringCutter.aww.Invoke(text, 0, Host.ApiHandleSet.ehk.Invoke(text) - 3)
             End If
             Return Host.StringOps.bhu.Invoke(text, Host.NativeIntFactory.bch.Invoke(2054))
         End If
         If size >= 1024L Then
-            text = Host.acm.dwa.Invoke(size / 1024, Host.NativeIntFactory.bch.Invoke(2051))
-            If Host.StringMatches.drn.Invoke(text, Host.NativeIntFactory.bch.Invoke(2052)) Then
+            text = Host.acm.FormatDouble.Invoke(size / 1024, Host.NativeIntFactory.bch.Invoke(2051))
+            If Host.StringMatches.EndsWith.Invoke(text, Host.NativeIntFactory.bch.Invoke(2052)) Then
                 text = Host.StringCutter.aww.Invoke(text, 0, Host.ApiHandleSet.ehk.Invoke(text) - 3)
             End If
             Return Host.StringOps.bhu.Invoke(text, Host.NativeIntFactory.bch.Invoke(2055))
         End If
         If size > 0L Then
-            text = Host.acm.dwa.Invoke(size, Host.NativeIntFactory.bch.Invoke(2056))
+            text = Host.acm.FormatDouble.Invoke(size, Host.NativeIntFactory.bch.Invoke(2056))
             Return Host.StringOps.bhu.Invoke(text, Host.NativeIntFactory.bch.Invoke(2057))
         End If
         Return Host.NativeIntFactory.bch.Invoke(2058)
@@ -537,20 +537,20 @@ Partial Friend Module Routines
         Dim startTime As DateTime = Host.Clock.dqm.Invoke()
         Dim remaining As TimeSpan
         Try
-            Host.FileCopier.bsb.Invoke(sourcePath, targetPath, overwrite)
+            Host.FileCopier.CopyFile.Invoke(sourcePath, targetPath, overwrite)
             Return True
         Catch ex As IOException
             remaining = timeout.Subtract(Host.Clock.dqm.Invoke().Subtract(startTime))
             Do While remaining.TotalMilliseconds > 0
                 Try
-                    ' Calls bsk with 100 while more than 100 ms remain, and with 10 while more
+                    ' Calls Sleep with 100 while more than 100 ms remain, and with 10 while more
                     ' than 10 remain. In the last 10 ms no call is made before retrying.
                     If remaining.TotalMilliseconds > 100 Then
-                        Host.ExitCodeSet.bsk.Invoke(100)
+                        Host.ExitCodeSet.Sleep.Invoke(100)
                     ElseIf remaining.TotalMilliseconds > 10 Then
-                        Host.ExitCodeSet.bsk.Invoke(10)
+                        Host.ExitCodeSet.Sleep.Invoke(10)
                     End If
-                    Host.FileCopier.bsb.Invoke(sourcePath, targetPath, overwrite)
+                    Host.FileCopier.CopyFile.Invoke(sourcePath, targetPath, overwrite)
                     Return True
                 Catch retryEx As IOException
                 Catch otherEx As Exception
@@ -589,9 +589,9 @@ Partial Friend Module Routines
             Do While remaining.TotalMilliseconds > 0
                 Try
                     If remaining.TotalMilliseconds > 100 Then
-                        Host.ExitCodeSet.bsk.Invoke(100)
+                        Host.ExitCodeSet.Sleep.Invoke(100)
                     ElseIf remaining.TotalMilliseconds > 10 Then
-                        Host.ExitCodeSet.bsk.Invoke(10)
+                        Host.ExitCodeSet.Sleep.Invoke(10)
                     End If
                     If Host.StringChecks.bvf.Invoke(targetPath) And overwrite Then
                         Host.ErrorReporter.axv.Invoke(targetPath)
@@ -628,14 +628,14 @@ Partial Friend Module Routines
             Return False
         Catch ex As IOException
             watch = New Stopwatch()
-            Host.ComponentServices.awe.Invoke(watch)
-            remaining = CLng(timeout.TotalMilliseconds) - Host.StreamInfo.cxz.Invoke(watch)
+            Host.ComponentServices.StartStopwatch.Invoke(watch)
+            remaining = CLng(timeout.TotalMilliseconds) - Host.StreamInfo.GetElapsedMilliseconds.Invoke(watch)
             Do While remaining > 0L
                 Try
                     If remaining > 100L Then
-                        Host.ExitCodeSet.bsk.Invoke(100)
+                        Host.ExitCodeSet.Sleep.Invoke(100)
                     ElseIf remaining > 10L Then
-                        Host.ExitCodeSet.bsk.Invoke(10)
+                        Host.ExitCodeSet.Sleep.Invoke(10)
                     End If
                     Host.ErrorReporter.axv.Invoke(path)
                     Return True
@@ -645,9 +645,9 @@ Partial Friend Module Routines
                 Catch otherEx As Exception
                     Throw
                 End Try
-                remaining = CLng(timeout.TotalMilliseconds) - Host.StreamInfo.cxz.Invoke(watch)
+                remaining = CLng(timeout.TotalMilliseconds) - Host.StreamInfo.GetElapsedMilliseconds.Invoke(watch)
             Loop
-            Host.ComponentServices.awf.Invoke(watch)
+            Host.ComponentServices.StopStopwatch.Invoke(watch)
             Return False
         Catch ex As Exception
             Throw

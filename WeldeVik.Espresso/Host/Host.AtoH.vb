@@ -22,19 +22,19 @@ Namespace Host
         Public Shared ReadOnly GetLength As Func(Of String, Integer) = Function(s) Len(s)
         Public Shared ReadOnly ehk As Func(Of String, Integer) = Function(s) Len(s)
         Public Shared ReadOnly GetItemCount As Func(Of ICollection, Integer) = Function(c) c.Count
-        Public Shared ReadOnly eif As Func(Of ICollection, Integer) = Function(c) c.Count
+        Public Shared ReadOnly GetCount As Func(Of ICollection, Integer) = Function(c) c.Count
         Public Shared ReadOnly GetRowCount As Func(Of ICollection, Integer) = Function(r) r.Count
         Public Shared ReadOnly GetRowIndex As Func(Of Xceed.Grid.DataRow, Integer) = Function(r) r.Index
         Public Shared ReadOnly GetWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.Width
         Public Shared ReadOnly GetFittedWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.GetFittedWidth()
         Public Shared ReadOnly GetColumnPosition As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.VisibleIndex
-        Public Shared ReadOnly ehj As Func(Of Control, Integer) = Function(c) c.Height
-        Public Shared ReadOnly ehq As Func(Of Control, Integer) = Function(c) c.Width
-        Public Shared ReadOnly ehr As Func(Of Control, Integer) = Function(c) c.Top
-        Public Shared ReadOnly eia As Func(Of Crownwood.Magic.Controls.TabControl, Integer) = Function(t) t.SelectedIndex
-        Public Shared ReadOnly eig As Func(Of Splitter, Integer) = Function(s) s.SplitPosition
-        Public Shared ReadOnly eih As Func(Of Splitter, Integer) = Function(s) s.MinSize
-        Public Shared ReadOnly eii As Func(Of Splitter, Integer) = Function(s) s.MinExtra
+        Public Shared ReadOnly GetHeight As Func(Of Control, Integer) = Function(c) c.Height
+        Public Shared ReadOnly GetControlWidth As Func(Of Control, Integer) = Function(c) c.Width
+        Public Shared ReadOnly GetTop As Func(Of Control, Integer) = Function(c) c.Top
+        Public Shared ReadOnly GetSelectedTabIndex As Func(Of Crownwood.Magic.Controls.TabControl, Integer) = Function(t) t.SelectedIndex
+        Public Shared ReadOnly GetSplitPosition As Func(Of Splitter, Integer) = Function(s) s.SplitPosition
+        Public Shared ReadOnly GetMinSize As Func(Of Splitter, Integer) = Function(s) s.MinSize
+        Public Shared ReadOnly GetMinExtra As Func(Of Splitter, Integer) = Function(s) s.MinExtra
         Public Shared ReadOnly GetTabCount As Func(Of Crownwood.Magic.Controls.TabControl, Integer) = Function(t) If(t.SelectedTab Is DirectCast(t.FindForm(), EspressoForm).PgPrint, 2, 1)
         Public Shared ReadOnly GetSelectedIndex As Func(Of ListBox, Integer) = Function(l) l.SelectedIndex
         Public Shared ReadOnly GetPhotoCount As Func(Of IsiObjectCollection, Integer) = Function(c) c.Count
@@ -43,10 +43,10 @@ Namespace Host
     Friend NotInheritable Class AppEnvironment
         Public Shared ReadOnly GetProductName As Func(Of String) = Function() Application.ProductName
         Public Shared ReadOnly ekc As Func(Of String) = Function() Application.ProductName
-        Public Shared ReadOnly ekd As Func(Of String) = Function() Application.ProductVersion
+        Public Shared ReadOnly GetProductVersion As Func(Of String) = Function() Application.ProductVersion
         Public Shared ReadOnly eke As Func(Of String) = Function() Path.GetTempPath()
         Public Shared ReadOnly ekg As Func(Of String) = Function() Environment.NewLine
-        Public Shared ReadOnly ekn As Func(Of String) = Function() Environment.NewLine & Application.ProductName & " " & Application.ProductVersion
+        Public Shared ReadOnly GetVersionLine As Func(Of String) = Function() Environment.NewLine & Application.ProductName & " " & Application.ProductVersion
         Public Shared ReadOnly GetUser As Func(Of ApplicationServices.User) = Function() New ApplicationServices.User()
         Public Shared ReadOnly GetDownloadFolder As Func(Of String) = Function() Routines.DefaultReplacement
         Public Shared ReadOnly GetDataFolder As Func(Of String) = Function() Routines.DefaultFilePath
@@ -98,8 +98,8 @@ Namespace Host
     Friend NotInheritable Class CardLocator
         Public Shared ReadOnly GetPrimaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
         Public Shared ReadOnly GetSecondaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
-        Public Shared ReadOnly bef As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
-        Public Shared ReadOnly beg As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
+        Public Shared ReadOnly GetDesignCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
+        Public Shared ReadOnly GetPrintCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
         Public Shared ReadOnly GetFrontCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
         Public Shared ReadOnly GetBackCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
     End Class
@@ -110,7 +110,7 @@ Namespace Host
 
     Friend NotInheritable Class CellValueReader
         Public Shared ReadOnly ReadValue As Func(Of System.Data.DataRow, String, Object) = Function(r, n) r(n)
-        Public Shared ReadOnly caz As Func(Of ManagementBaseObject, String, Object) = Function(o, n) o(n)
+        Public Shared ReadOnly ReadProperty As Func(Of ManagementBaseObject, String, Object) = Function(o, n) o(n)
     End Class
 
     Friend NotInheritable Class CharAccessor
@@ -131,12 +131,12 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class ClientAreaGetter
-        Public Shared ReadOnly bff As Func(Of EspressoForm, Control) = Function(f) f.PnlDesignCard
-        Public Shared ReadOnly bfg As Func(Of EspressoForm, Control) = Function(f) f.PnlAddData
-        Public Shared ReadOnly bfj As Func(Of EspressoForm, Control) = Function(f) f.PnlDesignCardCenter
-        Public Shared ReadOnly bfk As Func(Of EspressoForm, Control) = Function(f) f.PnlFieldsAndShapes
-        Public Shared ReadOnly bfq As Func(Of EspressoForm, Control) = Function(f) f.PnlFrontBackground
-        Public Shared ReadOnly bfr As Func(Of EspressoForm, Control) = Function(f) f.PnlBackBackground
+        Public Shared ReadOnly GetDesignCardPanel As Func(Of EspressoForm, Control) = Function(f) f.PnlDesignCard
+        Public Shared ReadOnly GetAddDataPanel As Func(Of EspressoForm, Control) = Function(f) f.PnlAddData
+        Public Shared ReadOnly GetDesignCenterPanel As Func(Of EspressoForm, Control) = Function(f) f.PnlDesignCardCenter
+        Public Shared ReadOnly GetFieldsPanel As Func(Of EspressoForm, Control) = Function(f) f.PnlFieldsAndShapes
+        Public Shared ReadOnly GetFrontBackgroundPanel As Func(Of EspressoForm, Control) = Function(f) f.PnlFrontBackground
+        Public Shared ReadOnly GetBackBackgroundPanel As Func(Of EspressoForm, Control) = Function(f) f.PnlBackBackground
     End Class
 
     Friend NotInheritable Class Clock
@@ -181,37 +181,37 @@ Namespace Host
         Public Shared ReadOnly SaveLicenseFile As Action(Of Xheo.Licensing.ExtendedLicensePack) = Sub(p) p.Save()
         Public Shared ReadOnly MarkFormChanged As Action(Of EspressoForm) = Sub(f) f.HasUnsavedChanges = True
         Public Shared ReadOnly ResetForm As Action(Of EspressoForm) = Sub(f) f.ClearEditors()
-        Public Shared ReadOnly apx As Action(Of IDisposable) = Sub(o) o.Dispose()
-        Public Shared ReadOnly apz As Action(Of Control) = Sub(c) c.SuspendLayout()
-        Public Shared ReadOnly aqa As Action(Of Form) = Sub(f) f.Close()
+        Public Shared ReadOnly DisposeServer As Action(Of IDisposable) = Sub(o) o.Dispose()
+        Public Shared ReadOnly SuspendLayout As Action(Of Control) = Sub(c) c.SuspendLayout()
+        Public Shared ReadOnly CloseForm As Action(Of Form) = Sub(f) f.Close()
         Public Shared ReadOnly aqd As Action(Of IDisposable) = Sub(o) o.Dispose()
         Public Shared ReadOnly aqk As Action(Of Stream) = Sub(s) s.Close()
-        Public Shared ReadOnly aqx As Action(Of Form) = Sub(f) f.Show()
-        Public Shared ReadOnly aqy As Action(Of Control) = Sub(c) c.Invalidate()
-        Public Shared ReadOnly arf As Action(Of EspressoForm) = Sub(f) f.RefreshPaneLayout()
-        Public Shared ReadOnly arr As Action(Of Control) = Sub(c) c.ResumeLayout()
-        Public Shared ReadOnly ars As Action(Of Control) = Sub(c) c.Invalidate(True)
-        Public Shared ReadOnly art As Action(Of Graphics) = Sub(g) g.Dispose()
-        Public Shared ReadOnly aru As Action(Of Button) = Sub(b) b.PerformClick()
-        Public Shared ReadOnly arv As Action(Of EspressoForm) = Sub(f) f.GrdAllCardHolders.DataRows.Cast(Of Object)().ToList().ForEach(Sub(r) f.GrdAllCardHolders.SelectedRows.Add(r))
-        Public Shared ReadOnly arw As Action(Of EspressoForm) = Sub(f) f.BtnPrint.PerformClick()
-        Public Shared ReadOnly arx As Action(Of EspressoForm) = Sub(f) f.BtnNewCardHolder.PerformClick()
-        Public Shared ReadOnly ary As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
-        Public Shared ReadOnly arz As Action(Of IList) = Sub(l) l.Clear()
-        Public Shared ReadOnly asa As Action(Of EspressoForm) = Sub(f) f.RunImportWizard()
-        Public Shared ReadOnly avh As Action(Of ListView) = Sub(l) l.Sort()
+        Public Shared ReadOnly ShowForm As Action(Of Form) = Sub(f) f.Show()
+        Public Shared ReadOnly InvalidateControl As Action(Of Control) = Sub(c) c.Invalidate()
+        Public Shared ReadOnly RefreshPaneLayout As Action(Of EspressoForm) = Sub(f) f.RefreshPaneLayout()
+        Public Shared ReadOnly ResumeLayout As Action(Of Control) = Sub(c) c.ResumeLayout()
+        Public Shared ReadOnly InvalidateWithChildren As Action(Of Control) = Sub(c) c.Invalidate(True)
+        Public Shared ReadOnly DisposeGraphics As Action(Of Graphics) = Sub(g) g.Dispose()
+        Public Shared ReadOnly ClickButton As Action(Of Button) = Sub(b) b.PerformClick()
+        Public Shared ReadOnly SelectAllRecords As Action(Of EspressoForm) = Sub(f) f.GrdAllCardHolders.DataRows.Cast(Of Object)().ToList().ForEach(Sub(r) f.GrdAllCardHolders.SelectedRows.Add(r))
+        Public Shared ReadOnly ClickPrint As Action(Of EspressoForm) = Sub(f) f.BtnPrint.PerformClick()
+        Public Shared ReadOnly ClickNewCardHolder As Action(Of EspressoForm) = Sub(f) f.BtnNewCardHolder.PerformClick()
+        Public Shared ReadOnly ClickDuplicate As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
+        Public Shared ReadOnly ClearSelectedRows As Action(Of IList) = Sub(l) l.Clear()
+        Public Shared ReadOnly RunImportWizard As Action(Of EspressoForm) = Sub(f) f.RunImportWizard()
+        Public Shared ReadOnly SortListView As Action(Of ListView) = Sub(l) l.Sort()
         Public Shared ReadOnly avj As Action(Of Stream) = Sub(s) s.Flush()
         Public Shared ReadOnly avv As Action(Of Threading.Thread) = Sub(t) t.Abort()
         Public Shared ReadOnly avw As Action(Of DataSet) = Sub(d) d.AcceptChanges()
         Public Shared ReadOnly avx As Action(Of Stream) = Sub(s) s.Seek(0, SeekOrigin.Begin)
-        Public Shared ReadOnly avz As Action(Of Xceed.Zip.ZipArchive) = Sub(a) a.BeginUpdate()
-        Public Shared ReadOnly awa As Action(Of Xceed.Zip.ZipArchive) = Sub(a) a.EndUpdate()
-        Public Shared ReadOnly awb As Action(Of Xceed.FileSystem.DiskFolder) = Sub(d) d.Create()
-        Public Shared ReadOnly awc As Action(Of ManagementObject) = Sub(m) m.Get()
-        Public Shared ReadOnly awd As Action(Of ManagementObject) = Sub(m) m.Dispose()
-        Public Shared ReadOnly awe As Action(Of Stopwatch) = Sub(w) w.Start()
-        Public Shared ReadOnly awf As Action(Of Stopwatch) = Sub(w) w.Stop()
-        Public Shared ReadOnly awg As Action(Of ArrayList) = Sub(l) l.Sort()
+        Public Shared ReadOnly BeginArchiveUpdate As Action(Of Xceed.Zip.ZipArchive) = Sub(a) a.BeginUpdate()
+        Public Shared ReadOnly EndArchiveUpdate As Action(Of Xceed.Zip.ZipArchive) = Sub(a) a.EndUpdate()
+        Public Shared ReadOnly CreateFolder As Action(Of Xceed.FileSystem.DiskFolder) = Sub(d) d.Create()
+        Public Shared ReadOnly LoadManagementObject As Action(Of ManagementObject) = Sub(m) m.Get()
+        Public Shared ReadOnly DisposeManagementObject As Action(Of ManagementObject) = Sub(m) m.Dispose()
+        Public Shared ReadOnly StartStopwatch As Action(Of Stopwatch) = Sub(w) w.Start()
+        Public Shared ReadOnly StopStopwatch As Action(Of Stopwatch) = Sub(w) w.Stop()
+        Public Shared ReadOnly SortArrayList As Action(Of ArrayList) = Sub(l) l.Sort()
         Public Shared ReadOnly PrepareNewRecord As Action(Of EspressoForm) = Sub(f)
                                                                                      ' The value being typed is ended first, and the picked field outlives the save's row selection.
                                                                                      Dim field As Integer = f.FieldIndex
@@ -250,14 +250,14 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class ContentAccessor
-        Public Shared ReadOnly dsa As Func(Of Control, Control.ControlCollection) = Function(c) c.Controls
+        Public Shared ReadOnly GetControls As Func(Of Control, Control.ControlCollection) = Function(c) c.Controls
     End Class
 
     Friend NotInheritable Class ContextAccessor
         Public Shared ReadOnly GetFieldsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
         Public Shared ReadOnly GetRecordsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
-        Public Shared ReadOnly erb As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
-        Public Shared ReadOnly erc As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
+        Public Shared ReadOnly GetCardHoldersGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
+        Public Shared ReadOnly GetDataEditGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
         Public Shared ReadOnly GetGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
     End Class
 
@@ -271,9 +271,9 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class ControlRegistry
-        Public Shared ReadOnly doe As Func(Of EspressoForm, Control) = Function(f) f.BtnDeleteCardHolder
-        Public Shared ReadOnly dof As Func(Of EspressoForm, Control) = Function(f) f.BtnAcquire
-        Public Shared ReadOnly dog As Func(Of EspressoForm, Control) = Function(f) f.BtnBrowse
+        Public Shared ReadOnly GetDeleteButton As Func(Of EspressoForm, Control) = Function(f) f.BtnDeleteCardHolder
+        Public Shared ReadOnly GetAcquireButton As Func(Of EspressoForm, Control) = Function(f) f.BtnAcquire
+        Public Shared ReadOnly GetBrowseButton As Func(Of EspressoForm, Control) = Function(f) f.BtnBrowse
         Public Shared ReadOnly GetDirectShowCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.DirectShowMenuItem
         Public Shared ReadOnly GetTwainCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.TwainMenuItem
         Public Shared ReadOnly GetToggleCommand As Func(Of EspressoForm, Crownwood.Magic.Menus.MenuCommand) = Function(f) f.PrintPreviewMenuItem
@@ -327,7 +327,7 @@ Namespace Host
 
     Friend NotInheritable Class DateChecks
         Public Shared ReadOnly IsNumber As Func(Of Object, Boolean) = Function(o) IsNumeric(o)
-        Public Shared ReadOnly eqr As Func(Of Object, Boolean) = Function(o) CBool(o)
+        Public Shared ReadOnly ToBoolean As Func(Of Object, Boolean) = Function(o) CBool(o)
     End Class
 
     Friend NotInheritable Class DateConverter
@@ -340,23 +340,23 @@ Namespace Host
 
     Friend NotInheritable Class DialogShowers
         Public Shared ReadOnly ShowDialog As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
-        Public Shared ReadOnly cfu As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
+        Public Shared ReadOnly ShowOwnedDialog As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
         Public Shared ReadOnly ShowModal As Action(Of Form, IWin32Window) = Sub(f, o) f.ShowDialog(o)
     End Class
 
     Friend NotInheritable Class DictionaryAccessor
         Public Shared ReadOnly GetItem As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
-        Public Shared ReadOnly cxb As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
+        Public Shared ReadOnly GetValue As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
     End Class
 
     Friend NotInheritable Class DictionaryWriter
         Public Shared ReadOnly Add As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
-        Public Shared ReadOnly dta As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
-        Public Shared ReadOnly dtc As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h(k) = v
+        Public Shared ReadOnly AddEntry As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
+        Public Shared ReadOnly SetValue As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h(k) = v
     End Class
 
     Friend NotInheritable Class DirectoryQuery
-        Public Shared ReadOnly cpe As Func(Of String, String()) = AddressOf Directory.GetDirectories
+        Public Shared ReadOnly GetDirectories As Func(Of String, String()) = AddressOf Directory.GetDirectories
     End Class
 
     Friend NotInheritable Class DocumentAccessor
@@ -370,21 +370,21 @@ Namespace Host
 
     Friend NotInheritable Class EnumConverter
         Public Shared ReadOnly ToInteger As Func(Of Object, Integer) = Function(o) CInt(o)
-        Public Shared ReadOnly dmr As Func(Of Object, Integer) = Function(o) CInt(o)
+        Public Shared ReadOnly ToInt32 As Func(Of Object, Integer) = Function(o) CInt(o)
     End Class
 
     Friend NotInheritable Class Enumerables
-        Public Shared ReadOnly esg As Func(Of IEnumerable, IEnumerator) = Function(e) e.GetEnumerator()
+        Public Shared ReadOnly GetEnumerator As Func(Of IEnumerable, IEnumerator) = Function(e) e.GetEnumerator()
     End Class
 
     Friend NotInheritable Class EnumeratorCurrent
         Public Shared ReadOnly GetCellValue As Func(Of Xceed.Grid.Cell, Object) = Function(c) c.Value
         Public Shared ReadOnly GetTag As Func(Of Control, Object) = Function(c) c.Tag
-        Public Shared ReadOnly ber As Func(Of Control, Object) = Function(c) c.Tag
-        Public Shared ReadOnly bep As Func(Of IEnumerator, Control) = Function(e) CType(e.Current, Control)
-        Public Shared ReadOnly bfb As Func(Of Xceed.FileSystem.FileSystemEventArgs, Object) = Function(e) e.UserData
-        Public Shared ReadOnly bfc As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Key
-        Public Shared ReadOnly bfd As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Value
+        Public Shared ReadOnly GetControlTag As Func(Of Control, Object) = Function(c) c.Tag
+        Public Shared ReadOnly GetCurrentControl As Func(Of IEnumerator, Control) = Function(e) CType(e.Current, Control)
+        Public Shared ReadOnly GetUserData As Func(Of Xceed.FileSystem.FileSystemEventArgs, Object) = Function(e) e.UserData
+        Public Shared ReadOnly GetEntryKey As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Key
+        Public Shared ReadOnly GetEntryValue As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Value
         Public Shared ReadOnly GetSelectedItem As Func(Of ListBox, Object) = Function(l) l.SelectedItem
         Public Shared ReadOnly GetMenuText As Func(Of Crownwood.Magic.Menus.MenuCommand, String) = Function(m) m.Text
     End Class
@@ -397,23 +397,23 @@ Namespace Host
         Public Shared ReadOnly axq As Action(Of String) = Sub(s) Trace.WriteLine(s)
         Public Shared ReadOnly axr As Action(Of String) = Sub(s) Trace.TraceWarning(s)
         Public Shared ReadOnly axv As Action(Of String) = AddressOf File.Delete
-        Public Shared ReadOnly axw As Action(Of String) = Sub(s) Debug.WriteLine(s)
+        Public Shared ReadOnly DebugWriteLine As Action(Of String) = Sub(s) Debug.WriteLine(s)
         Public Shared ReadOnly ayc As Action(Of String) = Sub(s) Trace.TraceInformation(s)
-        Public Shared ReadOnly ayd As Action(Of String) = Sub(s) Trace.Write(s)
+        Public Shared ReadOnly TraceWrite As Action(Of String) = Sub(s) Trace.Write(s)
     End Class
 
     Friend NotInheritable Class ErrorReporter2
-        Public Shared ReadOnly brn As Action(Of String, Object()) = Sub(f, a) Trace.TraceError(f, a)
+        Public Shared ReadOnly TraceErrorFormat As Action(Of String, Object()) = Sub(f, a) Trace.TraceError(f, a)
         Public Shared ReadOnly bro As Action(Of String, Object()) = Sub(f, a) Trace.TraceInformation(f, a)
     End Class
 
     Friend NotInheritable Class ExceptionArgs
-        Public Shared ReadOnly dsc As Func(Of Exception, Exception) = Function(ex) ex.InnerException
-        Public Shared ReadOnly dse As Func(Of Xceed.FileSystem.ItemExceptionEventArgs, Exception) = Function(e) e.Exception
+        Public Shared ReadOnly GetInnerException As Func(Of Exception, Exception) = Function(ex) ex.InnerException
+        Public Shared ReadOnly GetItemException As Func(Of Xceed.FileSystem.ItemExceptionEventArgs, Exception) = Function(e) e.Exception
     End Class
 
     Friend NotInheritable Class ExitCodeSet
-        Public Shared ReadOnly bsk As Action(Of Integer) = AddressOf Threading.Thread.Sleep
+        Public Shared ReadOnly Sleep As Action(Of Integer) = AddressOf Threading.Thread.Sleep
     End Class
 
     Friend NotInheritable Class ExpandableTokenProvider
@@ -426,7 +426,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class FieldMapper
-        Public Shared ReadOnly efy As Action(Of ActivationService.EspressoIDLicensingActivationServer, Xheo.Licensing.ExtendedLicense, String) = Sub(s, l, x) s.ReportError(If(l Is Nothing, Nothing, l.SerialNumber), x)
+        Public Shared ReadOnly ReportServerError As Action(Of ActivationService.EspressoIDLicensingActivationServer, Xheo.Licensing.ExtendedLicense, String) = Sub(s, l, x) s.ReportError(If(l Is Nothing, Nothing, l.SerialNumber), x)
     End Class
 
     Friend NotInheritable Class FieldRemover
@@ -442,7 +442,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class FileCopier
-        Public Shared ReadOnly bsb As Action(Of String, String, Boolean) = AddressOf File.Copy
+        Public Shared ReadOnly CopyFile As Action(Of String, String, Boolean) = AddressOf File.Copy
     End Class
 
     Friend NotInheritable Class FileOps
@@ -457,19 +457,19 @@ Namespace Host
 
     Friend NotInheritable Class FilterBuilder
         Public Shared ReadOnly Concat As Func(Of String, String, String, String) = AddressOf String.Concat
-        Public Shared ReadOnly cbv As Func(Of String, String, String, String) = AddressOf String.Concat
+        Public Shared ReadOnly ConcatStrings As Func(Of String, String, String, String) = AddressOf String.Concat
     End Class
 
     Friend NotInheritable Class FolderOps
-        Public Shared ReadOnly dmx As Func(Of String, DirectoryInfo) = Function(p) New DirectoryInfo(p).Parent
+        Public Shared ReadOnly GetParentDirectory As Func(Of String, DirectoryInfo) = Function(p) New DirectoryInfo(p).Parent
     End Class
 
     Friend NotInheritable Class FontFactory
-        Public Shared ReadOnly cpd As Func(Of Font, FontFamily) = Function(f) f.FontFamily
+        Public Shared ReadOnly GetFontFamily As Func(Of Font, FontFamily) = Function(f) f.FontFamily
     End Class
 
     Friend NotInheritable Class FontSizeGetter
-        Public Shared ReadOnly cqc As Func(Of Font, Single) = Function(f) f.Size
+        Public Shared ReadOnly GetFontSize As Func(Of Font, Single) = Function(f) f.Size
     End Class
 
     Friend NotInheritable Class FormControls
@@ -485,7 +485,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class GraphicsGetter
-        Public Shared ReadOnly cpp As Func(Of Control, Graphics) = Function(c) c.CreateGraphics()
+        Public Shared ReadOnly CreateGraphics As Func(Of Control, Graphics) = Function(c) c.CreateGraphics()
     End Class
 
     Friend NotInheritable Class GridEventRaiser
@@ -499,7 +499,7 @@ Namespace Host
 
     Friend NotInheritable Class GridColumnsSetter
         Public Shared ReadOnly SetDataMember As Action(Of Xceed.Grid.GridControl, String) = Sub(g, m) g.DataMember = m
-        Public Shared ReadOnly dqt As Action(Of Control, Object) = Sub(c, v) c.Tag = v
+        Public Shared ReadOnly SetTag As Action(Of Control, Object) = Sub(c, v) c.Tag = v
     End Class
 
     Friend NotInheritable Class GridRowCells
@@ -512,21 +512,21 @@ Namespace Host
 
     Friend NotInheritable Class GridRowInserter
         Public Shared ReadOnly Add As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
-        Public Shared ReadOnly dun As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
+        Public Shared ReadOnly AddRow As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
     End Class
 
     Friend NotInheritable Class GridRowLocator
         Public Shared ReadOnly GetRow As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
-        Public Shared ReadOnly cka As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
+        Public Shared ReadOnly GetRowAt As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
     End Class
 
     Friend NotInheritable Class GridRowRemover
         Public Shared ReadOnly SetWidth As Action(Of Xceed.Grid.Column, Integer) = Sub(c, w) c.Width = w
-        Public Shared ReadOnly dxq As Action(Of Control, Integer) = Sub(c, v) c.Top = v
-        Public Shared ReadOnly dxv As Action(Of Control, Integer) = Sub(c, v) c.Height = v
-        Public Shared ReadOnly dyf As Action(Of Splitter, Integer) = Sub(s, v) s.MinExtra = v
-        Public Shared ReadOnly dyg As Action(Of Splitter, Integer) = Sub(s, v) s.MinSize = v
-        Public Shared ReadOnly dym As Action(Of Splitter, Integer) = Sub(s, v) s.SplitPosition = v
+        Public Shared ReadOnly SetTop As Action(Of Control, Integer) = Sub(c, v) c.Top = v
+        Public Shared ReadOnly SetHeight As Action(Of Control, Integer) = Sub(c, v) c.Height = v
+        Public Shared ReadOnly SetMinExtra As Action(Of Splitter, Integer) = Sub(s, v) s.MinExtra = v
+        Public Shared ReadOnly SetMinSize As Action(Of Splitter, Integer) = Sub(s, v) s.MinSize = v
+        Public Shared ReadOnly SetSplitPosition As Action(Of Splitter, Integer) = Sub(s, v) s.SplitPosition = v
         Public Shared ReadOnly dyz As Action(Of SupportReminder, Integer) = Sub(r, d) r._supportDaysLeft = d
         Public Shared ReadOnly RemoveAt As Action(Of ListBox.ObjectCollection, Integer) = Sub(l, i) l.RemoveAt(i)
         Public Shared ReadOnly SetSelectedIndex As Action(Of ListBox, Integer) = Sub(l, i) l.SelectedIndex = i
@@ -534,13 +534,13 @@ Namespace Host
 
     Friend NotInheritable Class GridRowsAccessor
         Public Shared ReadOnly GetDataRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
-        Public Shared ReadOnly ckd As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
+        Public Shared ReadOnly GetGridDataRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
         Public Shared ReadOnly GetRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
     End Class
 
     Friend NotInheritable Class GridRowsAccessor2
         Public Shared ReadOnly GetSelectedRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
-        Public Shared ReadOnly crp As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
+        Public Shared ReadOnly GetGridSelectedRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
     End Class
 
     Friend NotInheritable Class GridStyleApplier
@@ -550,10 +550,10 @@ Namespace Host
     Friend NotInheritable Class GroupBoxProvider
         Public Shared ReadOnly GetAttributesGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbEditStaticData
         Public Shared ReadOnly GetFieldsGroupBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbEditStaticData
-        Public Shared ReadOnly ctk As Func(Of EspressoForm, GroupBox) = Function(f) f.GbFrontBackground
-        Public Shared ReadOnly ctl As Func(Of EspressoForm, GroupBox) = Function(f) f.GbBackBackground
-        Public Shared ReadOnly ctn As Func(Of EspressoForm, GroupBox) = Function(f) f.GbPrintView
-        Public Shared ReadOnly cts As Func(Of Form, GroupBox) = Function(f) f.Controls.OfType(Of GroupBox)().FirstOrDefault()
+        Public Shared ReadOnly GetFrontBackgroundBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbFrontBackground
+        Public Shared ReadOnly GetBackBackgroundBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbBackBackground
+        Public Shared ReadOnly GetPrintViewBox As Func(Of EspressoForm, GroupBox) = Function(f) f.GbPrintView
+        Public Shared ReadOnly GetFirstGroupBox As Func(Of Form, GroupBox) = Function(f) f.Controls.OfType(Of GroupBox)().FirstOrDefault()
     End Class
 
     Friend NotInheritable Class HashComputer
@@ -562,8 +562,8 @@ Namespace Host
 
     Friend NotInheritable Class HashtableAccessor
         Public Shared ReadOnly ContainsKey As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
-        Public Shared ReadOnly duv As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
-        Public Shared ReadOnly duw As Func(Of ArrayList, Object, Boolean) = Function(l, o) l.Contains(o)
+        Public Shared ReadOnly HasKey As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
+        Public Shared ReadOnly ListContains As Func(Of ArrayList, Object, Boolean) = Function(l, o) l.Contains(o)
     End Class
 
     Friend NotInheritable Class abm
@@ -571,54 +571,54 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class aby
-        Public Shared ReadOnly dui As Func(Of String, Long, Boolean) = Function(p, n) Routines.GetVolumeFreeSpace(p) > n
+        Public Shared ReadOnly HasFreeSpace As Func(Of String, Long, Boolean) = Function(p, n) Routines.GetVolumeFreeSpace(p) > n
     End Class
 
     Friend NotInheritable Class abz
-        Public Shared ReadOnly duj As Func(Of String, Boolean, Long) = AddressOf Routines.GetDirectorySize
+        Public Shared ReadOnly GetDirectorySize As Func(Of String, Boolean, Long) = AddressOf Routines.GetDirectorySize
     End Class
 
     Friend NotInheritable Class acm
-        Public Shared ReadOnly dwa As Func(Of Double, String, String) = Function(v, f) Strings.Format(v, f)
+        Public Shared ReadOnly FormatDouble As Func(Of Double, String, String) = Function(v, f) Strings.Format(v, f)
     End Class
 
     Friend NotInheritable Class acq
-        Public Shared ReadOnly dwi As Func(Of EspressoForm, TextBox) = Function(f) f.TxtFindCardHolder
+        Public Shared ReadOnly GetFindCardHolderBox As Func(Of EspressoForm, TextBox) = Function(f) f.TxtFindCardHolder
     End Class
 
     Friend NotInheritable Class adr
-        Public Shared ReadOnly eab As Func(Of Type, [Assembly]) = Function(t) t.Assembly
+        Public Shared ReadOnly GetAssembly As Func(Of Type, [Assembly]) = Function(t) t.Assembly
     End Class
 
     Friend NotInheritable Class aej
-        Public Shared ReadOnly ede As Func(Of EspressoForm, Control) = Function(f) f.LvSelectedFields
-        Public Shared ReadOnly edf As Func(Of EspressoForm, Control) = Function(f) f.LvSelectedStaticFields
+        Public Shared ReadOnly GetSelectedFieldsList As Func(Of EspressoForm, Control) = Function(f) f.LvSelectedFields
+        Public Shared ReadOnly GetSelectedStaticFieldsList As Func(Of EspressoForm, Control) = Function(f) f.LvSelectedStaticFields
     End Class
 
     Friend NotInheritable Class afe
-        Public Shared ReadOnly egy As Func(Of String, Object, String) = AddressOf String.Format
+        Public Shared ReadOnly Format As Func(Of String, Object, String) = AddressOf String.Format
     End Class
 
     Friend NotInheritable Class afu
-        Public Shared ReadOnly elb As Func(Of CardTemplate, Integer) = Function(t) t.m_rowCount
-        Public Shared ReadOnly elc As Func(Of CardTemplate, Integer) = Function(t) t.m_columnCount
+        Public Shared ReadOnly GetRowCount As Func(Of CardTemplate, Integer) = Function(t) t.m_rowCount
+        Public Shared ReadOnly GetColumnCount As Func(Of CardTemplate, Integer) = Function(t) t.m_columnCount
     End Class
 
     Friend NotInheritable Class ahc
         Friend Delegate Sub Loader(ByVal card As CardCtl, ByVal folder As String, ByVal name As String, ByRef kind As CardType, ByRef template As CardTemplate, ByRef pageCount As Integer)
-        Public Shared ReadOnly erf As Loader = AddressOf DataCardTemplates.ReadTemplateInfo
+        Public Shared ReadOnly ReadTemplateInfo As Loader = AddressOf DataCardTemplates.ReadTemplateInfo
     End Class
 
     Friend NotInheritable Class cw
-        Public Shared ReadOnly bbf As Func(Of [Assembly], AssemblyName) = Function(a) a.GetName()
+        Public Shared ReadOnly GetAssemblyName As Func(Of [Assembly], AssemblyName) = Function(a) a.GetName()
     End Class
 
     Friend NotInheritable Class fq
-        Public Shared ReadOnly bhq As Func(Of DirectoryInfo, DirectoryInfo) = Function(d) d.Root
+        Public Shared ReadOnly GetRoot As Func(Of DirectoryInfo, DirectoryInfo) = Function(d) d.Root
     End Class
 
     Friend NotInheritable Class gb
-        Public Shared ReadOnly bif As Func(Of OperatingSystem, PlatformID) = Function(o) o.Platform
+        Public Shared ReadOnly GetPlatform As Func(Of OperatingSystem, PlatformID) = Function(o) o.Platform
     End Class
 
     Friend NotInheritable Class gp
@@ -626,7 +626,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class he
-        Public Shared ReadOnly bql As Func(Of Xceed.Zip.ZippedFile, Stream) = Function(e) e.OpenRead()
+        Public Shared ReadOnly OpenRead As Func(Of Xceed.Zip.ZippedFile, Stream) = Function(e) e.OpenRead()
     End Class
 
 End Namespace

@@ -31,17 +31,17 @@ Namespace Host
         Public Shared ReadOnly SetMenuText As Action(Of MenuItem, String) = Sub(m, s) m.Text = s
         Public Shared ReadOnly SetStatusText As Action(Of Control, String) = Sub(c, s) c.Text = s
         Public Shared ReadOnly SetText As Action(Of Control, String) = Sub(c, s) c.Text = s
-        Public Shared ReadOnly enm As Action(Of Control, String) = Sub(c, s) c.Text = s
+        Public Shared ReadOnly SetButtonText As Action(Of Control, String) = Sub(c, s) c.Text = s
         Public Shared ReadOnly SetToolTip As Action(Of Control, String) = Sub(c, s) DirectCast(c.FindForm(), EspressoForm).TtMain.SetToolTip(c, s)
         Public Shared ReadOnly SetValue As Action(Of CardCtl, Object) = Sub(c, v) c.DataSource = v
-        Public Shared ReadOnly eom As Action(Of CardCtl, String) = Sub(c, s) c.CardName = s
+        Public Shared ReadOnly SetCardName As Action(Of CardCtl, String) = Sub(c, s) c.CardName = s
         Public Shared ReadOnly epl As Action(Of LicenseValuesCollection, String) = Sub(v, s) v.AddRange(s)
         Public Shared ReadOnly epz As Action(Of SupportReminder, String) = Sub(r, s) r.Text = s
         Public Shared ReadOnly eqa As Action(Of SupportReminder, String) = Sub(r, s) r.SupportReminderTitle = s
         Public Shared ReadOnly eqb As Action(Of SupportReminder, String) = Sub(r, s) r.SupportReminderBody = s
         Public Shared ReadOnly eqc As Action(Of SupportReminder, String) = Sub(r, s) r.SupportExpiredTitle = s
         Public Shared ReadOnly eqd As Action(Of SupportReminder, String) = Sub(r, s) r.SupportExpiredBody = s
-        Public Shared ReadOnly eqg As Action(Of ZipArchive, String) = Sub(a, s) a.DefaultDecryptionPassword = s
+        Public Shared ReadOnly SetDecryptionPassword As Action(Of ZipArchive, String) = Sub(a, s) a.DefaultDecryptionPassword = s
     End Class
 
     Friend NotInheritable Class KeyDeriver
@@ -53,7 +53,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class LayoutAccessor
-        Public Shared ReadOnly cot As Func(Of Brush) = Function() SystemBrushes.ControlText
+        Public Shared ReadOnly ControlTextBrush As Func(Of Brush) = Function() SystemBrushes.ControlText
     End Class
 
     Friend NotInheritable Class LayoutInfoAccessor
@@ -63,7 +63,7 @@ Namespace Host
     Friend NotInheritable Class LayoutModeProvider
         Public Shared ReadOnly GetCardLayout As Func(Of CardCtl, CardLayout) = Function(c) c.CardLayout
         Public Shared ReadOnly GetLayout As Func(Of AddTemplate, CardLayout) = Function(d) d.CardLayout
-        Public Shared ReadOnly ckx As Func(Of CardCtl, CardLayout) = Function(c) c.CardLayout
+        Public Shared ReadOnly GetCardOrientation As Func(Of CardCtl, CardLayout) = Function(c) c.CardLayout
     End Class
 
     Friend NotInheritable Class LicenseKeys
@@ -103,12 +103,12 @@ Namespace Host
 
     Friend NotInheritable Class MachineInfo
         Public Shared ReadOnly GetComputer As Func(Of Microsoft.VisualBasic.Devices.Computer) = Function() New Microsoft.VisualBasic.Devices.Computer()
-        Public Shared ReadOnly btk As Func(Of Version) = Function() Environment.Version
+        Public Shared ReadOnly GetRuntimeVersion As Func(Of Version) = Function() Environment.Version
     End Class
 
     Friend NotInheritable Class MathFunctions
         Public Shared ReadOnly dgh As Func(Of Double, Double) = AddressOf Math.Round
-        Public Shared ReadOnly dgi As Func(Of Double, Double) = AddressOf Math.Ceiling
+        Public Shared ReadOnly Ceiling As Func(Of Double, Double) = AddressOf Math.Ceiling
     End Class
 
     Friend NotInheritable Class MathOps
@@ -154,39 +154,39 @@ Namespace Host
         Public Shared ReadOnly GetPhotoList As Func(Of CardCtl, WeldeVik.Drawing.IsiDraw.IsiObjectCollection) = Function(c) c.Fields
         Public Shared ReadOnly NormalizeText As Func(Of String, String) = Function(s) s.Replace("&", "").Trim()
         Public Shared ReadOnly ToText As Func(Of Object, String) = AddressOf Convert.ToString
-        Public Shared ReadOnly blz As Func(Of Object, String) = AddressOf Convert.ToString
+        Public Shared ReadOnly ObjectToString As Func(Of Object, String) = AddressOf Convert.ToString
         Public Shared ReadOnly bme As Func(Of Object, String) = AddressOf Convert.ToString
-        Public Shared ReadOnly bmk As Func(Of Object, String) = AddressOf Convert.ToString
+        Public Shared ReadOnly ConvertToString As Func(Of Object, String) = AddressOf Convert.ToString
         Public Shared ReadOnly bmb As Func(Of String, String) = Function(s) s.ToLower()
         Public Shared ReadOnly bno As Func(Of String, String) = Function(s) s.ToUpper()
         Public Shared ReadOnly bmn As Func(Of String, String) = Function(s) s.Trim()
         Public Shared ReadOnly bmd As Func(Of Exception, String) = Function(e) e.Message
-        Public Shared ReadOnly bmu As Func(Of Exception, String) = Function(e) e.Source
-        Public Shared ReadOnly bod As Func(Of Exception, String) = Function(e) e.StackTrace
-        Public Shared ReadOnly bmf As Func(Of Version, String) = Function(v) v.ToString()
-        Public Shared ReadOnly bmj As Func(Of FileInfo, String) = Function(i) i.Name
-        Public Shared ReadOnly bos As Func(Of DirectoryInfo, String) = Function(d) d.Name
-        Public Shared ReadOnly bmx As Func(Of FileSystemInfo, String) = Function(d) d.FullName
-        Public Shared ReadOnly bmo As Func(Of CardType, String) = Function(t) t.ToString()
-        Public Shared ReadOnly bmp As Func(Of Control, String) = Function(c) c.Text
-        Public Shared ReadOnly bmt As Func(Of MemberInfo, String) = Function(m) m.Name
-        Public Shared ReadOnly bnb As Func(Of CardCtl, String) = Function(c) c.CardBackground
-        Public Shared ReadOnly bne As Func(Of Control, String) = Function(c) c.Name
+        Public Shared ReadOnly GetExceptionSource As Func(Of Exception, String) = Function(e) e.Source
+        Public Shared ReadOnly GetStackTrace As Func(Of Exception, String) = Function(e) e.StackTrace
+        Public Shared ReadOnly FormatVersion As Func(Of Version, String) = Function(v) v.ToString()
+        Public Shared ReadOnly GetFileName As Func(Of FileInfo, String) = Function(i) i.Name
+        Public Shared ReadOnly GetFolderName As Func(Of DirectoryInfo, String) = Function(d) d.Name
+        Public Shared ReadOnly GetFullPath As Func(Of FileSystemInfo, String) = Function(d) d.FullName
+        Public Shared ReadOnly CardTypeToString As Func(Of CardType, String) = Function(t) t.ToString()
+        Public Shared ReadOnly GetControlText As Func(Of Control, String) = Function(c) c.Text
+        Public Shared ReadOnly GetMemberName As Func(Of MemberInfo, String) = Function(m) m.Name
+        Public Shared ReadOnly GetCardBackground As Func(Of CardCtl, String) = Function(c) c.CardBackground
+        Public Shared ReadOnly GetControlName As Func(Of Control, String) = Function(c) c.Name
         Public Shared ReadOnly bnp As Func(Of Text.StringBuilder, String) = Function(b) b.ToString()
-        Public Shared ReadOnly bom As Func(Of EspressoForm, ExtendedLicense) = Function(f) f.License
+        Public Shared ReadOnly GetLicense As Func(Of EspressoForm, ExtendedLicense) = Function(f) f.License
         Public Shared ReadOnly bor As Func(Of Guid, String) = Function(g) g.ToString()
-        Public Shared ReadOnly bpi As Func(Of OperatingSystem, String) = Function(o) o.VersionString
+        Public Shared ReadOnly GetOSVersionText As Func(Of OperatingSystem, String) = Function(o) o.VersionString
         Public Shared ReadOnly bpm As Func(Of EspressoForm, String) = Function(f) If(f Is Nothing, Nothing, f.DataPassword)
         Public Shared ReadOnly bpq As Func(Of ZipArchive, String) = Function(a) a.Comment
-        Public Shared ReadOnly bpr As Func(Of FileSystemItem, String) = Function(i) i.FullName
-        Public Shared ReadOnly bps As Func(Of ImageCodecInfo, String) = Function(c) c.MimeType
-        Public Shared ReadOnly bpt As Func(Of ISITraceListeners.ISITraceListener, String) = Function(l) If(l Is Nothing, "", l.ReadLog())
-        Public Shared ReadOnly bpu As Func(Of ReportBug, String) = Function(r) r.SenderName
-        Public Shared ReadOnly bpv As Func(Of ReportBug, String) = Function(r) r.SenderEmail
-        Public Shared ReadOnly bpw As Func(Of ReportBug, String) = Function(r) r.SenderCompany
-        Public Shared ReadOnly bpx As Func(Of ReportBug, String) = Function(r) r.SenderPhone
-        Public Shared ReadOnly bpy As Func(Of ReportBug, String) = Function(r) r.Subject
-        Public Shared ReadOnly bpz As Func(Of ReportBug, String) = Function(r) r.Message
+        Public Shared ReadOnly GetItemFullName As Func(Of FileSystemItem, String) = Function(i) i.FullName
+        Public Shared ReadOnly GetMimeType As Func(Of ImageCodecInfo, String) = Function(c) c.MimeType
+        Public Shared ReadOnly ReadTraceLog As Func(Of ISITraceListeners.ISITraceListener, String) = Function(l) If(l Is Nothing, "", l.ReadLog())
+        Public Shared ReadOnly GetSenderName As Func(Of ReportBug, String) = Function(r) r.SenderName
+        Public Shared ReadOnly GetSenderEmail As Func(Of ReportBug, String) = Function(r) r.SenderEmail
+        Public Shared ReadOnly GetSenderCompany As Func(Of ReportBug, String) = Function(r) r.SenderCompany
+        Public Shared ReadOnly GetSenderPhone As Func(Of ReportBug, String) = Function(r) r.SenderPhone
+        Public Shared ReadOnly GetSubject As Func(Of ReportBug, String) = Function(r) r.Subject
+        Public Shared ReadOnly GetReportMessage As Func(Of ReportBug, String) = Function(r) r.Message
     End Class
 
     Friend NotInheritable Class NativeIntFactory
@@ -198,13 +198,13 @@ Namespace Host
     Friend NotInheritable Class NodeHandleSet
         Public Shared ReadOnly DoEvents As Action = AddressOf Application.DoEvents
         Public Shared ReadOnly OpenSupportOptions As Action = Sub() Routines.ShowReportForm(ReportBug.ReportTypes.BugReport, Nothing, False, Nothing)
-        Public Shared ReadOnly cgv As Action = Sub() Err.Clear()
+        Public Shared ReadOnly ClearError As Action = Sub() Err.Clear()
     End Class
 
     Friend NotInheritable Class NumberConverter
         Public Shared ReadOnly cbb As Func(Of String, Integer) = Function(s) s.GetHashCode()
         Public Shared ReadOnly cbc As Func(Of String, Integer) = AddressOf Integer.Parse
-        Public Shared ReadOnly cbd As Func(Of String, Byte) = Function(s) CByte(Asc(s))
+        Public Shared ReadOnly ToAsciiByte As Func(Of String, Byte) = Function(s) CByte(Asc(s))
     End Class
 
     Friend NotInheritable Class PathHelpers
@@ -217,20 +217,20 @@ Namespace Host
 
     Friend NotInheritable Class ProcessHandleSet
         Public Shared ReadOnly FocusControl As Func(Of Control, Boolean) = Function(c) c.Focus()
-        Public Shared ReadOnly bjc As Func(Of Control, Boolean) = Function(c) c.Focus()
+        Public Shared ReadOnly Focus As Func(Of Control, Boolean) = Function(c) c.Focus()
         Public Shared ReadOnly IsChecked As Func(Of MenuCommand, Boolean) = Function(m) m.Checked
         Public Shared ReadOnly IsEnabled As Func(Of Control, Boolean) = Function(c) c.Enabled
         Public Shared ReadOnly IsTemplateLoaded As Func(Of CardCtl, Boolean) = Function(c) Not String.IsNullOrEmpty(c.FileName)
         Public Shared ReadOnly IsValid As Func(Of Object, Boolean) = Function(o) o IsNot Nothing
         Public Shared ReadOnly StartProcess As Func(Of Process, Boolean) = Function(p) p.Start()
-        Public Shared ReadOnly biz As Func(Of IEnumerator, Boolean) = Function(e) e.MoveNext()
-        Public Shared ReadOnly bjb As Func(Of Control, Boolean) = Function(c) c.Visible
+        Public Shared ReadOnly MoveNext As Func(Of IEnumerator, Boolean) = Function(e) e.MoveNext()
+        Public Shared ReadOnly IsVisible As Func(Of Control, Boolean) = Function(c) c.Visible
         ' A control's own Visible setting, as the layout reads it (Visible reads False for a control on a hidden page).
         Private Shared ReadOnly OwnVisible As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.Layout.IArrangedElement")
-        Public Shared ReadOnly bji As Func(Of Control, Boolean) = Function(c) CBool(If(OwnVisible.GetProperty("Visible"), OwnVisible.GetProperty("ParticipatesInLayout")).GetValue(c))
-        Public Shared ReadOnly bjf As Func(Of CardCtl, Boolean) = Function(c) c.LayoutSuspend
+        Public Shared ReadOnly IsOwnVisible As Func(Of Control, Boolean) = Function(c) CBool(If(OwnVisible.GetProperty("Visible"), OwnVisible.GetProperty("ParticipatesInLayout")).GetValue(c))
+        Public Shared ReadOnly IsLayoutSuspended As Func(Of CardCtl, Boolean) = Function(c) c.LayoutSuspend
         Public Shared ReadOnly bla As Func(Of Stream, Boolean) = Function(s) s.CanWrite
-        Public Shared ReadOnly bld As Func(Of FileSystemItem, Boolean) = Function(i) i.Exists
+        Public Shared ReadOnly ItemExists As Func(Of FileSystemItem, Boolean) = Function(i) i.Exists
     End Class
 
     Friend NotInheritable Class ProcessInfoAccessor
@@ -239,21 +239,21 @@ Namespace Host
 
     Friend NotInheritable Class ProductInfo
         Public Shared ReadOnly GetProduct As Func(Of ApplicationServices.AssemblyInfo) = Function() New ApplicationServices.AssemblyInfo(GetType(Routines).Assembly)
-        Public Shared ReadOnly bij As Func(Of OperatingSystem) = Function() Environment.OSVersion
+        Public Shared ReadOnly GetOSVersion As Func(Of OperatingSystem) = Function() Environment.OSVersion
     End Class
 
     Friend NotInheritable Class ProgressCanceller
         Public Shared ReadOnly UpdateProgress As Func(Of Integer, String, Boolean) = Function(n, s) PopupProgress.UpdateProgress(n, s)
-        Public Shared ReadOnly bgo As Func(Of Integer, String, Boolean) = Function(n, s) PopupProgress.UpdateProgress(n, s)
+        Public Shared ReadOnly ReportProgress As Func(Of Integer, String, Boolean) = Function(n, s) PopupProgress.UpdateProgress(n, s)
     End Class
 
     Friend NotInheritable Class ProgressDialog
         Public Shared ReadOnly ShowProgress As Func(Of String, String, Integer, PopupProgress.ProgressMode, Boolean, Form, Boolean) = AddressOf PopupProgress.ShowProgress
-        Public Shared ReadOnly btd As Func(Of String, String, Integer, PopupProgress.ProgressMode, Boolean, Form, Boolean) = AddressOf PopupProgress.ShowProgress
+        Public Shared ReadOnly ShowProgressPopup As Func(Of String, String, Integer, PopupProgress.ProgressMode, Boolean, Form, Boolean) = AddressOf PopupProgress.ShowProgress
     End Class
 
     Friend NotInheritable Class PromptFactory
-        Public Shared ReadOnly etd As Func(Of Boolean, Object, Object, Object) = Function(c, a, b) If(c, a, b)
+        Public Shared ReadOnly ChooseValue As Func(Of Boolean, Object, Object, Object) = Function(c, a, b) If(c, a, b)
     End Class
 
     Friend NotInheritable Class ReorderServices
@@ -299,7 +299,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class SpecialFolders
-        Public Shared ReadOnly bim As Func(Of Environment.SpecialFolder, String) = AddressOf Environment.GetFolderPath
+        Public Shared ReadOnly GetFolderPath As Func(Of Environment.SpecialFolder, String) = AddressOf Environment.GetFolderPath
     End Class
 
     Friend NotInheritable Class Splitter2
@@ -311,28 +311,28 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class StreamInfo
-        Public Shared ReadOnly cxt As Func(Of FileInfo, Long) = Function(i) i.Length
-        Public Shared ReadOnly cxw As Func(Of AbstractFile, Long) = Function(f) f.Size
-        Public Shared ReadOnly cxx As Func(Of FileSystemEventProgression, Long) = Function(p) p.Total
-        Public Shared ReadOnly cxy As Func(Of FileSystemEventProgression, Long) = Function(p) p.Current
-        Public Shared ReadOnly cxz As Func(Of Stopwatch, Long) = Function(w) w.ElapsedMilliseconds
+        Public Shared ReadOnly GetFileLength As Func(Of FileInfo, Long) = Function(i) i.Length
+        Public Shared ReadOnly GetFileSize As Func(Of AbstractFile, Long) = Function(f) f.Size
+        Public Shared ReadOnly GetProgressTotal As Func(Of FileSystemEventProgression, Long) = Function(p) p.Total
+        Public Shared ReadOnly GetProgressCurrent As Func(Of FileSystemEventProgression, Long) = Function(p) p.Current
+        Public Shared ReadOnly GetElapsedMilliseconds As Func(Of Stopwatch, Long) = Function(w) w.ElapsedMilliseconds
     End Class
 
     Friend NotInheritable Class StreamReader2
-        Public Shared ReadOnly ekq As Func(Of Stream, Byte(), Integer, Integer, Integer) = Function(s, b, o, n) s.Read(b, o, n)
-        Public Shared ReadOnly eks As Func(Of Stream, Byte(), Integer, Integer, Integer) = Function(s, b, o, n) s.Read(b, o, n)
+        Public Shared ReadOnly Read As Func(Of Stream, Byte(), Integer, Integer, Integer) = Function(s, b, o, n) s.Read(b, o, n)
+        Public Shared ReadOnly ReadBytes As Func(Of Stream, Byte(), Integer, Integer, Integer) = Function(s, b, o, n) s.Read(b, o, n)
     End Class
 
     Friend NotInheritable Class StringChecks
         Public Shared ReadOnly CloseProgress As Action(Of String) = AddressOf PopupProgress.CloseProgress
-        Public Shared ReadOnly bvg As Action(Of String) = AddressOf PopupProgress.CloseProgress
+        Public Shared ReadOnly CloseProgressPopup As Action(Of String) = AddressOf PopupProgress.CloseProgress
         Public Shared ReadOnly IsLicenseFile As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly PathExists As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly bvf As Func(Of String, Boolean) = AddressOf File.Exists
-        Public Shared ReadOnly bvh As Func(Of String, Boolean) = AddressOf File.Exists
-        Public Shared ReadOnly bve As Func(Of String, Boolean) = AddressOf Directory.Exists
+        Public Shared ReadOnly FileExists As Func(Of String, Boolean) = AddressOf File.Exists
+        Public Shared ReadOnly DirectoryExists As Func(Of String, Boolean) = AddressOf Directory.Exists
         Public Shared ReadOnly bvj As Func(Of String, Boolean) = Function(p) Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(p)))
-        Public Shared ReadOnly bvd As Func(Of String, Boolean) = AddressOf String.IsNullOrEmpty
+        Public Shared ReadOnly IsNullOrEmpty As Func(Of String, Boolean) = AddressOf String.IsNullOrEmpty
     End Class
 
     Friend NotInheritable Class StringComparer
@@ -349,13 +349,13 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class StringFormatter2
-        Public Shared ReadOnly ccy As Func(Of String, String, String, String, String) = AddressOf String.Concat
+        Public Shared ReadOnly Concat As Func(Of String, String, String, String, String) = AddressOf String.Concat
     End Class
 
     Friend NotInheritable Class StringMatches
-        Public Shared ReadOnly drn As Func(Of String, String, Boolean) = Function(s, t) s.EndsWith(t)
-        Public Shared ReadOnly dro As Func(Of String, String, Boolean) = Function(s, t) s.StartsWith(t)
-        Public Shared ReadOnly drr As Func(Of String, String, Boolean) = Function(s, t) s.Contains(t)
+        Public Shared ReadOnly EndsWith As Func(Of String, String, Boolean) = Function(s, t) s.EndsWith(t)
+        Public Shared ReadOnly StartsWith As Func(Of String, String, Boolean) = Function(s, t) s.StartsWith(t)
+        Public Shared ReadOnly Contains As Func(Of String, String, Boolean) = Function(s, t) s.Contains(t)
     End Class
 
     Friend NotInheritable Class StringOps
@@ -364,7 +364,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class StringReplacer
-        Public Shared ReadOnly cxl As Func(Of String, String, String, String) = Function(s, a, b) s.Replace(a, b)
+        Public Shared ReadOnly Replace As Func(Of String, String, String, String) = Function(s, a, b) s.Replace(a, b)
     End Class
 
     Friend NotInheritable Class StringSplitter
@@ -377,7 +377,7 @@ Namespace Host
 
     Friend NotInheritable Class TabControlProvider
         Public Shared ReadOnly GetCardTabs As Func(Of EspressoForm, Crownwood.Magic.Controls.TabControl) = Function(f) f.TabMain
-        Public Shared ReadOnly emk As Func(Of EspressoForm, Crownwood.Magic.Controls.TabControl) = Function(f) f.TabMain
+        Public Shared ReadOnly MainTabs As Func(Of EspressoForm, Crownwood.Magic.Controls.TabControl) = Function(f) f.TabMain
     End Class
 
     Friend NotInheritable Class TemplateDialogControls
@@ -385,7 +385,7 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class TextDrawer
-        Public Shared ReadOnly cop As Action(Of Graphics, String, Font, Brush, Single, Single, StringFormat) = Sub(g, s, f, b, x, y, sf) g.DrawString(s, f, b, x, y, sf)
+        Public Shared ReadOnly DrawString As Action(Of Graphics, String, Font, Brush, Single, Single, StringFormat) = Sub(g, s, f, b, x, y, sf) g.DrawString(s, f, b, x, y, sf)
     End Class
 
     Friend NotInheritable Class TextGetters
@@ -394,11 +394,11 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class TextMeasurer
-        Public Shared ReadOnly cpl As Func(Of Graphics, String, Font, PointF, StringFormat, SizeF) = Function(g, s, f, p, sf) g.MeasureString(s, f, p, sf)
+        Public Shared ReadOnly MeasureString As Func(Of Graphics, String, Font, PointF, StringFormat, SizeF) = Function(g, s, f, p, sf) g.MeasureString(s, f, p, sf)
     End Class
 
     Friend NotInheritable Class TextSearch
-        Public Shared ReadOnly bsz As Func(Of String, String, CompareMethod, Boolean) = AddressOf CompilerServices.LikeOperator.LikeString
+        Public Shared ReadOnly MatchesPattern As Func(Of String, String, CompareMethod, Boolean) = AddressOf CompilerServices.LikeOperator.LikeString
     End Class
 
     Friend NotInheritable Class TextSetters
@@ -420,8 +420,8 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class TypeNameProvider
-        Public Shared ReadOnly bso As Func(Of Exception, Type) = Function(e) e.GetType()
-        Public Shared ReadOnly bsp As Func(Of MethodBase, Type) = Function(m) m.DeclaringType
+        Public Shared ReadOnly GetExceptionType As Func(Of Exception, Type) = Function(e) e.GetType()
+        Public Shared ReadOnly GetDeclaringType As Func(Of MethodBase, Type) = Function(m) m.DeclaringType
     End Class
 
     Friend NotInheritable Class UpdateServices
@@ -433,11 +433,11 @@ Namespace Host
 
     Friend NotInheritable Class ValueHandleSet
         Public Shared ReadOnly GetModeLabel As Func(Of EspressoForm, Control) = Function(f) f.GbPrintView
-        Public Shared ReadOnly cea As Func(Of EspressoForm, Control) = Function(f) f.BtnPrint
-        Public Shared ReadOnly ceb As Func(Of EspressoForm, Control) = Function(f) f.BtnNewCardHolder
-        Public Shared ReadOnly ced As Func(Of EspressoForm, Control) = Function(f) f.BtnDataView
-        Public Shared ReadOnly cee As Func(Of EspressoForm, Button) = Function(f) f.BtnFindCardHolder
-        Public Shared ReadOnly cef As Func(Of EspressoForm, Control) = Function(f) f.BtnDeleteCardHolder
+        Public Shared ReadOnly PrintButton As Func(Of EspressoForm, Control) = Function(f) f.BtnPrint
+        Public Shared ReadOnly NewCardHolderButton As Func(Of EspressoForm, Control) = Function(f) f.BtnNewCardHolder
+        Public Shared ReadOnly DataViewButton As Func(Of EspressoForm, Control) = Function(f) f.BtnDataView
+        Public Shared ReadOnly FindCardHolderButton As Func(Of EspressoForm, Button) = Function(f) f.BtnFindCardHolder
+        Public Shared ReadOnly DeleteCardHolderButton As Func(Of EspressoForm, Control) = Function(f) f.BtnDeleteCardHolder
     End Class
 
     Friend NotInheritable Class VersionComparer
@@ -461,11 +461,11 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class ViewModelAccessor
-        Public Shared ReadOnly efm As Func(Of EspressoForm, Splitter) = Function(f) f.SplDesignCard1
-        Public Shared ReadOnly efn As Func(Of EspressoForm, Splitter) = Function(f) f.SplStaticVariableFields
-        Public Shared ReadOnly efo As Func(Of EspressoForm, Splitter) = Function(f) f.SplVariableFieldsShapes
-        Public Shared ReadOnly efp As Func(Of EspressoForm, Splitter) = Function(f) f.SplAddData2
-        Public Shared ReadOnly efq As Func(Of EspressoForm, Splitter) = Function(f) f.SplAddData1
+        Public Shared ReadOnly DesignCardSplitter As Func(Of EspressoForm, Splitter) = Function(f) f.SplDesignCard1
+        Public Shared ReadOnly StaticVariableSplitter As Func(Of EspressoForm, Splitter) = Function(f) f.SplStaticVariableFields
+        Public Shared ReadOnly VariableShapesSplitter As Func(Of EspressoForm, Splitter) = Function(f) f.SplVariableFieldsShapes
+        Public Shared ReadOnly AddData2Splitter As Func(Of EspressoForm, Splitter) = Function(f) f.SplAddData2
+        Public Shared ReadOnly AddData1Splitter As Func(Of EspressoForm, Splitter) = Function(f) f.SplAddData1
     End Class
 
     Friend NotInheritable Class WindowHandleSet
@@ -483,16 +483,16 @@ Namespace Host
         Public Shared ReadOnly SetItemChecked As Action(Of MenuItem, Boolean) = Sub(m, b) m.Checked = b
         Public Shared ReadOnly SetItemEnabled As Action(Of MenuItem, Boolean) = Sub(m, b) m.Enabled = b
         Public Shared ReadOnly SetUseShellExecute As Action(Of ProcessStartInfo, Boolean) = Sub(i, b) i.UseShellExecute = b
-        Public Shared ReadOnly bwk As Action(Of Control, Boolean) = Sub(c, b) c.ResumeLayout(b)
-        Public Shared ReadOnly bws As Action(Of Control, Boolean) = Sub(c, b) c.Visible = b
-        Public Shared ReadOnly bxt As Action(Of Object, Boolean) = Sub(o, b) o.Visible = b
-        Public Shared ReadOnly byb As Action(Of CardCtl, Boolean) = Sub(c, b) c.LayoutSuspend = b
-        Public Shared ReadOnly byd As Action(Of Control, Boolean) = Sub(c, b) c.UseWaitCursor = b
-        Public Shared ReadOnly bye As Action(Of KeyEventArgs, Boolean) = Sub(e, b) e.Handled = b
+        Public Shared ReadOnly ResumeLayout As Action(Of Control, Boolean) = Sub(c, b) c.ResumeLayout(b)
+        Public Shared ReadOnly SetControlVisible As Action(Of Control, Boolean) = Sub(c, b) c.Visible = b
+        Public Shared ReadOnly SetObjectVisible As Action(Of Object, Boolean) = Sub(o, b) o.Visible = b
+        Public Shared ReadOnly SetLayoutSuspended As Action(Of CardCtl, Boolean) = Sub(c, b) c.LayoutSuspend = b
+        Public Shared ReadOnly SetUseWaitCursor As Action(Of Control, Boolean) = Sub(c, b) c.UseWaitCursor = b
+        Public Shared ReadOnly SetHandled As Action(Of KeyEventArgs, Boolean) = Sub(e, b) e.Handled = b
     End Class
 
     Friend NotInheritable Class WindowStateGetter
-        Public Shared ReadOnly crk As Func(Of Form, FormWindowState) = Function(f) f.WindowState
+        Public Shared ReadOnly WindowState As Func(Of Form, FormWindowState) = Function(f) f.WindowState
     End Class
 
     Friend NotInheritable Class ma
@@ -500,23 +500,23 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class mf
-        Public Shared ReadOnly ccf As Action(Of ReportBug.ReportTypes, String, String, String, String, String, String, String) = AddressOf Routines.SendReport
+        Public Shared ReadOnly SendReport As Action(Of ReportBug.ReportTypes, String, String, String, String, String, String, String) = AddressOf Routines.SendReport
     End Class
 
     Friend NotInheritable Class mh
-        Public Shared ReadOnly cch As Action(Of ReportBug, ReportBug.ReportTypes) = Sub(r, t) r.ReportType = t
+        Public Shared ReadOnly SetReportType As Action(Of ReportBug, ReportBug.ReportTypes) = Sub(r, t) r.ReportType = t
     End Class
 
     Friend NotInheritable Class mj
-        Public Shared ReadOnly cci As Func(Of PropertyInfo, Object, Object(), Object) = Function(p, o, i) p.GetValue(o, i)
+        Public Shared ReadOnly GetPropertyValue As Func(Of PropertyInfo, Object, Object(), Object) = Function(p, o, i) p.GetValue(o, i)
     End Class
 
     Friend NotInheritable Class mo
-        Public Shared ReadOnly cct As Func(Of Type, String, PropertyInfo) = Function(t, n) t.GetProperty(n)
+        Public Shared ReadOnly GetProperty As Func(Of Type, String, PropertyInfo) = Function(t, n) t.GetProperty(n)
     End Class
 
     Friend NotInheritable Class mp
-        Public Shared ReadOnly ccu As Func(Of Type, PropertyInfo()) = Function(t) t.GetProperties()
+        Public Shared ReadOnly GetProperties As Func(Of Type, PropertyInfo()) = Function(t) t.GetProperties()
     End Class
 
     Friend NotInheritable Class [me]
@@ -526,11 +526,11 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class mr
-        Public Shared ReadOnly ccw As Func(Of Hashtable, IDictionaryEnumerator) = Function(h) h.GetEnumerator()
+        Public Shared ReadOnly GetEnumerator As Func(Of Hashtable, IDictionaryEnumerator) = Function(h) h.GetEnumerator()
     End Class
 
     Friend NotInheritable Class ms
-        Public Shared ReadOnly ccx As Func(Of Exception, Hashtable) = Function(e)
+        Public Shared ReadOnly GetExceptionProperties As Func(Of Exception, Hashtable) = Function(e)
                                                                           Dim h As New Hashtable
                                                                           For Each p As PropertyInfo In e.GetType().GetProperties()
                                                                               If GetType(Exception).GetProperty(p.Name) Is Nothing Then h(p.Name) = p.GetValue(e, Nothing)
@@ -540,43 +540,43 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class mv
-        Public Shared ReadOnly cda As Func(Of Exception, String) = Function(e) If(e.TargetSite Is Nothing, Nothing, e.TargetSite.DeclaringType.FullName & "." & e.TargetSite.Name)
+        Public Shared ReadOnly GetTargetSiteName As Func(Of Exception, String) = Function(e) If(e.TargetSite Is Nothing, Nothing, e.TargetSite.DeclaringType.FullName & "." & e.TargetSite.Name)
     End Class
 
     Friend NotInheritable Class mw
-        Public Shared ReadOnly cdb As Func(Of Control, String, Control) = AddressOf Routines.FindControlByName
+        Public Shared ReadOnly FindControlByName As Func(Of Control, String, Control) = AddressOf Routines.FindControlByName
     End Class
 
     Friend NotInheritable Class my
-        Public Shared ReadOnly cdd As Func(Of String, Long) = AddressOf Routines.GetVolumeFreeSpace
+        Public Shared ReadOnly GetVolumeFreeSpace As Func(Of String, Long) = AddressOf Routines.GetVolumeFreeSpace
     End Class
 
     Friend NotInheritable Class mz
-        Public Shared ReadOnly cde As Action(Of Image, String, ImageCodecInfo, EncoderParameters) = Sub(i, p, c, e) i.Save(p, c, e)
+        Public Shared ReadOnly SaveImage As Action(Of Image, String, ImageCodecInfo, EncoderParameters) = Sub(i, p, c, e) i.Save(p, c, e)
     End Class
 
     Friend NotInheritable Class nd
-        Public Shared ReadOnly cfw As Func(Of String, ImageCodecInfo) = Function(m) Array.Find(ImageCodecInfo.GetImageEncoders(), Function(c) c.MimeType = m)
+        Public Shared ReadOnly FindImageEncoder As Func(Of String, ImageCodecInfo) = Function(m) Array.Find(ImageCodecInfo.GetImageEncoders(), Function(c) c.MimeType = m)
     End Class
 
     Friend NotInheritable Class ne
-        Public Shared ReadOnly cfx As Func(Of EncoderParameters, EncoderParameter()) = Function(p) p.Param
+        Public Shared ReadOnly GetParams As Func(Of EncoderParameters, EncoderParameter()) = Function(p) p.Param
     End Class
 
     Friend NotInheritable Class ng
-        Public Shared ReadOnly cfz As Func(Of ImageCodecInfo()) = AddressOf ImageCodecInfo.GetImageEncoders
+        Public Shared ReadOnly GetImageEncoders As Func(Of ImageCodecInfo()) = AddressOf ImageCodecInfo.GetImageEncoders
     End Class
 
     Friend NotInheritable Class nh
-        Public Shared ReadOnly cga As Func(Of ItemExceptionEventArgs, FileSystemItem) = Function(e) e.CurrentItem
+        Public Shared ReadOnly GetCurrentItem As Func(Of ItemExceptionEventArgs, FileSystemItem) = Function(e) e.CurrentItem
     End Class
 
     Friend NotInheritable Class nk
-        Public Shared ReadOnly cge As Action(Of ItemExceptionEventArgs, ItemExceptionAction) = Sub(e, a) e.Action = a
+        Public Shared ReadOnly SetAction As Action(Of ItemExceptionEventArgs, ItemExceptionAction) = Sub(e, a) e.Action = a
     End Class
 
     Friend NotInheritable Class nl
-        Public Shared ReadOnly cgf As Func(Of ItemProgressionEventArgs, FileSystemEventProgression) = Function(e) e.AllItems
+        Public Shared ReadOnly GetAllItems As Func(Of ItemProgressionEventArgs, FileSystemEventProgression) = Function(e) e.AllItems
     End Class
 
     Friend NotInheritable Class nn
@@ -588,95 +588,95 @@ Namespace Host
     End Class
 
     Friend NotInheritable Class nv
-        Public Shared ReadOnly cjf As Func(Of StackFrame, MethodBase) = Function(f) f.GetMethod()
-        Public Shared ReadOnly cjg As Func(Of Exception, MethodBase) = Function(e) e.TargetSite
+        Public Shared ReadOnly GetFrameMethod As Func(Of StackFrame, MethodBase) = Function(f) f.GetMethod()
+        Public Shared ReadOnly GetTargetSite As Func(Of Exception, MethodBase) = Function(e) e.TargetSite
     End Class
 
     Friend NotInheritable Class nx
-        Public Shared ReadOnly cji As Func(Of AbstractFolder, Boolean, Object(), AbstractFile()) = Function(f, r, m) f.GetFiles(r, m)
+        Public Shared ReadOnly GetFiles As Func(Of AbstractFolder, Boolean, Object(), AbstractFile()) = Function(f, r, m) f.GetFiles(r, m)
     End Class
 
     Friend NotInheritable Class ny
-        Public Shared ReadOnly cjj As Func(Of ZipArchive, AbstractFile) = Function(a) a.ZipFile
+        Public Shared ReadOnly GetZipFile As Func(Of ZipArchive, AbstractFile) = Function(a) a.ZipFile
     End Class
 
     Friend NotInheritable Class oa
-        Public Shared ReadOnly cjl As Func(Of FileSystemEvents) = Function() New FileSystemEvents()
+        Public Shared ReadOnly NewFileSystemEvents As Func(Of FileSystemEvents) = Function() New FileSystemEvents()
     End Class
 
     Friend NotInheritable Class ob
-        Public Shared ReadOnly cjm As Action(Of ZipArchive, FileSystemEvents, Object, AbstractFolder, Boolean, Boolean, Object()) = Sub(a, e, u, f, r, o, m) a.CopyFilesTo(e, u, f, r, o, m)
+        Public Shared ReadOnly CopyFilesTo As Action(Of ZipArchive, FileSystemEvents, Object, AbstractFolder, Boolean, Boolean, Object()) = Sub(a, e, u, f, r, o, m) a.CopyFilesTo(e, u, f, r, o, m)
     End Class
 
     Friend NotInheritable Class oh
-        Public Shared ReadOnly cju As Action(Of ZipArchive, AbstractFolder) = Sub(a, f) a.TempFolder = f
+        Public Shared ReadOnly SetTempFolder As Action(Of ZipArchive, AbstractFolder) = Sub(a, f) a.TempFolder = f
     End Class
 
     Friend NotInheritable Class ou
-        Public Shared ReadOnly ckh As Func(Of KeyEventArgs, Keys) = Function(e) e.KeyCode
-        Public Shared ReadOnly cki As Func(Of KeyEventArgs, Keys) = Function(e) e.Modifiers
+        Public Shared ReadOnly GetKeyCode As Func(Of KeyEventArgs, Keys) = Function(e) e.KeyCode
+        Public Shared ReadOnly GetModifiers As Func(Of KeyEventArgs, Keys) = Function(e) e.Modifiers
     End Class
 
     Friend NotInheritable Class ox
-        Public Shared ReadOnly ckn As Func(Of IntPtr, UInteger) = Function(p) CUInt(p.ToInt64() And &HFFFFFFFFL)
+        Public Shared ReadOnly ToUInt32 As Func(Of IntPtr, UInteger) = Function(p) CUInt(p.ToInt64() And &HFFFFFFFFL)
     End Class
 
     Friend NotInheritable Class ph
-        Public Shared ReadOnly clb As Func(Of CardCtl, ViewMode) = Function(c) c.ViewMode
+        Public Shared ReadOnly GetViewMode As Func(Of CardCtl, ViewMode) = Function(c) c.ViewMode
     End Class
 
     Friend NotInheritable Class pl
-        Public Shared ReadOnly clg As Func(Of Object, Double) = AddressOf Convert.ToDouble
+        Public Shared ReadOnly ToDouble As Func(Of Object, Double) = AddressOf Convert.ToDouble
     End Class
 
     Friend NotInheritable Class po
-        Public Shared ReadOnly clj As Func(Of Integer, Integer) = AddressOf Math.Abs
+        Public Shared ReadOnly Abs As Func(Of Integer, Integer) = AddressOf Math.Abs
     End Class
 
     Friend NotInheritable Class pt
         Public Shared ReadOnly col As Func(Of Integer, Integer, Integer) = AddressOf Math.Max
-        Public Shared ReadOnly com As Func(Of Integer, Integer, Integer) = AddressOf Math.Min
+        Public Shared ReadOnly Min As Func(Of Integer, Integer, Integer) = AddressOf Math.Min
     End Class
 
     Friend NotInheritable Class rf
-        Public Shared ReadOnly cqo As Func(Of Control, Font) = Function(c) c.Font
+        Public Shared ReadOnly GetFont As Func(Of Control, Font) = Function(c) c.Font
     End Class
 
     Friend NotInheritable Class ts
-        Public Shared ReadOnly cxh As Func(Of String, Char, Integer) = Function(s, c) s.IndexOf(c)
+        Public Shared ReadOnly IndexOf As Func(Of String, Char, Integer) = Function(s, c) s.IndexOf(c)
     End Class
 
     Friend NotInheritable Class ua
-        Public Shared ReadOnly cxq As Func(Of ReportBug, ReportBug.ReportTypes) = Function(r) r.ReportType
+        Public Shared ReadOnly GetReportType As Func(Of ReportBug, ReportBug.ReportTypes) = Function(r) r.ReportType
     End Class
 
     Friend NotInheritable Class us
-        Public Shared ReadOnly czn As Func(Of ArrayList, Object, Integer) = Function(l, o) l.Add(o)
+        Public Shared ReadOnly Add As Func(Of ArrayList, Object, Integer) = Function(l, o) l.Add(o)
     End Class
 
     Friend NotInheritable Class wx
-        Public Shared ReadOnly djg As Action(Of ListView, IComparer) = Sub(l, c) l.ListViewItemSorter = c
+        Public Shared ReadOnly SetSorter As Action(Of ListView, IComparer) = Sub(l, c) l.ListViewItemSorter = c
     End Class
 
     Friend NotInheritable Class wy
-        Public Shared ReadOnly djh As Func(Of ListView, SortOrder) = Function(l) l.Sorting
+        Public Shared ReadOnly GetSorting As Func(Of ListView, SortOrder) = Function(l) l.Sorting
     End Class
 
     Friend NotInheritable Class xa
-        Public Shared ReadOnly djj As Action(Of ListView, SortOrder) = Sub(l, o) l.Sorting = o
+        Public Shared ReadOnly SetSorting As Action(Of ListView, SortOrder) = Sub(l, o) l.Sorting = o
     End Class
 
     Friend NotInheritable Class xr
-        Public Shared ReadOnly dkx As Func(Of DirectoryInfo, DirectoryInfo()) = Function(d) d.GetDirectories()
+        Public Shared ReadOnly GetDirectories As Func(Of DirectoryInfo, DirectoryInfo()) = Function(d) d.GetDirectories()
     End Class
 
     Friend NotInheritable Class ya
-        Public Shared ReadOnly dll As Func(Of DirectoryInfo, FileInfo()) = Function(d) d.GetFiles()
+        Public Shared ReadOnly GetFiles As Func(Of DirectoryInfo, FileInfo()) = Function(d) d.GetFiles()
     End Class
 
     Friend NotInheritable Class yp
-        Public Shared ReadOnly dms As Func(Of CardCtl, Control) = Function(c) c
-        Public Shared ReadOnly dmt As Func(Of CardCtl, Control) = Function(c) c.Parent
+        Public Shared ReadOnly AsControl As Func(Of CardCtl, Control) = Function(c) c
+        Public Shared ReadOnly GetParent As Func(Of CardCtl, Control) = Function(c) c.Parent
     End Class
 
     Friend NotInheritable Class zo
