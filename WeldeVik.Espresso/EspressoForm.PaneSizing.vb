@@ -25,8 +25,8 @@ Partial Public Class EspressoForm
         ' Nothing is resized while minimized; the first call after restoring does the work.
         If Host.WindowStateGetter.WindowState.Invoke(Me) = FormWindowState.Minimized Then Return
         If SeparatorSettings Is Nothing Then Return
-        ' Same gate as SavePaneSizes: proportions are read only while GetCount gives 5 for the table.
-        If Host.ApiHandleSet.GetCount.Invoke(SeparatorSettings) <> 5 Then Return
+        ' Same gate as SavePaneSizes: proportions are read only while GetItemCount gives 5 for the table.
+        If Host.ApiHandleSet.GetItemCount.Invoke(SeparatorSettings) <> 5 Then Return
         If _isLoading Then Return
 
         Dim frontVisible As Boolean
@@ -36,8 +36,8 @@ Partial Public Class EspressoForm
 
         ' Captured before SetLayoutSuspended forces both sides to True below; the Finally gives these values
         ' back.
-        backVisible = Host.ProcessHandleSet.IsLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me))
-        frontVisible = Host.ProcessHandleSet.IsLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))
+        backVisible = Host.ProcessHandleSet.IsLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me))
+        frontVisible = Host.ProcessHandleSet.IsLayoutSuspended.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))
         Try
             Host.ComponentServices.SuspendLayout.Invoke(Me)
             Host.WindowHandleSet.SetUseWaitCursor.Invoke(Me, True)
@@ -52,11 +52,11 @@ Partial Public Class EspressoForm
             Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me))
             Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))
 
-            Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), True)
+            Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me), True)
 
-            ' VariableShapesSplitter is stored as an absolute size, so it is read back with ToInt32 rather than
+            ' VariableShapesSplitter is stored as an absolute size, so it is read back with ToInteger rather than
             ' multiplied by a container size.
-            newSize = Host.EnumConverter.ToInt32.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))))
+            newSize = Host.EnumConverter.ToInteger.Invoke(Host.DictionaryAccessor.GetItem.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))))
             newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
             newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetHeight.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))
             If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) <> newSize Then
@@ -73,7 +73,7 @@ Partial Public Class EspressoForm
 
             ' StaticVariableSplitter is stored as a fraction of GetFieldsPanel's GetHeight. Example: if pl.ToDouble of the stored value
             ' gives 0.4 and GetHeight is 500, the product is 200 before dgh and the pt limits apply.
-            newSize = CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))) * Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)))))
+            newSize = CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetItem.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))) * Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)))))
             newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)))
             newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
             If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me)) <> newSize Then
@@ -90,7 +90,7 @@ Partial Public Class EspressoForm
             ' A change to either pane alters the room left for the other, so VariableShapesSplitter is sized again.
             ' This time only VariableShapesSplitter's own GetMinExtra is subtracted from GetFieldsPanel's GetHeight.
             If changed Then
-                newSize = Host.EnumConverter.ToInt32.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))))
+                newSize = Host.EnumConverter.ToInteger.Invoke(Host.DictionaryAccessor.GetItem.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))))
                 newSize = Host.pt.col.Invoke(newSize, Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
                 newSize = Host.pt.Min.Invoke(newSize, Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetFieldsPanel.Invoke(Me)) - Host.ApiHandleSet.GetMinExtra.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)))
                 If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me)) <> newSize Then
@@ -107,39 +107,39 @@ Partial Public Class EspressoForm
             ' In design mode the back panes keep the sizes OnFormLoad gave them.
             If IsDesignMode = False Then
                 Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))
-                Host.ComponentServices.SuspendLayout.Invoke(Host.ContextAccessor.GetDataEditGrid.Invoke(Me))
+                Host.ComponentServices.SuspendLayout.Invoke(Host.ContextAccessor.GetFieldsGrid.Invoke(Me))
                 Host.ComponentServices.SuspendLayout.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))
-                Host.ComponentServices.SuspendLayout.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
+                Host.ComponentServices.SuspendLayout.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))
 
-                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), True)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me), True)
 
                 ' AddData1Splitter is a fraction of GetAddDataPanel's GetControlWidth, and AddData2Splitter is a fraction of what AddData1Splitter leaves.
                 ' Example: GetControlWidth 800 and 0.25 for AddData1Splitter give 200; 0.5 for AddData2Splitter of the remaining 600
                 ' gives 300. AddData1Splitter must be set first because AddData2Splitter's base reads AddData1Splitter's GetSplitPosition.
-                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))) * Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me))))), Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))
+                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetItem.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))) * Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me))))), Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))
                 If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)) <> newSize Then Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), newSize)
 
-                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))) * (Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))))), Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))
+                newSize = Host.pt.col.Invoke(CInt(Host.MathFunctions.dgh.Invoke(CSng(Host.pl.ToDouble.Invoke(Host.DictionaryAccessor.GetItem.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))) * (Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetAddDataPanel.Invoke(Me)) - Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))))), Host.ApiHandleSet.GetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))
                 If Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)) <> newSize Then Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), newSize)
 
             End If
         Catch ex As Exception
         Finally
-            ' Runs whether or not sizing threw. StaticVariableSplitter, VariableShapesSplitter and, outside design mode, AddData1Splitter, GetDataEditGrid, AddData2Splitter
-            ' and GetCardHoldersGrid, all passed to SuspendLayout in the Try, are passed to ResumeLayout here. IsDropHintShown drops
+            ' Runs whether or not sizing threw. StaticVariableSplitter, VariableShapesSplitter and, outside design mode, AddData1Splitter, GetFieldsGrid, AddData2Splitter
+            ' and GetRecordsGrid, all passed to SuspendLayout in the Try, are passed to ResumeLayout here. IsDropHintShown drops
             ' back to False so SavePaneSizes works again. An error here goes to
             ' Routines.ShowError.
             Try
                 Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.VariableShapesSplitter.Invoke(Me))
                 Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.StaticVariableSplitter.Invoke(Me))
-                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), frontVisible)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me), frontVisible)
                 If IsDesignMode = False Then
                     Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))
-                    Host.ComponentServices.ResumeLayout.Invoke(Host.ContextAccessor.GetDataEditGrid.Invoke(Me))
+                    Host.ComponentServices.ResumeLayout.Invoke(Host.ContextAccessor.GetFieldsGrid.Invoke(Me))
                     Host.ComponentServices.ResumeLayout.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))
                     Host.ComponentServices.InvalidateWithChildren.Invoke(Me)
-                    Host.ComponentServices.ResumeLayout.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
-                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), backVisible)
+                    Host.ComponentServices.ResumeLayout.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me), backVisible)
                 End If
                 Host.WindowHandleSet.ResumeLayout.Invoke(Me, True)
                 Host.WindowHandleSet.SetUseWaitCursor.Invoke(Me, False)
@@ -152,11 +152,11 @@ Partial Public Class EspressoForm
 
     ''' <summary>
     ''' Stores sizes under the same GetControlName keys RefreshPaneLayout reads. Nothing is saved while
-    ''' IsDropHintShown is set, in design mode, while loading, or unless GetCount gives 5, so sizes set
+    ''' IsDropHintShown is set, in design mode, while loading, or unless GetItemCount gives 5, so sizes set
     ''' by code here are never recorded.
     ''' </summary>
     Private Sub SavePaneSizes()
-        If Not IsDropHintShown AndAlso Not IsDesignMode AndAlso SeparatorSettings IsNot Nothing AndAlso Host.ApiHandleSet.GetCount.Invoke(SeparatorSettings) = 5 AndAlso Not _isLoading Then
+        If Not IsDropHintShown AndAlso Not IsDesignMode AndAlso SeparatorSettings IsNot Nothing AndAlso Host.ApiHandleSet.GetItemCount.Invoke(SeparatorSettings) = 5 AndAlso Not _isLoading Then
             ' These divisions are Double, so a zero container stores Infinity or NaN instead of
             ' throwing, and RefreshPaneLayout reads that back.
             Host.DictionaryWriter.SetValue.Invoke(SeparatorSettings, Host.ModuleHandleSet.GetControlName.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me)), CDbl(Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.DesignCardSplitter.Invoke(Me))) / CDbl(Host.ApiHandleSet.GetControlWidth.Invoke(Host.ClientAreaGetter.GetDesignCardPanel.Invoke(Me))))
@@ -177,7 +177,7 @@ Partial Public Class EspressoForm
 
     ''' <summary>
     ''' Toggles design mode on each call. Entering hides NewCardHolderButton, GetPrintViewBox, PrintButton, GetDeleteButton, GetAcquireButton and GetBrowseButton and gives
-    ''' AddData1Splitter the whole GetControlWidth of MainTabs; leaving puts back what entering recorded. IsDropHintShown stays
+    ''' AddData1Splitter the whole GetControlWidth of GetCardTabs; leaving puts back what entering recorded. IsDropHintShown stays
     ''' True in between so SavePaneSizes ignores the sizes set here.
     ''' </summary>
     Private Sub OnFormLoad(ByVal sender As Object, ByVal e As EventArgs)
@@ -195,26 +195,26 @@ Partial Public Class EspressoForm
 
             If IsDesignMode = False Then
 
-                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), True)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me), True)
 
                 ' AddData2Splitter's and AddData1Splitter's current GetSplitPosition go to SetTag here; the Else branch sets their GetSplitPosition from
-                ' GetControlTag through ToInt32.
+                ' GetTag through ToInteger.
                 Host.GridColumnsSetter.SetTag.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me)))
                 Host.GridColumnsSetter.SetTag.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.ApiHandleSet.GetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me)))
 
                 Host.GridRowRemover.SetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), 0)
                 Host.GridRowRemover.SetMinExtra.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), 0)
                 Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), 0)
-                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.ApiHandleSet.GetControlWidth.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me)))
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.ApiHandleSet.GetControlWidth.Invoke(Host.TabControlProvider.GetCardTabs.Invoke(Me)))
 
-                Host.ItemHandleSet.SetButtonText.Invoke(Host.ValueHandleSet.DataViewButton.Invoke(Me), Host.NativeIntFactory.bch.Invoke(713))
+                Host.ItemHandleSet.SetText.Invoke(Host.ValueHandleSet.DataViewButton.Invoke(Me), Host.NativeIntFactory.bch.Invoke(713))
 
                 IsDesignMode = True
 
                 Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.NewCardHolderButton.Invoke(Me), False)
                 Host.WindowHandleSet.SetControlVisible.Invoke(Host.GroupBoxProvider.GetPrintViewBox.Invoke(Me), False)
                 ' PrintButton's IsOwnVisible goes to SetTag before SetControlVisible gets False for it. Leaving design mode, SetControlVisible
-                ' gets ToBoolean of GetControlTag instead, and GetDeleteButton, GetAcquireButton and GetBrowseButton follow PrintButton's IsOwnVisible.
+                ' gets ToBoolean of GetTag instead, and GetDeleteButton, GetAcquireButton and GetBrowseButton follow PrintButton's IsOwnVisible.
                 Host.GridColumnsSetter.SetTag.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
                 Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), False)
 
@@ -226,24 +226,24 @@ Partial Public Class EspressoForm
 
                 ' AddData1Splitter and AddData2Splitter get their GetSplitPosition back before SetMinSize and SetMinExtra receive _savedX and
                 ' _pageIndex.
-                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.EnumConverter.ToInt32.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))))
-                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), Host.EnumConverter.ToInt32.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))))
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), Host.EnumConverter.ToInteger.Invoke(Host.EnumeratorCurrent.GetTag.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me))))
+                Host.GridRowRemover.SetSplitPosition.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), Host.EnumConverter.ToInteger.Invoke(Host.EnumeratorCurrent.GetTag.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me))))
 
                 Host.GridRowRemover.SetMinSize.Invoke(Host.ViewModelAccessor.AddData2Splitter.Invoke(Me), _savedX)
                 Host.GridRowRemover.SetMinExtra.Invoke(Host.ViewModelAccessor.AddData1Splitter.Invoke(Me), _pageIndex)
 
-                Host.ItemHandleSet.SetButtonText.Invoke(Host.ValueHandleSet.DataViewButton.Invoke(Me), Host.NativeIntFactory.bch.Invoke(339))
+                Host.ItemHandleSet.SetText.Invoke(Host.ValueHandleSet.DataViewButton.Invoke(Me), Host.NativeIntFactory.bch.Invoke(339))
 
                 IsDesignMode = False
 
                 Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.NewCardHolderButton.Invoke(Me), True)
                 Host.WindowHandleSet.SetControlVisible.Invoke(Host.GroupBoxProvider.GetPrintViewBox.Invoke(Me), True)
-                Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), Host.DateChecks.ToBoolean.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me))))
+                Host.WindowHandleSet.SetControlVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me), Host.DateChecks.ToBoolean.Invoke(Host.EnumeratorCurrent.GetTag.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me))))
                 Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetDeleteButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
                 Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetAcquireButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
                 Host.WindowHandleSet.SetObjectVisible.Invoke(Host.ControlRegistry.GetBrowseButton.Invoke(Me), Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.PrintButton.Invoke(Me)))
 
-                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), False)
+                Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me), False)
 
             End If
 
@@ -259,20 +259,20 @@ Partial Public Class EspressoForm
     End Sub
 
     ''' <summary>
-    ''' Positions GetFrontBackgroundBox and GetBackBackgroundBox only while MainTabs's GetSelectedTabIndex is 1. IsBackgroundDragging is set to True here
+    ''' Positions GetFrontBackgroundBox and GetBackBackgroundBox only while GetCardTabs's GetSelectedTabIndex is 1. IsBackgroundDragging is set to True here
     ''' and left that way.
     ''' </summary>
     Private Sub ArrangePanels()
         Try
             IsBackgroundDragging = True
 
-            If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me)) = 1 Then
+            If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.GetCardTabs.Invoke(Me)) = 1 Then
 
                 ' Map view with too little height splits GetDesignCenterPanel's GetHeight between both boxes, keeping 50
                 ' back. Example: GetHeight 350 and AcquireCount 200: 350 < 450, so SetHeight gets (350 - 50) \
                 ' 2 = 150 for each box, SetTop gets 10 for GetFrontBackgroundBox and 350 - 150 - 10 = 190 for GetBackBackgroundBox. \
                 ' truncates, so an odd remainder loses one pixel.
-                If Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap AndAlso Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) < AcquireCount + AcquireCount + 50 Then
+                If Host.ph.GetViewMode.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = ViewMode.ViewModeMap AndAlso Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) < AcquireCount + AcquireCount + 50 Then
                     Host.GridRowRemover.SetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), (Host.ApiHandleSet.GetHeight.Invoke(Host.ClientAreaGetter.GetDesignCenterPanel.Invoke(Me)) - 50) \ 2)
                     Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), 10)
 
@@ -289,19 +289,19 @@ Partial Public Class EspressoForm
 
                 ' Portrait map view ends GetBackBackgroundBox level with GetParent and places GetFrontBackgroundBox 25 above GetBackBackgroundBox. Every
                 ' other case ends GetFrontBackgroundBox level with AsControl and GetBackBackgroundBox level with GetParent.
-                If Host.LayoutModeProvider.GetCardOrientation.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = CardLayout.CardLayoutPortrait AndAlso Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap Then
-                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)))
+                If Host.LayoutModeProvider.GetCardLayout.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = CardLayout.CardLayoutPortrait AndAlso Host.ph.GetViewMode.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = ViewMode.ViewModeMap Then
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)))
                     Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)) - 25 - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)))
                 Else
-                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.AsControl.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.AsControl.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)))
-                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)))
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.AsControl.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.AsControl.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me)))
+                    Host.GridRowRemover.SetTop.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me), Host.ApiHandleSet.GetTop.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) + Host.ApiHandleSet.GetHeight.Invoke(Host.yp.GetParent.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) - Host.ApiHandleSet.GetHeight.Invoke(Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me)))
                 End If
 
                 ' AndAlso short-circuits, so ehk is never called on a Nothing GetCardBackground.
-                Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me).Visible = Host.ProcessHandleSet.IsVisible.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) AndAlso (Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeCardModify OrElse _
-                           Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) > 0)
-                Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me).Visible = Host.ProcessHandleSet.IsVisible.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) AndAlso (Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeCardExpress OrElse _
-                           Host.ph.GetViewMode.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me))) > 0)
+                Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me).Visible = Host.ProcessHandleSet.IsVisible.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) AndAlso (Host.ph.GetViewMode.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = ViewMode.ViewModeCardModify OrElse _
+                           Host.ph.GetViewMode.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) > 0)
+                Host.GroupBoxProvider.GetBackBackgroundBox.Invoke(Me).Visible = Host.ProcessHandleSet.IsVisible.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) AndAlso (Host.ph.GetViewMode.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = ViewMode.ViewModeCardExpress OrElse _
+                           Host.ph.GetViewMode.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) = ViewMode.ViewModeMap) AndAlso (Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me)) IsNot Nothing AndAlso Host.ApiHandleSet.ehk.Invoke(Host.ModuleHandleSet.GetCardBackground.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me))) > 0)
 
 
                 Host.ComponentServices.InvalidateControl.Invoke(Host.GroupBoxProvider.GetFrontBackgroundBox.Invoke(Me))
@@ -364,12 +364,12 @@ Partial Public Class EspressoForm
     Private Sub OnIdle(ByVal sender As Object, ByVal e As EventArgs)
         If Not IsBackSide AndAlso Not IsFrontSide AndAlso Not _isLoading AndAlso Not IsSplashShown Then
 
-            ' 1 maps to GetDesignCard and 2 to GetPrintCard, the same mapping WndProc uses to undo this.
-            Select Case Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me))
+            ' 1 maps to GetPrimaryCard and 2 to GetSecondaryCard, the same mapping WndProc uses to undo this.
+            Select Case Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.GetCardTabs.Invoke(Me))
                 Case 1
-                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), True)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me), True)
                 Case 2
-                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), True)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me), True)
             End Select
 
             IsBackSide = True
@@ -390,11 +390,11 @@ Partial Public Class EspressoForm
 
             IsBackSide = False
 
-            Select Case Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me))
+            Select Case Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.GetCardTabs.Invoke(Me))
                 Case 1
-                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetDesignCard.Invoke(Me), False)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrimaryCard.Invoke(Me), False)
                 Case 2
-                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetPrintCard.Invoke(Me), False)
+                    Host.WindowHandleSet.SetLayoutSuspended.Invoke(Host.CardLocator.GetSecondaryCard.Invoke(Me), False)
             End Select
 
             Host.ComponentServices.RefreshPaneLayout.Invoke(Me)
@@ -430,20 +430,20 @@ Partial Public Class EspressoForm
     End Sub
 
     ''' <summary>
-    ''' Active only while MainTabs's GetSelectedTabIndex is 2. F, F3 and A pass True to SetHandled; the other shortcuts do not.
+    ''' Active only while GetCardTabs's GetSelectedTabIndex is 2. F, F3 and A pass True to SetHandled; the other shortcuts do not.
     ''' </summary>
     Private Sub HandleShortcuts(ByVal sender As Object, ByVal e As KeyEventArgs)
-        If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.MainTabs.Invoke(Me)) = 2 Then
+        If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.GetCardTabs.Invoke(Me)) = 2 Then
 
             If Host.ou.GetKeyCode.Invoke(e) = Keys.F AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
-                Host.ProcessHandleSet.Focus.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))
+                Host.ProcessHandleSet.FocusControl.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))
 
                 Host.WindowHandleSet.SetHandled.Invoke(e, True)
 
             ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.F3 Then
-                Host.ProcessHandleSet.Focus.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))
+                Host.ProcessHandleSet.FocusControl.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))
 
-                If Host.ComparisonHelper.bel.Invoke(Host.ModuleHandleSet.GetControlText.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me)), Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetControlTag.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))), False) <> 0 Then
+                If Host.ComparisonHelper.bel.Invoke(Host.ModuleHandleSet.GetControlText.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me)), Host.ModuleHandleSet.ToText.Invoke(Host.EnumeratorCurrent.GetTag.Invoke(Host.acq.GetFindCardHolderBox.Invoke(Me))), False) <> 0 Then
                     Host.ComponentServices.ClickButton.Invoke(Host.ValueHandleSet.FindCardHolderButton.Invoke(Me))
                 End If
 
@@ -463,15 +463,15 @@ Partial Public Class EspressoForm
                 If Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.NewCardHolderButton.Invoke(Me)) Then Host.ComponentServices.ClickNewCardHolder.Invoke(Me)
 
             ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.D AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
-                If Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.DeleteCardHolderButton.Invoke(Me)) Then Host.ComponentServices.ClickDuplicate.Invoke(Me)
+                If Host.ProcessHandleSet.IsOwnVisible.Invoke(Host.ValueHandleSet.DeleteCardHolderButton.Invoke(Me)) Then Host.ComponentServices.CreateRecordFromCopy.Invoke(Me)
 
             ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.E AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
-                Host.ProcessHandleSet.Focus.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
+                Host.ProcessHandleSet.FocusControl.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))
 
             ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.T AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
-                Host.ProcessHandleSet.Focus.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me))
-                Host.ComponentServices.ClearSelectedRows.Invoke(Host.GridRowsAccessor2.GetGridSelectedRows.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me)))
-                Host.GridRowInserter.AddRow.Invoke(Host.GridRowsAccessor2.GetGridSelectedRows.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me)), Host.GridRowLocator.GetRowAt.Invoke(Host.GridRowsAccessor.GetGridDataRows.Invoke(Host.ContextAccessor.GetCardHoldersGrid.Invoke(Me)), 0))
+                Host.ProcessHandleSet.FocusControl.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))
+                Host.ComponentServices.ClearSelection.Invoke(Host.GridRowsAccessor2.GetSelectedRows.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me)))
+                Host.GridRowInserter.Add.Invoke(Host.GridRowsAccessor2.GetSelectedRows.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me)), Host.GridRowLocator.GetRow.Invoke(Host.GridRowsAccessor.GetDataRows.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me)), 0))
 
             ElseIf Host.ou.GetKeyCode.Invoke(e) = Keys.I AndAlso Host.ou.GetModifiers.Invoke(e) = Keys.Control Then
                 Host.ComponentServices.RunImportWizard.Invoke(Me)

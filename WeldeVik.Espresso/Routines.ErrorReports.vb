@@ -108,7 +108,7 @@ aExitIf:
     ''' over its children in order, or Nothing when none matches.
     ''' </summary>
     Public Function FindControlByName(ByVal parent As Control, ByVal name As String) As Control
-        If ComparisonHelper.bel.Invoke(ModuleHandleSet.ObjectToString.Invoke(EnumeratorCurrent.GetControlTag.Invoke(parent)), name, False) = 0 Then Return parent
+        If ComparisonHelper.bel.Invoke(ModuleHandleSet.ToText.Invoke(EnumeratorCurrent.GetTag.Invoke(parent)), name, False) = 0 Then Return parent
         Dim children As IEnumerator = Nothing
         Try
             children = Enumerables.GetEnumerator.Invoke(ContentAccessor.GetControls.Invoke(parent))
@@ -120,7 +120,7 @@ aExitIf:
         Finally
             ' Runs even when a match returns early from inside the loop.
             If TypeOf children Is IDisposable Then
-                ComponentServices.DisposeServer.Invoke(TryCast(children, IDisposable))
+                ComponentServices.DisposeObject.Invoke(TryCast(children, IDisposable))
             End If
         End Try
         Return Nothing
@@ -153,7 +153,7 @@ aExitIf:
                     Dim server As ActivationService.EspressoIDLicensingActivationServer
                     Dim sendError As Exception
                     Try
-                        ProgressDialog.ShowProgressPopup.Invoke(NativeIntFactory.bch.Invoke(2063), NativeIntFactory.bch.Invoke(2064), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
+                        ProgressDialog.ShowProgress.Invoke(NativeIntFactory.bch.Invoke(2063), NativeIntFactory.bch.Invoke(2064), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
                         server = New ActivationService.EspressoIDLicensingActivationServer
                         Try
                             ' Built with the stack trace and as top level, so the sent report
@@ -168,16 +168,16 @@ aExitIf:
                             ' The server object is disposed even when the call throws; the
                             ' outer Catch then logs the failure.
                             If server IsNot Nothing Then
-                                ComponentServices.DisposeServer.Invoke(server)
+                                ComponentServices.DisposeObject.Invoke(server)
                             End If
                         End Try
                     Catch sendError
                         ErrorLogger.bdj.Invoke(sendError)
                         NodeHandleSet.ClearError.Invoke()
                     Finally
-                        ' Runs whether or not sending succeeded, pairing with the ShowProgressPopup call at
+                        ' Runs whether or not sending succeeded, pairing with the ShowProgress call at
                         ' the start.
-                        StringChecks.CloseProgressPopup.Invoke("")
+                        StringChecks.CloseProgress.Invoke("")
                     End Try
                     Dim reportError As Exception
                     If MessageBoxes.MsgBoxDefault.Invoke(StringFormatter2.Concat.Invoke(NativeIntFactory.bch.Invoke(2065), AppEnvironment.ekg.Invoke, AppEnvironment.ekg.Invoke, NativeIntFactory.bch.Invoke(2066)), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, NativeIntFactory.bch.Invoke(2060)) = MsgBoxResult.Yes Then
@@ -197,7 +197,7 @@ aExitIf:
                     If DetailedErrors Then
                         ' StackFrame(1) is the frame that called ShowError, not ShowError
                         ' itself.
-                        caption = FilterBuilder.ConcatStrings.Invoke(AppEnvironment.ekc.Invoke(), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetFrameMethod.Invoke(New StackFrame(1))))
+                        caption = FilterBuilder.Concat.Invoke(AppEnvironment.ekc.Invoke(), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetFrameMethod.Invoke(New StackFrame(1))))
                         MessageBoxes.MsgBoxDefault.Invoke(BuildErrorReport(ex, True), MsgBoxStyle.Exclamation, caption)
                     Else
                         caption = AppEnvironment.ekc.Invoke()
@@ -209,7 +209,7 @@ aExitIf:
         Else
             Dim caption As String = AppEnvironment.ekc.Invoke()
             Dim report As String = BuildErrorReport(ex, DetailedErrors)
-            If DetailedErrors Then caption = FilterBuilder.ConcatStrings.Invoke(caption, NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetFrameMethod.Invoke(New StackFrame(1))))
+            If DetailedErrors Then caption = FilterBuilder.Concat.Invoke(caption, NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetFrameMethod.Invoke(New StackFrame(1))))
             ErrorReporter2.TraceErrorFormat.Invoke(NativeIntFactory.bch.Invoke(2068), New Object() {caption, report})
             MessageBoxes.MsgBoxDefault.Invoke(report, MsgBoxStyle.Exclamation, caption)
         End If
@@ -223,7 +223,7 @@ aExitIf:
         Try
             Dim indent As String = NativeIntFactory.bch.Invoke(2069)
             Dim builder As New StringBuilder
-            gp.bll.Invoke(builder, ModuleHandleSet.ObjectToString.Invoke(PromptFactory.ChooseValue.Invoke(nested, indent, "")))
+            gp.bll.Invoke(builder, ModuleHandleSet.ToText.Invoke(PromptFactory.ChooseValue.Invoke(nested, indent, "")))
             If Not ComparisonHelper.bel.Invoke(ModuleHandleSet.GetExceptionSource.Invoke(ex), Nothing, False) = 0 AndAlso ApiHandleSet.ehk.Invoke(ModuleHandleSet.GetExceptionSource.Invoke(ex)) > 0 Then
                 gp.bll.Invoke(builder, ModuleHandleSet.GetExceptionSource.Invoke(ex))
                 gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(222))
@@ -240,13 +240,13 @@ aExitIf:
                 gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
             End If
             Dim properties As Hashtable = Host.ms.GetExceptionProperties.Invoke(ex)
-            If ApiHandleSet.GetCount.Invoke(properties) > 0 Then
+            If ApiHandleSet.GetItemCount.Invoke(properties) > 0 Then
                 Dim entries As IDictionaryEnumerator = mr.GetEnumerator.Invoke(properties)
                 While ProcessHandleSet.MoveNext.Invoke(entries)
-                    gp.bll.Invoke(builder, ModuleHandleSet.ObjectToString.Invoke(EnumeratorCurrent.GetEntryKey.Invoke(entries)))
+                    gp.bll.Invoke(builder, ModuleHandleSet.ToText.Invoke(EnumeratorCurrent.GetEntryKey.Invoke(entries)))
                     If EnumeratorCurrent.GetEntryValue.Invoke(entries) IsNot Nothing Then
                         gp.bll.Invoke(builder, NativeIntFactory.bch.Invoke(1152))
-                        gp.bll.Invoke(builder, ModuleHandleSet.ObjectToString.Invoke(EnumeratorCurrent.GetEntryValue.Invoke(entries)))
+                        gp.bll.Invoke(builder, ModuleHandleSet.ToText.Invoke(EnumeratorCurrent.GetEntryValue.Invoke(entries)))
                     End If
                     gp.bll.Invoke(builder, AppEnvironment.ekg.Invoke())
                 End While
@@ -318,7 +318,7 @@ aExitIf:
     Private Function GetExceptionSummary(ByVal ex As Exception) As String
         Try
             If Not nv.GetTargetSite.Invoke(ex) Is Nothing Then
-                Return ArrayConverter.bhx.Invoke(New String() {NativeIntFactory.bch.Invoke(744), ModuleHandleSet.ConvertToString.Invoke(cw.GetAssemblyName.Invoke(adr.GetAssembly.Invoke(TypeNameProvider.GetDeclaringType.Invoke(nv.GetTargetSite.Invoke(ex))))), NativeIntFactory.bch.Invoke(745), ModuleHandleSet.GetMemberName.Invoke(TypeNameProvider.GetDeclaringType.Invoke(nv.GetTargetSite.Invoke(ex))), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetTargetSite.Invoke(ex)), NativeIntFactory.bch.Invoke(2075)})
+                Return ArrayConverter.bhx.Invoke(New String() {NativeIntFactory.bch.Invoke(744), ModuleHandleSet.ToText.Invoke(cw.GetAssemblyName.Invoke(adr.GetAssembly.Invoke(TypeNameProvider.GetDeclaringType.Invoke(nv.GetTargetSite.Invoke(ex))))), NativeIntFactory.bch.Invoke(745), ModuleHandleSet.GetMemberName.Invoke(TypeNameProvider.GetDeclaringType.Invoke(nv.GetTargetSite.Invoke(ex))), NativeIntFactory.bch.Invoke(2067), ModuleHandleSet.GetMemberName.Invoke(nv.GetTargetSite.Invoke(ex)), NativeIntFactory.bch.Invoke(2075)})
             End If
         Catch
             GetExceptionSummary = ""
@@ -334,7 +334,7 @@ aExitIf:
         Dim properties As New Hashtable
         For Each prop As System.Reflection.PropertyInfo In mp.GetProperties.Invoke(TypeNameProvider.GetExceptionType.Invoke(ex))
             Dim baseType As Type = ResourceLocator.eca.Invoke(GetType(Exception).TypeHandle)
-            If mo.GetProperty.Invoke(baseType, ModuleHandleSet.GetMemberName.Invoke(prop)) Is Nothing Then DictionaryWriter.AddEntry.Invoke(properties, ModuleHandleSet.GetMemberName.Invoke(prop), mj.GetPropertyValue.Invoke(prop, ex, Nothing))
+            If mo.GetProperty.Invoke(baseType, ModuleHandleSet.GetMemberName.Invoke(prop)) Is Nothing Then DictionaryWriter.Add.Invoke(properties, ModuleHandleSet.GetMemberName.Invoke(prop), mj.GetPropertyValue.Invoke(prop, ex, Nothing))
         Next prop
         Return properties
     End Function
@@ -360,7 +360,7 @@ aExitIf:
         Dim reportForm As New ReportBug
         mh.SetReportType.Invoke(reportForm, reportType)
         If hideOptions Then WindowHandleSet.SetControlVisible.Invoke(GroupBoxProvider.GetFirstGroupBox.Invoke(reportForm), False)
-        If DialogShowers.ShowOwnedDialog.Invoke(reportForm, owner) = DialogResult.OK Then mf.SendReport.Invoke(ua.GetReportType.Invoke(reportForm), ModuleHandleSet.GetSenderName.Invoke(reportForm), ModuleHandleSet.GetSenderEmail.Invoke(reportForm), ModuleHandleSet.GetSenderCompany.Invoke(reportForm), ModuleHandleSet.GetSenderPhone.Invoke(reportForm), ModuleHandleSet.GetSubject.Invoke(reportForm), ModuleHandleSet.GetReportMessage.Invoke(reportForm), extraInfo)
+        If DialogShowers.ShowDialog.Invoke(reportForm, owner) = DialogResult.OK Then mf.SendReport.Invoke(ua.GetReportType.Invoke(reportForm), ModuleHandleSet.GetSenderName.Invoke(reportForm), ModuleHandleSet.GetSenderEmail.Invoke(reportForm), ModuleHandleSet.GetSenderCompany.Invoke(reportForm), ModuleHandleSet.GetSenderPhone.Invoke(reportForm), ModuleHandleSet.GetSubject.Invoke(reportForm), ModuleHandleSet.GetReportMessage.Invoke(reportForm), extraInfo)
         ComponentServices.CloseForm.Invoke(reportForm)
         ComponentServices.aqd.Invoke(reportForm)
     End Function
@@ -373,7 +373,7 @@ aExitIf:
     ByVal subject As String, ByVal message As String, ByVal extraInfo As String)
         Try
             Dim isSuggestion As Boolean
-            ProgressDialog.ShowProgressPopup.Invoke(NativeIntFactory.bch.Invoke(2076), NativeIntFactory.bch.Invoke(2077), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
+            ProgressDialog.ShowProgress.Invoke(NativeIntFactory.bch.Invoke(2076), NativeIntFactory.bch.Invoke(2077), 0, PopupProgress.ProgressMode.Marquee, False, Nothing)
             Select Case reportType
                 ' Only FeatureSuggestion is flagged; every other type, bug reports included,
                 ' sends False.
@@ -402,14 +402,14 @@ aExitIf:
                 End If
             Finally
                 If Not server Is Nothing Then
-                    ComponentServices.DisposeServer.Invoke(server)
+                    ComponentServices.DisposeObject.Invoke(server)
                 End If
             End Try
         Catch sendError As Exception
             ErrorLogger.bdj.Invoke(sendError)
             NodeHandleSet.ClearError.Invoke()
         Finally
-            StringChecks.CloseProgressPopup.Invoke("")
+            StringChecks.CloseProgress.Invoke("")
         End Try
     End Sub
 
@@ -464,8 +464,8 @@ aExitIf:
         Static LocalCache As New Hashtable
         ' -1 is never a column index, so the first sort of a list always counts as a new
         ' column and starts ascending.
-        If Not HashtableAccessor.HasKey.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list)) Then DictionaryWriter.AddEntry.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list), -1)
-        Dim previousColumn As Int32 = EnumConverter.ToInt32.Invoke(DictionaryAccessor.GetValue.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list)))
+        If Not HashtableAccessor.ContainsKey.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list)) Then DictionaryWriter.Add.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list), -1)
+        Dim previousColumn As Int32 = EnumConverter.ToInteger.Invoke(DictionaryAccessor.GetItem.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list)))
         ' Stored before the order check, so the next call compares against this column even
         ' when keepOrder is True.
         DictionaryWriter.SetValue.Invoke(LocalCache, ModuleHandleSet.GetControlName.Invoke(list), column)

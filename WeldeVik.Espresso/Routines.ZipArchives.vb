@@ -72,7 +72,7 @@ Partial Friend Module Routines
             ' The progress handler may leave its popup open if extraction stopped early or
             ' threw. Close it and reset the flag so the next operation starts a new popup.
             If IsInitialized Then
-                Host.StringChecks.CloseProgressPopup.Invoke("")
+                Host.StringChecks.CloseProgress.Invoke("")
                 IsInitialized = False
             End If
             ' Cleared so a later event does not parent dialogs to the form of a finished
@@ -105,7 +105,7 @@ Partial Friend Module Routines
                 If files.Length <> Host.nx.GetFiles.Invoke(folder, True, New Object() {}).Length Then
                     Return False
                 End If
-                progressShown = Host.ProgressDialog.ShowProgressPopup.Invoke(Host.NativeIntFactory.bch.Invoke(2031), Host.NativeIntFactory.bch.Invoke(2032), files.Length, PopupProgress.ProgressMode.Normal, True, ActiveForm)
+                progressShown = Host.ProgressDialog.ShowProgress.Invoke(Host.NativeIntFactory.bch.Invoke(2031), Host.NativeIntFactory.bch.Invoke(2032), files.Length, PopupProgress.ProgressMode.Normal, True, ActiveForm)
                 Dim total As Integer = files.Length
                 Dim stepSize As Integer
                 ' Sets the update interval: every 2nd item below 100 entries, every 5th below
@@ -126,7 +126,7 @@ Partial Friend Module Routines
                         If count Mod stepSize = 0 OrElse count = files.Length Then
                             ' A cancel in the popup leaves the loop at once, and the function
                             ' still returns True.
-                            If Not Host.ProgressCanceller.ReportProgress.Invoke(count, "") Then
+                            If Not Host.ProgressCanceller.UpdateProgress.Invoke(count, "") Then
                                 Return True
                             End If
                         End If
@@ -146,7 +146,7 @@ Partial Friend Module Routines
             End Try
         Finally
             If progressShown Then
-                Host.StringChecks.CloseProgressPopup.Invoke("")
+                Host.StringChecks.CloseProgress.Invoke("")
                 progressShown = False
             End If
             ActiveForm = Nothing
@@ -162,7 +162,7 @@ Partial Friend Module Routines
         Host.ErrorReporter.ayc.Invoke(Host.NativeIntFactory.bch.Invoke(2013))
         Try
             Try
-                If Not Host.StringChecks.FileExists.Invoke(archivePath) Then
+                If Not Host.StringChecks.PathExists.Invoke(archivePath) Then
                     Return False
                 End If
                 zipFile = New DiskFile(archivePath)
@@ -200,7 +200,7 @@ Partial Friend Module Routines
                     fileStream = New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
                     ' New Byte(2) gives three bytes, but only the first two are compared.
                     Dim header As Byte() = New Byte(2) {}
-                    Host.StreamReader2.ReadBytes.Invoke(fileStream, header, 0, 3)
+                    Host.StreamReader2.Read.Invoke(fileStream, header, 0, 3)
                     If Host.no.cgi.Invoke(header(0)) <> "P"c OrElse Host.no.cgi.Invoke(header(1)) <> "K"c Then
                         Return False
                     End If
@@ -301,7 +301,7 @@ Partial Friend Module Routines
         ' IsInitialized is False. If the popup fails to open, the next event tries again.
         Static StaticInitCount As Integer
         If Not IsInitialized Then
-            IsInitialized = Host.ProgressDialog.ShowProgressPopup.Invoke(Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034)), Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)), PopupProgress.ProgressMode.Normal, True, ActiveForm)
+            IsInitialized = Host.ProgressDialog.ShowProgress.Invoke(Host.ModuleHandleSet.ToText.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.ToText.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034)), Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)), PopupProgress.ProgressMode.Normal, True, ActiveForm)
             Dim total As Long = Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e))
             ' The thresholds here are 200 and 500, not the 100 and 500 used in CopyZipEntries.
             If total < 200L Then
@@ -315,10 +315,10 @@ Partial Friend Module Routines
             ' Current is zero-based, so total - 1 is the last item and is always shown. The
             ' popup receives current + 1.
             If Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) Mod StaticInitCount = 0L OrElse Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) = Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)) - 1L Then
-                If Not Host.ProgressCanceller.ReportProgress.Invoke(Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) + 1L, "") Then
+                If Not Host.ProgressCanceller.UpdateProgress.Invoke(Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) + 1L, "") Then
                     ' Yes ends the operation; No resumes it after the cancel.
-                    If Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.bch.Invoke(2035), MsgBoxStyle.YesNo, Host.FilterBuilder.ConcatStrings.Invoke(Host.NativeIntFactory.bch.Invoke(2036), Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034))) = MsgBoxResult.Yes Then
-                        Host.StringChecks.CloseProgressPopup.Invoke("")
+                    If Host.MessageBoxes.MsgBoxDefault.Invoke(Host.NativeIntFactory.bch.Invoke(2035), MsgBoxStyle.YesNo, Host.FilterBuilder.Concat.Invoke(Host.NativeIntFactory.bch.Invoke(2036), Host.ModuleHandleSet.ToText.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2034))) = MsgBoxResult.Yes Then
+                        Host.StringChecks.CloseProgress.Invoke("")
                         IsInitialized = False
                         ' The popup is closed and the flag reset before throwing. This way the
                         ' Finally in ExtractArchive does not close it a second time, and its
@@ -329,7 +329,7 @@ Partial Friend Module Routines
                 End If
             End If
         ElseIf Host.StreamInfo.GetProgressCurrent.Invoke(Host.nl.GetAllItems.Invoke(e)) = Host.StreamInfo.GetProgressTotal.Invoke(Host.nl.GetAllItems.Invoke(e)) Then
-            Host.StringChecks.CloseProgressPopup.Invoke("")
+            Host.StringChecks.CloseProgress.Invoke("")
             IsInitialized = False
         End If
     End Sub
@@ -360,13 +360,13 @@ Partial Friend Module Routines
             parts(12) = Host.AppEnvironment.ekg.Invoke()
             parts(13) = Host.NativeIntFactory.bch.Invoke(2044)
             parts(14) = Host.ModuleHandleSet.GetItemFullName.Invoke(Host.nh.GetCurrentItem.Invoke(e))
-            Select Case Host.MessageBoxes.MsgBoxDefault.Invoke(Host.ArrayConverter.bhx.Invoke(parts), MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question, Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.ObjectToString.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2045)))
+            Select Case Host.MessageBoxes.MsgBoxDefault.Invoke(Host.ArrayConverter.bhx.Invoke(parts), MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question, Host.StringOps.bhu.Invoke(Host.ModuleHandleSet.ToText.Invoke(Host.EnumeratorCurrent.GetUserData.Invoke(e)), Host.NativeIntFactory.bch.Invoke(2045)))
                 Case MsgBoxResult.Abort
                     ' Abort also closes an open progress popup, since no later progress event
                     ' will do it.
                     Host.nk.SetAction.Invoke(e, ItemExceptionAction.Abort)
                     If IsInitialized Then
-                        Host.StringChecks.CloseProgressPopup.Invoke("")
+                        Host.StringChecks.CloseProgress.Invoke("")
                         IsInitialized = False
                     End If
                 Case MsgBoxResult.Retry
@@ -443,7 +443,7 @@ Partial Friend Module Routines
                 End If
                 disk = New ManagementObject(Host.afe.Format.Invoke(Host.NativeIntFactory.bch.Invoke(2048), path))
                 Host.ComponentServices.LoadManagementObject.Invoke(disk)
-                Return Long.Parse(Host.ModuleHandleSet.ObjectToString.Invoke(Host.CellValueReader.ReadProperty.Invoke(disk, Host.NativeIntFactory.bch.Invoke(2049))))
+                Return Long.Parse(Host.ModuleHandleSet.ToText.Invoke(Host.CellValueReader.ReadProperty.Invoke(disk, Host.NativeIntFactory.bch.Invoke(2049))))
             Catch ex As Exception
                 If Host.gb.GetPlatform.Invoke(Host.ProductInfo.GetOSVersion.Invoke()) = PlatformID.Win32Windows Then
                     Return Long.MaxValue

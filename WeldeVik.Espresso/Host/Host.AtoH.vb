@@ -22,7 +22,6 @@ Namespace Host
         Public Shared ReadOnly GetLength As Func(Of String, Integer) = Function(s) Len(s)
         Public Shared ReadOnly ehk As Func(Of String, Integer) = Function(s) Len(s)
         Public Shared ReadOnly GetItemCount As Func(Of ICollection, Integer) = Function(c) c.Count
-        Public Shared ReadOnly GetCount As Func(Of ICollection, Integer) = Function(c) c.Count
         Public Shared ReadOnly GetRowCount As Func(Of ICollection, Integer) = Function(r) r.Count
         Public Shared ReadOnly GetRowIndex As Func(Of Xceed.Grid.DataRow, Integer) = Function(r) r.Index
         Public Shared ReadOnly GetWidth As Func(Of Xceed.Grid.Column, Integer) = Function(c) c.Width
@@ -98,8 +97,6 @@ Namespace Host
     Friend NotInheritable Class CardLocator
         Public Shared ReadOnly GetPrimaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
         Public Shared ReadOnly GetSecondaryCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
-        Public Shared ReadOnly GetDesignCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
-        Public Shared ReadOnly GetPrintCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
         Public Shared ReadOnly GetFrontCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcDesign
         Public Shared ReadOnly GetBackCard As Func(Of EspressoForm, CardCtl) = Function(f) f.CcPrint
     End Class
@@ -181,7 +178,6 @@ Namespace Host
         Public Shared ReadOnly SaveLicenseFile As Action(Of Xheo.Licensing.ExtendedLicensePack) = Sub(p) p.Save()
         Public Shared ReadOnly MarkFormChanged As Action(Of EspressoForm) = Sub(f) f.HasUnsavedChanges = True
         Public Shared ReadOnly ResetForm As Action(Of EspressoForm) = Sub(f) f.ClearEditors()
-        Public Shared ReadOnly DisposeServer As Action(Of IDisposable) = Sub(o) o.Dispose()
         Public Shared ReadOnly SuspendLayout As Action(Of Control) = Sub(c) c.SuspendLayout()
         Public Shared ReadOnly CloseForm As Action(Of Form) = Sub(f) f.Close()
         Public Shared ReadOnly aqd As Action(Of IDisposable) = Sub(o) o.Dispose()
@@ -196,8 +192,6 @@ Namespace Host
         Public Shared ReadOnly SelectAllRecords As Action(Of EspressoForm) = Sub(f) f.GrdAllCardHolders.DataRows.Cast(Of Object)().ToList().ForEach(Sub(r) f.GrdAllCardHolders.SelectedRows.Add(r))
         Public Shared ReadOnly ClickPrint As Action(Of EspressoForm) = Sub(f) f.BtnPrint.PerformClick()
         Public Shared ReadOnly ClickNewCardHolder As Action(Of EspressoForm) = Sub(f) f.BtnNewCardHolder.PerformClick()
-        Public Shared ReadOnly ClickDuplicate As Action(Of EspressoForm) = Sub(f) f.BtnDuplicate.PerformClick()
-        Public Shared ReadOnly ClearSelectedRows As Action(Of IList) = Sub(l) l.Clear()
         Public Shared ReadOnly RunImportWizard As Action(Of EspressoForm) = Sub(f) f.RunImportWizard()
         Public Shared ReadOnly SortListView As Action(Of ListView) = Sub(l) l.Sort()
         Public Shared ReadOnly avj As Action(Of Stream) = Sub(s) s.Flush()
@@ -256,8 +250,6 @@ Namespace Host
     Friend NotInheritable Class ContextAccessor
         Public Shared ReadOnly GetFieldsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
         Public Shared ReadOnly GetRecordsGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
-        Public Shared ReadOnly GetCardHoldersGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
-        Public Shared ReadOnly GetDataEditGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdDataEdit
         Public Shared ReadOnly GetGrid As Func(Of EspressoForm, Xceed.Grid.GridControl) = Function(f) f.GrdAllCardHolders
     End Class
 
@@ -340,18 +332,15 @@ Namespace Host
 
     Friend NotInheritable Class DialogShowers
         Public Shared ReadOnly ShowDialog As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
-        Public Shared ReadOnly ShowOwnedDialog As Func(Of Form, IWin32Window, DialogResult) = Function(f, o) f.ShowDialog(o)
         Public Shared ReadOnly ShowModal As Action(Of Form, IWin32Window) = Sub(f, o) f.ShowDialog(o)
     End Class
 
     Friend NotInheritable Class DictionaryAccessor
         Public Shared ReadOnly GetItem As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
-        Public Shared ReadOnly GetValue As Func(Of Hashtable, Object, Object) = Function(h, k) h(k)
     End Class
 
     Friend NotInheritable Class DictionaryWriter
         Public Shared ReadOnly Add As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
-        Public Shared ReadOnly AddEntry As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h.Add(k, v)
         Public Shared ReadOnly SetValue As Action(Of Hashtable, Object, Object) = Sub(h, k, v) h(k) = v
     End Class
 
@@ -370,7 +359,6 @@ Namespace Host
 
     Friend NotInheritable Class EnumConverter
         Public Shared ReadOnly ToInteger As Func(Of Object, Integer) = Function(o) CInt(o)
-        Public Shared ReadOnly ToInt32 As Func(Of Object, Integer) = Function(o) CInt(o)
     End Class
 
     Friend NotInheritable Class Enumerables
@@ -380,7 +368,6 @@ Namespace Host
     Friend NotInheritable Class EnumeratorCurrent
         Public Shared ReadOnly GetCellValue As Func(Of Xceed.Grid.Cell, Object) = Function(c) c.Value
         Public Shared ReadOnly GetTag As Func(Of Control, Object) = Function(c) c.Tag
-        Public Shared ReadOnly GetControlTag As Func(Of Control, Object) = Function(c) c.Tag
         Public Shared ReadOnly GetCurrentControl As Func(Of IEnumerator, Control) = Function(e) CType(e.Current, Control)
         Public Shared ReadOnly GetUserData As Func(Of Xceed.FileSystem.FileSystemEventArgs, Object) = Function(e) e.UserData
         Public Shared ReadOnly GetEntryKey As Func(Of IDictionaryEnumerator, Object) = Function(e) e.Key
@@ -457,7 +444,6 @@ Namespace Host
 
     Friend NotInheritable Class FilterBuilder
         Public Shared ReadOnly Concat As Func(Of String, String, String, String) = AddressOf String.Concat
-        Public Shared ReadOnly ConcatStrings As Func(Of String, String, String, String) = AddressOf String.Concat
     End Class
 
     Friend NotInheritable Class FolderOps
@@ -512,12 +498,10 @@ Namespace Host
 
     Friend NotInheritable Class GridRowInserter
         Public Shared ReadOnly Add As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
-        Public Shared ReadOnly AddRow As Action(Of IList, Xceed.Grid.DataRow) = Sub(l, r) l.Add(r)
     End Class
 
     Friend NotInheritable Class GridRowLocator
         Public Shared ReadOnly GetRow As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
-        Public Shared ReadOnly GetRowAt As Func(Of IList, Integer, Xceed.Grid.DataRow) = Function(l, i) CType(l(i), Xceed.Grid.DataRow)
     End Class
 
     Friend NotInheritable Class GridRowRemover
@@ -534,13 +518,11 @@ Namespace Host
 
     Friend NotInheritable Class GridRowsAccessor
         Public Shared ReadOnly GetDataRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
-        Public Shared ReadOnly GetGridDataRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
         Public Shared ReadOnly GetRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.DataRows
     End Class
 
     Friend NotInheritable Class GridRowsAccessor2
         Public Shared ReadOnly GetSelectedRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
-        Public Shared ReadOnly GetGridSelectedRows As Func(Of Xceed.Grid.GridControl, IList) = Function(g) g.SelectedRows
     End Class
 
     Friend NotInheritable Class GridStyleApplier
@@ -562,7 +544,6 @@ Namespace Host
 
     Friend NotInheritable Class HashtableAccessor
         Public Shared ReadOnly ContainsKey As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
-        Public Shared ReadOnly HasKey As Func(Of Hashtable, Object, Boolean) = Function(h, k) h.ContainsKey(k)
         Public Shared ReadOnly ListContains As Func(Of ArrayList, Object, Boolean) = Function(l, o) l.Contains(o)
     End Class
 

@@ -31,7 +31,6 @@ Namespace Host
         Public Shared ReadOnly SetMenuText As Action(Of MenuItem, String) = Sub(m, s) m.Text = s
         Public Shared ReadOnly SetStatusText As Action(Of Control, String) = Sub(c, s) c.Text = s
         Public Shared ReadOnly SetText As Action(Of Control, String) = Sub(c, s) c.Text = s
-        Public Shared ReadOnly SetButtonText As Action(Of Control, String) = Sub(c, s) c.Text = s
         Public Shared ReadOnly SetToolTip As Action(Of Control, String) = Sub(c, s) DirectCast(c.FindForm(), EspressoForm).TtMain.SetToolTip(c, s)
         Public Shared ReadOnly SetValue As Action(Of CardCtl, Object) = Sub(c, v) c.DataSource = v
         Public Shared ReadOnly SetCardName As Action(Of CardCtl, String) = Sub(c, s) c.CardName = s
@@ -63,7 +62,6 @@ Namespace Host
     Friend NotInheritable Class LayoutModeProvider
         Public Shared ReadOnly GetCardLayout As Func(Of CardCtl, CardLayout) = Function(c) c.CardLayout
         Public Shared ReadOnly GetLayout As Func(Of AddTemplate, CardLayout) = Function(d) d.CardLayout
-        Public Shared ReadOnly GetCardOrientation As Func(Of CardCtl, CardLayout) = Function(c) c.CardLayout
     End Class
 
     Friend NotInheritable Class LicenseKeys
@@ -154,9 +152,7 @@ Namespace Host
         Public Shared ReadOnly GetPhotoList As Func(Of CardCtl, WeldeVik.Drawing.IsiDraw.IsiObjectCollection) = Function(c) c.Fields
         Public Shared ReadOnly NormalizeText As Func(Of String, String) = Function(s) s.Replace("&", "").Trim()
         Public Shared ReadOnly ToText As Func(Of Object, String) = AddressOf Convert.ToString
-        Public Shared ReadOnly ObjectToString As Func(Of Object, String) = AddressOf Convert.ToString
         Public Shared ReadOnly bme As Func(Of Object, String) = AddressOf Convert.ToString
-        Public Shared ReadOnly ConvertToString As Func(Of Object, String) = AddressOf Convert.ToString
         Public Shared ReadOnly bmb As Func(Of String, String) = Function(s) s.ToLower()
         Public Shared ReadOnly bno As Func(Of String, String) = Function(s) s.ToUpper()
         Public Shared ReadOnly bmn As Func(Of String, String) = Function(s) s.Trim()
@@ -217,7 +213,6 @@ Namespace Host
 
     Friend NotInheritable Class ProcessHandleSet
         Public Shared ReadOnly FocusControl As Func(Of Control, Boolean) = Function(c) c.Focus()
-        Public Shared ReadOnly Focus As Func(Of Control, Boolean) = Function(c) c.Focus()
         Public Shared ReadOnly IsChecked As Func(Of MenuCommand, Boolean) = Function(m) m.Checked
         Public Shared ReadOnly IsEnabled As Func(Of Control, Boolean) = Function(c) c.Enabled
         Public Shared ReadOnly IsTemplateLoaded As Func(Of CardCtl, Boolean) = Function(c) Not String.IsNullOrEmpty(c.FileName)
@@ -244,12 +239,10 @@ Namespace Host
 
     Friend NotInheritable Class ProgressCanceller
         Public Shared ReadOnly UpdateProgress As Func(Of Integer, String, Boolean) = Function(n, s) PopupProgress.UpdateProgress(n, s)
-        Public Shared ReadOnly ReportProgress As Func(Of Integer, String, Boolean) = Function(n, s) PopupProgress.UpdateProgress(n, s)
     End Class
 
     Friend NotInheritable Class ProgressDialog
         Public Shared ReadOnly ShowProgress As Func(Of String, String, Integer, PopupProgress.ProgressMode, Boolean, Form, Boolean) = AddressOf PopupProgress.ShowProgress
-        Public Shared ReadOnly ShowProgressPopup As Func(Of String, String, Integer, PopupProgress.ProgressMode, Boolean, Form, Boolean) = AddressOf PopupProgress.ShowProgress
     End Class
 
     Friend NotInheritable Class PromptFactory
@@ -320,16 +313,13 @@ Namespace Host
 
     Friend NotInheritable Class StreamReader2
         Public Shared ReadOnly Read As Func(Of Stream, Byte(), Integer, Integer, Integer) = Function(s, b, o, n) s.Read(b, o, n)
-        Public Shared ReadOnly ReadBytes As Func(Of Stream, Byte(), Integer, Integer, Integer) = Function(s, b, o, n) s.Read(b, o, n)
     End Class
 
     Friend NotInheritable Class StringChecks
         Public Shared ReadOnly CloseProgress As Action(Of String) = AddressOf PopupProgress.CloseProgress
-        Public Shared ReadOnly CloseProgressPopup As Action(Of String) = AddressOf PopupProgress.CloseProgress
         Public Shared ReadOnly IsLicenseFile As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly PathExists As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly bvf As Func(Of String, Boolean) = AddressOf File.Exists
-        Public Shared ReadOnly FileExists As Func(Of String, Boolean) = AddressOf File.Exists
         Public Shared ReadOnly DirectoryExists As Func(Of String, Boolean) = AddressOf Directory.Exists
         Public Shared ReadOnly bvj As Func(Of String, Boolean) = Function(p) Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(p)))
         Public Shared ReadOnly IsNullOrEmpty As Func(Of String, Boolean) = AddressOf String.IsNullOrEmpty
@@ -377,7 +367,6 @@ Namespace Host
 
     Friend NotInheritable Class TabControlProvider
         Public Shared ReadOnly GetCardTabs As Func(Of EspressoForm, Crownwood.Magic.Controls.TabControl) = Function(f) f.TabMain
-        Public Shared ReadOnly MainTabs As Func(Of EspressoForm, Crownwood.Magic.Controls.TabControl) = Function(f) f.TabMain
     End Class
 
     Friend NotInheritable Class TemplateDialogControls
