@@ -273,7 +273,7 @@ Public Class DesignPageTests
                          Try
                              f.CboDesignTemplate.SelectedIndex = 0
                          Catch ex As NullReferenceException
-                             ' After the layout load, RebuildColumns stops on the data set that no data file has filled (22.vb:359).
+                             ' After the layout load, RebuildColumns stops on the data set that no data file has filled (EspressoForm.TemplateManagement.vb:359).
                          End Try
                          Application.DoEvents()
                          Dim back As CardCtl = f.CcDesign.BackSide
