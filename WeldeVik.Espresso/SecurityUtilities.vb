@@ -25,8 +25,8 @@ Public Class SecurityUtilities
     Friend Const SUB_OBJECTS_ONLY_INHERIT As Integer = 1
 
     <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Auto)> _
-    Public Shared Function BuildExplicitAccessWithName(ByRef pExplicitAccess As EXPLICIT_ACCESS, ByVal pTrusteeName As String, ByVal AccessPermissions As Integer, ByVal AccessMode As Integer, ByVal Inheritance As Integer) As Object
-    End Function
+    Public Shared Sub BuildExplicitAccessWithName(ByRef pExplicitAccess As EXPLICIT_ACCESS, ByVal pTrusteeName As String, ByVal AccessPermissions As Integer, ByVal AccessMode As Integer, ByVal Inheritance As Integer)
+    End Sub
     <DllImport("advapi32.dll", EntryPoint:="SetEntriesInAclW", SetLastError:=True, CharSet:=CharSet.Auto)> _
     Private Shared Function SetEntriesInAcl(ByVal cCountOfExplicitEntries As Integer, ByRef pListOfExplicitEntries As EXPLICIT_ACCESS, ByVal OldAcl As IntPtr, ByRef NewAcl As IntPtr) As Integer
 
@@ -48,7 +48,7 @@ Public Class SecurityUtilities
     ''' The field order must match the native layout, because BuildExplicitAccessWithName fills
     ''' this structure in place.
     ''' </summary>
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto, Pack:=4)> _
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> _
     Public Structure TRUSTEE
         Public pMultipleTrustee As System.IntPtr
         Public MultipleTrusteeOperation As Integer
@@ -57,7 +57,7 @@ Public Class SecurityUtilities
         Public ptstrName As String
     End Structure
 
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto, Pack:=4)> _
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> _
     Public Structure EXPLICIT_ACCESS
         Public grfAccessPermissions As Integer
         Public grfAccessMode As Integer
@@ -139,10 +139,8 @@ Public Class SecurityUtilities
                 ' LocalFree. pSD goes last because pDacl lives inside it.
                 LocalFree(pNewDacl)
                 LocalFree(pSD)
-                ' True is returned once the new list has been built, whatever
-                ' SetNamedSecurityInfo returned. That result is reported only through the
-                ' message box.
-                Return True
+                ' True is returned only when SetNamedSecurityInfo succeeded.
+                Return RetVal = ERROR_SUCCESS
             Else
                 LocalFree(pSD)
                 MsgBox("failed to change ACL - code: " & RetVal)
