@@ -127,11 +127,12 @@ Partial Public Class AddTemplate
 
     'Used to ensure that the card name is valid
     Friend NamePattern As New Regex("^\s*" & _
+                                   "[a-zA-Z]+" & _
                                    "(" & _
-                                       "([a-zA-Z]{1}" & _
-                                           "([ \-'][a-zA-Z]+)*)[\.]*\s*" & _
-                                       ")+" & _
-                                   "\s*$" _
+                                       "([\-']|\.+\s*|\s+)" & _
+                                           "[a-zA-Z]+" & _
+                                       ")*" & _
+                                   "[\.]*\s*$" _
                                    , RegexOptions.ExplicitCapture)
 
     ''' <summary>

@@ -4,6 +4,7 @@ Imports System.ComponentModel
 Imports System.Data
 Imports System.Linq
 Imports System.Reflection
+Imports System.Threading.Tasks
 Imports System.Windows.Forms
 Imports WeldeVik.Controls
 Imports WeldeVik.Espresso
@@ -70,6 +71,10 @@ Public Class DialogTests
             Click(f.OkButton)
             Assert.Equal(DialogResult.OK, f.DialogResult)
             Assert.Equal("Staff Badge", f.TemplateName)
+            ' A name of many words ending in a refused character is answered at once.
+            Dim check As Task(Of Boolean) = Task.Run(Function() f.NamePattern.IsMatch(String.Join(" ", Enumerable.Repeat("Ann", 40)) & "2"))
+            Assert.True(check.Wait(5000))
+            Assert.False(check.Result)
         End Using
     End Sub
 
