@@ -67,9 +67,9 @@ Public Class DataGridCombo
 		ByVal e As System.EventArgs)
 		If Grid.CurrentCell.ColumnNumber = ColumnIndex Then
 			ComboEditor.Visible = False
-			' This check reads the cell before the write below, and the prompt does not stop that
-			' write. Appending an empty string lets a null cell compare as blank.
-			If Grid.Item(Grid.CurrentCell.RowNumber, Grid.CurrentCell.ColumnNumber) & "" = "" Then
+			' This check reads the combo text that the write below stores, and the prompt does not
+			' stop that write.
+			If ComboEditor.Text = "" Then
 				MsgBox("Please select a value.")
 			End If
 			Grid.Item(Grid.CurrentCell) = ComboEditor.Text
@@ -87,7 +87,7 @@ Public Class DataGridCombo
 			ComboEditor.Width = 0
 			ComboEditor.Left = Grid.GetCurrentCellBounds().Left
 			ComboEditor.Top = Grid.GetCurrentCellBounds().Top
-			ComboEditor.Text = Grid.Item(Grid.CurrentCell)
+			ComboEditor.Text = Grid.Item(Grid.CurrentCell) & ""
 			ComboEditor.Visible = True
 		Else
 			ComboEditor.Visible = False
