@@ -417,6 +417,7 @@ Module DataSetStorage
                     data = CType(serializer.Deserialize(buffer), DataSet)
                 Catch retryEx As InvalidOperationException
                     MessageBox.Show(retryEx.Message)
+                    data = Nothing
                 End Try
             End Try
             buffer.Close()
@@ -449,6 +450,7 @@ Module DataSetStorage
             ds.WriteXml(writer, XmlWriteMode.WriteSchema)
         Catch ex As Exception
             Trace.WriteLine("Error saving " & fileName & ": " & ex.Message, "Error")
+            Throw
         Finally
             If writer IsNot Nothing Then
                 writer.Flush()
@@ -510,6 +512,7 @@ Module DataSetStorage
             ds.WriteXml(cryptStream, XmlWriteMode.WriteSchema)
         Catch ex As Exception
             Trace.WriteLine("Error saving encrypted file " & fileName & ": " & ex.Message, "Error")
+            Throw
         Finally
             If cryptStream IsNot Nothing Then
                 cryptStream.FlushFinalBlock()
@@ -619,7 +622,10 @@ Module DataSetStorage
                 Return Routines.Role.Unauthenticated
             End If
             If IsDBNull(rows(0)("Password")) Then
-                Return Routines.Role.Administrator
+                If [Enum].IsDefined(GetType(Routines.Role), rows(0)("RoleID")) Then
+                    Return CType([Enum].Parse(GetType(Routines.Role), CStr(rows(0)("RoleID"))), Routines.Role)
+                End If
+                Return Routines.Role.Unauthenticated
             End If
             passwordHash = CInt(rows(0)("Password"))
             If passwordHash = password.GetHashCode() AndAlso [Enum].IsDefined(GetType(Routines.Role), rows(0)("RoleID")) Then
@@ -738,7 +744,7 @@ Module DataSetStorage
         '   Sub to measure the text width of the columns
         '----------------------------------------------------------------------------
         Dim totalWidth As Integer
-        Dim header As ColumnHeader
+        Dim header As DataColumn
         Dim row As DataRow
         Dim index As Integer
         Dim text As String
@@ -748,7 +754,7 @@ Module DataSetStorage
                 Exit Sub
             End If
             For Each header In rows(0).Table.Columns
-                text = header.Text & " "
+                text = header.ColumnName & " "
                 totalWidth += text.Length
             Next
             For Each row In rows
@@ -756,11 +762,15 @@ Module DataSetStorage
                 For index = 0 To row.Table.Columns.Count - 1
                     Select Case row.Table.Columns(index).DataType.Name
                         Case GetType(System.String).Name
-                            text = Left(CStr(row(index)), row.Table.Columns(index).MaxLength) & " "
+                            text = Convert.ToString(row(index))
+                            If row.Table.Columns(index).MaxLength >= 0 Then
+                                text = Left(text, row.Table.Columns(index).MaxLength)
+                            End If
+                            text = text & " "
                         Case GetType(System.Int32).Name, GetType(System.Double).Name, GetType(System.Single).Name, GetType(System.Int64).Name, GetType(System.DateTime).Name
-                            text = Left(CStr(row(index)), 20) & " "
+                            text = Left(Convert.ToString(row(index)), 20) & " "
                         Case Else
-                            text = Left(CStr(row(index)), 20) & " "
+                            text = Left(Convert.ToString(row(index)), 20) & " "
                     End Select
                     totalWidth += text.Length
                 Next
@@ -915,7 +925,7 @@ Module DataSetStorage
                 row = tbl.NewRow()
                 row("ID") = CInt(field)
                 tbl.Rows.Add(row)
-            ElseIf CStr(rows(0)("Value")) <> CStr(value) Then
+            ElseIf Convert.ToString(rows(0)("Value")) <> Convert.ToString(value) Then
                 row = rows(0)
             End If
             If row IsNot Nothing Then

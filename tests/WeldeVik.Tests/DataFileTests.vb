@@ -124,6 +124,9 @@ Public Class DataFileTests
         Assert.Equal(Routines.Role.Administrator, Routines.UsrTarget(ds, "Administrator", "s3cret"))
         Assert.Equal(Routines.Role.Unauthenticated, Routines.UsrTarget(ds, "Administrator", "wrong"))
         Assert.False(Routines.IsPassword(ds, Routines.Role.DataEntry))
+        ' A user saved without a password keeps the role stored for them.
+        Routines.ChangePwd(ds, "Clerk", "", Routines.Role.DataEntry)
+        Assert.Equal(Routines.Role.DataEntry, Routines.UsrTarget(ds, "Clerk", ""))
         Dim seen As New List(Of String)
         Using t As Timer = MainWindowTests.Watch(seen)
             Assert.Equal(Routines.Role.Unauthenticated, Routines.UsrTarget(ds, "nobody", "s3cret"))
