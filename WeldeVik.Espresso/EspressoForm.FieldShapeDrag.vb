@@ -124,9 +124,9 @@ Partial Public Class EspressoForm
                         End If
 
                     Case Routines.FieldDescriptor.FieldDataTypes.Conditional
-                        ' With previews enabled, Conditional fields leave here before DoDragDrop,
-                        ' so no drag starts for them.
-                        Return
+                        ' Conditional fields have no preview, so the drag runs without one.
+                        Me.DragActive = False
+                        Exit Try
 
                 End Select
 
@@ -157,7 +157,7 @@ Partial Public Class EspressoForm
                                     dragGraphics.DrawEllipse(borderPen, borderPen.Width, borderPen.Width, dragSize.Width - (borderPen.Width * 2), dragSize.Height - (borderPen.Width * 2))
                                     dragGraphics.DrawEllipse(borderPen, dragSize.Width - borderPen.Width, borderPen.Width, borderPen.Width, dragSize.Height - borderPen.Width)
 
-                                    dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                                    dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
 
                                 End If
                             Else
@@ -168,7 +168,7 @@ Partial Public Class EspressoForm
                                 dragGraphics.DrawEllipse(borderPen, borderPen.Width, borderPen.Width, dragSize.Width - (borderPen.Width * 2), dragSize.Height - (borderPen.Width * 2))
                                 dragGraphics.DrawEllipse(borderPen, dragSize.Width - borderPen.Width, borderPen.Width, borderPen.Width, dragSize.Height - borderPen.Width)
 
-                                dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                                dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
                             End If
                         Else
                             captionFont = New Font(Me.Font, FontStyle.Bold)
@@ -178,7 +178,7 @@ Partial Public Class EspressoForm
                             dragGraphics.DrawEllipse(borderPen, borderPen.Width, borderPen.Width, dragSize.Width - (borderPen.Width * 2), dragSize.Height - (borderPen.Width * 2))
                             dragGraphics.DrawEllipse(borderPen, dragSize.Width - borderPen.Width, borderPen.Width, borderPen.Width, dragSize.Height - borderPen.Width)
 
-                            dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                            dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
 
                         End If
                     Else
@@ -186,8 +186,8 @@ Partial Public Class EspressoForm
 
                         ' Non-image fields are shown as a RoyalBlue box with the field names in
                         ' bold black at the top-left.
-                        dragGraphics.FillRectangle(New SolidBrush(Color.RoyalBlue), 0, 0, dragSize.Width, dragSize.Height)
-                        dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                        dragGraphics.FillRectangle(Brushes.RoyalBlue, 0, 0, dragSize.Width, dragSize.Height)
+                        dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
                     End If
 
                     dragGraphics.Dispose()
@@ -264,7 +264,7 @@ Partial Public Class EspressoForm
                                             borderPen.Dispose()
                                             borderPen = Nothing
 
-                                            dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                                            dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
 
 
                                         End If
@@ -279,7 +279,7 @@ Partial Public Class EspressoForm
                                         borderPen.Dispose()
                                         borderPen = Nothing
 
-                                        dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                                        dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
 
                                     End If
                                 Else
@@ -293,14 +293,14 @@ Partial Public Class EspressoForm
                                     borderPen.Dispose()
                                     borderPen = Nothing
 
-                                    dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                                    dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
 
                                 End If
                             Else
-                                dragGraphics.FillRectangle(New SolidBrush(Color.RoyalBlue), 0, 0, dragSize.Width, dragSize.Height)
+                                dragGraphics.FillRectangle(Brushes.RoyalBlue, 0, 0, dragSize.Width, dragSize.Height)
 
                                 captionFont = New Font(Me.Font, FontStyle.Bold)
-                                dragGraphics.DrawString(caption, captionFont, New SolidBrush(Color.Black), 0, 0)
+                                dragGraphics.DrawString(caption, captionFont, Brushes.Black, 0, 0)
 
                             End If
 
@@ -464,19 +464,23 @@ Partial Public Class EspressoForm
                     dragGraphics = Graphics.FromImage(dragBitmap)
 
                     captionFont = New System.Drawing.Font(Me.Font, FontStyle.Bold)
-                    Select Case shape
-                        Case Routines.Shapes.Line
-                            ' The line runs across the vertical middle. For a row height of 17 it
-                            ' is drawn at y = 8.
-                            dragGraphics.DrawLine(New Pen(Color.Black, 2), 0, dragSize.Height \ 2, dragSize.Width, dragSize.Height \ 2)
-                        Case Routines.Shapes.Rectangle
-                            ' The 2-pixel inset keeps the 2-pixel pen inside the 100x100 bitmap.
-                            dragGraphics.DrawRectangle(New Pen(Color.Black, 2), 2, 2, dragSize.Width - 4, dragSize.Height - 4)
-                        Case Routines.Shapes.Oval
-                            dragGraphics.DrawEllipse(New Pen(Color.Black, 2), 2, 2, dragSize.Width - 4, dragSize.Height - 4)
-                    End Select
+                    Using shapePen As New Pen(Color.Black, 2)
+                        Select Case shape
+                            Case Routines.Shapes.Line
+                                ' The line runs across the vertical middle. For a row height of 17 it
+                                ' is drawn at y = 8.
+                                dragGraphics.DrawLine(shapePen, 0, dragSize.Height \ 2, dragSize.Width, dragSize.Height \ 2)
+                            Case Routines.Shapes.Rectangle
+                                ' The 2-pixel inset keeps the 2-pixel pen inside the 100x100 bitmap.
+                                dragGraphics.DrawRectangle(shapePen, 2, 2, dragSize.Width - 4, dragSize.Height - 4)
+                            Case Routines.Shapes.Oval
+                                dragGraphics.DrawEllipse(shapePen, 2, 2, dragSize.Width - 4, dragSize.Height - 4)
+                        End Select
+                    End Using
 
-                    dragGraphics.DrawString(shape.ToString(), captionFont, New SolidBrush(Color.Black), 0, 0)
+                    Using textBrush As New SolidBrush(Color.Black)
+                        dragGraphics.DrawString(shape.ToString(), captionFont, textBrush, 0, 0)
+                    End Using
                     dragGraphics.Dispose()
 
                     If Me.ThumbnailImages.Images.Count > 0 Then
@@ -520,7 +524,7 @@ Partial Public Class EspressoForm
                                 dragGraphics.DrawEllipse(New Pen(Color.Black, 2), 2, 2, dragSize.Width - 4, dragSize.Height - 4)
                         End Select
 
-                        dragGraphics.DrawString(shape.ToString(), captionFont, New SolidBrush(Color.Black), 0, 0)
+                        dragGraphics.DrawString(shape.ToString(), captionFont, Brushes.Black, 0, 0)
                         dragGraphics.Dispose()
 
                         If Me.ThumbnailImages.Images.Count > 0 Then
