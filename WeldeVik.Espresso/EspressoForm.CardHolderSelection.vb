@@ -377,11 +377,10 @@ Partial Public Class EspressoForm
                 Return
             End If
 
-            ' With two records selected, the field editors are emptied. A tag of -1 keeps the
-            ' next single selection from matching the record-number check. Print is allowed,
-            ' but single-card print and preview are not. Three or more selected rows only
-            ' enable Delete.
-            If gridRecords.SelectedRows.Count = 2 Then
+            ' With two or more records selected, the field editors are emptied. A tag of -1
+            ' keeps the next single selection from matching the record-number check. Print is
+            ' allowed, but single-card print and preview are not.
+            If gridRecords.SelectedRows.Count >= 2 Then
 
                 btnEdit.Enabled = False
 
@@ -439,7 +438,7 @@ Partial Public Class EspressoForm
                 hasValue = TriState.False
             End If
 
-            If cardViewer.HasField(row.Cells("").Value.ToString) And hasValue = TriState.True Then
+            If hasValue = TriState.True AndAlso cardViewer.HasField(row.Cells("").Value.ToString) Then
                 isCardField = TriState.True
             Else
                 isCardField = TriState.False
@@ -447,7 +446,7 @@ Partial Public Class EspressoForm
 
             ' A record file name that splits into three or more parts at underscores counts as
             ' composite. For example, a_b_c gives 3.
-            recordFileName = GetRecordFileName(row.Cells("").Value.ToString, row.Index)
+            recordFileName = GetRecordFileName(Convert.ToString(row.Cells("").Value), row.Index)
 
             If recordFileName IsNot Nothing AndAlso recordFileName.Length > 0 AndAlso recordFileName.Split(New Char() {"_"c}).Length >= 3 Then
                 isComposite = TriState.True
