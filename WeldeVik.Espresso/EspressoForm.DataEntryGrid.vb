@@ -67,6 +67,7 @@ Partial Public Class EspressoForm
                 End If
             End If
         Catch ex As Exception
+            Trace.TraceError(ex.ToString())
         End Try
     End Sub
 
@@ -113,38 +114,36 @@ Partial Public Class EspressoForm
                 scrollWidth = 0
             End If
 
-            Using typeColumn As Xceed.Grid.Column = grid_DataEntry_Overview.Columns(COLUMN_EDITOR_TYPE)
-                Using valueColumn As Xceed.Grid.Column = grid_DataEntry_Overview.Columns(COLUMN_VALUE)
-                    ' Example: grid width 500, scrollbar 17 and fitted width 120. The target total
-                    ' is 479, the type column gets Min(240, 120) = 120 and the value column gets
-                    ' 500 - 120 - 4 - 17 = 359.
-                    If typeColumn IsNot Nothing AndAlso valueColumn IsNot Nothing AndAlso typeColumn.Width + valueColumn.Width <> grid_DataEntry_Overview.Width - 4 - scrollWidth Then
-                        Dim typeWidth As Integer = Math.Min((grid_DataEntry_Overview.Width - 2 - scrollWidth) \ 2, typeColumn.GetFittedWidth())
-                        Dim valueWidth As Integer = grid_DataEntry_Overview.Width - typeWidth - 4 - scrollWidth
-                        ' Widths change only when both columns stay at or above their minimum;
-                        ' otherwise both keep their current widths.
-                        If typeWidth >= typeColumn.MinimumWidth AndAlso valueWidth >= valueColumn.MinimumWidth Then
-                            typeColumn.Width = typeWidth
-                            valueColumn.Width = valueWidth
-                        End If
-                    End If
-                    Return
-                End Using
-            End Using
+            Dim typeColumn As Xceed.Grid.Column = grid_DataEntry_Overview.Columns(COLUMN_EDITOR_TYPE)
+            Dim valueColumn As Xceed.Grid.Column = grid_DataEntry_Overview.Columns(COLUMN_VALUE)
+            ' Example: grid width 500, scrollbar 17 and fitted width 120. The target total
+            ' is 479, the type column gets Min(240, 120) = 120 and the value column gets
+            ' 500 - 120 - 4 - 17 = 359.
+            If typeColumn IsNot Nothing AndAlso valueColumn IsNot Nothing AndAlso typeColumn.Width + valueColumn.Width <> grid_DataEntry_Overview.Width - 4 - scrollWidth Then
+                Dim typeWidth As Integer = Math.Min((grid_DataEntry_Overview.Width - 2 - scrollWidth) \ 2, typeColumn.GetFittedWidth())
+                Dim valueWidth As Integer = grid_DataEntry_Overview.Width - typeWidth - 4 - scrollWidth
+                ' Widths change only when both columns stay at or above their minimum;
+                ' otherwise both keep their current widths.
+                If typeWidth >= typeColumn.MinimumWidth AndAlso valueWidth >= valueColumn.MinimumWidth Then
+                    typeColumn.Width = typeWidth
+                    valueColumn.Width = valueWidth
+                End If
+            End If
+            Return
         Catch ex As Exception
             Trace.TraceError(FIT_COLUMNS_ERROR_FORMAT, ex.Message)
         End Try
     End Sub
 
     Private Sub OnSplitterMoved(ByVal sender As Object, ByVal e As SplitterEventArgs)
-        If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 5 AndAlso Environment.OSVersion.Version.Minor >= 1 Then
+        If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version >= New Version(5, 1) Then
             tabMain.SelectedTab.Invalidate()
         End If
         Me.Refresh()
     End Sub
 
     Private Sub OnSplitterDragged(ByVal sender As Object, ByVal e As SplitterEventArgs)
-        If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 5 AndAlso Environment.OSVersion.Version.Minor >= 1 Then
+        If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version >= New Version(5, 1) Then
             tabMain.SelectedTab.Invalidate()
         End If
         Me.Refresh()
@@ -189,7 +188,7 @@ Partial Public Class EspressoForm
             ' Only native error 1722 offers the choice to stop. If the user clicks OK, or the
             ' error has any other code, the check still passes after logging. Other exception
             ' types propagate to the caller.
-            If ex.NativeErrorCode = 1722 AndAlso MsgBox(WMI_SERVICE_RPC & Environment.NewLine & RESTART_COMPUTER & ex.Message, MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, MORE_INFO) = MsgBoxResult.Cancel Then
+            If ex.NativeErrorCode = 1722 AndAlso MsgBox(WMI_SERVICE_RPC & Environment.NewLine & RESTART_COMPUTER & ex.Message, MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical, MORE_INFO) = MsgBoxResult.Cancel Then
                 Return False
             End If
         End Try
@@ -373,7 +372,7 @@ Partial Public Class EspressoForm
                 Case Else
                     ' Any other selector text is used as a literal value inside the filter
                     ' expression.
-                    drv = dtCardInfo.Select(SELECTOR_FILTER_START & comboCitizenSelector.Text & QUOTE)
+                    drv = dtCardInfo.Select(SELECTOR_FILTER_START & comboCitizenSelector.Text.Replace("'", "''") & QUOTE)
             End Select
 
             ' Only row counts are compared. If every table row matched and the index grid already
