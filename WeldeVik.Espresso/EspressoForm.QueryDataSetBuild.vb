@@ -208,6 +208,7 @@ Partial Public Class EspressoForm
         Catch ex As Exception
             ' A critical error has occured. Do not attempt to recover.
             Me.DataChanged = True
+            Me.ExportFailed = True
             ' Show the user a message
             Routines.ShowError(New ApplicationException(String.Format(TermResolver.GetResourceString(ResStrID.espresso426), CStr(iStep), TermResolver.GetResourceString(ResStrID.espresso427), ex.Message), ex), True, False, True)
         Finally
@@ -308,7 +309,7 @@ Partial Public Class EspressoForm
         Next
         ' Add the links of the conditional fields
         For Each rsCurrent3 As Routines.FieldDescriptor In lstRecordFields.Items
-            If rsCurrent3.DataType = Routines.FieldDescriptor.FieldDataTypes.Conditional AndAlso rsCurrent3.Items.Count > 0 Then
+            If rsCurrent3.DataType = Routines.FieldDescriptor.FieldDataTypes.Conditional AndAlso rsCurrent3.Items.Count > 0 AndAlso hshConditionalListColumns.Contains(rsCurrent3.Name) Then
                 ' Get the position
                 Dim intColumnPosition As Integer = CInt(hshConditionalListColumns(rsCurrent3.Name))
                 For Each strKey As String In rsCurrent3.Items
