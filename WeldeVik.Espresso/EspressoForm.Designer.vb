@@ -391,7 +391,7 @@ Partial Public Class EspressoForm
         'bcmAddNewFilter
         '
         Me.bcmAddNewFilter.Index = 4
-        Me.bcmAddNewFilter.Text = "Clear All"
+        Me.bcmAddNewFilter.Text = "Add New Filter"
         '
         'bcmDeleteFilter
         '
@@ -1232,7 +1232,7 @@ Partial Public Class EspressoForm
         Me.mnuMainMenu.Location = New System.Drawing.Point(0, 0)
         Me.mnuMainMenu.Name = "mnuMainMenu"
         Me.mnuMainMenu.SelectedBackColor = System.Drawing.Color.PaleGoldenrod
-        Me.mnuMainMenu.SelectedTextColor = System.Drawing.Color.PaleGoldenrod
+        Me.mnuMainMenu.SelectedTextColor = System.Drawing.Color.Black
         Me.mnuMainMenu.Size = New System.Drawing.Size(799, 24)
         Me.mnuMainMenu.Style = Crownwood.Magic.Common.VisualStyle.IDE
         Me.mnuMainMenu.TabIndex = 0
