@@ -78,6 +78,7 @@ Partial Public Class EspressoForm
           Me.SetAcquireVisible(True, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
       End Select
     Catch ex
+      MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Espresso2000")
     End Try
 
   End Sub
@@ -122,6 +123,7 @@ Partial Public Class EspressoForm
       FieldIndex = -1
       evGrid.Refresh()
     Catch ex
+      MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Espresso2000")
     Finally
       ' The cursor is restored even when the save fails.
       Cursor.Current = Cursors.Default
@@ -214,6 +216,8 @@ Partial Public Class EspressoForm
         drType = _dataSet.Tables(DataNames.Records).NewRow()
         drType.ItemArray = drSource.ItemArray
         drType.Item("") = DBNull.Value
+      Else
+        drType = _dataSet.Tables(DataNames.Records).NewRow()
       End If
       evCardsGrid.SelectedRows.Clear()
       Application.DoEvents()
@@ -289,6 +293,7 @@ Partial Public Class EspressoForm
     Catch ex
       Trace.WriteLine("" & ex.Message)
     Finally
+      CcPrint.Loading = False
     End Try
 
   End Sub
