@@ -46,12 +46,12 @@ Partial Public Class EspressoForm
                     If CStr(gridRow.Cells("clocurloc").Value) = DataNames.CardNameField Then
 
                         If gridRow.Cells("clocurhd").Value IsNot Nothing AndAlso _
-                                    CStr(record(ColumnNames.CardName)) <> CStr(gridRow.Cells("clocurhd").Value) Then
+                                    Convert.ToString(record(ColumnNames.CardName)) <> CStr(gridRow.Cells("clocurhd").Value) Then
 
                             record(ColumnNames.CardName) = CStr(gridRow.Cells("clocurhd").Value)
 
                         ElseIf gridRow.Cells("clocurhd").Value Is Nothing AndAlso _
-                                    Len(CStr(record(ColumnNames.CardName))) > 0 Then
+                                    Len(Convert.ToString(record(ColumnNames.CardName))) > 0 Then
 
                             record(ColumnNames.CardName) = ""
 
@@ -74,19 +74,19 @@ Partial Public Class EspressoForm
 
                         End If
 
-                        If CStr(record(CStr(gridRow.Cells("clocurloc").Value))) <> currentValue Then
+                        If Convert.ToString(record(CStr(gridRow.Cells("clocurloc").Value))) <> currentValue Then
 
                             record(CStr(gridRow.Cells("clocurloc").Value)) = currentValue
 
                         End If
 
                     ElseIf (gridRow.Cells("clocurhd").Value IsNot Nothing) AndAlso _
-                            (CStr(record(CStr(gridRow.Cells("clocurloc").Value))) <> CStr(gridRow.Cells("clocurhd").Value)) Then
+                            (Convert.ToString(record(CStr(gridRow.Cells("clocurloc").Value))) <> CStr(gridRow.Cells("clocurhd").Value)) Then
 
                         record(CStr(gridRow.Cells("clocurloc").Value)) = CStr(gridRow.Cells("clocurhd").Value)
 
                     ElseIf (gridRow.Cells("clocurhd").Value Is Nothing) AndAlso _
-                            (Len(CStr(record(CStr(gridRow.Cells("clocurloc").Value)))) > 0) Then
+                            (Len(Convert.ToString(record(CStr(gridRow.Cells("clocurloc").Value)))) > 0) Then
 
                         record(CStr(gridRow.Cells("clocurloc").Value)) = ""
 
@@ -126,7 +126,7 @@ Partial Public Class EspressoForm
 
                             fieldValue = CStr(gridRow.Cells("clocurrev").Value)
 
-                            If fieldValue <> CStr(record(CStr(gridRow.Cells("clocurloc").Value))) Then
+                            If fieldValue <> Convert.ToString(record(CStr(gridRow.Cells("clocurloc").Value))) Then
 
                                 record(CStr(gridRow.Cells("clocurloc").Value)) = fieldValue
                                 changed = True
@@ -134,7 +134,7 @@ Partial Public Class EspressoForm
                             End If
 
                         ElseIf (Len(CStr(gridRow.Cells("clocurhd").Value)) > 0) AndAlso _
-                                CStr(gridRow.Cells("clocurhd").Value) <> CStr(record(CStr(gridRow.Cells("clocurloc").Value))) Then
+                                CStr(gridRow.Cells("clocurhd").Value) <> Convert.ToString(record(CStr(gridRow.Cells("clocurloc").Value))) Then
 
                             record(CStr(gridRow.Cells("clocurloc").Value)) = CStr(gridRow.Cells("clocurhd").Value)
                             changed = True
@@ -293,9 +293,9 @@ Partial Public Class EspressoForm
 
                 Case Else
 
-                    gridRow.Cells(columnName).Value = CStr(record(columnName))
+                    gridRow.Cells(columnName).Value = Convert.ToString(record(columnName))
 
-                    If Not hasValue AndAlso (Len(CStr(record(columnName))) > 0) Then
+                    If Not hasValue AndAlso (Len(Convert.ToString(record(columnName))) > 0) Then
 
                         hasValue = True
 
@@ -306,8 +306,8 @@ Partial Public Class EspressoForm
         Next
 
         gridRow.Cells(ColumnNames.RecordId).Value = CStr(record(ColumnNames.RecordId))
-        gridRow.Cells(DataNames.CardNameField).Value = CStr(record(ColumnNames.CardName))
-        gridRow.Cells(DataNames.KeyCell).Value = CStr(record(DataNames.CardKey))
+        gridRow.Cells(DataNames.CardNameField).Value = Convert.ToString(record(ColumnNames.CardName))
+        gridRow.Cells(DataNames.KeyCell).Value = Convert.ToString(record(DataNames.CardKey))
 
         AddHandler gridRow.MouseDown, AddressOf OnGridMouseDown
 
@@ -376,7 +376,7 @@ Partial Public Class EspressoForm
 
             ' This check runs before the Select, so ColumnNames.RecordId, ColumnNames.CardName and DataNames.CardKey also count toward
             ' hasValue in this method, unlike in the other two.
-            If Len(CStr(record(columnName))) > 0 Then
+            If Len(Convert.ToString(record(columnName))) > 0 Then
 
                 hasValue = True
 
@@ -399,13 +399,13 @@ Partial Public Class EspressoForm
                     ' An empty field compares equal to a Nothing cell in VB string comparison,
                     ' so the Is Nothing test is what makes a blank cell receive "".
                     If (gridRow.Cells(columnName).Value Is Nothing) OrElse _
-                            CStr(gridRow.Cells(columnName).Value) <> CStr(record(columnName)) Then
+                            CStr(gridRow.Cells(columnName).Value) <> Convert.ToString(record(columnName)) Then
 
-                        gridRow.Cells(columnName).Value = CStr(record(columnName))
+                        gridRow.Cells(columnName).Value = Convert.ToString(record(columnName))
 
                     End If
 
-                    If Not hasValue AndAlso (Len(CStr(record(columnName))) > 0) Then
+                    If Not hasValue AndAlso (Len(Convert.ToString(record(columnName))) > 0) Then
 
                         hasValue = True
 
@@ -416,8 +416,8 @@ Partial Public Class EspressoForm
         Next
 
         gridRow.Cells(ColumnNames.RecordId).Value = CStr(record(ColumnNames.RecordId))
-        gridRow.Cells(DataNames.CardNameField).Value = CStr(record(ColumnNames.CardName))
-        gridRow.Cells(DataNames.KeyCell).Value = CStr(record(DataNames.CardKey))
+        gridRow.Cells(DataNames.CardNameField).Value = Convert.ToString(record(ColumnNames.CardName))
+        gridRow.Cells(DataNames.KeyCell).Value = Convert.ToString(record(DataNames.CardKey))
 
         AddHandler gridRow.MouseDown, AddressOf OnGridMouseDown
 
@@ -539,13 +539,13 @@ Partial Public Class EspressoForm
                 Case Else
 
                     If (gridRow.Cells(columnName).Value Is Nothing) OrElse _
-                            CStr(gridRow.Cells(columnName).Value) <> CStr(record(columnName)) Then
+                            CStr(gridRow.Cells(columnName).Value) <> Convert.ToString(record(columnName)) Then
 
-                        gridRow.Cells(columnName).Value = CStr(record(columnName))
+                        gridRow.Cells(columnName).Value = Convert.ToString(record(columnName))
 
                     End If
 
-                    If Not hasValue AndAlso (Len(CStr(record(columnName))) > 0) Then
+                    If Not hasValue AndAlso (Len(Convert.ToString(record(columnName))) > 0) Then
 
                         hasValue = True
 
@@ -556,8 +556,8 @@ Partial Public Class EspressoForm
         Next
 
         gridRow.Cells(ColumnNames.RecordId).Value = CStr(record(ColumnNames.RecordId))
-        gridRow.Cells(DataNames.CardNameField).Value = CStr(record(ColumnNames.CardName))
-        gridRow.Cells(DataNames.KeyCell).Value = CStr(record(DataNames.CardKey))
+        gridRow.Cells(DataNames.CardNameField).Value = Convert.ToString(record(ColumnNames.CardName))
+        gridRow.Cells(DataNames.KeyCell).Value = Convert.ToString(record(DataNames.CardKey))
 
         gridRow.EndEdit()
 

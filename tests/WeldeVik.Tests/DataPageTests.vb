@@ -54,6 +54,8 @@ Public Class DataPageTests
 
     <Fact> Public Sub NewRecord_FillsTheFieldGridAndTheTypedValueBecomesANewRow()
         Dim seen As New List(Of String), ds As DataSet = Data()
+        ' As in a data file's own table, the new row's Name is unset.
+        ds.Tables("Records").Columns("Name").DefaultValue = DBNull.Value
         Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
             TypeNewRecord(f, "Cleo")
             Btn(f, "BtnNewCardHolder").PerformClick()
