@@ -47,7 +47,7 @@ Partial Public Class EspressoForm
                 ' Only files are deleted. The card rows keep their image field values.
                 For Each gridRow In GridCards.SelectedRows
                     ' Select(...)(0) throws when no card matches. The outer Catch then ends
-                    ' the whole loop without a message.
+                    ' the whole loop and shows the error.
                     cardRow = _dataSet.Tables("").Select("" & CStr(gridRow.Cells("").Value))(0)
                     fieldRows = _dataSet.Tables("").Select("", "")
 
@@ -99,7 +99,8 @@ Partial Public Class EspressoForm
                         ' Delete the image files
                         For Each fieldRow In fieldRows
                             fieldName = CStr(fieldRow(""))
-                            If CStr(fieldRow("")) = Routines.FieldDescriptor.FieldDataTypes.Image.ToString Then
+                            If CStr(fieldRow("")) = Routines.FieldDescriptor.FieldDataTypes.Image.ToString AndAlso _
+                                    Not IsDBNull(cardRow(fieldName)) Then
                                 ' Only the file name is kept, so any directory stored with the
                                 ' card is ignored. Example: "C:\x\a.jpg" gives "a.jpg", looked
                                 ' up under Routines.ImageFolder.
@@ -139,8 +140,9 @@ Partial Public Class EspressoForm
             End If
 
         Catch ex As Exception
+            Routines.ShowError(ex, True, False, True)
         Finally
-            ' The cursor is restored even when the outer Catch swallows an error.
+            ' The cursor is restored even when the outer Catch handles an error.
             Cursor.Current = Cursors.Default
         End Try
 
