@@ -103,19 +103,13 @@ Partial Public Class EspressoForm
                         ' for later records that name it.
                         If loadedCards.Contains(cardForeignKey) Then
 
+                            ' The card shown before stays in the cache, which is disposed
+                            ' after the batch.
                             If card Is Nothing OrElse card.CardName <> cardForeignKey Then
-                                If card IsNot Nothing Then
-                                    card.Dispose()
-                                    card = Nothing
-                                End If
                                 card = CType(loadedCards(cardForeignKey), CardCtl)
                             End If
 
                         Else
-                            If card IsNot Nothing Then
-                                card.Dispose()
-                                card = Nothing
-                            End If
                             card = New CardCtl
                             card.CardName = cardForeignKey
                             Config.SaveCardLayout(card, Routines.TemplateFolder, cardForeignKey, 0)
@@ -214,7 +208,7 @@ Partial Public Class EspressoForm
     Private Sub ShowPrintWizard()
         Dim records As System.Data.DataTable
         Dim sortColumns As SortedList
-        Dim wizard As NUpWizard
+        Dim wizard As NUpWizard = Nothing
         Dim print As PrintDocument
         Try
             If Not Config.CheckRegistration Then
@@ -393,6 +387,10 @@ Partial Public Class EspressoForm
             ' runs.
             OnBeginPrint(Nothing, New PrintEventArgs())
             MsgBox(My.Resources.msg_report_ImportFailed_errtext & Environment.NewLine & Environment.NewLine & ex.Message, MsgBoxStyle.Critical, My.Resources.msg_report_ImportFailed_errtitle)
+        Finally
+            If wizard IsNot Nothing Then
+                wizard.Dispose()
+            End If
         End Try
     End Sub
 
