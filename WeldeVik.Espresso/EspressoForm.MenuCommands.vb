@@ -419,7 +419,7 @@ Partial Public Class EspressoForm
         If EnumeratorCurrent.GetSelectedItem(ListBoxProvider.GetFirstList(Me)) IsNot Nothing Then
             GridEventRaiser.RaiseFirstListChanged(Me, ListBoxProvider.GetFirstList(Me), New EventArgs())
         ElseIf EnumeratorCurrent.GetSelectedItem(ListBoxProvider.GetSecondList(Me)) IsNot Nothing Then
-            GridEventRaiser.RaiseSecondListChanged(Me, ListBoxProvider.GetFirstList(Me), New EventArgs())
+            GridEventRaiser.RaiseSecondListChanged(Me, ListBoxProvider.GetSecondList(Me), New EventArgs())
         End If
     End Sub
 
