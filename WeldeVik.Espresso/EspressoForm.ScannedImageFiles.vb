@@ -241,6 +241,7 @@ Partial Public Class EspressoForm
             Catch ex As Exception
                 MsgBox(GetString(1139) & ex.Message, MsgBoxStyle.Critical, GetString(118))
                 EndingScan()
+                Scanner.CloseSrc()
 
                 Return False
 
@@ -441,19 +442,23 @@ Partial Public Class EspressoForm
                 ' never reset, so every later image keeps the shift: if file 1 is locked, images 0
                 ' and 1 go to numbers 2 and 3.
                 Do
-                    Try
-                        If trvRestart Then
-                            strcommand = Me.GetImageFilename(FieldName, imgIndex + joffset)
-                        Else
-                            strcommand = Me.GetStaticImageFilename(FieldName, imgIndex + joffset)
-                        End If
+                    If trvRestart Then
+                        strcommand = Me.GetImageFilename(FieldName, imgIndex + joffset)
+                    Else
+                        strcommand = Me.GetStaticImageFilename(FieldName, imgIndex + joffset)
+                    End If
 
+                    Try
                         If File.Exists(strcommand) Then
                             Debug.WriteLine(strcommand)
                             File.Delete(strcommand)
                         End If
 
                     Catch ex As IOException
+                        joffset += 1
+                        Continue Do
+
+                    Catch ex As UnauthorizedAccessException
                         joffset += 1
                         Continue Do
 
