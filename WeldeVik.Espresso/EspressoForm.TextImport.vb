@@ -244,9 +244,9 @@ Partial Public Class EspressoForm
 
                             Using readerold1 As StreamReader = csvFileInfo.OpenText()
 
-                                ' Lines are separated only by a lone CR, because CR LF pairs are
-                                ' removed before the split.
-                                headers = readerold1.ReadToEnd().Replace(Environment.NewLine, "").Split(ControlChars.Cr)
+                                ' Lines are separated by a lone CR, because CR LF pairs become a
+                                ' lone CR before the split.
+                                headers = readerold1.ReadToEnd().Replace(vbCrLf, vbCr).Split(ControlChars.Cr)
 
                                 readerold1.Close()
 
@@ -264,6 +264,11 @@ Partial Public Class EspressoForm
                         ' The count includes the header and blank lines. The +2 covers the saving
                         ' and opening steps reported after the loop.
                         Dim linetotal As Int32 = headers.Length
+
+                        If String.Join("", headers).Trim.Length = 0 Then
+                            MsgBox("The import file contains no data.", MsgBoxStyle.Exclamation, "Espresso ID Importer")
+                            Return
+                        End If
 
                         SplashScreen.CreateNew("Espresso ID Importer", "", linetotal + 2, PopupProgress.ProgressMode.None, True, Me)
 
@@ -531,6 +536,9 @@ Partial Public Class EspressoForm
                     BusinessLogic.SetStatus("")
                     System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
                 End Try
+            Else
+                iw.Card.Dispose()
+                iw.Dispose()
             End If
 
         Catch ex As ApplicationException
