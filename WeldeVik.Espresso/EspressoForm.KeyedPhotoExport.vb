@@ -45,6 +45,7 @@ Partial Public Class EspressoForm
         Dim cards As Hashtable
         Dim stepSize As Integer
         Dim skipped As Integer
+        Dim exported As Integer
         Dim imageFile As String
         Dim cardFile As String
         Dim loadResult As Integer
@@ -184,6 +185,7 @@ Partial Public Class EspressoForm
                         End Select
                         cards = New Hashtable
                         skipped = 0
+                        exported = 0
                         index = 0
                         For Each item As ListViewItem In items
                             Try
@@ -291,6 +293,7 @@ Partial Public Class EspressoForm
                                         Next
                                         line = String.Join("", values)
                                         writer.WriteLine(line)
+                                        exported += 1
                                     Else
                                         skipped += 1
                                     End If
@@ -304,7 +307,7 @@ Partial Public Class EspressoForm
                             PopupProgress.CloseProgress("")
                             showProgress = False
                         End If
-                        MsgBox(String.Format("", CStr(items.Length - skipped), "", CStr(IIf(skipped > 0, "" & CStr(skipped) & "", ""))), MsgBoxStyle.OkOnly)
+                        MsgBox(String.Format("", CStr(exported), "", CStr(IIf(skipped > 0, "" & CStr(skipped) & "", ""))), MsgBoxStyle.OkOnly)
                         Exit Sub
                     Catch ex As Exception
                         Routines.ShowError(ex, True, False, True)
@@ -347,6 +350,12 @@ Partial Public Class EspressoForm
             If showProgress Then
                 PopupProgress.CloseProgress("")
                 showProgress = False
+            End If
+            If cards IsNot Nothing Then
+                For Each cachedCard As CardCtl In cards.Values
+                    cachedCard.Dispose()
+                Next
+                cards = Nothing
             End If
             System.Windows.Forms.Cursor.Current = Cursors.Default
         End Try
