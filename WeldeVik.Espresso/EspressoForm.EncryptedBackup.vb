@@ -222,7 +222,7 @@ Partial Public Class EspressoForm
                             End If
                         End If
                         If Not Routines.IsDirectoryLargerThan(sSourceRoot, CLng(lDataSize * 1.05)) Then
-                            If MsgBox("" & Environment.NewLine & Environment.NewLine & "" & Routines.FormatSize(CLng(lDataSize * 2.05)) & "", MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical, Application.ProductName) = MsgBoxResult.Cancel Then
+                            If MsgBox("" & Environment.NewLine & Environment.NewLine & "" & Routines.FormatSize(CLng(lDataSize * 1.05)) & "", MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical, Application.ProductName) = MsgBoxResult.Cancel Then
                                 Return Nothing
                             End If
                         End If
@@ -342,8 +342,7 @@ Partial Public Class EspressoForm
                 End If
 
                 Routines.SetDataSetValue(_dataSet, Routines.DataSetField.LastBackup, Now)
-                Routines.SaveDataSet(_dataSet, Routines.DefaultFilePath)
-                ExportFailed = True
+                ExportFailed = Not Routines.SaveDataSet(_dataSet, Routines.DefaultFilePath)
                 MessageBox.Show(Me, "" & _dataSet.Tables("").Rows.Count & "", "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
                 Return sFileName
             Catch ex As Exception
