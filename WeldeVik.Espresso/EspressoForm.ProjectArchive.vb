@@ -144,7 +144,7 @@ Partial Public Class EspressoForm
             For Each drProjectSecurity As DataRow In _dataSet.Tables(Localization.GetString(202)).Rows
 
               For Each sCardFieldName As String In htCardFields.Keys
-                If CBool(htCardFields(sCardFieldName)) AndAlso drProjectSecurity(sCardFieldName) IsNot Nothing AndAlso Len(CStr(drProjectSecurity(sCardFieldName))) > 0 Then
+                If CBool(htCardFields(sCardFieldName)) AndAlso drProjectSecurity(sCardFieldName) IsNot Nothing AndAlso Not IsDBNull(drProjectSecurity(sCardFieldName)) AndAlso Len(CStr(drProjectSecurity(sCardFieldName))) > 0 Then
                   sFileName = Path.GetFileName(CStr(drProjectSecurity(sCardFieldName)))
 
                   If File.Exists(Routines.ImageFolder & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
@@ -216,7 +216,7 @@ Partial Public Class EspressoForm
                 End If
 
                 For Each sCardFieldName As String In htCardFields.Keys
-                  If Not CBool(htCardFields(sCardFieldName)) AndAlso dr(sCardFieldName) IsNot Nothing AndAlso Len(CStr(dr(sCardFieldName))) > 0 Then
+                  If Not CBool(htCardFields(sCardFieldName)) AndAlso dr(sCardFieldName) IsNot Nothing AndAlso Not IsDBNull(dr(sCardFieldName)) AndAlso Len(CStr(dr(sCardFieldName))) > 0 Then
                     sFileName = Path.GetFileName(CStr(dr(sCardFieldName)))
 
                     If File.Exists(Routines.ImageFolder & sFileName) AndAlso Not File.Exists(Routines.ConnectionString & sFileName) Then
