@@ -248,24 +248,25 @@ Partial Public Class EspressoForm
     Private Function RequestAdminLogin() As Boolean
         'Checks whether an administrator password is set.
         If HasPassword(_dataSet, Routines.Role.Administrator) Then
-            Dim strLogin As New Login
+            Using strLogin As New Login
 
-            strLogin.SetMode(Login.LoginMode.Password)
-            If strLogin.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
-                Select Case Authenticate(_dataSet, strLogin.UserName, strLogin.Password)
-                    Case Routines.Role.Administrator
-                        Return True
-                        'case role was found but was not admin
-                    Case Routines.Role.DataEntry
-                        MsgBox(NativeIntFactory.GetString(1422), MsgBoxStyle.Information, NativeIntFactory.GetString(1423))
-                        Return False
-                    Case Else
-                        MsgBox(NativeIntFactory.GetString(1261), MsgBoxStyle.Information, NativeIntFactory.GetString(1423))
-                        Return False
-                End Select
-            Else
-                Return False
-            End If
+                strLogin.SetMode(Login.LoginMode.Password)
+                If strLogin.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+                    Select Case Authenticate(_dataSet, strLogin.UserName, strLogin.Password)
+                        Case Routines.Role.Administrator
+                            Return True
+                            'case role was found but was not admin
+                        Case Routines.Role.DataEntry
+                            MsgBox(NativeIntFactory.GetString(1422), MsgBoxStyle.Information, NativeIntFactory.GetString(1423))
+                            Return False
+                        Case Else
+                            MsgBox(NativeIntFactory.GetString(1261), MsgBoxStyle.Information, NativeIntFactory.GetString(1423))
+                            Return False
+                    End Select
+                Else
+                    Return False
+                End If
+            End Using
         End If
         ' With no administrator password set, access is granted without a prompt.
         Return True
