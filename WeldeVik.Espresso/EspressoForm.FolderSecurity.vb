@@ -31,7 +31,7 @@ Partial Public Class EspressoForm
         DirectShow
     End Enum
 
-    <DllImport("User32", EntryPoint:="SendMessage", PreserveSig:=False)> _
+    <DllImport("User32", EntryPoint:="SendMessage")> _
     Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Int32, ByVal wParam As Int32, ByVal lParam As Int32) As Boolean
     End Function
 
@@ -413,7 +413,7 @@ Public Class FileAndFolderSecurity
 
             ' on Windows Vista and later the files and folders within the common application data folder are only checked
             If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 6 AndAlso FileOrFolderPath.ToLower().StartsWith(strAppData.ToLower()) Then
-                bMigratingPermissions = File.Exists(FileOrFolderPath)
+                bMigratingPermissions = File.Exists(FileOrFolderPath) OrElse Directory.Exists(FileOrFolderPath)
 
                 If Recursive AndAlso Directory.Exists(FileOrFolderPath) Then
                     For Each fi In New DirectoryInfo(FileOrFolderPath).GetFiles()
@@ -438,7 +438,7 @@ Public Class FileAndFolderSecurity
                     Dim diParent As New DirectoryInfo(FileOrFolderPath)
 
                     If diParent.Exists Then
-                        bRetVal = File.Exists(FileOrFolderPath)
+                        bRetVal = Directory.Exists(FileOrFolderPath)
                         bRetVal = bRetVal And CBool(CInt(diParent.Attributes) And CInt(FileAttributes.ReadOnly))
 
                         If Recursive Then
