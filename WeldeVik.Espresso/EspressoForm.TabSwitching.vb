@@ -58,9 +58,9 @@ Partial Public Class EspressoForm
                         End If
                     End If
                 End If
-                ' Strings.Replace matches its search text literally, so this removes only that
-                ' exact character sequence, not a regular-expression pattern.
-                sHelpTopicFileNameO = Replace(sHelpTopicFileNameO, "<P>(.+?)</P>", "")
+                ' Regex.Replace treats the search text as a pattern, so this removes each
+                ' paragraph element together with its content.
+                sHelpTopicFileNameO = Regex.Replace(sHelpTopicFileNameO, "<P>(.+?)</P>", "")
                 ' LastSavedPath is the format string here: {0} receives the topic text and {1}
                 ' SelectedFilePath. String.Format throws if this format string is Nothing or holds
                 ' a placeholder above {1}.
@@ -246,7 +246,7 @@ Partial Public Class EspressoForm
                         designCardCtl.Capture = False
                     End If
                 Case 2
-                    If _dataSet.Tables("").Rows.Count = 0 AndAlso Not _isLoading AndAlso Not IsSplashShown _
+                    If _dataSet IsNot Nothing AndAlso _dataSet.Tables("").Rows.Count = 0 AndAlso Not _isLoading AndAlso Not IsSplashShown _
                        AndAlso designCardCtl.IsLoaded AndAlso Len(designCardCtl.FileName) > 0 Then
                         CopyCardFile(designCardCtl.FileName, dataCardCtl)
                     End If
@@ -373,22 +373,27 @@ Partial Public Class EspressoForm
                 currentFont = New Font(Me.Font, FontStyle.Bold)
                 CardScale = currentFont.Size
 
-                MaxSize = e.Graphics.MeasureString("", currentFont, New PointF(0, 0), _
-                   New StringFormat(StringFormatFlags.DirectionVertical))
+                Using measureFormat As New StringFormat(StringFormatFlags.DirectionVertical)
+                    MaxSize = e.Graphics.MeasureString("", currentFont, New PointF(0, 0), measureFormat)
+                End Using
 
                 ' Each pass shrinks the bold font by 0.25 pt (8.25, 8, 7.75, and so on) until the
                 ' vertical text fits, stopping at 1 pt.
                 While leftPanel.Height < MaxSize.Height OrElse leftPanel.Width < MaxSize.Width
                     CardScale = CSng(Math.Round(currentFont.Size - 0.25, 2))
+                    Dim previousFont As Font = currentFont
                     If CardScale < 1 Then
                         CardScale = 1
-                        currentFont = New Font(currentFont.Name, CardScale, FontStyle.Bold)
+                        currentFont = New Font(previousFont.Name, CardScale, FontStyle.Bold)
+                        previousFont.Dispose()
                         Exit While
                     End If
-                    currentFont = New Font(currentFont.Name, CardScale, FontStyle.Bold)
+                    currentFont = New Font(previousFont.Name, CardScale, FontStyle.Bold)
+                    previousFont.Dispose()
 
-                    MaxSize = e.Graphics.MeasureString("", currentFont, New PointF(0, 0), _
-                       New StringFormat(StringFormatFlags.DirectionVertical))
+                    Using measureFormat As New StringFormat(StringFormatFlags.DirectionVertical)
+                        MaxSize = e.Graphics.MeasureString("", currentFont, New PointF(0, 0), measureFormat)
+                    End Using
                 End While
 
                 HeaderFont = CType(currentFont.Clone(), Font)
@@ -408,8 +413,10 @@ Partial Public Class EspressoForm
 
             ' Until the measuring block has run once, HeaderFont can be Nothing. DrawString then
             ' throws and ShowError reports it.
-            e.Graphics.DrawString("", HeaderFont, SystemBrushes.ControlText, _textOffsetX, _scaleRatio, _
-               New StringFormat(StringFormatFlags.DirectionVertical))
+            Using drawFormat As New StringFormat(StringFormatFlags.DirectionVertical)
+                e.Graphics.DrawString("", HeaderFont, SystemBrushes.ControlText, _textOffsetX, _scaleRatio, _
+                   drawFormat)
+            End Using
 
         Catch ex As System.Exception
             Routines.ShowError(ex, True, False, True)
