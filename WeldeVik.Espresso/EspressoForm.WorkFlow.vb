@@ -163,6 +163,8 @@ Partial Public Class EspressoForm
                             End Select
                         Catch _exAcq As Exception
                             RecordPointHit(._Brightness, False, ._ImageSourceFiles)
+                            Routines.ShowError(_exAcq, True, False, True)
+                            a_DoAfterCancel()
                         End Try
                     End With
                 End Using
@@ -375,6 +377,7 @@ Partial Public Class EspressoForm
                             End If
                         End If
                     Catch _Ex As Exception
+                        Routines.ShowError(_Ex, True, False, True)
                     End Try
                 End If
                 CardsGrid.Refresh()
@@ -383,6 +386,8 @@ Partial Public Class EspressoForm
             End If
 
         Catch _Ex As Exception
+            Routines.ShowError(_Ex, True, False, True)
+            SetAcquireVisible(True, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
         Finally
             Cursor.Current = Cursors.Default
         End Try
@@ -426,6 +431,8 @@ Partial Public Class EspressoForm
             End If
             CardsGrid.Refresh()
         Catch _Ex As Exception
+            Routines.ShowError(_Ex, True, False, True)
+            SetAcquireVisible(True, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
         End Try
     End Sub
 
