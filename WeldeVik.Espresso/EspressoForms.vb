@@ -51,7 +51,7 @@ Partial Public Class EspressoForm
                         .InitialDirectory = LastBackupFolder
                         .FileName = Path.GetFileNameWithoutExtension(Me.GetType().Assembly.Location) & ""
                         .DefaultExt = ""
-                        .Filter = "*.espressozip"
+                        .Filter = "Archive files (*.espressozip)|*.espressozip"
                         .FilterIndex = 1
                         .CheckFileExists = True
                         .CheckPathExists = True
@@ -92,7 +92,7 @@ Partial Public Class EspressoForm
                 If warnSpace Then
                     If Routines.DetailedErrors Then Trace.WriteLine("IMPORT SIZE EXCEPTION.")
 
-                    If MsgBox("The file you are attempting to import is %s.  There is no enough free space to import this file." & Environment.NewLine & Environment.NewLine & _
+                    If MsgBox("The file you are attempting to import is " & New FileInfo(impFile).Length.ToString("N0") & " bytes.  There is no enough free space to import this file." & Environment.NewLine & Environment.NewLine & _
                         "It is recommended that you free enough space before proceeding.  To free disk space, go to Windows Explorer and clean your hard drive disk (C:).", _
                         MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical, Application.ProductName) = MsgBoxResult.Cancel Then Return False
                 End If
@@ -251,10 +251,11 @@ Partial Public Class EspressoForm
                         loginForm.Mode = Login.LoginMode.Password
                         If loginForm.ShowDialog(Me) = DialogResult.Cancel Then Return False
 
-                        Dim code As Integer = CInt(loginForm.Password)
+                        Dim code As Integer
+                        Dim isCode As Boolean = Integer.TryParse(loginForm.Password, code)
                         Dim halfCode As Integer = CInt(code.ToString("")) \ 2
                         Dim hashCode As Integer = halfCode.GetHashCode()
-                        If hashCode.ToString("") = passwordHash OrElse Routines.IsMasterPassword(loginForm.Password) Then
+                        If (isCode AndAlso hashCode.ToString("") = passwordHash) OrElse Routines.IsMasterPassword(loginForm.Password) Then
                             passwordVerified = True
                         Else
                             MsgBox("", MsgBoxStyle.Critical)
@@ -426,7 +427,7 @@ Partial Public Class EspressoForm
                                             Directory.Move(backupPath, autoRootPath.Substring(0, autoRootPath.Length - 1))
                                         End If
                                     Catch ex2 As Exception
-                                        If Routines.DetailedErrors Then Trace.WriteLine("" & ex.Message)
+                                        If Routines.DetailedErrors Then Trace.WriteLine("" & ex2.Message)
                                         MsgBox("" & autoRootPath & "" & autoRootPath.Substring(0, autoRootPath.Length - 1) & "" & Environment.NewLine & ex2.Message, MsgBoxStyle.Critical, "")
                                     End Try
                                 End If
@@ -457,7 +458,7 @@ Partial Public Class EspressoForm
                                     If Routines.DetailedErrors Then Trace.WriteLine("")
                                     Directory.Move(backupPath, autoRootPath.Substring(0, autoRootPath.Length - 1))
                                 Catch ex2 As Exception
-                                    If Routines.DetailedErrors Then Trace.WriteLine("" & ex.Message)
+                                    If Routines.DetailedErrors Then Trace.WriteLine("" & ex2.Message)
                                 End Try
 
                                 Return False
@@ -502,6 +503,9 @@ Partial Public Class EspressoForm
                                         Me.OpenDocument(Routines.DefaultFilePath, Nothing, splash, passwordVerified)
                                     End If
                                 Catch ex As Exception
+                                    If Routines.DetailedErrors Then Trace.WriteLine("" & ex.Message)
+                                    Routines.ShowError(ex, True, False, True)
+                                    imported = False
                                 Finally
                                     If splash IsNot Nothing Then
                                         splash.Close()
@@ -569,7 +573,7 @@ Partial Public Class EspressoForm
             MsgBox("" & Environment.NewLine & Environment.NewLine & ex.Message, MsgBoxStyle.Critical, "")
         Finally
             Try
-                If Directory.Exists(backupPath) Then Routines.DeleteFolder(backupPath)
+                If imported AndAlso Directory.Exists(backupPath) Then Routines.DeleteFolder(backupPath)
             Catch ex As Exception
                 If Routines.DetailedErrors Then Trace.WriteLine("FORMIMPORT_DeleteFile: " & backupPath)
             End Try
