@@ -153,6 +153,7 @@ Public Class Login
     Private Sub btnAccept_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AcceptButton.Click
         ' OK does nothing while any of these three boxes carries error text. The Validating
         ' handlers set and clear that text when focus leaves a box.
+        txtConfirm_Validating(Me.ConfirmBox, New System.ComponentModel.CancelEventArgs())
         If Len(Me.LoginErrorProvider.GetError(Me.UserIdBox)) = 0 AndAlso Len(Me.LoginErrorProvider.GetError(Me.PasswordBox)) = 0 AndAlso Len(Me.LoginErrorProvider.GetError(Me.ConfirmBox)) = 0 Then
             Select Case Me.CurrentMode
                 Case LoginMode.SetPassword, LoginMode.SetUserIDPassword, LoginMode.ChangePassword, LoginMode.ChangeUserIDPassword
@@ -247,6 +248,10 @@ Public Class Login
                         Me.PasswordBox.ForeColor = Color.Black
                         Me.LoginErrorProvider.SetError(Me.PasswordBox, "")
                     End If
+                Else
+                    Me.PasswordBox.BackColor = Color.White
+                    Me.PasswordBox.ForeColor = Color.Black
+                    Me.LoginErrorProvider.SetError(Me.PasswordBox, "")
                 End If
         End Select
     End Sub
@@ -255,7 +260,8 @@ Public Class Login
         Select Case Me.CurrentMode
             Case LoginMode.SetPassword, LoginMode.SetUserIDPassword, LoginMode.ChangePassword, LoginMode.ChangeUserIDPassword
                 ' This runs only when the confirm box loses focus. Editing the password afterwards
-                ' does not refresh the confirm mark until the confirm box is left again.
+                ' does not refresh the confirm mark until the confirm box is left again or OK is
+                ' clicked.
                 If Me.PasswordBox.Text IsNot Nothing AndAlso Len(Me.PasswordBox.Text) <> 0 OrElse Me.ConfirmBox.Text IsNot Nothing AndAlso Len(Me.ConfirmBox.Text) <> 0 Then
                     If Me.ConfirmBox.Text Is Nothing OrElse Me.ConfirmBox.Text <> Me.PasswordBox.Text Then
                         Me.ConfirmBox.BackColor = Color.Yellow
@@ -266,6 +272,10 @@ Public Class Login
                         Me.ConfirmBox.ForeColor = Color.Black
                         Me.LoginErrorProvider.SetError(Me.ConfirmBox, "")
                     End If
+                Else
+                    Me.ConfirmBox.BackColor = Color.White
+                    Me.ConfirmBox.ForeColor = Color.Black
+                    Me.LoginErrorProvider.SetError(Me.ConfirmBox, "")
                 End If
         End Select
     End Sub

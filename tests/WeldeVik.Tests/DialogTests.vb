@@ -137,6 +137,11 @@ Public Class DialogTests
             Assert.NotEqual("", f.LoginErrorProvider.GetError(f.ConfirmBox))
             f.ConfirmBox.Text = "abcd"
             Raise(f.ConfirmBox, "OnValidating", New CancelEventArgs())
+            ' A password edited after its confirmation is refused on OK.
+            f.Password = "abcx"
+            Click(f.AcceptButton)
+            Assert.NotEqual(DialogResult.OK, f.DialogResult)
+            f.Password = "abcd"
             Click(f.AcceptButton)
             Assert.Equal(DialogResult.OK, f.DialogResult)
         End Using
