@@ -81,7 +81,7 @@ Check:  ' get a reference to any other instance of this same process.
         For Each runningInstance In AllRunningInstances
             ' Ignore this process
             If runningInstance.Id <> thisProcess.Id Then
-                If String.Compare(Replace(Reflection.Assembly.GetExecutingAssembly().Location, "", cPathSeparator), thisProcess.MainModule.FileName, False) = 0 Then
+                If String.Compare(Replace(Reflection.Assembly.GetExecutingAssembly().Location, "", cPathSeparator), runningInstance.MainModule.FileName, False) = 0 Then
                     Return runningInstance
                 End If
             End If
@@ -110,9 +110,13 @@ Check:  ' get a reference to any other instance of this same process.
             For Each runningInstance In AllRunningInstances
                 ' IndexOf here is case-sensitive, so the searched path must match the casing of
                 ' the module path. The first match in enumeration order is returned.
-                If runningInstance.MainModule.FileName.IndexOf(SearchedPath) >= 0 AndAlso thisProcess.Id <> runningInstance.Id Then
-                    Return runningInstance
-                End If
+                Try
+                    If runningInstance.MainModule.FileName.IndexOf(SearchedPath) >= 0 AndAlso thisProcess.Id <> runningInstance.Id Then
+                        Return runningInstance
+                    End If
+                Catch ex As System.ComponentModel.Win32Exception
+                    ' The modules of this process cannot be read; skip it.
+                End Try
             Next
         End If
 
@@ -239,9 +243,9 @@ Check:  ' get a reference to any other instance of this same process.
             If Direct Then
                 ' Reading the bytes first means the image does not hold the file open the way
                 ' FromFile does.
-                Using ms As New System.IO.MemoryStream(File.ReadAllBytes(FileName))
-                    LoadImage = System.Drawing.Image.FromStream(ms)
-                End Using
+                ' The stream stays open for the lifetime of the image, as FromStream requires.
+                Dim ms As New System.IO.MemoryStream(File.ReadAllBytes(FileName))
+                LoadImage = System.Drawing.Image.FromStream(ms)
             Else
                 LoadImage = System.Drawing.Image.FromFile(FileName)
             End If
