@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
+Imports System.Security
 Imports System.Security.Permissions
 Imports System.Text.RegularExpressions
 Imports System.Threading
@@ -68,7 +69,6 @@ Partial Friend Module Routines
                                 ElseIf editionName = "" AndAlso New FileInfo(uninstallerPath).DirectoryName = New FileInfo(Application.ExecutablePath).DirectoryName Then
                                     Try
                                         uninstallKey.DeleteSubKey(editionName, False)
-                                        uninstallKey.Close()
                                         Dim startMenuFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.StartMenu), editionName)
                                         If Directory.Exists(startMenuFolder) Then
                                             Directory.Delete(startMenuFolder)
@@ -77,8 +77,10 @@ Partial Friend Module Routines
                                     End Try
                                 End If
                             End If
+                            editionKey.Close()
                         End If
                     Next
+                    uninstallKey.Close()
                 End If
                 ' This runs before DefaultReplacement is recomputed further down, so it uses
                 ' whatever value the field holds at startup.
@@ -106,9 +108,8 @@ Partial Friend Module Routines
             Try
                 If WaitForOtherInstances(20) Then
                     splash.Close()
-                    ' Both Major >= 5 and Minor >= 1 are required, so a version such as 6.0
-                    ' takes the Else branch.
-                    If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version.Major >= 5 AndAlso Environment.OSVersion.Version.Minor >= 1 Then
+                    ' Version 5.1 or later, such as 6.0 or 10.0, takes the first branch.
+                    If Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso Environment.OSVersion.Version >= New Version(5, 1) Then
                         MessageBox.Show(String.Format("", Application.ProductName, Environment.NewLine), "", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
                     Else
                         MessageBox.Show(String.Format("", Application.ProductName), "", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
@@ -203,6 +204,7 @@ Partial Friend Module Routines
                     Trace.Listeners.Add(TraceListener)
                     Exit Do
                 Catch ex As Exception
+                    CodeAccessPermission.RevertAssert()
                 End Try
 
                 traceFilePath = Path.Combine(logFolder, String.Format("", index))
@@ -402,14 +404,14 @@ Partial Friend Module Routines
                 End If
             Next
 
-            If File.Exists(DefaultReplacement & "temp.xml") Then
-                File.Delete(DefaultReplacement & "temp.xml")
+            If File.Exists(Path.Combine(DefaultReplacement, "temp.xml")) Then
+                File.Delete(Path.Combine(DefaultReplacement, "temp.xml"))
             End If
-            If File.Exists(DefaultReplacement & "NSB.tmp.xml") Then
-                File.Delete(DefaultReplacement & "NSB.tmp.xml")
+            If File.Exists(Path.Combine(DefaultReplacement, "NSB.tmp.xml")) Then
+                File.Delete(Path.Combine(DefaultReplacement, "NSB.tmp.xml"))
             End If
-            If File.Exists(DefaultReplacement & "NSB.xml") Then
-                File.Delete(DefaultReplacement & "NSB.xml")
+            If File.Exists(Path.Combine(DefaultReplacement, "NSB.xml")) Then
+                File.Delete(Path.Combine(DefaultReplacement, "NSB.xml"))
             End If
 
             ' Holding Shift at this point opens the options editor before the main window,
@@ -615,7 +617,7 @@ Partial Friend Module Routines
         Finally
             ' The trace listener is closed and removed only when DetailedErrors is set.
             ' Otherwise it stays registered.
-            If DetailedErrors Then
+            If DetailedErrors AndAlso TraceListener IsNot Nothing Then
                 TraceListener.Close()
                 Trace.Listeners.Remove(TraceListener)
                 TraceListener = Nothing
