@@ -65,7 +65,9 @@ Partial Module Routines
                         hasNamedEntries = False
                         For Each childName As String In subKey.GetSubKeyNames()
                             If childName = NativeIntFactory.GetString(1878) OrElse childName = NativeIntFactory.GetString(1879) Then
-                                entryText = ReadRegistryEntry(subKey.OpenSubKey(childName, False))
+                                Using childKey As RegistryKey = subKey.OpenSubKey(childName, False)
+                                    entryText = ReadRegistryEntry(childKey)
+                                End Using
                                 If Not String.IsNullOrEmpty(entryText) Then
                                     found.Add(String.Format(NativeIntFactory.GetString(1880), entryText, childName))
                                 End If
@@ -79,8 +81,10 @@ Partial Module Routines
                                 found.Add(NativeIntFactory.GetString(1881) & entryText)
                             End If
                         End If
+                        subKey.Close()
                     End If
                 Next
+                baseKey.Close()
             End If
         Catch ex As Exception
             ' Any registry failure, including a subkey that cannot be opened or a value that
@@ -307,7 +311,7 @@ Partial Module Routines
             Return True
         End If
         adminSid = New SecurityIdentifier(WellKnownSidType.BuiltinAdministratorsSid, Nothing)
-        Return userSid.Equals(adminSid)
+        Return New WindowsPrincipal(WindowsIdentity.GetCurrent()).IsInRole(adminSid)
     End Function
 
     Private Sub EnsureSerialFile()
