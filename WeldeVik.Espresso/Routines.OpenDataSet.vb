@@ -326,7 +326,7 @@ Partial Module Routines
                 olderBackup = New FileInfo(dataFile.FullName & "[1960]")
             End If
 
-            Select Case MsgBox("[1983]", MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, "[1984]")
+            Select Case MsgBox("[1983]", MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Critical, "[1984]")
                 Case MsgBoxResult.Ok, MsgBoxResult.Yes
                     If newerBackup IsNot Nothing Then
                         restored = ReadDataSet(newerBackup.FullName, password)
