@@ -26,26 +26,27 @@ Public Class SavePrompt
   ''' Returns Yes, No or Cancel. Closing the window from its title bar also gives Cancel.
   ''' </summary>
   Public Shared Function ShowSavePrompt(ByVal Owner As System.Windows.Forms.Form, ByVal Prompt As String, ByVal Title As String) As System.Windows.Forms.DialogResult
-    Dim frmPrompt As New SavePrompt
-    ' A missing or empty title or prompt falls back to the default text.
-    If Not Title Is Nothing AndAlso Len(Title) > 0 Then
-      frmPrompt.Text = Title
-    Else
-      frmPrompt.Text = "PromptSave"
-    End If
-    If Not Prompt Is Nothing AndAlso Len(Prompt) > 0 Then
-      frmPrompt.PromptLabel.Text = Prompt
-    Else
-      frmPrompt.PromptLabel.Text = "PromptSaveDetail"
-    End If
-    ' With an owner, the dialog copies its colours and is shown modal to it.
-    If Not Owner Is Nothing Then
-      frmPrompt.BackColor = Owner.BackColor
-      frmPrompt.ForeColor = Owner.ForeColor
-      Return frmPrompt.ShowDialog(Owner)
-    Else
-      Return frmPrompt.ShowDialog()
-    End If
+    Using frmPrompt As New SavePrompt
+      ' A missing or empty title or prompt falls back to the default text.
+      If Not Title Is Nothing AndAlso Len(Title) > 0 Then
+        frmPrompt.Text = Title
+      Else
+        frmPrompt.Text = "PromptSave"
+      End If
+      If Not Prompt Is Nothing AndAlso Len(Prompt) > 0 Then
+        frmPrompt.PromptLabel.Text = Prompt
+      Else
+        frmPrompt.PromptLabel.Text = "PromptSaveDetail"
+      End If
+      ' With an owner, the dialog copies its colours and is shown modal to it.
+      If Not Owner Is Nothing Then
+        frmPrompt.BackColor = Owner.BackColor
+        frmPrompt.ForeColor = Owner.ForeColor
+        Return frmPrompt.ShowDialog(Owner)
+      Else
+        Return frmPrompt.ShowDialog()
+      End If
+    End Using
   End Function
 
 End Class
