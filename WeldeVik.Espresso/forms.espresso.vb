@@ -30,7 +30,7 @@ Partial Public Class EspressoForm
             Dim OurGraphics As Graphics
             OurGraphics = ppe.Graphics
 
-            ' Copies counts the calibration pages already drawn in this job, not printer copies.
+            ' Copies numbers the calibration page being drawn in this job, not printer copies.
             ' The page drawn while it is 1 is the inch grid and every other page is the millimeter
             ' grid.
             If Copies = 1 Then
@@ -68,6 +68,8 @@ Partial Public Class EspressoForm
                     OurGraphics.DrawLine(BluePen, 0, CSng(i / 100), 2, CSng(i / 100))
                     OurGraphics.DrawLine(RedPen, CSng(i / 100), 0, CSng(i / 100), 2)
                 Next
+                BluePen.Dispose()
+                RedPen.Dispose()
             Else
                 Dim GreenPen As New Pen(Color.Green)
                 ' Pen width is in page units, so this is 0.1 mm.
@@ -81,6 +83,8 @@ Partial Public Class EspressoForm
                     OurGraphics.DrawLine(GreenPen, 0.0F, i, 50.0F, i)
                     OurGraphics.DrawLine(Pen2, i, 0.0F, i, 50.0F)
                 Next
+                GreenPen.Dispose()
+                Pen2.Dispose()
             End If
 
             ' Another page is requested only right after the inch grid. Copies is then 2, so the
@@ -113,7 +117,7 @@ Partial Public Class EspressoForm
         PageIndex = 0
         RowCount = 0
         ' This restarts the calibration page sequence that OnPrintPage drives.
-        Copies = 0
+        Copies = 1
         TotalPages = 0
 
         BackgroundImagePath = ""
@@ -265,7 +269,10 @@ Partial Public Class EspressoForm
             frmArchiveChoice.Items = items
             frmArchiveChoice.Cancel = True
             ' Closing with Cancel returns Nothing, so no partial selection is ever returned.
-            If (frmArchiveChoice.ShowDialog() = Windows.Forms.DialogResult.Cancel) Then Return Nothing
+            If (frmArchiveChoice.ShowDialog() = Windows.Forms.DialogResult.Cancel) Then
+                frmArchiveChoice.Dispose()
+                Return Nothing
+            End If
 
             frmArchiveChoice.GetSelectedItems(items)
             Dim iEntry As Integer = 0
@@ -277,6 +284,7 @@ Partial Public Class EspressoForm
                 sList.Add(iEntry, lvi.Tag)
                 iEntry += 1
             Next
+            frmArchiveChoice.Dispose()
             Return sList
         End If
     End Function
