@@ -261,7 +261,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     Private Overloads Function SaveImages(ByVal bmpImages() As Bitmap, ByVal FieldName As String) As String()
 
-        Dim strcommand As String
+        Dim imageFile As String
         Dim strSavedFiles As String
 
         If bmpImages IsNot Nothing AndAlso bmpImages.Length > 0 Then
@@ -274,15 +274,15 @@ Partial Public Class EspressoForm
 
                 value = bmpImages(imgIndex)
 
-                strcommand = Me.GetImageFilename(FieldName, imgIndex)
+                imageFile = Me.GetImageFilename(FieldName, imgIndex)
 
                 ' A file that already exists is deleted first. If the delete fails, the entry
                 ' becomes "" and the image is skipped.
-                If File.Exists(strcommand) Then
+                If File.Exists(imageFile) Then
 
                     Try
 
-                        File.Delete(strcommand)
+                        File.Delete(imageFile)
 
                         Try
                             value = CompressImage(value, Routines.ImageSizeLimit)
@@ -295,21 +295,21 @@ Partial Public Class EspressoForm
                                     ' SaveImageWithQuality. If that returns False, the image is
                                     ' saved again with Image.Save's default format, into the same
                                     ' folder and under the same file name.
-                                    If Not Routines.SaveImageWithQuality(value, strcommand, Routines.JpegQuality) Then
-                                        value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
+                                    If Not Routines.SaveImageWithQuality(value, imageFile, Routines.JpegQuality) Then
+                                        value.Save(Routines.ImageFolder & New System.IO.FileInfo(imageFile).Name)
                                     End If
 
                                 Else
-                                    value.Save(strcommand, ImageFormat)
+                                    value.Save(imageFile, ImageFormat)
 
                                 End If
 
                             Else
-                                value.Save(strcommand, ImageFormat)
+                                value.Save(imageFile, ImageFormat)
 
                             End If
 
-                            strSavedFiles = strSavedFiles & New System.IO.FileInfo(strcommand).Name & Environment.NewLine
+                            strSavedFiles = strSavedFiles & New System.IO.FileInfo(imageFile).Name & Environment.NewLine
 
                         Catch ex As System.Exception
                             Routines.ShowError(ex, True, False, True)
@@ -318,13 +318,13 @@ Partial Public Class EspressoForm
 
                         ' This is reached even when the save failed, because that failure is
                         ' handled by the inner Catch.
-                        mArrCurrentImageFiles(imgIndex) = strcommand
+                        mArrCurrentImageFiles(imgIndex) = imageFile
 
                     Catch ex As IOException
 
                         mArrCurrentImageFiles(imgIndex) = ""
 
-                        MsgBox(GetString(1140) & strcommand & GetString(1141), MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, GetString(1142))
+                        MsgBox(GetString(1140) & imageFile & GetString(1141), MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly, GetString(1142))
 
                     Catch ex As System.Exception
 
@@ -343,21 +343,21 @@ Partial Public Class EspressoForm
 
                         If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
                             If Routines.JpegQuality > 0L Then
-                                If Not Routines.SaveImageWithQuality(value, strcommand, Routines.JpegQuality) Then
-                                    value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
+                                If Not Routines.SaveImageWithQuality(value, imageFile, Routines.JpegQuality) Then
+                                    value.Save(Routines.ImageFolder & New System.IO.FileInfo(imageFile).Name)
                                 End If
 
                             Else
-                                value.Save(strcommand, ImageFormat)
+                                value.Save(imageFile, ImageFormat)
 
                             End If
 
                         Else
-                            value.Save(strcommand, ImageFormat)
+                            value.Save(imageFile, ImageFormat)
 
                         End If
 
-                        strSavedFiles = strSavedFiles & New System.IO.FileInfo(strcommand).Name & Environment.NewLine
+                        strSavedFiles = strSavedFiles & New System.IO.FileInfo(imageFile).Name & Environment.NewLine
 
                     Catch ex As Exception
 
@@ -365,7 +365,7 @@ Partial Public Class EspressoForm
 
                     End Try
 
-                    mArrCurrentImageFiles(imgIndex) = strcommand
+                    mArrCurrentImageFiles(imgIndex) = imageFile
 
                 End If
 
@@ -424,7 +424,7 @@ Partial Public Class EspressoForm
     ''' </summary>
     Private Function SaveImagesNumbered(ByVal bmpImages() As Bitmap, ByVal FieldName As String, ByVal trvRestart As Boolean) As String()
 
-        Dim strcommand As String
+        Dim imageFile As String
         Dim strSavedFiles As String
 
         If bmpImages IsNot Nothing AndAlso bmpImages.Length > 0 Then
@@ -443,15 +443,15 @@ Partial Public Class EspressoForm
                 ' and 1 go to numbers 2 and 3.
                 Do
                     If trvRestart Then
-                        strcommand = Me.GetImageFilename(FieldName, imgIndex + joffset)
+                        imageFile = Me.GetImageFilename(FieldName, imgIndex + joffset)
                     Else
-                        strcommand = Me.GetStaticImageFilename(FieldName, imgIndex + joffset)
+                        imageFile = Me.GetStaticImageFilename(FieldName, imgIndex + joffset)
                     End If
 
                     Try
-                        If File.Exists(strcommand) Then
-                            Debug.WriteLine(strcommand)
-                            File.Delete(strcommand)
+                        If File.Exists(imageFile) Then
+                            Debug.WriteLine(imageFile)
+                            File.Delete(imageFile)
                         End If
 
                     Catch ex As IOException
@@ -475,21 +475,21 @@ Partial Public Class EspressoForm
 
                     If ImageTyp = System.Drawing.Imaging.ImageFormat.Jpeg.ToString Then
                         If Routines.JpegQuality > 0L Then
-                            If Not Routines.SaveImageWithQuality(value, strcommand, Routines.JpegQuality) Then
-                                value.Save(Routines.ImageFolder & New System.IO.FileInfo(strcommand).Name)
+                            If Not Routines.SaveImageWithQuality(value, imageFile, Routines.JpegQuality) Then
+                                value.Save(Routines.ImageFolder & New System.IO.FileInfo(imageFile).Name)
                             End If
 
                         Else
-                            value.Save(strcommand, ImageFormat)
+                            value.Save(imageFile, ImageFormat)
 
                         End If
 
                     Else
-                        value.Save(strcommand, ImageFormat)
+                        value.Save(imageFile, ImageFormat)
 
                     End If
 
-                    strSavedFiles = strSavedFiles & New System.IO.FileInfo(strcommand).Name & Environment.NewLine
+                    strSavedFiles = strSavedFiles & New System.IO.FileInfo(imageFile).Name & Environment.NewLine
 
                 Catch ex As Exception
 
@@ -499,7 +499,7 @@ Partial Public Class EspressoForm
 
                 ' The path is recorded even when the save above failed, so callers can't tell a
                 ' failed save from the returned array.
-                mArrCurrentImageFiles(imgIndex) = strcommand
+                mArrCurrentImageFiles(imgIndex) = imageFile
 
             Next
 
