@@ -23,11 +23,11 @@ Partial Public Class EspressoForm
 #Region "Global Methods"
 
     ''' <summary>
-    ''' Opens the card data under path, asks for the data-entry password unless isVoter is set,
+    ''' Opens the card data under path, asks for the data-entry password unless passwordVerified is set,
     ''' loads the stored options, rebuilds the shape list, and then restores window and data
     ''' state. The splash screen s may be Nothing.
     ''' </summary>
-    Private Sub OpenDocument(ByVal path As String, Optional ByVal profiler As String = Nothing, Optional ByVal s As SplashScreen = Nothing, Optional ByVal isVoter As Boolean = False)
+    Private Sub OpenDocument(ByVal path As String, Optional ByVal profiler As String = Nothing, Optional ByVal s As SplashScreen = Nothing, Optional ByVal passwordVerified As Boolean = False)
 
         LogThis(ActivityLogMessages.LoadConfig)
         ' Appends the suffix only when it is absent, so passing an already suffixed path does
@@ -86,7 +86,7 @@ Partial Public Class EspressoForm
         espDataSet = Routines.OpenDataSet(License.IsTrial, "", profiler, connectionValue)
         ' Voter mode skips the password prompt. A canceled prompt exits before _dataSet is
         ' replaced, so any data set already loaded stays in use.
-        If Not isVoter AndAlso Not Routines.PromptPassword(espDataSet, Routines.Role.DataEntry, ActivityLogMessages.DataEntryPasswordPrompt, Me) Then
+        If Not passwordVerified AndAlso Not Routines.PromptPassword(espDataSet, Routines.Role.DataEntry, ActivityLogMessages.DataEntryPasswordPrompt, Me) Then
             DataEntryCanceled = True
             Exit Sub
         End If
