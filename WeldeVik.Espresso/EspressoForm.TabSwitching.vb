@@ -359,7 +359,7 @@ Partial Public Class EspressoForm
 
     Private Sub OnPanelPaint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         Static _textOffsetX As Single
-        Static _scaleRatio As Single
+        Static _textOffsetY As Single
         Dim leftPanel As Panel
         Dim currentFont As Font
         Dim MaxSize As SizeF
@@ -371,7 +371,7 @@ Partial Public Class EspressoForm
             If IsBackgroundDragging Then
 
                 currentFont = New Font(Me.Font, FontStyle.Bold)
-                CardScale = currentFont.Size
+                HeaderFontSize = currentFont.Size
 
                 Using measureFormat As New StringFormat(StringFormatFlags.DirectionVertical)
                     MaxSize = e.Graphics.MeasureString("", currentFont, New PointF(0, 0), measureFormat)
@@ -380,15 +380,15 @@ Partial Public Class EspressoForm
                 ' Each pass shrinks the bold font by 0.25 pt (8.25, 8, 7.75, and so on) until the
                 ' vertical text fits, stopping at 1 pt.
                 While leftPanel.Height < MaxSize.Height OrElse leftPanel.Width < MaxSize.Width
-                    CardScale = CSng(Math.Round(currentFont.Size - 0.25, 2))
+                    HeaderFontSize = CSng(Math.Round(currentFont.Size - 0.25, 2))
                     Dim previousFont As Font = currentFont
-                    If CardScale < 1 Then
-                        CardScale = 1
-                        currentFont = New Font(previousFont.Name, CardScale, FontStyle.Bold)
+                    If HeaderFontSize < 1 Then
+                        HeaderFontSize = 1
+                        currentFont = New Font(previousFont.Name, HeaderFontSize, FontStyle.Bold)
                         previousFont.Dispose()
                         Exit While
                     End If
-                    currentFont = New Font(previousFont.Name, CardScale, FontStyle.Bold)
+                    currentFont = New Font(previousFont.Name, HeaderFontSize, FontStyle.Bold)
                     previousFont.Dispose()
 
                     Using measureFormat As New StringFormat(StringFormatFlags.DirectionVertical)
@@ -402,7 +402,7 @@ Partial Public Class EspressoForm
                 ' The offsets centre the text. They go negative if the text still does not fit at
                 ' 1 pt.
                 _textOffsetX = (leftPanel.Width - MaxSize.Width) / 2
-                _scaleRatio = (leftPanel.Height - MaxSize.Height) / 2
+                _textOffsetY = (leftPanel.Height - MaxSize.Height) / 2
 
                 IsBackgroundDragging = False
             End If
@@ -414,7 +414,7 @@ Partial Public Class EspressoForm
             ' Until the measuring block has run once, HeaderFont can be Nothing. DrawString then
             ' throws and ShowError reports it.
             Using drawFormat As New StringFormat(StringFormatFlags.DirectionVertical)
-                e.Graphics.DrawString("", HeaderFont, SystemBrushes.ControlText, _textOffsetX, _scaleRatio, _
+                e.Graphics.DrawString("", HeaderFont, SystemBrushes.ControlText, _textOffsetX, _textOffsetY, _
                    drawFormat)
             End Using
 

@@ -78,7 +78,7 @@ Partial Public Class EspressoForm
        ''' </summary>
        Dim _pageIndex As Integer
        Dim _textOffsetX As Single
-       Private _scaleRatio As Single
+       Private _textOffsetY As Single
        ''' <summary>
        ''' Both names are Integer, because in Visual Basic one As clause applies to every name in
        ''' the list.
@@ -159,7 +159,7 @@ Partial Public Class EspressoForm
        Friend LastMouseLocation As Point
        Friend SelectedFilePath As String
        Friend LastSavedPath As String
-       Friend CardScale As Single
+       Friend HeaderFontSize As Single
        Friend IsCardModified As Boolean
        Friend CardSize As Size
        Friend IsSplashShown As Boolean
