@@ -200,8 +200,8 @@ Partial Public Class EspressoForm
         Place(Me, CpnlHelp, DockStyle.Right, 200)
         Place(Me, MnuMain, DockStyle.Top)
         InitializeViewer()
-        ' The drop hint is measured on the first paint of the background panels.
-        IsBackgroundDragging = True
+        ' The header text is measured on the first paint of the panels.
+        IsHeaderMeasureDue = True
         KeyPreview = True
         Name = "EspressoForm"
         ClientSize = New Size(1000, 700)

@@ -259,12 +259,12 @@ Partial Public Class EspressoForm
     End Sub
 
     ''' <summary>
-    ''' Positions GetFrontBackgroundBox and GetBackBackgroundBox only while GetCardTabs's GetSelectedTabIndex is 1. IsBackgroundDragging is set to True here
+    ''' Positions GetFrontBackgroundBox and GetBackBackgroundBox only while GetCardTabs's GetSelectedTabIndex is 1. IsHeaderMeasureDue is set to True here
     ''' and left that way.
     ''' </summary>
     Private Sub ArrangePanels()
         Try
-            IsBackgroundDragging = True
+            IsHeaderMeasureDue = True
 
             If Host.ApiHandleSet.GetSelectedTabIndex.Invoke(Host.TabControlProvider.GetCardTabs.Invoke(Me)) = 1 Then
 

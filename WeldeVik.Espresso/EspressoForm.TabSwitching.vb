@@ -368,7 +368,7 @@ Partial Public Class EspressoForm
 
             ' The font and offsets are measured only while this flag is set, and the flag is
             ' cleared afterwards. Later paints reuse the static offsets and HeaderFont.
-            If IsBackgroundDragging Then
+            If IsHeaderMeasureDue Then
 
                 currentFont = New Font(Me.Font, FontStyle.Bold)
                 HeaderFontSize = currentFont.Size
@@ -404,7 +404,7 @@ Partial Public Class EspressoForm
                 _textOffsetX = (leftPanel.Width - MaxSize.Width) / 2
                 _textOffsetY = (leftPanel.Height - MaxSize.Height) / 2
 
-                IsBackgroundDragging = False
+                IsHeaderMeasureDue = False
             End If
 
 

@@ -198,7 +198,7 @@ Partial Public Class EspressoForm
        ''' Friend Const, so code anywhere in this assembly can use the same hint text.
        ''' </summary>
        Friend Const DropBackgroundHintText As String = "Drop Background Image Here"
-       Friend IsBackgroundDragging As Boolean
+       Friend IsHeaderMeasureDue As Boolean
        Friend IsFrontSide As Boolean
        Friend IsBackSide As Boolean
        Friend IsDesignMode As Boolean
