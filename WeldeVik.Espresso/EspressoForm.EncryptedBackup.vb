@@ -34,7 +34,7 @@ Partial Public Class EspressoForm
             Try
                 sfd = SaveFileDialog1
                 sfd.Title = ""
-                sfd.InitialDirectory = Body
+                sfd.InitialDirectory = LastSaveFolder
                 sfd.FileName = Me.GetType().Assembly.GetName().Name & ""
                 sfd.DefaultExt = ""
                 sfd.Filter = ""
@@ -47,7 +47,7 @@ Partial Public Class EspressoForm
                 If sfd.ShowDialog(Me) = DialogResult.Cancel Then
                     Exit Sub
                 End If
-                Body = New FileInfo(sfd.FileName).DirectoryName
+                LastSaveFolder = New FileInfo(sfd.FileName).DirectoryName
                 sfd = Nothing
                 If Not IsLocked Then
                     System.Windows.Forms.Cursor.Current = Cursors.WaitCursor

@@ -72,7 +72,7 @@ Partial Public Class EspressoForm
                 Try
                     With Me.dlgSave
                         .Title = ""
-                        .InitialDirectory = Body
+                        .InitialDirectory = LastSaveFolder
                         .Filter = ""
                         .DefaultExt = ""
                         .FileName = ""
@@ -85,8 +85,8 @@ Partial Public Class EspressoForm
                         If .ShowDialog(Me) = DialogResult.Cancel Then
                             Exit Sub
                         End If
-                        ' Body keeps the chosen folder so the next save dialog opens there.
-                        Body = New FileInfo(.FileName).DirectoryName
+                        ' LastSaveFolder keeps the chosen folder so the next save dialog opens there.
+                        LastSaveFolder = New FileInfo(.FileName).DirectoryName
                     End With
                     ' The lock is checked only after the dialog, but still before any folder, file
                     ' or progress popup is created.

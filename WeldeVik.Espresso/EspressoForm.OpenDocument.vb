@@ -121,7 +121,7 @@ Partial Public Class EspressoForm
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.Body)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso Directory.Exists(CStr(rValue)) Then
-                Body = CStr(rValue)
+                LastSaveFolder = CStr(rValue)
             End If
             rValue = Routines.GetOptionValue(_dataSet, Routines.DataSetField.DataOwner)
             If rValue IsNot Nothing AndAlso Len(CStr(rValue)) > 0 AndAlso Directory.Exists(CStr(rValue)) Then

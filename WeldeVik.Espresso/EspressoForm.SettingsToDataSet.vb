@@ -17,7 +17,7 @@ Partial Public Class EspressoForm
         ' returns True; any True result leaves ExportFailed True for the rest of the method.
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DataName, LastImageFolder)
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.BackImagePath, LastBackupFolder)
-        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.Body, Body)
+        ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.Body, LastSaveFolder)
         ExportFailed = ExportFailed Or Routines.SetDataSetField(b, Routines.DataSetField.DataOwner, LastArchiveFile)
 
         ' From here on the values come from shared Routines members rather than this form's

@@ -207,7 +207,7 @@ Partial Public Class EspressoForm
                     ' This is the file's name with a suffix, with no folder. It resolves against
                     ' the current directory.
                     Dim processed_dir As String = New FileInfo(csvFile).Name & "_"
-                    Body = processed_dir
+                    LastSaveFolder = processed_dir
 
                     ProfileCard1.CardName = Nothing
                     ProfileCard1.Refresh()

@@ -223,7 +223,7 @@ Partial Public Class EspressoForm
 
        Friend LastArchiveFile As String
        Friend LastBackupFolder As String
-       Friend Body As String
+       Friend LastSaveFolder As String
        Friend FieldCount As Integer
 
 #End Region
