@@ -29,11 +29,11 @@ Partial Public Class EspressoForm
             If Not StaticFieldValues.ContainsKey(command.Tag) Then
                 Exit Sub
             End If
-            Dim sHelpTopicFileName As String = CStr(StaticFieldValues(command.Tag))
-            Dim sHelpTopicFileNameO As String = ""
+            Dim sHelpTopic As String = CStr(StaticFieldValues(command.Tag))
+            Dim sHelpTopicText As String = ""
             ' A topic that is Nothing or empty clears the viewer instead of formatting text.
-            If sHelpTopicFileName IsNot Nothing AndAlso Len(sHelpTopicFileName) > 0 Then
-                Dim m As Match = FieldNameRegex.Match(sHelpTopicFileName)
+            If sHelpTopic IsNot Nothing AndAlso Len(sHelpTopic) > 0 Then
+                Dim m As Match = FieldNameRegex.Match(sHelpTopic)
                 If m.Groups("").Captures.Count > 0 Then
                     htmlTopicPanel.Caption = m.Groups("").Value
                 Else
@@ -47,24 +47,24 @@ Partial Public Class EspressoForm
                 ' When the pattern captures nothing, the whole stored string is used as the topic
                 ' text further down.
                 If m.Groups("").Captures.Count > 0 Then
-                    sHelpTopicFileNameO = m.Groups("").Value
+                    sHelpTopicText = m.Groups("").Value
                 Else
-                    sHelpTopicFileNameO = ""
+                    sHelpTopicText = ""
                 End If
-                If Len(sHelpTopicFileNameO) = 0 Then
+                If Len(sHelpTopicText) = 0 Then
                     If m.Groups("").Captures.Count = 0 Then
                         If m.Groups("").Captures.Count = 0 Then
-                            sHelpTopicFileNameO = sHelpTopicFileName
+                            sHelpTopicText = sHelpTopic
                         End If
                     End If
                 End If
                 ' Regex.Replace treats the search text as a pattern, so this removes each
                 ' paragraph element together with its content.
-                sHelpTopicFileNameO = Regex.Replace(sHelpTopicFileNameO, "<P>(.+?)</P>", "")
-                ' LastSavedPath is the format string here: {0} receives the topic text and {1}
+                sHelpTopicText = Regex.Replace(sHelpTopicText, "<P>(.+?)</P>", "")
+                ' HelpTopicFormat is the format string here: {0} receives the topic text and {1}
                 ' SelectedFilePath. String.Format throws if this format string is Nothing or holds
                 ' a placeholder above {1}.
-                StaticTextEditor.Text = String.Format(LastSavedPath, sHelpTopicFileNameO, SelectedFilePath)
+                StaticTextEditor.Text = String.Format(HelpTopicFormat, sHelpTopicText, SelectedFilePath)
             ElseIf Len(StaticTextEditor.Text) > 0 Then
                 StaticTextEditor.Text = ""
             End If

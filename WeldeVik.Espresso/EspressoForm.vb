@@ -158,7 +158,7 @@ Partial Public Class EspressoForm
        Friend IsFitToPage As Boolean
        Friend LastMouseLocation As Point
        Friend SelectedFilePath As String
-       Friend LastSavedPath As String
+       Friend HelpTopicFormat As String
        Friend HeaderFontSize As Single
        Friend IsCardModified As Boolean
        Friend CardSize As Size
