@@ -82,7 +82,7 @@ Public Class DataPageTests
         Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
             TypeNewRecord(f, "Dora")
             DialogTests.Raise(f, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.D))
-            ' The copy itself then stops at the blank filter and column name (EspressoForm.NewCardHolder.vb:212-214).
+            ' The copy itself then stops at the blank filter and column name (EspressoForm.NewCardHolder.vb:215-218).
             Assert.Equal("Dora", ds.Tables("Records").Rows(2)("Name"))
         End Using
     End Sub
