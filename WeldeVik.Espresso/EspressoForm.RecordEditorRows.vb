@@ -74,13 +74,13 @@ Partial Public Class EspressoForm
                         Case Routines.FieldDescriptor.FieldDataTypes.Text
                             ' Each value is set before its ValueChanged handler is attached, so
                             ' filling the grid does not raise OnEditorValueChanged.
-                            gridRow.Cells(columnCell).Value = If(record.IsNull(linename), "", CStr(record.Item(linename)))
+                            gridRow.Cells(columnCell).Value = Convert.ToString(record.Item(linename))
                             AddHandler gridRow.Cells(columnCell).ValueChanged, AddressOf OnEditorValueChanged
                         Case Routines.FieldDescriptor.FieldDataTypes.BarCode
-                            gridRow.Cells(columnCell).Value = If(record.IsNull(linename), "", CStr(record.Item(linename)))
+                            gridRow.Cells(columnCell).Value = Convert.ToString(record.Item(linename))
                             AddHandler gridRow.Cells(columnCell).ValueChanged, AddressOf OnEditorValueChanged
                         Case Routines.FieldDescriptor.FieldDataTypes.Image
-                            If (record.Item(linename) Is Nothing OrElse record.IsNull(linename) OrElse CStr(record.Item(linename)).Length = 0) Then
+                            If Convert.ToString(record.Item(linename)).Length = 0 Then
                                 gridRow.Cells(columnCell).Value = ""
                                 gridRow.Cells(Identifiant_cell).Value = ""
                             Else
@@ -102,7 +102,7 @@ Partial Public Class EspressoForm
                             Dim editor As New Xceed.Grid.Editors.CheckBoxEditor
                             gridRow.Cells(columnCell).CellEditorManager = editor
                             gridRow.Cells(columnCell).HorizontalAlignment = Xceed.Grid.HorizontalAlignment.Center
-                            gridRow.Cells(columnCell).Value = If(record.IsNull(linename), "", CStr(record.Item(linename)))
+                            gridRow.Cells(columnCell).Value = Convert.ToString(record.Item(linename))
                             AddHandler editor.ActivatingControl, AddressOf BindCellEditor
                             AddHandler editor.DeactivatingControl, AddressOf RegisterCellEditor
                             AddHandler gridRow.Cells(columnCell).ValueChanged, AddressOf OnEditorValueChanged
