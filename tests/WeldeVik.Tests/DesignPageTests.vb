@@ -11,14 +11,14 @@ Imports FD = WeldeVik.Espresso.Routines.FieldDescriptor
 ''' <summary>The design page's jobs run from the window's own buttons, lists, menus and card, behind the licence.</summary>
 Public Class DesignPageTests
 
-    ''' <summary>Each dialog the window raises on top gets the next answer (records it); with no answer left it is closed.</summary>
+    ''' <summary>Each dialog the window raises on top gets the next answer (records it); with no answer left it is closed. The progress popup (a plain Form) is left to close itself.</summary>
     Private Shared Function Reply(ByVal seen As List(Of String), ByVal ParamArray answers() As Action(Of Form)) As Timer
         Dim t As New Timer With {.Interval = 100}
         Dim before As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
         Dim n As Integer = 0
         Dim busy As Boolean = False
         AddHandler t.Tick, Sub()
-                               Dim d As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) Not TypeOf x Is EspressoForm AndAlso Not before.Contains(x))
+                               Dim d As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) Not TypeOf x Is EspressoForm AndAlso x.GetType() IsNot GetType(Form) AndAlso Not before.Contains(x))
                                If busy OrElse d Is Nothing OrElse d.DialogResult <> DialogResult.None Then Return
                                seen.Add(d.GetType().Name & ":" & d.Text)
                                n += 1

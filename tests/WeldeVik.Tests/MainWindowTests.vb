@@ -170,13 +170,19 @@ Public Class MainWindowTests
             ds.Tables.Add("Settings").Columns.Add("Name")
             ds.Tables("Settings").Rows.Add("Port")
             SetMember(f, "_dataSet", ds)
-            ' The settings grid holds the data file's rows and no row to add.
+            ' The settings grid holds the data file's rows and no row to add (read, then closed, here rather than by Watch).
             Dim rows As Integer = -1
+            t.Stop()
             Using peek As New Timer With {.Interval = 50}
-                AddHandler peek.Tick, Sub() rows = Application.OpenForms.Cast(Of Form)().SelectMany(Function(x) x.Controls.OfType(Of DataGridView)()).Select(Function(g) g.Rows.Count).DefaultIfEmpty(rows).First()
+                AddHandler peek.Tick, Sub()
+                                          For Each d As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Controls.OfType(Of DataGridView)().Any()).ToList()
+                                              rows = d.Controls.OfType(Of DataGridView)().First().Rows.Count : seen.Add(d.GetType().Name & ":" & d.Text) : d.Close()
+                                          Next
+                                      End Sub
                 peek.Start()
                 run("[1098]")
             End Using
+            t.Start()
             Assert.Equal(2, seen.Count)
             Assert.Equal(1, rows)
             ' File > Close closes the window.
