@@ -53,8 +53,9 @@ Partial Public Class EspressoForm
             If (cardControl.FileName IsNot Nothing AndAlso cardControl.FileName.Length > 0) OrElse _
                 (gridRecords.SelectedRows.Count > 1) Then
                 ' With an empty template only the data grid view applies. Setting
-                ' radioDataGrid.Checked re-enters this handler for that button.
-                If cardControl.Template.IsEmpty Then
+                ' radioDataGrid.Checked re-enters this handler for that button, which then
+                ' sets the data grid view.
+                If cardControl.Template.IsEmpty AndAlso rb IsNot radioDataGrid Then
                     If Not radioDataGrid.Checked Then
                         radioDataGrid.Checked = True
                     End If

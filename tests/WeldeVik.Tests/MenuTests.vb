@@ -172,6 +172,12 @@ Public Class MenuTests
                 item.PerformClick()
                 Assert.Equal({"[" & name & "]"}, item.Parent.MenuItems.Cast(Of MenuItem)().Where(Function(m) m.Checked).Select(Function(m) m.Text))
             Next
+            ' The print page's view buttons: on a card with no size only the data grid view applies, whichever is clicked.
+            f.cardControl.FileName = "x"
+            f.cardControl.Template.m_cardSize = System.Drawing.RectangleF.Empty
+            f.RbPrintViewFront.Checked = True
+            Assert.True(f.RbPrintViewBoth.Checked)
+            Assert.Equal(WeldeVik.Controls.ViewMode.DataGridView, f.cardControl.ViewMode)
         End Using
     End Sub
 
