@@ -246,9 +246,11 @@ Partial Public Class EspressoForm
         Else
 
             ' A new non-static field goes last, with Order one past the current last item (7
-            ' becomes 8). This needs lbUnassigned to hold at least one item.
-            iPreviousField = CType(Me.lbUnassigned.Items(Me.lbUnassigned.Items.Count - 1), Routines.FieldDescriptor)
-            iNewField.Order = iPreviousField.Order + 1
+            ' becomes 8). The first one, in an empty list, keeps its own Order.
+            If Me.lbUnassigned.Items.Count > 0 Then
+                iPreviousField = CType(Me.lbUnassigned.Items(Me.lbUnassigned.Items.Count - 1), Routines.FieldDescriptor)
+                iNewField.Order = iPreviousField.Order + 1
+            End If
             Me.lbUnassigned.SelectedIndex = Me.lbUnassigned.Items.Add(iNewField)
 
         End If

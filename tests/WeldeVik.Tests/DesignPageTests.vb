@@ -68,7 +68,7 @@ Public Class DesignPageTests
                                            links = CType(d, AddEditField).LinkedFieldsList.StaticItems
                                            Field("Badge", True)(d)
                                        End Sub
-        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Field("", True), Dismiss, Field("Motto", True), badge)
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Field("", True), Dismiss, Field("Motto", True), badge, Field("Solo", True))
             f.Show()
             Application.DoEvents()
             ' The variable list is filled through hidden literals (LoadFieldsFromDataSet); one field stands in for it.
@@ -96,8 +96,12 @@ Public Class DesignPageTests
             Assert.Equal("", f.TxtStaticText.Text)
             f.LbStaticFields.SelectedIndex = 0
             Assert.Equal("Hello", f.TxtStaticText.Text)
+            ' The first variable field goes into an empty list too.
+            f.LbDynamicFields.Items.Clear()
+            f.BtnAddFieldVariable.PerformClick()
+            Assert.Equal({"Solo"}, Items(f.LbDynamicFields).Select(Function(x) x.Name))
         End Using
-        Assert.Equal(4, seen.Count)
+        Assert.Equal(5, seen.Count)
     End Sub
 
     <Fact>
@@ -210,6 +214,27 @@ Public Class DesignPageTests
                      End Using
                  End Sub)
         Assert.Empty(seen)
+    End Sub
+
+    <Fact>
+    Public Sub APictureFileOfAnUnsupportedTypeLeavesTheShownPicture()
+        Dim seen As New List(Of String)
+        ' A folder of its own: the dialog's file view makes no thumbnails there (Mono's can hang on closing while it does).
+        Dim picked As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "pick_" & Guid.NewGuid().ToString("N"))).FullName, "photo.tmp")
+        IO.File.WriteAllText(picked, "")
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Sub(d) d.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick())
+            f.Show()
+            Application.DoEvents()
+            Dim shown As New System.Drawing.Bitmap(4, 4)
+            f.PbStaticImage.Image = shown : f.PbStaticImage.Tag = "old.png"
+            ' The file dialog opens on LastImageFolder; its Open button takes the file (of a type the list refuses).
+            f.LastImageFolder = picked
+            f.OpenFileClick(f.BtnBrowse, EventArgs.Empty)
+            Assert.Same(shown, f.PbStaticImage.Image)
+            Assert.Equal("old.png", f.PbStaticImage.Tag)
+        End Using
+        IO.Directory.Delete(IO.Path.GetDirectoryName(picked), True)
+        Assert.Equal(2, seen.Count)
     End Sub
 
     <Fact>
