@@ -48,6 +48,21 @@ Partial Public Class EspressoForm
                 ' starts.
                 Application.DoEvents()
                 Try
+                    strFullPath = dlgCreate.FileName
+                    ' LastImageFolder now holds the folder of the chosen picture and seeds the
+                    ' dialog's FileName next time.
+                    LastImageFolder = New FileInfo(strFullPath).DirectoryName
+                    strExtension = New FileInfo(strFullPath).Extension
+
+                    ' An unsupported extension returns here, before the old picture is disposed,
+                    ' so the box keeps showing it.
+                    Select Case LCase(strExtension)
+                        Case "<string 724>", "<string 726>", "<string 717>", "<string 722>", "<string 723>", "<string 725>", "<string 729>"
+                        Case Else
+                            MsgBox("<string 730>", MsgBoxStyle.Critical, Application.ProductName)
+                            Return
+                    End Select
+
                     If CurrentAnnotatedImageBox(Me).Tag IsNot Nothing AndAlso Len(CStr(CurrentAnnotatedImageBox(Me).Tag)) > 0 Then
                         ' Only the bare file name of the old picture is kept, and layouts are
                         ' matched against it below.
@@ -56,21 +71,6 @@ Partial Public Class EspressoForm
                         CurrentAnnotatedImageBox(Me).Image = Nothing
                         CurrentAnnotatedImageBox(Me).Tag = Nothing
                     End If
-
-                    strFullPath = dlgCreate.FileName
-                    ' LastImageFolder now holds the folder of the chosen picture and seeds the
-                    ' dialog's FileName next time.
-                    LastImageFolder = New FileInfo(strFullPath).DirectoryName
-                    strExtension = New FileInfo(strFullPath).Extension
-
-                    ' An unsupported extension returns here after the old picture has already
-                    ' been disposed and its tag cleared, so the box stays empty.
-                    Select Case LCase(strExtension)
-                        Case "<string 724>", "<string 726>", "<string 717>", "<string 722>", "<string 723>", "<string 725>", "<string 729>"
-                        Case Else
-                            MsgBox("<string 730>", MsgBoxStyle.Critical, Application.ProductName)
-                            Return
-                    End Select
 
                     ' The open cards' file names are kept before clearing, so the loop below
                     ' can tell which rewritten layout is on screen. Clearing and collecting
