@@ -374,7 +374,7 @@ Partial Public Class EspressoForm
                 widths = New Hashtable(Host.ApiHandleSet.GetItemCount.Invoke(Host.GridColumnsAccessor.GetColumns.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))) - 1)
                 For Each col In Host.GridColumnsAccessor.GetColumns.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))
                     Host.DictionaryWriter.Add.Invoke(widths, Host.ModuleHandleSet.GetColumnName.Invoke(col), Host.ApiHandleSet.GetWidth.Invoke(col))
-                    Host.ColumnEvents.AddPositionChanged.Invoke(col, New EventHandler(AddressOf ColumnPositionChanged))
+                    Host.ColumnEvents.RemovePositionChanged.Invoke(col, New EventHandler(AddressOf ColumnPositionChanged))
                 Next
             Else
                 widths = New Hashtable(0)
@@ -449,7 +449,7 @@ Partial Public Class EspressoForm
             Host.GridColumnsSetter.SetDataMember.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me), Nothing)
 
             For Each col In Host.GridColumnsAccessor.GetColumns.Invoke(Host.ContextAccessor.GetRecordsGrid.Invoke(Me))
-                Host.ColumnEvents.RemovePositionChanged.Invoke(col, New EventHandler(AddressOf ColumnPositionChanged))
+                Host.ColumnEvents.AddPositionChanged.Invoke(col, New EventHandler(AddressOf ColumnPositionChanged))
             Next
 
             rowIndex = 0
