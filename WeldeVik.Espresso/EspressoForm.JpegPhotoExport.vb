@@ -101,6 +101,7 @@ Partial Public Class EspressoForm
                 j = 0
                 If dt.Columns.Contains(sKey) Then indices(j) = dt.Columns.IndexOf(sKey) : j += 1
                 If dt.Columns.Contains(sPath) Then indices(j) = dt.Columns.IndexOf(sPath) : j += 1
+                ReDim Preserve indices(j - 1)
                 Try
                     ' If AddHistory returns False, the method leaves before the writer is
                     ' opened, so no output file is created.
