@@ -56,8 +56,10 @@ Partial Public Class EspressoForm
                     _DataRow(dictFieldNames(200)) = _Column.VisibleIndex
                     For _WalkSplit As Integer = 0 To VisibleFieldsList.Items.Count - 1
                         _Descriptor = DirectCast(VisibleFieldsList.Items(_WalkSplit), Routines.FieldDescriptor)
-                        _Descriptor.Order = _Column.VisibleIndex
-                        VisibleFieldsList.Items(_WalkSplit) = _Descriptor
+                        If _Descriptor.Name = CStr(_DataRow(dictFieldNames(196))) Then
+                            _Descriptor.Order = _Column.VisibleIndex
+                            VisibleFieldsList.Items(_WalkSplit) = _Descriptor
+                        End If
                     Next
                     _Modified = True
                 End If
@@ -73,8 +75,10 @@ Partial Public Class EspressoForm
                     _DataRow(dictFieldNames(200)) = _FoldersCount
                     For _WalkSplit As Integer = 0 To HiddenFieldsList.Items.Count - 1
                         _HiddenDescriptor = DirectCast(HiddenFieldsList.Items(_WalkSplit), Routines.FieldDescriptor)
-                        _HiddenDescriptor.Order = _FoldersCount
-                        HiddenFieldsList.Items(_WalkSplit) = _HiddenDescriptor
+                        If _HiddenDescriptor.Name = CStr(_DataRow(dictFieldNames(196))) Then
+                            _HiddenDescriptor.Order = _FoldersCount
+                            HiddenFieldsList.Items(_WalkSplit) = _HiddenDescriptor
+                        End If
                     Next
                 End If
             Next
