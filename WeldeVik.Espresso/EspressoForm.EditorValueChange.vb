@@ -255,7 +255,7 @@ Partial Public Class EspressoForm
                                                     ' into every selected record. A value is written
                                                     ' only where the stored text differs.
                                                     If TypeOf fieldRow.Cells(CI_CONTROL).CellEditorControl Is WinComboBox _
-                                                    AndAlso CStr(fieldRecord("")) <> CStr(fieldRow.Cells(CI_CONTROL).Value) Then
+                                                    AndAlso Convert.ToString(fieldRecord("")) <> CStr(fieldRow.Cells(CI_CONTROL).Value) Then
                                                         fieldRecord("") = fieldRow.Cells(CI_CONTROL).Value
                                                     End If
                                                     counter += 1
