@@ -341,8 +341,8 @@ Public Class ISICrypto
             Dim cry As Security.Cryptography.SymmetricAlgorithm = Security.Cryptography.SymmetricAlgorithm.Create(Register.GetString(1532))
             Try
                 'set the key and IV 
-                cry.Key = Convert.FromBase64String(key)
                 cry.KeySize = ISICrypto.pad
+                cry.Key = Convert.FromBase64String(key)
                 cry.IV = Convert.FromBase64String(iv)
                 cry.Mode = Security.Cryptography.CipherMode.ECB
                 cry.Padding = Security.Cryptography.PaddingMode.PKCS7
@@ -392,8 +392,8 @@ Public Class ISICrypto
             Dim cry As Security.Cryptography.SymmetricAlgorithm = Security.Cryptography.SymmetricAlgorithm.Create(Register.GetString(1532))
             Try
                 'set the key and IV 
-                cry.Key = Convert.FromBase64String(key)
                 cry.KeySize = ISICrypto.pad
+                cry.Key = Convert.FromBase64String(key)
                 cry.IV = Convert.FromBase64String(iv)
                 cry.Mode = Security.Cryptography.CipherMode.ECB
                 cry.Padding = Security.Cryptography.PaddingMode.PKCS7
