@@ -477,9 +477,8 @@ Partial Friend Module Routines
 
     Public Function FormatSize(ByVal size As Long) As String
         Dim buffer As String = Nothing
-        ' CInt throws OverflowException for sizes above 2,147,483,647, before the kilobyte
-        ' value below is computed.
-        StrFormatByteSizeA(CInt(size), buffer, 20)
+        ' The 64-bit call takes sizes above 2,147,483,647 as they are.
+        StrFormatByteSize64A(size, buffer, 20)
         ' The result is in kilobytes from a Double division, so 1,536 becomes 1.5 before
         ' rounding and formatting.
         Return Host.MathFunctions.Ceiling.Invoke(size / 1024).ToString(Host.NativeIntFactory.bch.Invoke(2050))

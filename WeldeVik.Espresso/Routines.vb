@@ -148,6 +148,7 @@ Partial Module Routines
     ''' written into.
     ''' </summary>
     Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal dw As Integer, ByVal pszBuf As String, ByVal cchBuf As Integer) As String
+    Public Declare Function StrFormatByteSize64A Lib "Shlwapi.dll" (ByVal qdw As Long, ByVal pszBuf As String, ByVal cchBuf As Integer) As String
 
     ''' <summary>
     ''' When this returns False, Marshal.GetLastWin32Error gives the reason.
