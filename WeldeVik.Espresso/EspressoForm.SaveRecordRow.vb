@@ -358,6 +358,8 @@ Partial Public Class EspressoForm
 
             gridRow = gridParent.DataRows.AddNew()
 
+            rowIndex = gridRow.Index
+
             For Each cell In gridRow.Cells
 
                 AddHandler cell.ValueChanged, AddressOf OnCellValueChanged
@@ -436,7 +438,7 @@ Partial Public Class EspressoForm
         record.AcceptChanges()
         record.Table.AcceptChanges()
 
-        If rowIndex > 0 Then
+        If rowIndex >= 0 Then
 
             gridParent.DataRows.Remove(gridRow)
 
@@ -574,7 +576,7 @@ Partial Public Class EspressoForm
         record.AcceptChanges()
         record.Table.AcceptChanges()
 
-        If rowIndex > 0 Then
+        If rowIndex >= 0 Then
 
             gridParent.DataRows.Remove(gridRow)
 
