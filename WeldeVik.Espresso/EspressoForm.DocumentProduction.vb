@@ -13,8 +13,8 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
     Private Sub PrintCards()
 
-        ' Each chosen field is wrapped in these markers, and fields are separated by a further Cr.
-        ' For fields A and B the sort string becomes Cr A Cr Cr Cr B Cr.
+        ' Each chosen field is wrapped in these markers, and fields are separated by a comma.
+        ' For fields A and B the sort string becomes Cr A Cr, Cr B Cr.
         Dim sValueStartChar As String = ControlChars.Cr
         Dim sValueEndChar As String = ControlChars.Cr
 
@@ -204,7 +204,7 @@ Partial Public Class EspressoForm : Inherits System.Windows.Forms.Form
 
                     If cardinfo.Length > 0 Then
 
-                        cardinfo.Append(ControlChars.Cr)
+                        cardinfo.Append(", ")
 
                     End If
 
