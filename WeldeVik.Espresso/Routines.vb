@@ -143,11 +143,9 @@ Partial Module Routines
     End Function
 
     ''' <summary>
-    ''' The size is a 32-bit Integer, so Long counters such as BytesDownloaded must fit in Integer
-    ''' range before being passed. pszBuf must already hold cchBuf characters for the result to be
-    ''' written into.
+    ''' The size is a 64-bit Long, so Long counters such as BytesDownloaded are passed as they are.
+    ''' pszBuf must already hold cchBuf characters for the result to be written into.
     ''' </summary>
-    Public Declare Function StrFormatByteSizeA Lib "Shlwapi.dll" (ByVal dw As Integer, ByVal pszBuf As String, ByVal cchBuf As Integer) As String
     Public Declare Function StrFormatByteSize64A Lib "Shlwapi.dll" (ByVal qdw As Long, ByVal pszBuf As String, ByVal cchBuf As Integer) As String
 
     ''' <summary>
