@@ -122,7 +122,7 @@ Partial Public Class EspressoForm
                 row = gridRecords.DataRows(index)
 
                 For Each cell In row.Cells
-                    If cell.Value IsNot Nothing AndAlso UCase(CStr(cell.Value)) Like stringToMatch Then
+                    If cell.Value IsNot Nothing AndAlso UCase(Convert.ToString(cell.Value)) Like stringToMatch Then
                         gridRecords.SelectedRows.Clear()
 
                         ' Errors while scrolling are ignored so the match is still selected.
@@ -255,7 +255,7 @@ Partial Public Class EspressoForm
                     row = gridRecords.DataRows(index)
                     cell = row.Cells(startColumnNumber)
 
-                    If cell.Value IsNot Nothing AndAlso CStr(cell.Value).ToUpper().StartsWith(searchValue) Then
+                    If cell.Value IsNot Nothing AndAlso Convert.ToString(cell.Value).ToUpper().StartsWith(searchValue) Then
                         gridRecords.SelectedRows.Clear()
 
                         Try

@@ -88,15 +88,23 @@ Public Class DataPageTests
     End Sub
 
     <Fact> Public Sub Find_IsEnabledAndEnterInTheBoxSearchesTheRecords()
-        Dim seen As New List(Of String)
-        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(Data(), 2)
+        Dim seen As New List(Of String), ds As DataSet = Data()
+        ' A null cell is passed over, by the box's search and by a letter typed in the grid.
+        ds.Tables("Records").Rows(0)("Name") = DBNull.Value
+        Using t As Timer = MainWindowTests.Watch(seen), f As EspressoForm = Open(ds, 2)
             Assert.True(Btn(f, "BtnFindCardHolder").Enabled)
             Dim box = CType(M(f, "TxtFindCardHolder"), TextBox)
             box.Text = "Ann"
             DialogTests.Raise(box, "OnKeyDown", New KeyEventArgs(Keys.Return))
+            Dim grid = M(f, "GrdAllCardHolders")
+            ' The letter is looked for in the first column, here Name (dragged to the front).
+            grid.Columns("Name").VisibleIndex = 0
+            DialogTests.Raise(grid, "OnKeyDown", New KeyEventArgs(Keys.B))
+            Assert.Equal("Ben", grid.SelectedRows(0).Cells("Name").Value)
         End Using
-        ' Its wildcard is the hidden "[0]", so "Ann" is matched as "0ANN0": the not-found message.
-        Assert.Equal({"MessageBoxForm:[821]"}, seen.Where(Function(s) s.StartsWith("MessageBoxForm")).ToArray())
+        ' Its wildcard is the hidden "[0]", so "Ann" is matched as "0ANN0": the not-found message. Selecting
+        ' the record found by the letter then stops at its blank cell name (EspressoForm.CardHolderSelection.vb:313).
+        Assert.Equal({"MessageBoxForm:[821]", "MessageBoxForm:[2060]"}, seen.Where(Function(s) s.StartsWith("MessageBoxForm")).ToArray())
     End Sub
 
     ''' <summary>Runs job with a device folder holding one image (the scanner and camera stand-ins deliver it).</summary>
