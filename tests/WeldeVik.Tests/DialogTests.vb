@@ -168,6 +168,9 @@ Public Class DialogTests
             Assert.Equal("First", w.SortOrder(0))
             Assert.Equal(1, w.SortColumns.Count)
             Assert.Equal(w.CardType, NUpWizard.AppDesiredCardType(w))
+            ' A Teslin card keeps its type: its six-up choice is the one checked.
+            w.CardType = CardType.Teslin
+            Assert.Equal(CardType.Teslin, w.CardType)
         End Using
     End Sub
 
