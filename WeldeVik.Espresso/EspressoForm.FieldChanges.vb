@@ -224,7 +224,8 @@ Partial Public Class EspressoForm
 
             iDesignField = CType(Me.lbUnassigned.Items(Param.ibFieldIndex), Routines.FieldDescriptor)
 
-            If iDesignField.Name <> iNewField.Name Then
+            ' As in the static branch, the data is renamed only when a data set is loaded.
+            If iDesignField.Name <> iNewField.Name AndAlso Me._dataSet IsNot Nothing Then
                 drFields = Me._dataSet.Tables(GetString(194)).Select(String.Concat(GetString(830), iDesignField.Name, GetString(839)))
                 If drFields.Length = 1 Then
                     Try

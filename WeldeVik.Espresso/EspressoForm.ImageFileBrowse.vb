@@ -73,8 +73,9 @@ Partial Public Class EspressoForm
                     End If
 
                     ' The open cards' file names are kept before clearing, so the loop below
-                    ' can tell which rewritten layout is on screen. Clearing and collecting
-                    ' first lets finalizers release anything still holding the files.
+                    ' can tell which rewritten layout is on screen, and a card it leaves cleared
+                    ' is loaded again after it. Clearing and collecting first lets finalizers
+                    ' release anything still holding the files.
                     strCard2File = CardCtl2.FileName
                     CardCtl2.FileName = Nothing
                     CardCtl2.Clear()
@@ -175,6 +176,17 @@ Partial Public Class EspressoForm
                                 End If
                             End Try
                         End If
+                    End If
+
+                    ' A card that the layout pass did not reload (no previous picture, a failed
+                    ' import, or no layout naming the old picture) gets its own layout back.
+                    If strCard1File <> Nothing AndAlso CardCtl1.FileName = Nothing Then
+                        ReloadCard(strCard1File, CardCtl1)
+                        BindCardRecord(CardCtl1, -1)
+                    End If
+                    If strCard2File <> Nothing AndAlso CardCtl2.FileName = Nothing Then
+                        ReloadCard(strCard2File, CardCtl2)
+                        If GrdDataEdit.Tag IsNot Nothing AndAlso IsNumeric(CStr(GrdDataEdit.Tag)) Then BindCardRecord(CardCtl2, CInt(GrdDataEdit.Tag))
                     End If
 
                 Catch ex As Exception
@@ -423,12 +435,11 @@ Partial Public Class EspressoForm
             SelectedItems.Clear()
 
         ElseIf Me.LvSelectedFields.SelectedItems.Count < SelectedItems.Count Then
-            For Each lvi As ListViewItem In Me.LvSelectedFields.SelectedItems
-                For i As Integer = 0 To SelectedItems.Count
-                    If Not SelectedItems.Contains(lvi) Then
-                        SelectedItems.Add(lvi)
-                    End If
-                Next
+            ' Rows no longer selected leave the tracked list, which keeps its order.
+            For i As Integer = SelectedItems.Count - 1 To 0 Step -1
+                If Not CType(SelectedItems(i), ListViewItem).Selected Then
+                    SelectedItems.RemoveAt(i)
+                End If
             Next
 
         End If

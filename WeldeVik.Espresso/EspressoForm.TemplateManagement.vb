@@ -220,8 +220,9 @@ Partial Public Class EspressoForm
 
 
         Catch exc As System.Exception
+            Routines.ShowError(exc, True, False, True)
         Finally
-            ' The dialog is disposed on every path, including Exit Sub and swallowed exceptions.
+            ' The dialog is disposed on every path, including Exit Sub and shown exceptions.
             If ADt IsNot Nothing Then
                 Host.ComponentServices.DisposeObject.Invoke(ADt)
                 ADt = Nothing

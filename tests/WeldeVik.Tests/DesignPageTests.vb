@@ -112,7 +112,7 @@ Public Class DesignPageTests
                                                                                    conditional.Add(CType(d, AddEditField).ConditionalTypeRadio.Enabled)
                                                                                    Field(name, True, type)(d)
                                                                                End Sub)
-        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, edit("Slogan", Nothing), edit("A", "BarCode"), Yes)
+        Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, edit("Slogan", Nothing), edit("Ace", "BarCode"), Yes)
             f.Show()
             Application.DoEvents()
             f.LbStaticFields.Items.Add(New FD("Motto", FD.FieldDataTypes.Text, True, False, 0))
@@ -125,7 +125,8 @@ Public Class DesignPageTests
             DialogTests.Raise(f.LbDynamicFields, "OnDoubleClick", EventArgs.Empty)
             Assert.Equal({False, True}, conditional)
             Assert.Equal("Slogan", Items(f.LbStaticFields)(0).Name)
-            Assert.Equal(FD.FieldDataTypes.BarCode, Items(f.LbDynamicFields)(0).DataType)
+            ' Renamed with no data file open: only the list entry changes.
+            Assert.Equal({"Ace", "BarCode"}, {Items(f.LbDynamicFields)(0).Name, Items(f.LbDynamicFields)(0).DataType.ToString()})
             ' Move up, then down: the orders follow the places.
             f.LbDynamicFields.SelectedIndex = 2
             f.MiFieldDefinitionMoveUp.PerformClick()
@@ -158,7 +159,7 @@ Public Class DesignPageTests
     Public Sub TemplatesAreMadeEditedAndDeletedWithNoFileWrittenOver()
         Dim seen As New List(Of String)
         InFolder(Sub(dir)
-                     Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Template("Card 2"), Dismiss, Template("Staff"), Template("Guest"), Dismiss, Yes)
+                     Using f As EspressoForm = MainWindowTests.OpenWindow(), t As Timer = Reply(seen, Template("Card 2"), Dismiss, Template("Staff"), Template("Guest"), Dismiss, Dismiss, Yes)
                          f.Show()
                          Application.DoEvents()
                          f.BtnNewTemplate.PerformClick()
@@ -171,16 +172,20 @@ Public Class DesignPageTests
                          Assert.Equal("Guest", f.CcDesign.FileName)
                          Assert.Equal(bytes, File.ReadAllBytes(Path.Combine(dir, "Staff")))
                          Assert.Equal({"Staff"}, Directory.GetFiles(dir).Select(Function(x) Path.GetFileName(x)))
+                         ' The rename's card reload stops on the data set that no data file has filled
+                         ' (EspressoForm.TemplateManagement.vb:360), and the error report says so.
+                         Assert.Equal("MessageBoxForm:[2060]", seen(4))
+                         Application.OpenForms.OfType(Of ErrorDialog.ErrorForm)().Last().Close()
                          ' The card's template properties open the same dialog (dismissed here).
                          f.CcDesign.mnuItemCardProperties_Click(f.CcDesign, EventArgs.Empty)
-                         Assert.Equal("AddTemplate:[296]", seen(4))
+                         Assert.Equal("AddTemplate:[296]", seen(5))
                          f.McFileDeleteTemplate.OnClick(EventArgs.Empty)
                          Assert.Equal("", f.CcDesign.FileName)
                          Assert.False(f.CcDesign.Enabled)
                          Assert.True(f.GbDesignView.Enabled, "New, the template list and the view radios stay usable")
                      End Using
                  End Sub)
-        Assert.Equal(6, seen.Count)
+        Assert.Equal(7, seen.Count)
     End Sub
 
     <Fact>
@@ -298,7 +303,7 @@ Public Class DesignPageTests
                          Try
                              f.CboDesignTemplate.SelectedIndex = 0
                          Catch ex As NullReferenceException
-                             ' After the layout load, RebuildColumns stops on the data set that no data file has filled (EspressoForm.TemplateManagement.vb:359).
+                             ' After the layout load, RebuildColumns stops on the data set that no data file has filled (EspressoForm.TemplateManagement.vb:360).
                          End Try
                          Application.DoEvents()
                          Dim back As CardCtl = f.CcDesign.BackSide
@@ -326,6 +331,14 @@ Public Class DesignPageTests
             item.Selected = True
             Application.DoEvents()
             Assert.Equal({item}, f.SelectedItems.Cast(Of ListViewItem)())
+            ' A row deselected from several leaves the tracked list.
+            Dim rank As New ListViewItem("Rank") With {.Tag = New FD("Rank", FD.FieldDataTypes.Text, False, False, 2)}
+            Dim team As New ListViewItem("Team") With {.Tag = New FD("Team", FD.FieldDataTypes.Text, False, False, 3)}
+            f.LvSelectedFields.Items.AddRange({rank, team})
+            rank.Selected = True : team.Selected = True
+            rank.Selected = False
+            Application.DoEvents()
+            Assert.Equal({item, team}, f.SelectedItems.Cast(Of ListViewItem)())
         End Using
         Assert.Empty(seen)
     End Sub
