@@ -13,7 +13,8 @@ Partial Public Class EspressoForm
 
     ''' <summary>
     ''' Handles value changes from checkbox and combo-box editors hosted in the column grid, and
-    ''' from grid cells passed in directly. Any exception is swallowed by the Catch at the end.
+    ''' from grid cells passed in directly. An exception in a bulk apply or clear is shown; any
+    ''' other is swallowed by the Catch at the end.
     ''' </summary>
     Private Sub OnEditorValueChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim lcCell As DataCell, fieldRecord As System.Data.DataRow, progressShown As Boolean
@@ -201,8 +202,8 @@ Partial Public Class EspressoForm
                                                 For Each fieldRow As Xceed.Grid.DataRow In djDtaGrdCol(Me).DataRows
                                                     ' Index (0) throws when no table row matches the id.
                                                     ' Rows saved before that stay saved, UpdateDataSet
-                                                    ' is skipped, and the Finally below still hides the
-                                                    ' popup.
+                                                    ' is skipped, the error is shown, and the Finally
+                                                    ' below still hides the popup.
                                                     fieldRecord = _dataSet.Tables(DataNames.Records).Select("" & CStr(selRow.Cells(CI_FNAME).Value))(0)
                                                     ' Only fields edited through a ComboBoxEditor are
                                                     ' cleared, and only where the column is not already
@@ -273,6 +274,8 @@ Partial Public Class EspressoForm
                                         End If
                                 End Select
                             End If
+                        Catch ex As Exception
+                            Routines.ShowError(ex, True, False, True)
                         Finally
                             ' This runs when an exception leaves the popup open. The normal paths
                             ' clear progressShown after hiding it, so the popup is hidden only
@@ -281,6 +284,7 @@ Partial Public Class EspressoForm
                                 PopupProgress.HideProgress("")
                                 progressShown = False
                             End If
+                            Cursor.Current = Cursors.Default
                         End Try
                     End If
 
