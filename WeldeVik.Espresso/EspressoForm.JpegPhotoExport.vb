@@ -148,6 +148,7 @@ Partial Public Class EspressoForm
                     ' and added to the form only once.
                     Dim htCards As New Hashtable
                     Dim ReadOnlyCount As Integer = 0
+                    Dim ExportedCount As Integer = 0
 
                     iProgress = 0
                     For Each lvi2 As ListViewItem In lvi
@@ -237,6 +238,10 @@ Partial Public Class EspressoForm
                                             File.Copy(Routines.ImageFolder & Path.GetFileName(CStr(dr2(sPath))), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), True)
 
                                         End If
+                                    Else
+                                        ' A row without a work session has no card to render
+                                        ' through, so its stored photo is copied as-is.
+                                        File.Copy(Routines.ImageFolder & Path.GetFileName(CStr(dr2(sPath))), spath_folder & g.GetString(1210) & Format(iProgress, g.GetString(1211)) & g.GetString(717), True)
                                     End If
 
                                     i = 0
@@ -264,6 +269,7 @@ Partial Public Class EspressoForm
                                         End If
                                     Next
                                     sw.WriteLine(String.Join(g.GetString(802), s2))
+                                    ExportedCount += 1
                                 Else
                                     ReadOnlyCount += 1
                                 End If
@@ -280,7 +286,7 @@ Partial Public Class EspressoForm
                     ' The popup is closed before the message box opens. Clearing bSuspend
                     ' stops the outer Finally from closing it a second time.
                     If bSuspend Then PopupProgress.CloseProgress("") : bSuspend = False
-                    MsgBox(g.GetString(1212) & CStr(lvi.Length - ReadOnlyCount) & g.GetString(1213) & CStr(IIf(ReadOnlyCount > 0, g.GetString(1214) & CStr(ReadOnlyCount) & g.GetString(1213), "")), MsgBoxStyle.OkOnly)
+                    MsgBox(g.GetString(1212) & CStr(ExportedCount) & g.GetString(1213) & CStr(IIf(ReadOnlyCount > 0, g.GetString(1214) & CStr(ReadOnlyCount) & g.GetString(1213), "")), MsgBoxStyle.OkOnly)
 
 
                 Catch ex As Exception
