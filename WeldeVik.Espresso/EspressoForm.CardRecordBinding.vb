@@ -563,9 +563,12 @@ Partial Public Class EspressoForm
                                     resEspressoForm.GetString("TXT_PAGEFLIP_DIRECT_PRINT_TITLE"), _
                                     MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
 
-                                    ' Remembered so the left control can be returned to this
-                                    ' template after the other templates are updated.
+                                    ' The printed template already has the settings and is
+                                    ' skipped below. The left control's own template is
+                                    ' remembered, so it can be returned to it after the other
+                                    ' templates are updated.
                                     currentTemplateName = printCard.TemplateName
+                                    Dim leftTemplateName As String = uiPanelEspresso.LeftControl.TemplateName
                                     currentRecno = 0
                                     ' Reads the card type of the template shown on the left
                                     ' control. Its page-flip flags are the reference for matching.
@@ -612,7 +615,7 @@ Partial Public Class EspressoForm
                                     ' Restores the template that was on the left control before
                                     ' the loop, so the visible card is the one the user started
                                     ' from.
-                                    DataCardTemplates.LoadTemplate(uiPanelEspresso.LeftControl, Routines.TemplateFolder, currentTemplateName, currentRecno)
+                                    DataCardTemplates.LoadTemplate(uiPanelEspresso.LeftControl, Routines.TemplateFolder, leftTemplateName, currentRecno)
                                 End If
                             End If
 
