@@ -70,7 +70,8 @@ Public Class ISICrypto
         Dim IV() As Byte
         Dim outBytes() As Byte
         Dim unicodeEncoding As New System.Text.UnicodeEncoding()
-        textBytes = unicodeEncoding.GetBytes(inText)
+        ' Cipher text travels as Base64, so a decryption reads it back from Base64.
+        textBytes = If([cryptProvider] = CryptoMode.Decrypt2, Convert.FromBase64String(inText), unicodeEncoding.GetBytes(inText))
         key = FitBytesToLength(ID, 8, New System.Text.UTF8Encoding())
         IV = FitBytesToLength(C, 8, New System.Text.UTF8Encoding())
 
@@ -89,9 +90,10 @@ Public Class ISICrypto
         cs = New System.Security.Cryptography.CryptoStream(fOut, ct, System.Security.Cryptography.CryptoStreamMode.Write)
 
         cs.Write(textBytes, 0, textBytes.Length)
+        cs.FlushFinalBlock()
 
         outBytes = fOut.ToArray
-        Return unicodeEncoding.GetString(outBytes)
+        Return If([cryptProvider] = CryptoMode.Decrypt2, unicodeEncoding.GetString(outBytes), Convert.ToBase64String(outBytes))
 
     End Function
 
@@ -122,6 +124,7 @@ Public Class ISICrypto
 
         Dim cs As Security.Cryptography.CryptoStream = New Security.Cryptography.CryptoStream(outStream, ct, Security.Cryptography.CryptoStreamMode.Write)
         cs.Write(inFile, 0, inFile.Length)
+        cs.FlushFinalBlock()
 
         Return outStream.ToArray
 
@@ -377,9 +380,9 @@ Public Class ISICrypto
     ''' <param name="stringToEncrypt">text string to decrypt</param>
     ''' <param name="key">key to use in decrypting the text</param>
     Public Shared Function Decrypt(ByVal stringToEncrypt As String, ByVal key As String, ByVal iv As String) As String
-        'convert the string to a byte array 
+        'convert the Base64 string that Encrypt returns to a byte array
         Dim su As New System.Text.UTF8Encoding
-        Dim text() As Byte = su.GetBytes(stringToEncrypt)
+        Dim text() As Byte = Convert.FromBase64String(stringToEncrypt)
 
         'string to be returned to application 
         Dim uncryptedPass As String
@@ -407,7 +410,7 @@ Public Class ISICrypto
                 'create result 
                 Dim outString() As Byte
                 outString = ms.ToArray
-                uncryptedPass = Convert.ToBase64String(outString)
+                uncryptedPass = su.GetString(outString)
 
             Finally
                 cry.Clear()
